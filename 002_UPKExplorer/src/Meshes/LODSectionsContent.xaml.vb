@@ -1,0 +1,15 @@
+Imports System.Windows.Controls
+
+Namespace Meshes
+    Partial Public Class LODSectionsContent
+        Inherits UserControl
+
+        ''' <summary>
+        ''' Code-behind only loads the layout defined in XAML.
+        ''' </summary>
+        Public Sub New()
+            Me.InitializeComponent()
+        End Sub
+
+    End Class
+End Namespace

@@ -1,0 +1,16 @@
+Imports System.Windows.Controls
+
+Namespace Meshes
+    Partial Public Class LODs
+        Inherits UserControl
+
+        ''' <summary>
+        ''' Code-behind only loads the layout defined in XAML.
+        ''' </summary>
+        Public Sub New()
+            Me.InitializeComponent()
+
+        End Sub
+
+    End Class
+End Namespace

@@ -1,0 +1,4 @@
+Namespace Meshes.UVs
+Public Class MaterialView
+End Class
+End Namespace

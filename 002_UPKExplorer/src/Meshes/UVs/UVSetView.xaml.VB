@@ -1,0 +1,4 @@
+Namespace Meshes.UVs
+Public Class UVSetView
+End Class
+End Namespace

@@ -1,0 +1,8 @@
+Namespace Packages.Dialogs.ImportObjects
+''' <summary>
+''' Code-behind for the XAML view. It adds no members.
+''' </summary>
+Public Class NameCollectionView
+
+End Class
+End Namespace

@@ -1,0 +1,7 @@
+Namespace Packages.Dialogs.SelectImportProperties
+    ''' <summary>
+    ''' Interaction logic for MainView.xaml
+    ''' </summary>
+    Partial Public Class MainView
+    End Class
+End Namespace

@@ -1,0 +1,4 @@
+Namespace Packages.Objects.Meshes
+    Public Class UVsView
+    End Class
+End Namespace

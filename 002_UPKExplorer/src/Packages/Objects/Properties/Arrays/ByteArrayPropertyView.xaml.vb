@@ -1,0 +1,12 @@
+Namespace Packages.Objects.Properties.Arrays
+Public Partial Class ByteArrayPropertyView
+
+    ''' <summary>
+    ''' Code-behind only loads the XAML; the view model holds the logic.
+    ''' </summary>
+    Sub New()
+        InitializeComponent()
+    End Sub
+
+End Class
+End Namespace

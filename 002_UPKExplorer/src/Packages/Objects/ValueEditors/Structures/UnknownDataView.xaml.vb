@@ -1,0 +1,4 @@
+Namespace Packages.Objects.ValueEditors.Structures
+Partial Public Class UnknownDataView
+End Class
+End Namespace

@@ -1,0 +1,5 @@
+Namespace Reports
+Partial Public Class DuplicateIdReportView
+
+End Class
+End Namespace

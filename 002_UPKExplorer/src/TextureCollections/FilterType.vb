@@ -1,0 +1,11 @@
+Namespace TextureCollections
+    ''' <summary>
+    ''' Default, plus one filter each for unsupported textures, warnings and errors.
+    ''' </summary>
+    Public Enum FilterType
+        [Default]
+        NotSupported
+        Warnings
+        Errors
+    End Enum
+End Namespace

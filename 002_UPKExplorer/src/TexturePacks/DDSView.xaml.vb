@@ -1,0 +1,8 @@
+Namespace TexturePacks
+''' <summary>
+''' The view has no code-behind logic.
+''' </summary>
+Public Class DDSView
+
+End Class
+End Namespace

@@ -1,0 +1,11 @@
+Imports System.Windows.Controls
+
+Namespace Textures
+Public Class MainView
+    Inherits UserControl
+    Public Sub New()
+        Me.InitializeComponent()
+    End Sub
+
+End Class
+End Namespace

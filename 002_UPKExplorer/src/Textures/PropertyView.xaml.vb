@@ -1,0 +1,5 @@
+Namespace Textures
+Public Class PropertyView
+
+End Class
+End Namespace

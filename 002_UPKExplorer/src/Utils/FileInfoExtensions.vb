@@ -1,0 +1,15 @@
+Imports System.IO
+Imports System.Runtime.CompilerServices
+Namespace Utils
+Public Module FileInfoExtensions
+
+   <Extension>
+   Public Function GetRelativePath(fileInfo As FileInfo, rootPath As String) As String
+
+      ' Cuts rootPath plus one separator, so "C:\a" and "C:\a\b.txt" give "b.txt".
+      Return fileInfo.FullName.Substring(rootPath.Count + 1)
+
+   End Function
+
+End Module
+End Namespace

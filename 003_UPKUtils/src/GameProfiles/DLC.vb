@@ -1,0 +1,16 @@
+Imports YAXLib
+Imports YAXLib.Attributes
+Imports YAXLib.Enums
+
+Namespace GameProfiles
+''' <summary>
+''' DLC
+''' </summary>
+''' <seealso cref="GameComponent" />
+''' <seealso cref="IDLC" />
+<YAXSerializableType(FieldsToSerialize:=YAXSerializationFields.AttributedFieldsOnly)>
+Public Class DLC
+    Inherits GameComponent
+    Implements IDLC
+End Class
+End Namespace

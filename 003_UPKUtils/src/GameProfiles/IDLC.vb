@@ -1,0 +1,9 @@
+Namespace GameProfiles
+''' <summary>
+''' DLC interface.
+''' </summary>
+Public Interface IDLC
+    Inherits IGameComponent
+
+End Interface
+End Namespace

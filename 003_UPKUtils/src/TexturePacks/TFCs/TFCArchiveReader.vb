@@ -1,0 +1,6 @@
+Namespace TexturePacks.TFCs
+	Public Class TFCArchiveReader
+
+	End Class
+
+End Namespace
