@@ -1,4 +1,4 @@
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 
 ''' <summary>
 ''' Progress state for the busy view. It is either indeterminate with a fixed message, or counting

@@ -81,9 +81,9 @@ Public Class DebugPackages
             Return validationErrorResult
         End If
 
-        ' An Initial scan stops after the header and reports only the table sizes, without loading
+        ' A Tables scan stops after the header and reports only the table sizes, without loading
         ' any object.
-        If scanType = ScanPackageType.Initial Then
+        If scanType = ScanPackageType.Tables Then
             Return New PackageScanResult(upkFile, rootDirectory, packageId, package.CompressionFlag, package.IsFullyCompressed, ParsingStatus.OK, $"{adapter.Names.Names.Count()} names, {adapter.ObjectImports.Count()} imports, {adapter.ObjectExports.Count()} exports")
         ElseIf scanType = ScanPackageType.Textures Then
             ' Listing objects and loading them are separate steps, so a failure to enumerate is

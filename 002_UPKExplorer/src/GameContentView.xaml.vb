@@ -1,7 +1,9 @@
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils
 Imports UPK.Explorer.Utils
 Imports UPK.Explorer.PackageCollections
+Imports UPK.Explorer.Services
+Imports System.ComponentModel
 
 Public Class GameContentView
 End Class
@@ -17,10 +19,11 @@ Public Class GameContentViewModel
     Private ReadOnly _platform As String
     Private _tabItems As New List(Of LazyTabItemViewModel)
     Private _selectedTabItem As LazyTabItemViewModel
+    Private _busyness As INotifyPropertyChanged
 
     Public Sub New(ByVal instance As Installations.GameInstance, ByVal packages As IEnumerable(Of Adapters.IPackageAdapter),
                     ByVal externalStorageResolver As ExternalStorages.IExternalStorageResolver,
-                    ByVal gameComponent As GameProfiles.IGameComponent, ByVal repoProvider As Utils.ITextureRepositoryProvider,
+                    ByVal gameComponent As UPK.Utils.GameProfiles.IGameComponent, ByVal repoProvider As Utils.ITextureRepositoryProvider,
                     ByVal dialogDisplayer As IDialogDisplayer)
         MyBase.New(False)
         ' For an add-on the title joins game and add-on names, for example "Game: Add-on". A base
@@ -32,6 +35,10 @@ Public Class GameContentViewModel
         _platform = gameComponent.Game.Platform.ToString()
         _instance = instance
         InitTabs(packages, externalStorageResolver, gameComponent, repoProvider, dialogDisplayer)
+        ' The busyness service raises IsBusy itself; it is relayed so the tab content can be
+        ' disabled while a task runs.
+        _busyness = TryCast(Busyness, INotifyPropertyChanged)
+        If _busyness IsNot Nothing Then AddHandler _busyness.PropertyChanged, AddressOf OnBusynessPropertyChanged
     End Sub
 
     Public ReadOnly Property Title() As String
@@ -70,11 +77,32 @@ Public Class GameContentViewModel
         End Get
     End Property
 
+    Public ReadOnly Property IsBusy As Boolean
+        Get
+            Return Busyness.IsBusy
+        End Get
+    End Property
+
+    Private ReadOnly Property Busyness As IBusynessService
+        Get
+            Return ServiceLocator.Instance.GetService(Of IBusynessService)()
+        End Get
+    End Property
+
+    Private Sub OnBusynessPropertyChanged(sender As Object, e As PropertyChangedEventArgs)
+        If e.PropertyName = NameOf(IBusynessService.IsBusy) Then OnPropertyChanged(NameOf(IsBusy))
+    End Sub
+
     ''' <summary>
     ''' Tabs are disposed and released before the base cleanup. After this, TabItems returns
     ''' Nothing.
     ''' </summary>
     Protected Overrides Sub OnDispose()
+        If _busyness IsNot Nothing Then
+            RemoveHandler _busyness.PropertyChanged, AddressOf OnBusynessPropertyChanged
+            _busyness = Nothing
+        End If
+
         If _tabItems IsNot Nothing Then
             _tabItems.ForEach(Sub(x) x.Dispose())
             _tabItems = Nothing
@@ -89,9 +117,9 @@ Public Class GameContentViewModel
     ''' Tab order sets the initial selection. The patch tab comes first when the workspace mode is
     ''' GameMod or higher, otherwise the texture extraction tab does.
     ''' </summary>
-    Private Sub InitTabs(ByVal packages As IEnumerable(Of Adapters.IPackageAdapter), ByVal externalStorageResolver As ExternalStorages.IExternalStorageResolver, ByVal gameComponent As GameProfiles.IGameComponent, ByVal repoProvider As Utils.ITextureRepositoryProvider, ByVal dialogDisplayer As IDialogDisplayer)
-        If Workspace.Mode >= WorkspaceMode.GameMod Then
-            _tabItems.Add(New LazyTabItemViewModel("Create game patch", Function() New MainViewModel(packages, gameComponent, externalStorageResolver, dialogDisplayer, False)))
+    Private Sub InitTabs(ByVal packages As IEnumerable(Of Adapters.IPackageAdapter), ByVal externalStorageResolver As ExternalStorages.IExternalStorageResolver, ByVal gameComponent As UPK.Utils.GameProfiles.IGameComponent, ByVal repoProvider As Utils.ITextureRepositoryProvider, ByVal dialogDisplayer As IDialogDisplayer)
+        If Workspace.Mode >= Utils.Mode.GameMod Then
+            _tabItems.Add(New LazyTabItemViewModel("Create game patch", Function() New PackageCollections.MainViewModel(packages, gameComponent, externalStorageResolver, dialogDisplayer, False)))
         End If
 
         Dim tabsFactory As New TabFactory(packages, gameComponent, repoProvider, externalStorageResolver, dialogDisplayer, False)

@@ -8,8 +8,8 @@ Imports UPK.Explorer.Reports
 Imports UPK.Explorer.Repositories
 Imports UPK.Explorer.Services
 Imports UPK.Explorer.Utils
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.ExternalStorages
@@ -17,8 +17,6 @@ Imports UPK.Utils.ExternalStorages.Packages
 Imports UPK.Utils.GameProfiles
 Imports UPK.Utils.ObjectDescriptors
 Imports UPK.Utils.Packages
-Imports UPK.Utils.TextureFactories
-Imports UPK.Utils.TextureFactories.ImageDataFactories
 
 Public Class MainViewModel
     Inherits DialogDisplayerViewModelBase
@@ -249,11 +247,11 @@ Public Class MainViewModel
 
     Private Function LoadPackage(fileInfo As FileInfo, packageFolder As IPackageFolder, externalStorageResolver As IExternalStorageResolver, gameProfile As IGame) As IPackageAdapter
         Dim packageAdapter As IPackageAdapter = Nothing
-        Dim upkPackage = UPKPackage.GetPackage(fileInfo, packageFolder)
+        Dim loadedPackage = UPKPackage.GetPackage(fileInfo, packageFolder)
         ' The header is read with the profile's platform and LZX setting before the package is
         ' wrapped. Any exception here goes to the caller, which decides how to report it.
-        upkPackage.ReadHeader(gameProfile.Platform, gameProfile.LZXrecompression)
-        packageAdapter = New PackageAdapter(upkPackage, Utils.GameProfiles.ObjectDescriptors, gameProfile)
+        loadedPackage.ReadHeader(gameProfile.Platform, gameProfile.LZXrecompression)
+        packageAdapter = New PackageAdapter(loadedPackage, Utils.GameProfiles.ObjectDescriptors, gameProfile)
         ' Every loaded package is registered with the resolver shared across the whole load.
         externalStorageResolver.RegisterPackage(packageAdapter)
         Return packageAdapter

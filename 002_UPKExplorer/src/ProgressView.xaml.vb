@@ -1,7 +1,7 @@
 Imports System.Windows.Input
 Imports UPK.Explorer.Services
 Imports UPK.Explorer.Utils
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 
 Partial Public Class ProgressView
 

@@ -66,7 +66,7 @@ Public Class TabFactory
         Dim meshesTab As Presentation.Dialogs.LazyTabItemViewModel = Nothing
         ' Returns Nothing unless the mode is Advanced or higher and at least one package profile
         ' supports static or skeletal meshes.
-        If Utils.Workspace.Mode >= Utils.WorkspaceMode.Advanced Then
+        If Utils.Workspace.Mode >= Utils.Mode.Advanced Then
             If _packages.Any(Function(x) x.Profile.Mesh.StaticMesh.IsSupported OrElse
                              x.Profile.Mesh.SkeletalMesh.IsSupported) Then
                 meshesTab = New Presentation.Dialogs.LazyTabItemViewModel("Meshes",

@@ -7,7 +7,7 @@ Public Class ErrorReportView
 End Class
 
 Public Class ErrorReportViewModel
-    Inherits UPK.Presentation.Dialogs.ErrorsViewModel
+    Inherits EVBENIA.Presentation.Dialogs.ErrorsViewModel
 
     ''' <summary>
     ''' keyName and valueName become the two column headers in the view.

@@ -1,5 +1,5 @@
 Imports UPK.Utils.GameProfiles
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation.Dialogs
 
 Namespace Dialogs
 Public Class SelectPlatformView

@@ -1,4 +1,4 @@
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 
 Imports System.Runtime.CompilerServices
 Imports System.Windows.Media.Imaging

@@ -1,7 +1,7 @@
 Imports System
 Imports System.Collections.Generic
 Imports System.Linq
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Meshes
 

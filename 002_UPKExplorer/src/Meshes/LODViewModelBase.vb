@@ -7,7 +7,7 @@ Imports System.Windows.Media.Media3D
 Imports UPK.Explorer.Meshes.Renders
 Imports UPK.Explorer.Services
 Imports UPK.Explorer.Utils
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports Microsoft.WindowsAPICodePack.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.Core
@@ -15,7 +15,6 @@ Imports UPK.Utils.Core.Meshes
 Imports UPK.Utils.Meshes
 Imports UPK.Utils.Adapters.Objects
 Imports UPK.Utils.Adapters.Objects.Meshes
-Imports UPK.Utils.DataSourceInfos
 Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.FBX
 Imports UPK.Utils.GameProfiles
@@ -261,7 +260,7 @@ Namespace Meshes
             Me.UpdateAxes()
         End Sub
 
-        Private Shared Function GetMatrix3d(ByVal m As Numerics.Matrix4x4) As Matrix3D
+        Private Shared Function GetMatrix3d(ByVal m As System.Numerics.Matrix4x4) As Matrix3D
             ' Element-by-element copy. Matrix3D's constructor takes the fourth row as OffsetX,
             ' OffsetY, OffsetZ and M44, so the translation row carries over. Both types use row
             ' vectors, which keeps Point3D.Multiply consistent with the FBX matrix.

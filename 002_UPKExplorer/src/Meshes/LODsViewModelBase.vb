@@ -1,5 +1,5 @@
 Imports UPK.Explorer.Meshes.Renders
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils
 Imports UPK.Utils.Adapters.Objects.Meshes
 Imports UPK.Utils.ExternalStorages

@@ -1,7 +1,7 @@
 Imports System.Collections.Generic
 Imports System.Linq
 
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 

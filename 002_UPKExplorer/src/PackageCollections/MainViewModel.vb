@@ -6,8 +6,8 @@ Imports UPK.Explorer.Dialogs
 Imports UPK.Explorer.Packages
 Imports UPK.Explorer.Services
 Imports UPK.Explorer.Utils
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GameProfiles

@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.IO
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.ExternalStorages

@@ -1,5 +1,5 @@
 Imports System.Collections.Generic
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.IO
 Imports System.Linq
@@ -89,7 +89,7 @@ Public Class DataBlockViewModel : Inherits ViewModelBase
     ''' <summary>
     ''' Named blocks use their uncompressed range, the same one the package area is built from.
     ''' </summary>
-    Public Sub New(package As IPackageAdapter, value As Utils.Packages.Info.IPackageDataInfo)
+    Public Sub New(package As IPackageAdapter, value As UPK.Utils.Packages.Info.IPackageDataInfo)
         If value Is Nothing Then Throw New ArgumentNullException("value")
 
         _StartOffset = value.UncompressedDataRange.Offset

@@ -1,6 +1,6 @@
 Imports System.Collections.Generic
 Imports System.Linq
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Compressions

@@ -18,14 +18,14 @@ Namespace Packages
     ''' Main package viewmodel
     ''' </summary>
     Public Class MainViewModel
-        Inherits UPK.Presentation.Dialogs.DialogViewModelBase
+        Inherits EVBENIA.Presentation.Dialogs.DialogViewModelBase
         Implements IPackageDialogService
 
 #Region "Constructor"
         Private ReadOnly _gameComponent As IGameComponent
         Private ReadOnly _externalStorageResolver As IExternalStorageResolver
         Private ReadOnly _exportFile As FileInfo
-        Private ReadOnly _dialogDisplayer As UPK.Presentation.Dialogs.IDialogDisplayer
+        Private ReadOnly _dialogDisplayer As EVBENIA.Presentation.Dialogs.IDialogDisplayer
         Private ReadOnly _compression As String
         Private ReadOnly _size As Long
         Private ReadOnly _isSinglePackage As Boolean
@@ -33,16 +33,16 @@ Namespace Packages
         Private _isDirty As Boolean
         Private _canLoadPatch As Boolean
         Private _showLoadPatchNotification As Boolean
-        Private _tabItems As New List(Of UPK.Presentation.Dialogs.LazyTabItemViewModel)()
+        Private _tabItems As New List(Of EVBENIA.Presentation.Dialogs.LazyTabItemViewModel)()
         Private _showSaveCopy As Boolean
-        Private _selectedTabItem As UPK.Presentation.Dialogs.LazyTabItemViewModel
+        Private _selectedTabItem As EVBENIA.Presentation.Dialogs.LazyTabItemViewModel
         Private _isValid As Boolean
         Private _names As NamesViewModel
         Private _objects As ObjectCollection.MainViewModel
         Private _objectImports As ObjectImportsViewModel
         Private _objectExports As ObjectExportsViewModel
 
-        Public Sub New(package As IPackageAdapter, isSinglePackage As Boolean, gameComponent As IGameComponent, externalStorageResolver As IExternalStorageResolver, exportFile As FileInfo, dialogDisplayer As UPK.Presentation.Dialogs.IDialogDisplayer, repoProvider As Utils.ITextureRepositoryProvider)
+        Public Sub New(package As IPackageAdapter, isSinglePackage As Boolean, gameComponent As IGameComponent, externalStorageResolver As IExternalStorageResolver, exportFile As FileInfo, dialogDisplayer As EVBENIA.Presentation.Dialogs.IDialogDisplayer, repoProvider As Utils.ITextureRepositoryProvider)
             MyBase.New(False)
 
             ' Only package is checked. The other dependencies may be Nothing as long as the paths
@@ -72,8 +72,8 @@ Namespace Packages
 
             ' Tab titles include counts taken at construction, and they are not refreshed after
             ' edits.
-            _tabItems.Add(New UPK.Presentation.Dialogs.LazyTabItemViewModel($"Names ({_package.Names.NameEntries.Count()})", AddressOf CreateNamesViewModel, Brushes.Black))
-            _tabItems.Add(New UPK.Presentation.Dialogs.LazyTabItemViewModel($"Objects ({_package.ObjectExports.Count()})",
+            _tabItems.Add(New EVBENIA.Presentation.Dialogs.LazyTabItemViewModel($"Names ({_package.Names.NameEntries.Count()})", AddressOf CreateNamesViewModel, Brushes.Black))
+            _tabItems.Add(New EVBENIA.Presentation.Dialogs.LazyTabItemViewModel($"Objects ({_package.ObjectExports.Count()})",
                               Function()
                                   ' isNew is taken before the call because CreateObjectsViewModel
                                   ' assigns _objects. Initialize therefore runs only the first
@@ -95,13 +95,13 @@ Namespace Packages
                                   Return result
                               End Function,
                               Brushes.Black))
-            _tabItems.Add(New UPK.Presentation.Dialogs.LazyTabItemViewModel($"Object Exports ({_package.ObjectExports.Count()})", AddressOf CreateObjectExportsViewModel, Brushes.Black))
-            _tabItems.Add(New UPK.Presentation.Dialogs.LazyTabItemViewModel($"Object Imports ({_package.ObjectImports.Count()})", AddressOf CreateObjectImportsViewModel, Brushes.Black))
+            _tabItems.Add(New EVBENIA.Presentation.Dialogs.LazyTabItemViewModel($"Object Exports ({_package.ObjectExports.Count()})", AddressOf CreateObjectExportsViewModel, Brushes.Black))
+            _tabItems.Add(New EVBENIA.Presentation.Dialogs.LazyTabItemViewModel($"Object Imports ({_package.ObjectImports.Count()})", AddressOf CreateObjectImportsViewModel, Brushes.Black))
             If (isSinglePackage) Then
                 ' Texture and mesh tabs exist only for a single package. Each factory method may
                 ' return Nothing, and then that tab is left out.
                 Dim tabFactory = New TabFactory(New IPackageAdapter() {package}, gameComponent, repoProvider, externalStorageResolver, dialogDisplayer, True)
-                Dim tab As UPK.Presentation.Dialogs.LazyTabItemViewModel = tabFactory.CreateExtractTexturesTab(Brushes.DarkBlue)
+                Dim tab As EVBENIA.Presentation.Dialogs.LazyTabItemViewModel = tabFactory.CreateExtractTexturesTab(Brushes.DarkBlue)
                 If (Not tab Is Nothing) Then
                     _tabItems.Add(tab)
                 End If
@@ -120,13 +120,13 @@ Namespace Packages
             ' Development tabs are not held in fields. They never affect IsDirty or validity and
             ' get no PropertyChanged handlers.
             If (Utils.Workspace.Mode = Utils.Mode.Development) Then
-                _tabItems.Add(New UPK.Presentation.Dialogs.LazyTabItemViewModel("Data blocks", Function() As UPK.Presentation.ViewModelBase
+                _tabItems.Add(New EVBENIA.Presentation.Dialogs.LazyTabItemViewModel("Data blocks", Function() As EVBENIA.Presentation.ViewModelBase
                                                                                                    Dim viewModel As New DataBlocksViewModel(package)
                                                                                                    viewModel.Initialize()
 
                                                                                                    Return viewModel
                                                                                                End Function, Brushes.OliveDrab))
-                _tabItems.Add(New UPK.Presentation.Dialogs.LazyTabItemViewModel("Disk blocks", Function() As UPK.Presentation.ViewModelBase
+                _tabItems.Add(New EVBENIA.Presentation.Dialogs.LazyTabItemViewModel("Disk blocks", Function() As EVBENIA.Presentation.ViewModelBase
                                                                                                    Dim viewModel As New DiskBlocksViewModel(package)
                                                                                                    viewModel.Initialize()
 
@@ -138,10 +138,10 @@ Namespace Packages
             ' empty.
             _selectedTabItem = _tabItems.FirstOrDefault()
 
-            _SaveCommand = New UPK.Presentation.AsyncRelayCommand(AddressOf SaveCommandExecuteAsync, AddressOf SaveCommandExecuteCanExecute)
+            _SaveCommand = New EVBENIA.Presentation.AsyncRelayCommand(AddressOf SaveCommandExecuteAsync, AddressOf SaveCommandExecuteCanExecute)
 
-            _LoadPatchCommand = New UPK.Presentation.AsyncRelayCommand(AddressOf LoadPatchCommandExecuteAsync, AddressOf LoadPatchCommandExecuteCanExecute)
-            _IgnorePatchCommand = New UPK.Presentation.RelayCommand(AddressOf IgnorePatchCommandExecute, AddressOf IgnorePatchCommandExecuteCanExecute)
+            _LoadPatchCommand = New EVBENIA.Presentation.AsyncRelayCommand(AddressOf LoadPatchCommandExecuteAsync, AddressOf LoadPatchCommandExecuteCanExecute)
+            _IgnorePatchCommand = New EVBENIA.Presentation.RelayCommand(AddressOf IgnorePatchCommandExecute, AddressOf IgnorePatchCommandExecuteCanExecute)
 
             _isValid = True
 
@@ -227,17 +227,17 @@ Namespace Packages
             End Set
         End Property
 
-        Public ReadOnly Property TabItems As IEnumerable(Of UPK.Presentation.Dialogs.LazyTabItemViewModel)
+        Public ReadOnly Property TabItems As IEnumerable(Of EVBENIA.Presentation.Dialogs.LazyTabItemViewModel)
             Get
                 Return _tabItems
             End Get
         End Property
 
-        Public Property SelectedTabItem As UPK.Presentation.Dialogs.LazyTabItemViewModel
+        Public Property SelectedTabItem As EVBENIA.Presentation.Dialogs.LazyTabItemViewModel
             Get
                 Return _selectedTabItem
             End Get
-            Set(value As UPK.Presentation.Dialogs.LazyTabItemViewModel)
+            Set(value As EVBENIA.Presentation.Dialogs.LazyTabItemViewModel)
                 If (Not Object.ReferenceEquals(value, _selectedTabItem)) Then
                     _selectedTabItem = value
                     Me.OnPropertyChanged("SelectedTabItem")
@@ -539,7 +539,7 @@ Namespace Packages
             MyBase.OnDispose()
         End Sub
 
-        Public Overrides Async Function ShowDialogAsync(vm As UPK.Presentation.Dialogs.DialogViewModelBase) As Task(Of Boolean)
+        Public Overrides Async Function ShowDialogAsync(vm As EVBENIA.Presentation.Dialogs.DialogViewModelBase) As Task(Of Boolean)
             Return Await _dialogDisplayer.ShowDialogAsync(vm)
         End Function
 

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports System.Windows.Input
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Core

@@ -1,11 +1,12 @@
 Imports System.Windows.Input
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports System.Threading.Tasks
 Imports UPK.Utils.Packages
 Imports UPK.Utils.Core
+Imports UPK.Utils.GamePatches
 
 Namespace Packages
 ''' <summary>

@@ -1,4 +1,4 @@
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils
 Imports UPK.Utils.GamePatches
 Imports UPK.Utils.Adapters
@@ -61,15 +61,15 @@ Public Class ObjectImportsViewModel
     ''' <summary>
     ''' Only rows flagged dirty contribute entry updates; clean rows are left out of the patch.
     ''' </summary>
-    Public Function GetPackagePatchEntry() As TableUpdate(Of Utils.Packages.FObjectImport)
+    Public Function GetPackagePatchEntry() As TableUpdate(Of UPK.Utils.Packages.FObjectImport)
         Dim newEntries = _items.Count(Function(x) Not x.IsNew)
         Dim entryUpdates = _items.Where(Function(x) x.IsDirty).
             Select(Function(x) x.GetEntryUpdate()).
             ToArray()
-        Return New TableUpdate(Of Utils.Packages.FObjectImport)(newEntries, entryUpdates)
+        Return New TableUpdate(Of UPK.Utils.Packages.FObjectImport)(newEntries, entryUpdates)
     End Function
 
-    Public Sub LoadGamePatch(tableUpdate As TableUpdate(Of Utils.Packages.FObjectImport))
+    Public Sub LoadGamePatch(tableUpdate As TableUpdate(Of UPK.Utils.Packages.FObjectImport))
         ' Entries are applied in ascending index order so that appended rows line up with their
         ' recorded indexes.
         For Each entryUpdate In tableUpdate.Entries.OrderBy(Function(x) x.Index).ToArray
@@ -97,8 +97,8 @@ Public Class ObjectImportsViewModel
     ''' but is not added here; that happens in AddPackageEntry.
     ''' </summary>
     Protected Overrides Function CreateEntry(package As IPackageAdapter, dialog As Dialogs.CreateObjectImportViewModel, lastItem As ObjectImportViewModel) As IObjectImportAdapter
-        Dim owner = Utils.Core.UObjectReference.Create(dialog.OwnerRef)
-        Dim value = Utils.Packages.FObjectImport.Create(package.Profile, dialog.PackageName, dialog.TypeName, dialog.Name, owner, Nothing)
+        Dim owner = UPK.Utils.Core.UObjectReference.Create(dialog.OwnerRef)
+        Dim value = UPK.Utils.Packages.FObjectImport.Create(package.Profile, dialog.PackageName, dialog.TypeName, dialog.Name, owner, Nothing)
         Return package.CreateObjectImportEntry(value)
     End Function
 

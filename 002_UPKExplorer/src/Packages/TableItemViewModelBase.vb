@@ -1,5 +1,5 @@
 Imports System.Windows.Input
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 
 Namespace Packages
 ''' <summary>

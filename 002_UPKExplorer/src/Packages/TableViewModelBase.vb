@@ -1,4 +1,5 @@
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.PackageProfiles
 
@@ -212,6 +213,36 @@ Public MustInherit Class TableViewModelBase(Of TSummary As TableItemViewModelBas
     Protected MustOverride Function GetPackageEntries(package As IPackageAdapter) As IEnumerable(Of TEntry)
     Protected MustOverride Sub AddPackageEntry(package As IPackageAdapter, entry As TEntry)
     Protected MustOverride Sub RemovePackageEntry(package As IPackageAdapter, entryIndex As Integer, vm As TSummary)
+
+End Class
+''' <summary>
+''' A table whose rows can be added: AddCommand shows the create dialog and, unless it was
+''' cancelled, appends the entry built from it after the last row.
+''' </summary>
+Public MustInherit Class TableViewModelBase(Of TSummary As TableItemViewModelBase, TEntry, TDialog As CancellableDialogViewModelBase)
+    Inherits TableViewModelBase(Of TSummary, TEntry)
+
+    Protected ReadOnly _dialogService As IPackageDialogService
+
+    Public Sub New(package As IPackageAdapter, dialogService As IPackageDialogService)
+        MyBase.New(package)
+
+        _dialogService = dialogService
+        _AddCommand = New AsyncRelayCommand(AddressOf AddCommandExecuteAsync)
+    End Sub
+
+    Public ReadOnly Property AddCommand As System.Windows.Input.ICommand
+
+    Private Async Function AddCommandExecuteAsync() As System.Threading.Tasks.Task
+        Dim dialog = CreateEntryDialogViewModel(_dialogService)
+        Await _dialogService.ShowDialogAsync(dialog)
+        If Not dialog.IsCancelled Then
+            AddEntry(CreateEntry(_package, dialog, _items.LastOrDefault()))
+        End If
+    End Function
+
+    Protected MustOverride Function CreateEntryDialogViewModel(dialogService As IPackageDialogService) As TDialog
+    Protected MustOverride Function CreateEntry(package As IPackageAdapter, dialog As TDialog, lastItem As TSummary) As TEntry
 
 End Class
 End Namespace

@@ -1,4 +1,4 @@
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation.Dialogs
 
 Namespace Reports
 Public Class PackageScanReportViewModel

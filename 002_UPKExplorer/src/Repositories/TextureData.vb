@@ -74,7 +74,7 @@ Public Class TextureData
 
             'In PlayStation Packages (MGS V), textures are located in .psf (Play station files) anywhere on the system
             'If found, the searched path is altered to the extracted dds folder of the .psf file
-            Dim psfFile As IO.FileInfo = texture.PSFFileInfo
+            Dim psfFile As System.IO.FileInfo = texture.PSFFileInfo
             ' PSFFileInfo must not be Nothing here.
             _tfc = psfFile.Name
             ' Stays supported even when the file is missing; the missing and error flags report

@@ -1,3 +1,4 @@
+Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.Core

@@ -1,6 +1,6 @@
 Imports System.ComponentModel
 Imports UPK.Explorer.Textures
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.GameProfiles
@@ -95,10 +95,10 @@ Namespace TextureCollections
 
       ' Formats are visited in enum order. A non-custom format gets a filter only if some texture
       ' uses it.
-      For Each format In formats
+      For Each pixelFormat In formats
         ' Custom expands into one unchecked, not-supported filter per distinct format name,
         ' sorted. The predicate compares names only.
-        If format = UPixelFormat.Custom Then
+        If pixelFormat = UPixelFormat.Custom Then
           Dim customFormats = allTextures.
             Where(Function(x) x.PixelFormat = UPixelFormat.Custom).
             Select(Function(x) x.PixelFormatName).
@@ -112,9 +112,9 @@ Namespace TextureCollections
                                                  False,
                                                  FilterType.NotSupported))
           Next
-        ElseIf allTextures.Any(Function(x) x.PixelFormat = format) Then
-          filterVMs.Add(viewModel.CreateFilter(format.ToString(),
-                                               Function(x) x.PixelFormat = format,
+        ElseIf allTextures.Any(Function(x) x.PixelFormat = pixelFormat) Then
+          filterVMs.Add(viewModel.CreateFilter(pixelFormat.ToString(),
+                                               Function(x) x.PixelFormat = pixelFormat,
                                                True,
                                                FilterType.Default))
         End If

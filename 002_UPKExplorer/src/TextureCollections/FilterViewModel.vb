@@ -1,5 +1,5 @@
 Imports UPK.Explorer.Textures
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 
 Namespace TextureCollections
 ''' <summary>

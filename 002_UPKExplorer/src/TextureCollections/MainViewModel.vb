@@ -4,12 +4,11 @@ Imports System.Linq
 Imports System.Windows
 Imports System.Windows.Input
 Imports UPK.Explorer.Dialogs
-Imports UPK.Explorer.Models.Textures
 Imports UPK.Explorer.Repositories
 Imports UPK.Explorer.Services
 Imports UPK.Explorer.Utils
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GameProfiles
 
@@ -200,7 +199,7 @@ Namespace TextureCollections
         Public ReadOnly Property IsAdvancedOrDevMode As Boolean
             Get
                 ' Relies on enum order: True for Advanced and for any mode ordered after it.
-                Return Workspace.Mode >= WorkspaceMode.Advanced
+                Return Workspace.Mode >= Mode.Advanced
             End Get
         End Property
 

@@ -2,7 +2,7 @@ Imports System
 Imports UPK.Explorer.Repositories
 Imports UPK.Explorer.Textures
 Imports UPK.Explorer.Utils
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GameProfiles

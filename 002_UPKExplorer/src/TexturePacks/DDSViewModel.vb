@@ -1,5 +1,5 @@
 Imports System.IO
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils.Images
 
 Namespace TexturePacks

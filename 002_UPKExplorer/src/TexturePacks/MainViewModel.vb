@@ -4,8 +4,8 @@ Imports UPK.Explorer.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.GameProfiles
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports System.Windows
 Imports System.Windows.Input
 Imports System.IO

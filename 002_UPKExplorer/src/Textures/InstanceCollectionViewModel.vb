@@ -1,6 +1,6 @@
 Imports UPK.Explorer.Repositories
 Imports UPK.Explorer.Services
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.ExternalStorages

@@ -1,5 +1,5 @@
 Imports UPK.Explorer.Repositories
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects

@@ -4,8 +4,8 @@ Imports System.Windows.Input
 Imports System.Windows.Media.Media3D
 Imports UPK.Explorer.Repositories
 Imports UPK.Explorer.Utils
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Properties
 Imports UPK.Utils.Adapters.Objects.Textures

@@ -2,7 +2,7 @@ Imports System.Collections.Generic
 Imports System.ComponentModel
 Imports System.Runtime.CompilerServices
 Imports UPK.Explorer.MipMaps
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils
 Imports UPK.Utils.Adapters.Objects.Properties
 Imports UPK.Utils.Adapters.Objects.Textures
@@ -19,8 +19,8 @@ Public Class MipmapsViewModel
    Private _resolver As ExternalStorages.IExternalStorageResolver
    Private _texture As ITexture2DAdapter
    Private _isSingleMipmap As Boolean
-   Private _mipmaps As IEnumerable(Of MainViewModel) = Array.Empty(Of MainViewModel)
-   Private _selectedMipmap As MainViewModel
+   Private _mipmaps As IEnumerable(Of MipMaps.MainViewModel) = Array.Empty(Of MipMaps.MainViewModel)
+   Private _selectedMipmap As MipMaps.MainViewModel
 
    Public Sub New(instance As Explorer.Repositories.IReadOnlyTextureInstance,
                   resolver As ExternalStorages.IExternalStorageResolver,
@@ -57,11 +57,11 @@ Public Class MipmapsViewModel
          ' Both zero and one mipmap count as single. Every item is built with this flag.
          _isSingleMipmap = mips.Count <= 1
          If mips.Any Then
-            Dim list As New List(Of MainViewModel)
+            Dim list As New List(Of MipMaps.MainViewModel)
             For Each item In mips
                ' Image data is fetched for every mipmap up front, not on selection.
                Dim data As IMipmapImageData = item.GetImageData(_resolver, True)
-               list.Add(New MainViewModel(texture, tfcName, _resolver, item, data, _isSingleMipmap, _showMD5))
+               list.Add(New MipMaps.MainViewModel(texture, tfcName, _resolver, item, data, _isSingleMipmap, _showMD5))
             Next
 
             _mipmaps = list
@@ -71,7 +71,7 @@ Public Class MipmapsViewModel
    End Sub
 
 
-   Public ReadOnly Property Mipmaps As IEnumerable(Of MainViewModel)
+   Public ReadOnly Property Mipmaps As IEnumerable(Of MipMaps.MainViewModel)
       Get
          Return _mipmaps
       End Get
@@ -97,11 +97,11 @@ Public Class MipmapsViewModel
       End Get
    End Property
 
-   Public Property SelectedMipmap As MainViewModel
+   Public Property SelectedMipmap As MipMaps.MainViewModel
       Get
          Return _selectedMipmap
       End Get
-      Set(value As MainViewModel)
+      Set(value As MipMaps.MainViewModel)
          ' Load runs only when the selection changes to a non-null item, and before the change is
          ' raised, so bindings see loaded data.
          If Not ReferenceEquals(value, _selectedMipmap) Then

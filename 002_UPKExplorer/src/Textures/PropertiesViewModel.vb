@@ -1,6 +1,6 @@
 Imports System.Collections.Generic
 Imports UPK.Explorer.Utils
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Textures
 

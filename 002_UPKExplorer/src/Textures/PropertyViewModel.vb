@@ -1,5 +1,5 @@
 Imports UPK.Utils.Adapters.Objects.Properties
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 
 Namespace Textures
 ''' <summary>

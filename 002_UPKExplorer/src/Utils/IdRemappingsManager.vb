@@ -10,7 +10,7 @@ Namespace Utils
         ''' <summary>
         ''' Returns Nothing when the profile is Nothing or its remapping file does not exist.
         ''' </summary>
-        Public Shared Function GetIdRemappingsFile(gameProfileFileInfo As IO.FileInfo) As IGameRemapping
+        Public Shared Function GetIdRemappingsFile(gameProfileFileInfo As System.IO.FileInfo) As IGameRemapping
             Dim idRemappingsFile = GetRemappingFileInfo(gameProfileFileInfo)
             If idRemappingsFile IsNot Nothing AndAlso idRemappingsFile.Exists Then
                 Return GameRemapping.FromXmlFile(idRemappingsFile.FullName)
@@ -61,17 +61,17 @@ Namespace Utils
         ''' Without isTexturePack the file goes in an IdRemappings subfolder: for Game.xml in dir it
         ''' is dir\IdRemappings\Game plus the suffix. The file need not exist.
         ''' </summary>
-        Public Shared Function GetRemappingFileInfo(gameProfileFileInfo As IO.FileInfo, Optional isTexturePack As Boolean = False) As IO.FileInfo
+        Public Shared Function GetRemappingFileInfo(gameProfileFileInfo As System.IO.FileInfo, Optional isTexturePack As Boolean = False) As System.IO.FileInfo
             If gameProfileFileInfo Is Nothing Then
                 Return Nothing
             End If
-            Dim fileNameWithoutExtension = IO.Path.GetFileNameWithoutExtension(gameProfileFileInfo.Name)
+            Dim fileNameWithoutExtension = System.IO.Path.GetFileNameWithoutExtension(gameProfileFileInfo.Name)
             Dim rootFolderName = gameProfileFileInfo.Directory.FullName
             If Not isTexturePack Then
-                rootFolderName = IO.Path.Combine($"{rootFolderName}\IdRemappings")
+                rootFolderName = System.IO.Path.Combine($"{rootFolderName}\IdRemappings")
             End If
-            Dim fileName = IO.Path.Combine(rootFolderName, $"{fileNameWithoutExtension}{UConstants.IdRemappingsFileSuffix}")
-            Dim fileInfo = New IO.FileInfo(fileName)
+            Dim fileName = System.IO.Path.Combine(rootFolderName, $"{fileNameWithoutExtension}{UConstants.IdRemappingsFileSuffix}")
+            Dim fileInfo = New System.IO.FileInfo(fileName)
             Return fileInfo
         End Function
 

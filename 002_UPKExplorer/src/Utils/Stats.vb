@@ -50,7 +50,7 @@ Namespace Utils
             ' Name lists keep every occurrence and key lists keep each id once. List.Contains
             ' makes each check linear in the ids seen so far.
             For i = 0 To adapter.GetTextures().Count - 1
-                Dim texture As ITexture2DAdapter = adapter.GetTextures(i)
+                Dim texture As ITexture2DAdapter = adapter.GetTextures()(i)
 
                 Dim debug = UPK.Utils.Debug.CurrentDebugLevel.Value
                 _materialNames.Add(texture.Id)
@@ -60,7 +60,7 @@ Namespace Utils
             Next
 
             For i = 0 To adapter.GetTextures().Count - 1
-                Dim texture As ITexture2DAdapter = adapter.GetTextures(i)
+                Dim texture As ITexture2DAdapter = adapter.GetTextures()(i)
 
                 Dim debug = UPK.Utils.Debug.CurrentDebugLevel.Value
                 _textureNames.Add(texture.Id)

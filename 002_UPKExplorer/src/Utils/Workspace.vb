@@ -10,6 +10,9 @@ Namespace Utils
         Standard
         Advanced
         Development
+        Extended = Advanced
+        GameMod = Advanced
+        Debug = Development
     End Enum
 
 
@@ -145,11 +148,11 @@ Namespace Utils
         Public Shared Function GetExportTexturePackFolderPath(ByVal gameComponent As IGameComponent) As String
             ' An existing TexturePacks folder is moved to MyMod only while MyMod is absent. MyMod
             ' itself is never created here.
-            Dim texturePacKFolder As New IO.DirectoryInfo(Path.Combine(GetGameWorkingFolder(gameComponent.Game), _texturePackExportSubFolder))
-            Dim modFolder As New IO.DirectoryInfo(Path.Combine(GetGameWorkingFolder(gameComponent.Game), _myModSubFolder))
+            Dim texturePacKFolder As New System.IO.DirectoryInfo(Path.Combine(GetGameWorkingFolder(gameComponent.Game), _texturePackExportSubFolder))
+            Dim modFolder As New System.IO.DirectoryInfo(Path.Combine(GetGameWorkingFolder(gameComponent.Game), _myModSubFolder))
 
             If texturePacKFolder.Exists AndAlso Not modFolder.Exists Then
-                IO.Directory.Move(texturePacKFolder.FullName, modFolder.FullName)
+                System.IO.Directory.Move(texturePacKFolder.FullName, modFolder.FullName)
             End If
 
             Return modFolder.FullName

@@ -64,11 +64,11 @@ Namespace Adapters
       ElseIf objectExport.ClassName = UConstants.StaticMesh AndAlso
         (_package.Profile.Mesh.StaticMesh.IsSupported OrElse forceLoadDedicatedAdapter) AndAlso
         objectExport.GroupPath <> UConstants.DefaultStaticMeshGroupPath Then
-        objectAdapter = New Meshes.StaticMeshAdapter(_package, Me, descriptor, objectExport)
+        objectAdapter = New Objects.Meshes.StaticMeshAdapter(_package, Me, descriptor, objectExport)
       ElseIf UConstants.SkeletalMeshClasses.Contains(objectExport.ClassName) AndAlso
         (_package.Profile.Mesh.SkeletalMesh.IsSupported OrElse forceLoadDedicatedAdapter) AndAlso
         (Not UConstants.DefaultSkeletalMeshGroupPaths.Contains(objectExport.GroupPath)) Then
-        objectAdapter = New Meshes.SkeletalMeshAdapter(_package, Me, descriptor, objectExport)
+        objectAdapter = New Objects.Meshes.SkeletalMeshAdapter(_package, Me, descriptor, objectExport)
       ElseIf objectExport.ClassName = UConstants.Material AndAlso
         (_package.Profile.Material.IsSupported OrElse forceLoadDedicatedAdapter) AndAlso
         objectExport.GroupPath <> UConstants.DefaultMaterialGroupPath Then

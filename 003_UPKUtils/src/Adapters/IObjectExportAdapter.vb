@@ -27,7 +27,7 @@ Namespace Adapters
         ''' Unlike Shift, this minOffset is nullable, so a caller can pass Nothing and give no
         ''' minimum.
         ''' </summary>
-        Sub UpdateAndSaveSerializedDataOffset(package As IPackageAdapter, increment As Long, minOffset As Long?)
+        Sub UpdateAndSaveSerializedDataOffset(package As IPackageAdapter, Optional increment As Long = 0, Optional minOffset As Long? = Nothing)
         ''' <summary>
         ''' Takes no argument, so callers that remove an earlier entry must call it once for each
         ''' step.

@@ -155,7 +155,7 @@ Namespace Adapters
       _value.UpdateAndSaveName(package, ObjectName.NameIndex)
     End Sub
 
-    Public Sub UpdateAndSaveSerializedDataOffset(package As IPackageAdapter, increment As Long, minOffset As Long?) Implements IObjectExportAdapter.UpdateAndSaveSerializedDataOffset
+    Public Sub UpdateAndSaveSerializedDataOffset(package As IPackageAdapter, Optional increment As Long = 0, Optional minOffset As Long? = Nothing) Implements IObjectExportAdapter.UpdateAndSaveSerializedDataOffset
       _value.UpdateAndSaveOffset(package, increment, minOffset)
     End Sub
 

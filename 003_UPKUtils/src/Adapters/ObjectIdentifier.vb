@@ -105,10 +105,10 @@ Namespace Adapters
       Return $"{_id.Replace("\"c, "."c)}{extension}"
     End Function
 
-    Public Shared Function GetObjectId(ddsFileInfo As IO.FileInfo) As String
+    Public Shared Function GetObjectId(ddsFileInfo As System.IO.FileInfo) As String
       ' The reverse of GetFileName. Every dot becomes a backslash, including any dot inside an
       ' object name.
-      Return IO.Path.GetFileNameWithoutExtension(ddsFileInfo.FullName).Replace("."c, "\"c)
+      Return System.IO.Path.GetFileNameWithoutExtension(ddsFileInfo.FullName).Replace("."c, "\"c)
     End Function
 
     Public Function GetIsExternalStorageCandidate(objectId As IGlobalObjectIdentifier) _

@@ -6,5 +6,15 @@ Namespace Core
         Local = 0
         LocalSeparateData = 1
         ExternalFile = 2
+        ''' <summary>
+        ''' The payload sits in the package right after its header and is read with it. It is
+        ''' Local under the name that the mip adapter uses.
+        ''' </summary>
+        AlwaysLoad = Local
+        ''' <summary>
+        ''' Names that the explorer uses for an external file (a TFC, another package, a PSF).
+        ''' </summary>
+        ExternalFileCompressed = ExternalFile
+        InTFC = ExternalFile
     End Enum
 End Namespace

@@ -95,28 +95,28 @@ Namespace Core
                 End If
             End Get
         End Property
-        Public ReadOnly Property IsDataLoaded As Boolean Implements IBulkDataStorage.IsDataLoaded
+        Public ReadOnly Property IsDataLoaded As Boolean
             Get
                 Return _diskData IsNot Nothing
             End Get
         End Property
         'Indicates whether the array element count should be ignored during read/write.
         'This is useful for upk files with zero-size arrays, which contain a corrupt element count.
-        Public Property IgnoreElementCount As Boolean Implements IBulkDataStorage.IgnoreElementCount
+        Public Property IgnoreElementCount As Boolean
         'Indicates whether data is stored in a TFC file.
-        Public ReadOnly Property UsesTFC As Boolean Implements IBulkDataStorage.UsesTFC
+        Public ReadOnly Property UsesTFC As Boolean
             Get
                 Return StorageType = BulkDataStorageType.ExternalFile AndAlso Not _unused AndAlso _bulkDataOnDisk.Size > 0
             End Get
         End Property
         'Uncompressed disk data.
-        Public ReadOnly Property DiskData As Byte() Implements IBulkDataStorage.DiskData
+        Public ReadOnly Property DiskData As Byte()
             Get
                 Return _diskData
             End Get
         End Property
         Private _ElementSize As Integer
-        Public Property ElementSize As Integer Implements IBulkDataStorage.ElementSize
+        Public Property ElementSize As Integer
             Get
                 Return _ElementSize
             End Get
@@ -131,7 +131,7 @@ Namespace Core
         End Sub
 
         'Methods.
-        Public Function GetUncompressedData(profile As IPackageProfile) As Byte() Implements IBulkDataStorage.GetUncompressedData
+        Public Function GetUncompressedData(profile As IPackageProfile) As Byte()
             If _diskData Is Nothing Then Throw New InvalidOperationException("Disk data must be loaded first")
             If _compressionFlag = CompressionFlag.None Then
                 Return _diskData
@@ -166,7 +166,7 @@ Namespace Core
                 Return {}
             End If
         End Function
-        Public Sub UpdateLocalDataOffsets(increment As Int64, minOffset As Int64?, package As Adapters.IPackageAdapter) Implements IBulkDataStorage.UpdateLocalDataOffsets
+        Public Sub UpdateLocalDataOffsets(increment As Int64, minOffset As Int64?, package As Adapters.IPackageAdapter)
             If _storageType = BulkDataStorageType.ExternalFile Then Exit Sub
             'If needed, only update the offset if it exceeds the threshold.
             If minOffset.HasValue AndAlso _bulkDataOnDisk.Offset < minOffset Then Exit Sub
@@ -273,7 +273,7 @@ Namespace Core
         Public Overrides Sub Read(reader As IUBinaryReader, profile As IPackageProfile)
             Read(reader, profile, FByteBulkDataLoadMode.HeaderWithLocalData)
         End Sub
-        Public Sub Read(reader As IUBinaryReader, profile As IPackageProfile, loadMode As FByteBulkDataLoadMode)
+        Public Overloads Sub Read(reader As IUBinaryReader, profile As IPackageProfile, loadMode As FByteBulkDataLoadMode)
             Dim start = reader.Position
             Me.ReadDataWithLoadMode(reader, profile, loadMode)
             MyBase.EndRead(start, reader.Position, profile)

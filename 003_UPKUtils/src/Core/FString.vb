@@ -52,7 +52,7 @@ Public Class FString
         Return newValue
     End Function
 
-    Public Sub Write(writer As IUBinaryWriter)
+    Public Overloads Sub Write(writer As IUBinaryWriter)
         If IsLenghtAsByte Then
             writer.WriteByte(CByte(_encodedLenght))
         Else
@@ -70,7 +70,7 @@ Public Class FString
         End If
     End Sub
 
-    Public Sub Read(reader As IUBinaryReader, Optional loadData As Boolean = True)
+    Public Overloads Sub Read(reader As IUBinaryReader, Optional loadData As Boolean = True)
         If IsLenghtAsByte Then
             _encodedLenght = reader.ReadByte()
         Else

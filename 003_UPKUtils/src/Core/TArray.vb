@@ -1,4 +1,5 @@
 Imports System.Runtime.CompilerServices
+Imports UPK.Utils.BinaryExports
 Imports UPK.Utils.Core
 Imports UPK.Utils.IO.Writers
 Imports UPK.Utils.PackageProfiles

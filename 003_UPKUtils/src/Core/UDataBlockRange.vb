@@ -27,7 +27,7 @@ Namespace Core
 		''' </summary>
 		Public Property Offset As Long Implements IO.IOffset.Offset
 
-		Public Property Size As Long
+		Public Property Size As Long Implements IO.IDataRange.Size
 			Get
 				Return _size
 			End Get
@@ -38,7 +38,7 @@ Namespace Core
 			End Set
 		End Property
 
-		Public Property EndOffset As Long 'exclusive
+		Public Property EndOffset As Long Implements IO.IDataRange.EndOffset 'exclusive
 			Get
 				Return _endOffset
 			End Get

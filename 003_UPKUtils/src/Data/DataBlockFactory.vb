@@ -1,5 +1,4 @@
 Imports System.IO
-Imports UPK.Utils.Config
 Imports UPK.Utils.Core
 Imports UPK.Utils.Data.Blocks
 Imports UPK.Utils.IO

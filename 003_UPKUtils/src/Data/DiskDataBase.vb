@@ -102,6 +102,8 @@ Namespace Data
         Protected Overridable Sub OnShiftDiskOffset(ByVal shiftOffset As Long)
         End Sub
 
+        Public MustOverride ReadOnly Property StorageName As String Implements IDiskData.StorageName
+
         Public MustOverride Sub WriteDiskData(ByVal writer As Writers.IUBinaryWriter, ByVal profile As IPackageProfile) Implements IDiskData.WriteDiskData
     End Class
 End Namespace

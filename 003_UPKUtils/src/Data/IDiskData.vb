@@ -8,6 +8,10 @@ Namespace Data
 
 #Region "Properties"
         ReadOnly Property DiskDataRange As IDataRange
+        ''' <summary>
+        ''' Where the data is stored, for display (e.g. a chunk or PSF entry name).
+        ''' </summary>
+        ReadOnly Property StorageName As String
 #End Region
 
 #Region "Methods"

@@ -287,7 +287,7 @@ Namespace FBX
                     boneIds.Add(bone.Name, boneModelId)
 
                     Dim attributeId = nodeIds.Create()
-                    objectsNode.AddNode(New NodeAttribute(attributeId, bone.Name, bone.Parent Is Nothing))
+                    objectsNode.AddNode(New BoneNodeAttribute(attributeId, bone.Name, bone.Parent Is Nothing))
 
                     ' assign bone to node attributes
                     connections.AddObjectConnection(attributeId, boneModelId)

@@ -148,6 +148,10 @@ Namespace FBX
             Return Me
         End Function
 
+        Public Function AddStrings(ParamArray values() As String) As NodeRecord
+            Return AddStrings(values.AsEnumerable())
+        End Function
+
         Public Function AddDoubles(values As IEnumerable(Of Double)) As NodeRecord
             For Each value In values
                 AddProperty(New DoubleProperty(value))

@@ -162,7 +162,7 @@ Namespace GameProfiles
         Private _idRemappings As IGameRemapping
 
         <YAXDontSerialize>
-        Private _fileInfo As IO.FileInfo
+        Private _fileInfo As System.IO.FileInfo
 
         ''' <summary>
         ''' Cache for Platform. Once it is filled, later changes to _platform are not seen.
@@ -179,7 +179,7 @@ Namespace GameProfiles
             End Get
         End Property
 
-        Public Property PackageFileVersion As UShort
+        Public Property PackageFileVersion As UShort Implements IGame.PackageFileVersion
             Get
                 Return _packageFileVersion
             End Get
@@ -188,7 +188,7 @@ Namespace GameProfiles
             End Set
         End Property
 
-        Public Property PackageLicenseeVersion As UShort
+        Public Property PackageLicenseeVersion As UShort Implements IGame.PackageLicenseeVersion
             Get
                 Return _packageLicenseeVersion
             End Get
@@ -211,7 +211,7 @@ Namespace GameProfiles
             End Get
         End Property
 
-        Public Property IsUnknownGame As Boolean
+        Public Property IsUnknownGame As Boolean Implements IGame.IsUnknownGame
             Get
                 Return _isUnknownGame
             End Get
@@ -256,7 +256,7 @@ Namespace GameProfiles
             End Get
         End Property
 
-        Public ReadOnly Property FileInfo As IO.FileInfo Implements IGame.FileInfo
+        Public ReadOnly Property FileInfo As System.IO.FileInfo Implements IGame.FileInfo
             Get
                 Return _fileInfo
             End Get
@@ -465,7 +465,7 @@ Namespace GameProfiles
         ''' File and XML errors from Load are not caught here. The profile is initialized as its own
         ''' export target, and then it remembers its source file.
         ''' </summary>
-        Public Shared Function FromXmlFile(fileInfo As IO.FileInfo) As Game
+        Public Shared Function FromXmlFile(fileInfo As System.IO.FileInfo) As Game
             Dim xmlDoc As New Xml.XmlDocument()
             xmlDoc.Load(fileInfo.FullName)
 
@@ -529,7 +529,7 @@ Namespace GameProfiles
 
 #Region "Custom Properties"
 
-        Public Function IsExcludedFile(packageFile As IO.FileInfo) As Boolean Implements IGame.IsExcludedFile
+        Public Function IsExcludedFile(packageFile As System.IO.FileInfo) As Boolean Implements IGame.IsExcludedFile
             ' Compares the end of the full path, ignoring case. An entry "Startup.upk" matches
             ' "...\Startup.upk" and also any longer file name ending in those characters. A null
             ' list means nothing is excluded.

@@ -34,7 +34,7 @@ Namespace GameProfiles
         <YAXDontSerialize>
         Private _game As IGame
 
-        Public Property DisplayName As String
+        Public Property DisplayName As String Implements IGameComponent.DisplayName
             Get
                 ' An empty display name falls back to the TFC mapping file name. The built-in
                 ' Dishonored game shows "Dishonored".
@@ -45,7 +45,7 @@ Namespace GameProfiles
             End Set
         End Property
 
-        Public Property TFCMappingFileName As String
+        Public Property TFCMappingFileName As String Implements IGameComponent.TFCMappingFileName
             Get
                 Return _tfcMappingFileName
             End Get
@@ -63,7 +63,7 @@ Namespace GameProfiles
             End Get
         End Property
 
-        Public ReadOnly Property Game As IGame
+        Public ReadOnly Property Game As IGame Implements IGameComponent.Game
             Get
                 Return _game
             End Get

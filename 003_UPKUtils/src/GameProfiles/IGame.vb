@@ -31,6 +31,15 @@ Namespace GameProfiles
         ReadOnly Property EnableObjectDataShift As Boolean
         ReadOnly Property EnableExpandTables As Boolean
         ReadOnly Property EnableNewCompressedChunks As Boolean
+        ''' <summary>
+        ''' The package versions the profile is meant for.
+        ''' </summary>
+        ReadOnly Property PackageFileVersion As UShort
+        ReadOnly Property PackageLicenseeVersion As UShort
+        ''' <summary>
+        ''' True for a profile made up for a package that matched no known game.
+        ''' </summary>
+        ReadOnly Property IsUnknownGame As Boolean
 #End Region
 
 #Region "Methods"

@@ -9,6 +9,12 @@ Namespace GameProfiles
         ReadOnly Property PackageFolders As IEnumerable(Of IPackageFolder)
         ReadOnly Property IsDLC As Boolean
         ReadOnly Property HasDedicatedTFCFolder As Boolean
+        ''' <summary>
+        ''' The game this component belongs to (the game itself for a game). Set by Initialize.
+        ''' </summary>
+        ReadOnly Property Game As IGame
+        ReadOnly Property DisplayName As String
+        ReadOnly Property TFCMappingFileName As String
 #End Region
 
 #Region "Methods"

@@ -7,6 +7,11 @@ Namespace IO
         ''' IsNull belongs to the range itself, so a range object can exist and still report null.
         ''' </summary>
         ReadOnly Property IsNull As Boolean
+        ''' <summary>
+        ''' Exclusive end, Offset + Size.
+        ''' </summary>
+        ReadOnly Property EndOffset As Long
+        ReadOnly Property Size As Long
 #End Region
 
 #Region "Methods"

@@ -110,7 +110,7 @@ Namespace Images
             End Get
         End Property
 
-        Public Shared Function StubFromFile(fileInfo As IO.FileInfo, Optional throwNotSupported As Boolean = True) As IDDSFile
+        Public Shared Function StubFromFile(fileInfo As System.IO.FileInfo, Optional throwNotSupported As Boolean = True) As IDDSFile
             Dim result As IDDSFile = Nothing
             Using fs As FileStream = New FileStream(fileInfo.FullName, FileMode.Open, FileAccess.Read)
                 Using reader As New BinaryReader(fs, UConstants.BinaryReaderEncoding, False)
@@ -126,7 +126,7 @@ Namespace Images
         End Function
 
 
-        Public Shared Function FromFile(fileInfo As IO.FileInfo, Optional throwNotSupported As Boolean = True) As IDDSFile
+        Public Shared Function FromFile(fileInfo As System.IO.FileInfo, Optional throwNotSupported As Boolean = True) As IDDSFile
             Dim result As IDDSFile = Nothing
             Using fs As FileStream = New FileStream(fileInfo.FullName, FileMode.Open, FileAccess.Read)
                 result = FromStream(fs, throwNotSupported)

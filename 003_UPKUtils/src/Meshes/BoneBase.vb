@@ -12,7 +12,7 @@ Public MustInherit Class BoneBase
             Return _Name
         End Get
     End Property
-    Public Property Parent As IBone
+    Public Property Parent As IBone Implements IBone.Parent
 
     Public MustOverride ReadOnly Property UE3Translation As FVector Implements IBone.UE3Translation
     Public MustOverride ReadOnly Property UE3Rotation As FQuat Implements IBone.UE3Rotation

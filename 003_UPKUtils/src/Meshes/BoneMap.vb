@@ -1,4 +1,3 @@
-Imports UPK.Utils.Abstract.Meshes.Geometry
 
 Namespace Meshes
 ''' <summary>

@@ -216,21 +216,21 @@ Public Class ExtendedGeometryData
         For Each item In groupByBoneName
             Dim boneA = Bones.FirstOrDefault(Function(x) x.Name = item.Key)
             Dim boneB = meshBones.FirstOrDefault(Function(x) x.Name = item.Key)
-            Dim iboneMatrix As Numerics.Matrix4x4
+            Dim iboneMatrix As System.Numerics.Matrix4x4
             If boneA IsNot Nothing AndAlso boneB IsNot Nothing _
-               AndAlso Numerics.Matrix4x4.Invert(boneA.GetFBXTransformMatrix, iboneMatrix) Then
+               AndAlso System.Numerics.Matrix4x4.Invert(boneA.GetFBXTransformMatrix, iboneMatrix) Then
                 Dim bonematrix = boneB.GetFBXTransformMatrix
                 ' The inverse source transform is applied first, then the target transform. This
                 ' maps a point from this skeleton's bone pose to the same place relative to the
                 ' meshBones pose.
-                Dim rigging = Numerics.Matrix4x4.Multiply(iboneMatrix, bonematrix)
+                Dim rigging = System.Numerics.Matrix4x4.Multiply(iboneMatrix, bonematrix)
 
                 For Each vertexInfluence In item.Value
                     Dim original = Vertices(vertexInfluence.VertexIndex)
                     ' Y is negated going into matrix space and again coming out, to match the Y
                     ' mirroring in the bone transforms.
-                    Dim target = Numerics.Matrix4x4.Multiply(
-                        Numerics.Matrix4x4.CreateTranslation(original.X, -original.Y, original.Z),
+                    Dim target = System.Numerics.Matrix4x4.Multiply(
+                        System.Numerics.Matrix4x4.CreateTranslation(original.X, -original.Y, original.Z),
                         rigging
                     )
 

@@ -10,7 +10,7 @@ Public Class FBXTangentSpace
             Dim normalFVector4 As FVector4 = normal.ToVector4()
             _Normal = normalFVector4.ToVector()
             _Tangent = tangent.ToVector()
-            Dim vectArray As FVector = FVector.Cross(Normal, Tangent)
+            Dim vectArray As FVector = FVector.Cross(Me.Normal, Me.Tangent)
             _Binormal = vectArray * -normalFVector4.W
         Else
             _Normal = normal.ToVector()

@@ -1,5 +1,4 @@
 Imports System.Diagnostics
-Imports UPK.Utils.Abstract.Meshes.Geometry
 
 Namespace Meshes
 <DebuggerDisplay("{ToString}")>

@@ -5,12 +5,12 @@ Namespace Meshes
 Public Class FBXBone
     Inherits BoneBase
 
-    Private ReadOnly _fbxTransformMatrix As Numerics.Matrix4x4
+    Private ReadOnly _fbxTransformMatrix As System.Numerics.Matrix4x4
     Private _ue3translation As FVector
     Private _ue3rotation As FQuat
     Private _isInitialized As Boolean
 
-    Public Sub New(name As String, fbxTransformMatrix As Numerics.Matrix4x4)
+    Public Sub New(name As String, fbxTransformMatrix As System.Numerics.Matrix4x4)
         MyBase.New(name)
         _fbxTransformMatrix = fbxTransformMatrix
     End Sub
@@ -31,7 +31,7 @@ Public Class FBXBone
         End Get
     End Property
 
-    Public Overrides Function GetFBXTransformMatrix() As Numerics.Matrix4x4
+    Public Overrides Function GetFBXTransformMatrix() As System.Numerics.Matrix4x4
         Return _fbxTransformMatrix
     End Function
     ''' <summary>
@@ -39,19 +39,19 @@ Public Class FBXBone
     ''' </summary>
     Public Sub Initialize()
         If Not _isInitialized Then
-            Dim transformMatrix As Numerics.Matrix4x4 = _fbxTransformMatrix
+            Dim transformMatrix As System.Numerics.Matrix4x4 = _fbxTransformMatrix
             If Parent IsNot Nothing Then
-                Dim globalParentInverse As Numerics.Matrix4x4 = Numerics.Matrix4x4.Identity
+                Dim globalParentInverse As System.Numerics.Matrix4x4 = System.Numerics.Matrix4x4.Identity
                 ' If the parent's matrix cannot be inverted, the bone's own matrix is used
                 ' unchanged as its local matrix.
-                If Numerics.Matrix4x4.Invert(Parent.GetFBXTransformMatrix(), globalParentInverse) Then
+                If System.Numerics.Matrix4x4.Invert(Parent.GetFBXTransformMatrix(), globalParentInverse) Then
                     ' System.Numerics uses row vectors, so child times inverse parent gives the
                     ' child relative to its parent.
-                    transformMatrix = Numerics.Matrix4x4.Multiply(transformMatrix, globalParentInverse)
+                    transformMatrix = System.Numerics.Matrix4x4.Multiply(transformMatrix, globalParentInverse)
                 End If
             End If
-            Dim translation As Numerics.Vector3 = transformMatrix.Translation
-            Dim rotation As Numerics.Quaternion = Numerics.Quaternion.CreateFromRotationMatrix(transformMatrix)
+            Dim translation As System.Numerics.Vector3 = transformMatrix.Translation
+            Dim rotation As System.Numerics.Quaternion = System.Numerics.Quaternion.CreateFromRotationMatrix(transformMatrix)
 
             ' Mirroring the Y axis negates the quaternion's X and Z. Negating all four components
             ' gives the same rotation, so Y and W are negated instead.
@@ -63,12 +63,12 @@ Public Class FBXBone
     ''' <summary>
     ''' Gives the same local matrix as Initialize, but kept in FBX coordinates and not cached.
     ''' </summary>
-    Protected Overrides Function GetLocalMatrix() As Numerics.Matrix4x4
-        Dim transformMatrix As Numerics.Matrix4x4 = _fbxTransformMatrix
+    Protected Overrides Function GetLocalMatrix() As System.Numerics.Matrix4x4
+        Dim transformMatrix As System.Numerics.Matrix4x4 = _fbxTransformMatrix
         If Parent IsNot Nothing Then
-            Dim globalParentInverse As Numerics.Matrix4x4 = Numerics.Matrix4x4.Identity
-            If Numerics.Matrix4x4.Invert(Parent.GetFBXTransformMatrix(), globalParentInverse) Then
-                transformMatrix = Numerics.Matrix4x4.Multiply(transformMatrix, globalParentInverse)
+            Dim globalParentInverse As System.Numerics.Matrix4x4 = System.Numerics.Matrix4x4.Identity
+            If System.Numerics.Matrix4x4.Invert(Parent.GetFBXTransformMatrix(), globalParentInverse) Then
+                transformMatrix = System.Numerics.Matrix4x4.Multiply(transformMatrix, globalParentInverse)
             End If
         End If
         Return transformMatrix

@@ -1,4 +1,3 @@
-Imports UPK.Utils.Abstract.Meshes.Geometry
 Imports UPK.Utils.Core
 
 Namespace Meshes

@@ -6,6 +6,7 @@ Namespace Meshes
 
 #Region "Properties"
         ReadOnly Property Name As String
+        ReadOnly Property Parent As IBone
         ReadOnly Property UE3Translation As FVector
         ReadOnly Property UE3Rotation As FQuat
 #End Region

@@ -10,6 +10,9 @@ Namespace Meshes
         ''' The only settable member. Each Integer key maps to several weighed vertices.
         ''' </summary>
         Property VertexBoneWeights As IReadOnlyDictionary(Of Integer, IEnumerable(Of IWeighedVertex))
+        ReadOnly Property Binormals As IEnumerable(Of FVector)
+        ReadOnly Property Tangents As IEnumerable(Of FVector)
+        ReadOnly Property VertexColors As IEnumerable(Of FColor)
 #End Region
 
 #Region "Methods"

@@ -31,12 +31,12 @@ Public Class UE3Bone
     ''' Applies local rotation, then translation, then the parent's transform. The result is cached
     ''' on the first call, so the parent's transform is captured as it was at that time.
     ''' </summary>
-    Public Overrides Function GetFBXTransformMatrix() As Numerics.Matrix4x4
+    Public Overrides Function GetFBXTransformMatrix() As System.Numerics.Matrix4x4
         If _fbxTransformMatrix Is Nothing Then
             ' Negating the translation's Y, and the quaternion's Y and W, mirrors the Y axis.
             Dim rotationMatrix = System.Numerics.Matrix4x4.CreateFromQuaternion(New System.Numerics.Quaternion(UE3Rotation.X, -1 * UE3Rotation.Y, UE3Rotation.Z, -UE3Rotation.W))
             Dim translationMatrix = System.Numerics.Matrix4x4.CreateTranslation(UE3Translation.X, -1 * UE3Translation.Y, UE3Translation.Z)
-            Dim bonematrix = Numerics.Matrix4x4.Multiply(rotationMatrix, translationMatrix)
+            Dim bonematrix = System.Numerics.Matrix4x4.Multiply(rotationMatrix, translationMatrix)
             If Parent Is Nothing Then
                 _fbxTransformMatrix = bonematrix
             Else

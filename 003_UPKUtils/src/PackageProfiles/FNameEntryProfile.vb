@@ -1,5 +1,3 @@
-Imports UPK.Utils.Exceptions
-Imports UPK.Utils.Inventory
 
 Namespace PackageProfiles
     ''' <summary>

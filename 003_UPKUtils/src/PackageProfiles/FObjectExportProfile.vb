@@ -1,5 +1,4 @@
 Imports UPK.Utils.Adapters
-Imports UPK.Utils.Formatters
 
 Namespace PackageProfiles
     ''' <summary>

@@ -202,5 +202,6 @@ Namespace PackageProfiles
         ''' numbers unchanged.
         ''' </summary>
         LollipopChainsaw_V813_L8 = 164
+        RiseOfTheTombRaider_v120_L51 = 165
     End Enum
 End Namespace

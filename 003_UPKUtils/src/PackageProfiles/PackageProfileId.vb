@@ -102,6 +102,8 @@ Public Class PackageProfileId
     ' VB Select Case does not fall through. A known file version with an unlisted licensee version
     ' leaves the Select without returning and ends at the Generic fallback below.
     Select Case fileVersion
+      Case 120
+        If licenseeVersion = 51 Then Return GameId.RiseOfTheTombRaider_v120_L51
       Case 241
         If licenseeVersion = 71 Then Return GameId.TomClancyR6Vegas2_V241_L71
       Case 329

@@ -1,5 +1,3 @@
-Imports UpkManager.Constants
-Imports UPK.Utils.PackageProfiles.IPackageProfiles
 
 Namespace PackageProfiles
     ''' <remarks>No nested reader profiles</remarks>

@@ -47,12 +47,12 @@ Public MustInherit Class ProfileBase
     ''' <summary>
     ''' The information that profile is supported by present code.
     ''' </summary>
-    Public Property IsSupported As Boolean
+    Public Property IsSupported As Boolean Implements IProfile.IsSupported
 
     ''' <summary>
     ''' The message returned when profile is not supported.
     ''' </summary>
-    Public Property UnsupportedProfileMessage As String
+    Public Property UnsupportedProfileMessage As String Implements IProfile.UnsupportedProfileMessage
 
 #End Region
 

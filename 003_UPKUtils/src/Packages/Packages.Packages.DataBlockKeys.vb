@@ -9,5 +9,11 @@ Public Enum DataBlockKeys
     ExportArray
     DependsData
     SerializedData
+    ''' <summary>
+    ''' The short names the explorer uses for the three tables.
+    ''' </summary>
+    Names = NameArray
+    Import = ImportArray
+    Export = ExportArray
 End Enum
 End Namespace

@@ -3,7 +3,6 @@ Imports UPK.Utils.Compressions
 Imports UPK.Utils.Core
 Imports UPK.Utils.Data.Packages
 Imports UPK.Utils.Data.PSF
-Imports UPK.Utils.Extensions
 Imports UPK.Utils.GameProfiles
 Imports UPK.Utils.IO
 Imports UPK.Utils.IO.Readers

@@ -130,7 +130,7 @@ Namespace TexturePacks
             End If
             ' Rejecting an empty entry keeps SizeX and SizeY from calling Max on two empty lists.
             If Me.MipCount = 0 Then
-                Throw New IO.InvalidDataException(String.Format("{0}: Mipcount = 0", Me._id))
+                Throw New System.IO.InvalidDataException(String.Format("{0}: Mipcount = 0", Me._id))
             End If
         End Sub
 
@@ -157,7 +157,7 @@ Namespace TexturePacks
                 Next
             End If
             If Me.MipCount = 0 Then
-                Throw New IO.InvalidDataException(String.Format("{0}: Mipcount = 0", Me._id))
+                Throw New System.IO.InvalidDataException(String.Format("{0}: Mipcount = 0", Me._id))
             End If
         End Sub
 
@@ -169,7 +169,7 @@ Namespace TexturePacks
         ''' <returns></returns>
         ''' <remarks></remarks>
         'nextMipOffset only applies to local mips
-        Public Function GetMip(texturePackDir As IO.DirectoryInfo,
+        Public Function GetMip(texturePackDir As System.IO.DirectoryInfo,
                                mipIndex As Int32,
                                nextMipOffset As Int64, profile As IPackageProfile,
                                compressionFlag As CompressionFlag) As FTexture2DMipMap
@@ -186,14 +186,14 @@ Namespace TexturePacks
             Dim FMipEnryIndex As Int32 = mipIndex - Me._tfcMipCount
             Dim currentMip As FMipEntry = Me._localMips(FMipEnryIndex)
             Dim rawImageData() As Byte
-            Using reader As New IO.Readers.UUncompressedBinaryReader(New IO.FileInfo(expectedPath), 0,
+            Using reader As New IO.Readers.UUncompressedBinaryReader(New System.IO.FileInfo(expectedPath), 0,
                                                                      profile.Id.Endianness)
                 rawImageData = currentMip.GetDiskData(reader, profile, compressionFlag)
             End Using
             Return currentMip.GetLocalTexture2DMipMap(rawImageData, nextMipOffset, profile, compressionFlag)
         End Function
 
-        Public Function GetMips(texturePackDir As IO.DirectoryInfo,
+        Public Function GetMips(texturePackDir As System.IO.DirectoryInfo,
                                 nextMipOffset As Int64,
                                 profile As IPackageProfile) As IEnumerable(Of FTexture2DMipMap)
             Dim result As New List(Of FTexture2DMipMap)
@@ -209,7 +209,7 @@ Namespace TexturePacks
             For i As Integer = 0 To Me._localMipCount - 1
                 Dim currentMip As FMipEntry = Me._localMips(i)
                 Dim rawImageData() As Byte
-                Using reader As New IO.Readers.UUncompressedBinaryReader(New IO.FileInfo(expectedPath), 0,
+                Using reader As New IO.Readers.UUncompressedBinaryReader(New System.IO.FileInfo(expectedPath), 0,
                                                                          profile.Id.Endianness)
                     ' Passes each mip's stored compression, so any change comes only from
                     ' profile.GetRecompressionMethod. GetMip, by contrast, takes the target from
@@ -226,7 +226,7 @@ Namespace TexturePacks
             Return result
         End Function
 
-        Public Function GetMipmapDDSImageData(texturePackDir As IO.DirectoryInfo, profile As IPackageProfile,
+        Public Function GetMipmapDDSImageData(texturePackDir As System.IO.DirectoryInfo, profile As IPackageProfile,
                                             pixelFormat As UPixelFormat) As IEnumerable(Of Byte())
             Dim ddsImageData As New List(Of Byte())
             ' One converter serves every mip of this texture.
@@ -234,14 +234,14 @@ Namespace TexturePacks
             If Me._tfcMipCount > 0 Then
                 ' TFC and local mips can live in different files. Output lists TFC mips first,
                 ' then local mips, matching mip index order.
-                Dim tfcFile As IO.FileInfo = GetTFC(texturePackDir, Me._tfcName, Me._tfcIndex)
+                Dim tfcFile As System.IO.FileInfo = GetTFC(texturePackDir, Me._tfcName, Me._tfcIndex)
                 For Each _
                     mipEntry As FMipEntry In Me._tfcMips
                     ddsImageData.Add(mipEntry.GetDDSImageData(tfcFile, profile, conv))
                 Next
             End If
             If Me._localMipCount > 0 Then
-                Dim localTFC As IO.FileInfo = GetTFC(texturePackDir, Me._localTFCName, Me._localTFCIndex)
+                Dim localTFC As System.IO.FileInfo = GetTFC(texturePackDir, Me._localTFCName, Me._localTFCIndex)
                 For Each _
                     mipEntry As FMipEntry In Me._localMips
                     ddsImageData.Add(mipEntry.GetDDSImageData(localTFC, profile, conv))
@@ -255,19 +255,19 @@ Namespace TexturePacks
         ''' that resolves outside it, such as one with ".." segments or a rooted path, throws
         ''' InvalidDataException.
         ''' </summary>
-        Private Shared Function GetTFC(texturePackDir As IO.DirectoryInfo, tfcName As FString,
-                                       index As Int32) As IO.FileInfo
-            Dim basePath As String = IO.Path.GetFullPath(texturePackDir.FullName)
-            Dim fullPath As String = IO.Path.GetFullPath(
-                IO.Path.Combine(basePath, String.Format("{0}_{1}{2}", tfcName, index, UConstants.TFCExtension)))
-            Dim relativePath As String = IO.Path.GetRelativePath(basePath, fullPath)
+        Private Shared Function GetTFC(texturePackDir As System.IO.DirectoryInfo, tfcName As FString,
+                                       index As Int32) As System.IO.FileInfo
+            Dim basePath As String = System.IO.Path.GetFullPath(texturePackDir.FullName)
+            Dim fullPath As String = System.IO.Path.GetFullPath(
+                System.IO.Path.Combine(basePath, String.Format("{0}_{1}{2}", tfcName, index, UConstants.TFCExtension)))
+            Dim relativePath As String = System.IO.Path.GetRelativePath(basePath, fullPath)
             If relativePath = ".." OrElse
-               relativePath.StartsWith(".." & IO.Path.DirectorySeparatorChar) OrElse
-               relativePath.StartsWith(".." & IO.Path.AltDirectorySeparatorChar) OrElse
-               IO.Path.IsPathRooted(relativePath) Then
-                Throw New IO.InvalidDataException(String.Format("{0}: TFC name does not resolve inside the texture pack directory", tfcName))
+               relativePath.StartsWith(".." & System.IO.Path.DirectorySeparatorChar) OrElse
+               relativePath.StartsWith(".." & System.IO.Path.AltDirectorySeparatorChar) OrElse
+               System.IO.Path.IsPathRooted(relativePath) Then
+                Throw New System.IO.InvalidDataException(String.Format("{0}: TFC name does not resolve inside the texture pack directory", tfcName))
             End If
-            Return New IO.FileInfo(fullPath)
+            Return New System.IO.FileInfo(fullPath)
         End Function
 
         ''' <summary>
@@ -302,7 +302,7 @@ Namespace TexturePacks
                 End If
             End If
             If result.MipCount = 0 Then
-                Throw New IO.InvalidDataException(String.Format("{0}: Mipcount = 0", result.TextureId))
+                Throw New System.IO.InvalidDataException(String.Format("{0}: Mipcount = 0", result.TextureId))
             End If
             Return result
         End Function

@@ -46,7 +46,7 @@ Namespace TexturePacks
         ''' </summary>
         Public Function ReadEntryCount() As Int32
             Dim result As Int32 = 0
-            Using reader As New UUncompressedBinaryReader(New IO.FileInfo(Me._mappingfilePath), 0,
+            Using reader As New UUncompressedBinaryReader(New System.IO.FileInfo(Me._mappingfilePath), 0,
                                                           IO.Endianness.LittleEndian)
                 ' A leading -1 marks a versioned file and is followed by the version. Legacy files
                 ' start with 0 instead, and the count comes next.
@@ -60,7 +60,7 @@ Namespace TexturePacks
 
         Public Sub Read()
             Me._textureEntries.Clear()
-            Using reader As New UUncompressedBinaryReader(New IO.FileInfo(Me._mappingfilePath), 0,
+            Using reader As New UUncompressedBinaryReader(New System.IO.FileInfo(Me._mappingfilePath), 0,
                                                           IO.Endianness.LittleEndian)
                 If reader.ReadInt32() = GameIntVersionSupportValue Then
                     Me._version = reader.ReadInt32
@@ -80,7 +80,7 @@ Namespace TexturePacks
         ''' FileMode.Create truncates any existing file at this path.
         ''' </summary>
         Public Sub Write()
-            Using stream As New IO.FileStream(Me._mappingfilePath, IO.FileMode.Create)
+            Using stream As New System.IO.FileStream(Me._mappingfilePath, System.IO.FileMode.Create)
                 Using writer As New IO.Writers.UUncompressedBinaryWriter(stream, IO.DataRange.FromSize(0, 0),
                                                                          IO.Endianness.LittleEndian)
                     If Me._version = LegacyVersion Then

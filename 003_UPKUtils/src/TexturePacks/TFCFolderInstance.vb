@@ -12,8 +12,8 @@ Namespace TexturePacks
 		Public Sub AddTextureEntry(entry As FTextureEntry)
 			_textureEntries.Add(entry)
 		End Sub
-		Public Function CopyTFCs(gamePath As String) As IEnumerable(Of IO.FileInfo)
-			Dim tfcPath = IO.Path.Combine(gamePath, _tfcPath)
+		Public Function CopyTFCs(gamePath As String) As IEnumerable(Of System.IO.FileInfo)
+			Dim tfcPath = System.IO.Path.Combine(gamePath, _tfcPath)
 			Dim result = TFCManager.CopyTFCs(_textureEntries, _sourcePath, tfcPath)
 			' When the copy had to move to higher indices, every entry is moved by the same amount
 			' so its references match the copied files.

@@ -4,7 +4,7 @@ Imports UPK.Utils.ObjectDescriptors
 
 Namespace TexturePacks
 	Public Class TFCManager
-		Public Shared Function GetPackageExtensions(folderFiles As IEnumerable(Of IO.FileInfo)) As PackageExtensions
+		Public Shared Function GetPackageExtensions(folderFiles As IEnumerable(Of System.IO.FileInfo)) As PackageExtensions
 			Dim profilesFile = folderFiles.FirstOrDefault(Function(x) x.Name = PackageExtensions.ExportFileName)
 
 			' Having no extensions file is not an error; defaults are used.
@@ -15,7 +15,7 @@ Namespace TexturePacks
 			Return PackageExtensions.FromXmlFile(profilesFile.FullName)
 		End Function
 
-		Public Shared Function GetObjectDescriptors(folderFiles As IEnumerable(Of IO.FileInfo)) As ObjectDescriptors.ObjectDescriptors
+		Public Shared Function GetObjectDescriptors(folderFiles As IEnumerable(Of System.IO.FileInfo)) As ObjectDescriptors.ObjectDescriptors
 			Dim objectDescriptorsFile = folderFiles.FirstOrDefault(Function(x) x.Name = ObjectDescriptors.ObjectDescriptors.ExportFileName)
 
 			If objectDescriptorsFile Is Nothing Then
@@ -25,7 +25,7 @@ Namespace TexturePacks
 			Return ObjectDescriptors.ObjectDescriptors.FromXmlFile(objectDescriptorsFile.FullName)
 		End Function
 
-		Public Shared Function GetGameProfile(folderFiles As IEnumerable(Of IO.FileInfo)) As GameProfiles.IGame
+		Public Shared Function GetGameProfile(folderFiles As IEnumerable(Of System.IO.FileInfo)) As GameProfiles.IGame
 			Dim gameFile = folderFiles.FirstOrDefault(Function(x) x.Name = Game.ExportFileName)
 			Dim gameProfile As Game = Nothing
 
@@ -36,9 +36,9 @@ Namespace TexturePacks
 
 				' The remappings file is found by the game file's name plus a suffix, so each game
 				' file can have its own.
-				Dim gameName = IO.Path.GetFileNameWithoutExtension(gameFile.Name)
-				Dim remappingsFilePath = IO.Path.Combine(gameFile.Directory.FullName, $"{gameName}{UConstants.IdRemappingsFileSuffix}")
-				Dim remappingsFile = New IO.FileInfo(remappingsFilePath)
+				Dim gameName = System.IO.Path.GetFileNameWithoutExtension(gameFile.Name)
+				Dim remappingsFilePath = System.IO.Path.Combine(gameFile.Directory.FullName, $"{gameName}{UConstants.IdRemappingsFileSuffix}")
+				Dim remappingsFile = New System.IO.FileInfo(remappingsFilePath)
 
 				' if no remappings are present create a default instance
 				' allowing to share the common game profile file without having to create copies for all modes
@@ -54,7 +54,7 @@ Namespace TexturePacks
 			Return gameProfile
 		End Function
 
-		Public Shared Function GetTFCFolders(mainGameMapping As IO.FileInfo, dlcMapping As IO.FileInfo, game As GameProfiles.IGame, textureEntries As IEnumerable(Of FTextureEntry)) As IEnumerable(Of TFCFolderInstance)
+		Public Shared Function GetTFCFolders(mainGameMapping As System.IO.FileInfo, dlcMapping As System.IO.FileInfo, game As GameProfiles.IGame, textureEntries As IEnumerable(Of FTextureEntry)) As IEnumerable(Of TFCFolderInstance)
 			Dim dict As New Dictionary(Of String, TFCFolderInstance)
 
 			For Each tEntry In textureEntries.Where(Function(x) x.HasTFC).ToArray()
@@ -83,7 +83,7 @@ Namespace TexturePacks
 
 		Public Shared Function CopyTFCs(textureEntries As IEnumerable(Of FTextureEntry), sourcePath As String, destinationPath As String) As TFCCopyResult
 			Dim tfcIndexOffset = 0
-			Dim copiedTFCs As New List(Of IO.FileInfo)
+			Dim copiedTFCs As New List(Of System.IO.FileInfo)
 
 			Dim tEntries = textureEntries.Where(Function(x) x.HasTFC).ToArray()
 
@@ -132,14 +132,14 @@ Namespace TexturePacks
 				End If
 
 				'else copy file
-				IO.File.Copy(src.FullName, dst.FullName)
+				System.IO.File.Copy(src.FullName, dst.FullName)
 				copiedTFCs.Add(dst)
 			Next
 
 			Return New TFCCopyResult With {.ShiftOffset = tfcIndexOffset, .CopiedTFCs = copiedTFCs}
 		End Function
 
-		Private Shared Function CanCopy(source As IO.FileInfo, destination As IO.FileInfo) As Boolean
+		Private Shared Function CanCopy(source As System.IO.FileInfo, destination As System.IO.FileInfo) As Boolean
 			If Not source.Exists Then Throw New InvalidOperationException($"{source.FullName} not found.")
 
 			If Not destination.Exists Then Return True
@@ -152,11 +152,11 @@ Namespace TexturePacks
 			Return sameTime AndAlso sameLength
 		End Function
 
-		Private Shared Function GetFileInfo(folderPath As String, tfcName As String, tfcIndex As Integer) As IO.FileInfo
+		Private Shared Function GetFileInfo(folderPath As String, tfcName As String, tfcIndex As Integer) As System.IO.FileInfo
 			' Must build the same {name}_{index} pattern as TFCArchive, or the written files will
 			' not be found.
-			Dim tfcPath = IO.Path.Combine(folderPath, $"{tfcName}_{tfcIndex}{UConstants.TFCExtension}")
-			Return New IO.FileInfo(tfcPath)
+			Dim tfcPath = System.IO.Path.Combine(folderPath, $"{tfcName}_{tfcIndex}{UConstants.TFCExtension}")
+			Return New System.IO.FileInfo(tfcPath)
 		End Function
 	End Class
 End Namespace

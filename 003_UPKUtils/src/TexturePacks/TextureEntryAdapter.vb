@@ -10,12 +10,12 @@ Namespace TexturePacks
     Public Class TextureEntryAdapter
         Implements ITextureUpdateData
         Private ReadOnly _value As FTextureEntry
-        Private ReadOnly _texturePackDir As IO.DirectoryInfo
+        Private ReadOnly _texturePackDir As System.IO.DirectoryInfo
         ''' <summary>
         ''' A Nothing value throws InvalidOperationException. texturePackDir is not checked; it is
         ''' only used when mips are fetched.
         ''' </summary>
-        Public Sub New(value As FTextureEntry, texturePackDir As IO.DirectoryInfo)
+        Public Sub New(value As FTextureEntry, texturePackDir As System.IO.DirectoryInfo)
             If value Is Nothing Then
                 Throw New InvalidOperationException("value")
             End If

@@ -106,7 +106,7 @@ Namespace TexturePacks
         ''' <param name="profile"></param>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public Function GetDDSImageData(tfc As IO.FileInfo, profile As IPackageProfile,
+        Public Function GetDDSImageData(tfc As System.IO.FileInfo, profile As IPackageProfile,
                                         converter As IPixelFormatConverter) As Byte()
             Dim diskData As Byte() = GetRawImageData(tfc, profile)
             Return converter.ToDDSImageData(Me.SizeX, Me.SizeY, diskData)
@@ -116,10 +116,10 @@ Namespace TexturePacks
         ''' The reader starts at file position 0, so _offsetOnDisk is absolute within the TFC. A
         ''' compressed mip with sizeOnDisk 0 returns an empty array.
         ''' </summary>
-        Private Function GetRawImageData(tfc As IO.FileInfo, profile As IPackageProfile) As Byte()
+        Private Function GetRawImageData(tfc As System.IO.FileInfo, profile As IPackageProfile) As Byte()
             Dim data As Byte() = {}
             Using reader As New UUncompressedBinaryReader(tfc, 0, profile.Id.Endianness)
-                reader.Seek(Me._offsetOnDisk, IO.SeekOrigin.Begin)
+                reader.Seek(Me._offsetOnDisk, System.IO.SeekOrigin.Begin)
                 If Me._compression = CompressionFlag.None Then
                     data = reader.ReadBytes(Me._sizeOnDisk)
                 Else
@@ -163,7 +163,7 @@ Namespace TexturePacks
             ' If the stored compression already equals the target, the bytes are copied verbatim,
             ' compressed or not.
             Dim needsCompressionUpdate As Boolean = (Me._compression <> newCompression)
-            reader.Seek(Me._offsetOnDisk, IO.SeekOrigin.Begin)
+            reader.Seek(Me._offsetOnDisk, System.IO.SeekOrigin.Begin)
             ' Decompress only when converting away from a compressed format. An uncompressed
             ' source is read raw in the branch below.
             If needsCompressionUpdate AndAlso Me._compression <> CompressionFlag.None Then

@@ -11,7 +11,7 @@ Namespace Meshes.Renders
     Inherits MeshSectionViewModelBase
 
 #Region "Constructors"
-    Public Sub New(index As Integer, meshSection As IMeshSectionAdapter, externalStorageResolver As IExternalStorageResolver, center As Media3D.Point3D, scale As Single)
+    Public Sub New(index As Integer, meshSection As IMeshSectionAdapter, externalStorageResolver As IExternalStorageResolver, center As System.Windows.Media.Media3D.Point3D, scale As Single)
       MyBase.New(index, meshSection, externalStorageResolver, center, scale)
     End Sub
 #End Region

@@ -2,7 +2,7 @@ Imports System.Numerics
 Imports System.Windows
 Imports System.Windows.Media
 Imports System.Windows.Media.Media3D
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Meshes
 Imports UPK.Utils.Adapters.Objects.Meshes.DiffuseMaterialResolvers

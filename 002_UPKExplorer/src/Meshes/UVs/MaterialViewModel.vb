@@ -1,4 +1,4 @@
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Meshes
 

@@ -1,5 +1,5 @@
 Imports System.Windows.Media.Imaging
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils.Adapters.Objects.Meshes
 Imports UPK.Utils.Core.Meshes
 
@@ -178,6 +178,18 @@ Namespace Meshes.UVs
 
         Partial Private Class RenderSegment
 
+            ''' <summary>
+            ''' The key packs both end points rounded to whole pixels, the smaller point first, so a
+            ''' segment shared by two triangles gets the same key in either direction.
+            ''' </summary>
+            Public Sub New(p1 As System.Windows.Point, p2 As System.Windows.Point)
+                Me.P1 = p1
+                Me.P2 = p2
+                Dim a As ULong = (CULng(Math.Round(p1.X)) And &HFFFFUL) << 16 Or (CULng(Math.Round(p1.Y)) And &HFFFFUL)
+                Dim b As ULong = (CULng(Math.Round(p2.X)) And &HFFFFUL) << 16 Or (CULng(Math.Round(p2.Y)) And &HFFFFUL)
+                Key = Math.Min(a, b) << 32 Or Math.Max(a, b)
+            End Sub
+
             Public ReadOnly Property Key As ULong
 
             Public ReadOnly Property P1 As System.Windows.Point
@@ -217,7 +229,7 @@ Namespace Meshes.UVs
             'Create geometry to draw tile bounds
             If data.TileCount <= 256 Then
                 Dim geometry2 As New System.Windows.Media.StreamGeometry
-                Using geometryContext As Windows.Media.StreamGeometryContext = geometry2.Open()
+                Using geometryContext As System.Windows.Media.StreamGeometryContext = geometry2.Open()
                     ' Only inner boundaries are drawn, because the canvas edge already marks the
                     ' outer ones. Each line spans TileCount * TileSize, the full canvas.
                     For i = 1 To (data.TileCount - 1)

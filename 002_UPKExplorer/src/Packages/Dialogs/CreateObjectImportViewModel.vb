@@ -1,6 +1,6 @@
 Imports System.Windows.Input
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Core
 

@@ -1,4 +1,4 @@
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.FBX.Objects
 
 Namespace Packages.Dialogs

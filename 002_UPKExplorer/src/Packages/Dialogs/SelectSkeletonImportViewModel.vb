@@ -1,4 +1,4 @@
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation.Dialogs
 
 Namespace Packages.Dialogs
     ''' <summary>

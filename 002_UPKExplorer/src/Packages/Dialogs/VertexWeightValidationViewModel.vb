@@ -1,6 +1,6 @@
 Imports System.Linq
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.FBX
 
 Namespace Packages.Dialogs

@@ -1,7 +1,7 @@
 Imports UPK.Explorer.Repositories
 Imports UPK.Explorer.Services
 Imports UPK.Explorer.Packages.Objects
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects
@@ -340,9 +340,9 @@ Namespace Packages.ObjectCollection
 #End Region
 #Region "Event Handler"
         Private Sub OnObjectPropertyChanged(sender As Object, e As System.ComponentModel.PropertyChangedEventArgs)
-            If e.PropertyName = NameOf(ObjectSummaryViewModelBase.IsDirty) Then
+            If e.PropertyName = NameOf(ObjectSummaryViewModel.IsDirty) Then
                 UpdateIsDirty()
-            ElseIf e.PropertyName = NameOf(ItemViewModelBase.IsExpanded) Then
+            ElseIf e.PropertyName = NameOf(ObjectSummaryViewModel.IsExpanded) Then
                 ' The flag tells GetSubFilteredItems the refilter came from an expand or collapse.
                 _isExpanding = True
                 UpdateFilter()

@@ -1,7 +1,7 @@
 Imports System.ComponentModel
 Imports System.Windows.Input
 Imports UPK.Explorer.Packages.Objects
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects
@@ -29,7 +29,7 @@ Namespace Packages.ObjectCollection
 		Private ReadOnly _gameComponent As IGameComponent
 		Private ReadOnly _externalStorageResolver As IExternalStorageResolver
 		Private ReadOnly _isSinglePackage As Boolean
-		Private _detail As MainViewModel
+		Private _detail As Objects.MainViewModel
 		Private _childen As IEnumerable(Of IObject) = New IObject() {}
 		Private _depth As Integer?
 		Private _parent As IObject
@@ -70,7 +70,7 @@ Namespace Packages.ObjectCollection
 			Me.New(package, objectAdapter.ExportObject, dialogService, gameComponent, externalStorageResolver, isSinglePackage)
 			' With this constructor the detail exists from the start, so patch and save calls work
 			' without CreateDetail.
-			_detail = New MainViewModel(package, objectAdapter, dialogService, gameComponent, externalStorageResolver, isSinglePackage)
+			_detail = New Objects.MainViewModel(package, objectAdapter, dialogService, gameComponent, externalStorageResolver, isSinglePackage)
 			AddHandler _detail.PropertyChanged, AddressOf OnDetailPropertyChanged
 		End Sub
 
@@ -260,13 +260,13 @@ Namespace Packages.ObjectCollection
 		''' Never returns Nothing. If loading fails, a detail holding the error message is created
 		''' instead.
 		''' </summary>
-		Public Function CreateDetail() As MainViewModel
+		Public Function CreateDetail() As Objects.MainViewModel
 			If _detail Is Nothing Then
 				Try
 					Dim objectAdapter = _package.GetObject(ObjectExport)
-					_detail = New MainViewModel(_package, objectAdapter, _dialogService, _gameComponent, _externalStorageResolver, _isSinglePackage)
+					_detail = New Objects.MainViewModel(_package, objectAdapter, _dialogService, _gameComponent, _externalStorageResolver, _isSinglePackage)
 				Catch ex As Exception
-					_detail = New MainViewModel(ObjectExport, _dialogService, ex.Message, _isSinglePackage)
+					_detail = New Objects.MainViewModel(ObjectExport, _dialogService, ex.Message, _isSinglePackage)
 				End Try
 				AddHandler _detail.PropertyChanged, AddressOf OnDetailPropertyChanged
 				' HasError and IsDirty are derived from the detail, so bindings must re-read them.

@@ -1,4 +1,4 @@
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 Imports System.Windows.Controls
 
 Namespace Packages.Objects

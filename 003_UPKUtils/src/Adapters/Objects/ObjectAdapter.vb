@@ -849,7 +849,7 @@ Namespace Adapters.Objects
 
         Protected Sub UpdateIntProperty(ByVal propertyName As String, ByVal value As Integer)
             Dim iProperty As FObjectIntPropertyAdapter =
-                Me.GetOrCreateProperty(Of FObjectIntPropertyAdapter)(propertyName, PropertyType.Int, Function(p, t) New FObjectIntPropertyAdapter(p, t))
+                Me.GetOrCreateProperty(Of FObjectIntPropertyAdapter)(propertyName, PropertyType.IntProperty, Function(p, t) New FObjectIntPropertyAdapter(p, t))
 
             If iProperty IsNot Nothing Then
                 iProperty.Update(value)

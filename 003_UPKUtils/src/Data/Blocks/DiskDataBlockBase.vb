@@ -238,7 +238,7 @@ Namespace Data.Blocks
         ''' <summary>
         ''' Inserts a new array of size bytes. With no size limit, nothing is returned.
         ''' </summary>
-        Public Sub InsertData(uncompressedOffset As Long, size As Integer, profile As IPackageProfile) Implements IDataBlock.InsertData
+        Public Sub InsertData(uncompressedOffset As Long, size As Integer, profile As IPackageProfile) Implements IUncompressedData.InsertData
             InsertData(uncompressedOffset, ByteArrays.Create(size), Nothing)
         End Sub
 

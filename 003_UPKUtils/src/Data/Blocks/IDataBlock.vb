@@ -6,7 +6,7 @@ Namespace Data.Blocks
         ''' <summary>
         ''' maxBlockSize is a nullable Long and may be passed as Nothing.
         ''' </summary>
-        Function InsertData(uncompressedOffset As Long, data As Byte(), maxBlockSize As Long?) As Byte()
+        Overloads Function InsertData(uncompressedOffset As Long, data As Byte(), maxBlockSize As Long?) As Byte()
         Function GetReadData() As Byte()
         Function GetWriteData() As Byte()
 #End Region

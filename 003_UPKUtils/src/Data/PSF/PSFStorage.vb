@@ -2,7 +2,6 @@ Imports System.IO
 Imports UPK.Utils.Compressions
 Imports UPK.Utils.Core
 Imports UPK.Utils.Data.Chunks
-Imports UPK.Utils.Exceptions
 Imports UPK.Utils.Packages
 Imports UPK.Utils.IO
 Imports UPK.Utils.IO.Writers

@@ -49,7 +49,7 @@ Namespace Data.Packages
         End Sub
 
 
-        Public Overridable ReadOnly Property StorageName As String
+        Public Overrides ReadOnly Property StorageName As String
             Get
                 Return _storageName
             End Get
@@ -136,7 +136,7 @@ Namespace Data.Packages
             Throw New InvalidOperationException("Chunk definition collection cannot be written this way")
         End Function
 
-        Public Sub InsertData(ByVal uncompressedOffset As Long, ByVal size As Integer, ByVal profile As IPackageProfile) Implements IChunkDefinitionCollection.InsertData
+        Public Sub InsertData(ByVal uncompressedOffset As Long, ByVal size As Integer, ByVal profile As IPackageProfile) Implements IUncompressedData.InsertData
             Throw New InvalidOperationException("Cannot insert data into chunk definition collection")
         End Sub
 

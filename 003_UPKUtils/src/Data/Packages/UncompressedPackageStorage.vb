@@ -1,5 +1,4 @@
 Imports System.IO
-Imports UPK.Utils.Exceptions
 Imports UPK.Utils.Compressions
 Imports UPK.Utils.Data.Blocks
 Imports UPK.Utils.IO

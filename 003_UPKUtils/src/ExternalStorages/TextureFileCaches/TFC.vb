@@ -1,7 +1,6 @@
 Imports System.IO
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.Core
-Imports UPK.Utils.Exceptions
 Imports UPK.Utils.GameProfiles
 Imports UPK.Utils.PackageProfiles
 

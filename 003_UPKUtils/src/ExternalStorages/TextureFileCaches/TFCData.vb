@@ -30,7 +30,7 @@ Public Class TFCData
 
         Using unusedArchive As New UUncompressedBinaryReader(fileInfo, 0L, profile.Id.Endianness)
             unusedArchive.Seek(_data.Offset, System.IO.SeekOrigin.Begin)
-            If _data.CompressionFlag = ECompressionFlag.None Then
+            If _data.CompressionFlag = CompressionFlag.None Then
                 ' Without compression, DiskSize bytes are taken as they lie at Offset.
                 _uncompressedData = unusedArchive.ReadBytes(_data.DiskSize)
                 Return

@@ -1,13 +1,12 @@
 Namespace FBX.Objects
 Public Class BoneNodeAttribute
-    Inherits NodeRecord
+    Inherits NodeAttribute
 
     ''' <summary>
     ''' isRoot must match the BoneModelNode of the same bone.
     ''' </summary>
     Sub New(id As Long, boneName As String, isRoot As Boolean)
-        MyBase.New("NodeAttribute")
-        Me.AddInt64(id)
+        MyBase.New(id)
         Me.AddString(boneName, "NodeAttribute")
         ' A root gets Null, Skeleton and Root type flags; other bones get only Skeleton.
         If isRoot Then

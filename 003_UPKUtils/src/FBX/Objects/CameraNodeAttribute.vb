@@ -1,13 +1,12 @@
 Namespace FBX.Objects
 Public Class CameraNodeAttribute
-    Inherits NodeRecord
+    Inherits NodeAttribute
 
     ''' <summary>
     ''' Only the id varies; every instance describes the same fixed camera, named "Camera".
     ''' </summary>
     Sub New(id As Long)
-        MyBase.New("NodeAttribute")
-        Me.AddInt64(id)
+        MyBase.New(id)
         Me.AddString("Camera", "NodeAttribute")
         Me.AddString("Camera")
         Dim properties As New NodeRecord("Properties70")

@@ -6,7 +6,7 @@ Namespace IO.Readers
 		''' Reads count records back to back, each one advancing the reader. A count of zero gives
 		''' an empty list.
 		''' </summary>
-		Shared Function Read(Of T As {New, IFileData})(reader As UPK.Utils.IO.IUBinaryReader, count As Integer, profile As IPackageProfile) As IEnumerable(Of T)
+		Shared Function Read(Of T As {New, IFileData})(reader As UPK.Utils.IO.Readers.IUBinaryReader, count As Integer, profile As IPackageProfile) As IEnumerable(Of T)
 			If count < 0 Then
 				Throw New InvalidOperationException($"Invalid array count {count}")
 			End If

@@ -54,6 +54,12 @@ Namespace IO.Readers
             End Get
         End Property
 
+        Public ReadOnly Property Endianness As Endianness Implements IUFileStreamReader.Endianness
+            Get
+                Return Endianness.LittleEndian
+            End Get
+        End Property
+
 #End Region
 
 #Region "Interface Implementation"
@@ -83,7 +89,7 @@ Namespace IO.Readers
             Return _reader.ReadInt32()
         End Function
 
-        Public Function ReadInt64() As Long Implements IUFileStreamReader.ReadInt64
+        Public Function ReadInt64(Optional dataType As IODataType = IODataType.Any) As Long Implements IUFileStreamReader.ReadInt64
             Return _reader.ReadInt64()
         End Function
 
@@ -97,6 +103,14 @@ Namespace IO.Readers
 
         Public Function ReadUInt64() As ULong Implements IUFileStreamReader.ReadUInt64
             Return _reader.ReadUInt64()
+        End Function
+
+        Public Function ReadSingle() As Single Implements IUFileStreamReader.ReadSingle
+            Return _reader.ReadSingle()
+        End Function
+
+        Public Function ReadDouble() As Double Implements IUFileStreamReader.ReadDouble
+            Return _reader.ReadDouble()
         End Function
 
 #End Region

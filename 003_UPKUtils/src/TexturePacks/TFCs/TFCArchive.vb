@@ -15,10 +15,10 @@ Namespace TexturePacks.TFCs
 		''' </summary>
 		Private Shared _maxSize As Long = 2_048_000_000
 
-		Public Sub New(name As String, index As Integer, outputDir As IO.DirectoryInfo)
+		Public Sub New(name As String, index As Integer, outputDir As System.IO.DirectoryInfo)
 			_name = name
 			_index = index
-			_filePath = IO.Path.Combine(outputDir.FullName, $"{name}_{index}{UConstants.TFCExtension}")
+			_filePath = System.IO.Path.Combine(outputDir.FullName, $"{name}_{index}{UConstants.TFCExtension}")
 		End Sub
 
 		Public ReadOnly Property Name As String
@@ -70,7 +70,7 @@ Namespace TexturePacks.TFCs
 
 			' Append mode creates the file if it is missing and keeps existing bytes, so earlier
 			' offsets stay valid.
-			Using file = New IO.FileStream(_filePath, IO.FileMode.Append)
+			Using file = New System.IO.FileStream(_filePath, System.IO.FileMode.Append)
 
 				Using binWriter = New IO.Writers.UUncompressedBinaryWriter(file, IO.DataRange.FromSize(0, 0), profile.Id.Endianness)
 					For Each mip In mips

@@ -82,6 +82,12 @@ Namespace TexturePacks.TFCs
 			End Get
 		End Property
 
+		Public ReadOnly Property IsExternalFile As Boolean Implements ITFCDDSFileMip.IsExternalFile
+			Get
+				Return _isExternalFile
+			End Get
+		End Property
+
 		Public ReadOnly Property UsesTFC As Boolean Implements ITFCDDSFileMip.UsesTFC
 			Get
 				Return _isExternalFile

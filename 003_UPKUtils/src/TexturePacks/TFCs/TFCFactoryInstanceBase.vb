@@ -17,7 +17,7 @@ Namespace TexturePacks.TFCs
 
 		Protected MustOverride Function UpdateArchiveMips(archive As TFCArchive, key As String, mips As IEnumerable(Of Images.IMipmap)) As IEnumerable(Of TFCMipData)
 
-		Public Function RegisterMips(key As String, tfcDDSMips As IEnumerable(Of ITFCDDSFileMip), outputDir As IO.DirectoryInfo, packageFolder As IPackageFolder, profile As IPackageProfile) As TFCRegisterResult Implements ITFCFactory.RegisterMips
+		Public Function RegisterMips(key As String, tfcDDSMips As IEnumerable(Of ITFCDDSFileMip), outputDir As System.IO.DirectoryInfo, packageFolder As IPackageFolder, profile As IPackageProfile) As TFCRegisterResult Implements ITFCFactory.RegisterMips
 			' Must run before the index increment, which needs the TFC path key to exist.
 			RegisterPackageFolder(packageFolder)
 

@@ -3,7 +3,8 @@ Imports System.ComponentModel
 Imports System.Linq
 Imports UPK.Explorer.Packages.Dialogs.SelectNames
 Imports UPK.Explorer.Packages.Dialogs.SelectObjectReferences
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.BinaryExports

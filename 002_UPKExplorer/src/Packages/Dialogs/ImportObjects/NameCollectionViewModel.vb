@@ -1,8 +1,8 @@
 Imports System.Collections.Generic
 Imports System.Linq
 Imports System.Windows.Input
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.BinaryExports
 

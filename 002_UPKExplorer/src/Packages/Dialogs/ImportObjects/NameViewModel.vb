@@ -1,5 +1,5 @@
 Imports UPK.Explorer.Packages.Dialogs.SelectNames
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.BinaryExports
@@ -80,7 +80,7 @@ Namespace Packages.Dialogs.ImportObjects
 
         Protected Overrides Async Function SelectNameCommandExecuteAsync() As System.Threading.Tasks.Task
             ' Replicate name search
-            Dim dialog As New MainViewModel(_package.Names.Names, ResolvedIndex, 0, False, False)
+            Dim dialog As New SelectNames.MainViewModel(_package.Names.Names, ResolvedIndex, 0, False, False)
 
             Await _dialogDisplayer.ShowDialogAsync(dialog)
 

@@ -1,5 +1,5 @@
 Imports UPK.Explorer.Packages.Dialogs.SelectObjectReferences
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.BinaryExports
@@ -124,7 +124,7 @@ Namespace Packages.Dialogs.ImportObjects
         End Sub
 
         Protected Overrides Async Function SelectNameCommandExecuteAsync() As System.Threading.Tasks.Task
-            Dim dialog As New MainViewModel(_package, ResolvedIndex, ClassName)
+            Dim dialog As New SelectObjectReferences.MainViewModel(_package, ResolvedIndex, ClassName)
 
             Await _dialogDisplayer.ShowDialogAsync(dialog)
 

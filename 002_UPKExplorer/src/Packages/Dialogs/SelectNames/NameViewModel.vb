@@ -1,4 +1,4 @@
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 
 Namespace Packages.Dialogs.SelectNames
     ''' <summary>

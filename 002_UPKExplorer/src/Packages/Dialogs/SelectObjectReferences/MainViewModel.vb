@@ -1,5 +1,5 @@
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.Adapters
 
 Namespace Packages.Dialogs.SelectObjectReferences

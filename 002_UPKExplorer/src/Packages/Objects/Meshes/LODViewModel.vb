@@ -4,7 +4,7 @@ Imports UPK.Utils.Adapters.Objects.Meshes
 Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GameProfiles
 Imports UPK.Explorer.Meshes
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 
 Namespace Packages.Objects.Meshes
     ''' <summary>

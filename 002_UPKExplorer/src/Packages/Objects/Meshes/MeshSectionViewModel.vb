@@ -3,7 +3,7 @@ Imports System.Windows.Media.Media3D
 Imports UPK.Utils.Adapters.Objects.Meshes
 Imports UPK.Utils.ExternalStorages
 Imports UPK.Explorer.Meshes.Renders
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 
 Namespace Packages.Objects.Meshes
     ''' <summary>

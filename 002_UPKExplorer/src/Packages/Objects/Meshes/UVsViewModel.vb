@@ -7,7 +7,7 @@ Namespace Packages.Objects.Meshes
     ''' reported.
     ''' </summary>
     Public Class UVsViewModel
-        Inherits MainViewModel
+        Inherits Global.UPK.Explorer.Meshes.UVs.MainViewModel
 
         Private ReadOnly _manager As IMeshManager
 

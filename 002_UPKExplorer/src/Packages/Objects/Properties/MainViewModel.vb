@@ -1,5 +1,5 @@
 Imports System.ComponentModel
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.Adapters.Objects
 Imports UPK.Utils.Adapters.Objects.Properties
 

@@ -1,8 +1,8 @@
 Imports System.ComponentModel
 Imports System.Windows.Controls
 Imports System.Windows.Input
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.Adapters.Objects.Properties
 
 Namespace Packages.Objects.Properties

@@ -1,4 +1,4 @@
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Properties
 Imports UPK.Utils.Adapters.Objects.Properties.Arrays

@@ -1,6 +1,6 @@
 Imports System.Windows.Controls
 Imports UPK.Explorer.Packages.Objects.Properties
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation.Dialogs
 
 Namespace Packages.Objects.ValueEditors
 

@@ -26,7 +26,7 @@ Public Class BoneAdapter
     ''' order: local rotation, then local translation, then the parent's matrix. The Parent chain
     ''' must not loop.
     ''' </summary>
-    Public Function GetTransformMatrix() As Numerics.Matrix4x4 Implements IBoneAdapter.GetTransformMatrix
+    Public Function GetTransformMatrix() As System.Numerics.Matrix4x4 Implements IBoneAdapter.GetTransformMatrix
 
         Dim qX As Single = Me.Rotation.X
         ' Y and W are negated together, matching the negated translation Y below.

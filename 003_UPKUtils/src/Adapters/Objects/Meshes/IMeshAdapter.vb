@@ -22,6 +22,7 @@ Namespace Adapters.Objects.Meshes
         ''' </summary>
         Function GetIsShadowEnabled(lodIndex As Integer, sectionIndex As Integer) As Boolean?
         Function GetIndexedBones() As IEnumerable(Of IBone)
+        Overloads Sub Read(reader As Utils.IO.Readers.IUBinaryReader, profile As PackageProfiles.IPackageProfile, loadData As Boolean)
         ''' <summary>
         ''' Works on one LOD, chosen by index. updateBonePositions lets bone positions stay
         ''' untouched.

@@ -73,7 +73,7 @@ Namespace Adapters.Objects.Meshes
 
         End Sub
 
-        Public Sub Read(
+        Public Overloads Sub Read(
             reader As Utils.IO.Readers.IUBinaryReader,
             profile As PackageProfiles.IPackageProfile,
             loadData As Boolean) Implements IMeshAdapter.Read

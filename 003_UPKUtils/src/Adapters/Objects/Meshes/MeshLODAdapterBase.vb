@@ -116,7 +116,7 @@ Namespace Adapters.Objects.Meshes
             Return _meshSections
         End Function
 
-        Public Function ResolveTexture(materialRef As IObjectReferenceAdapter) As Textures.ITexture2DAdapter
+        Public Function ResolveTexture(materialRef As IObjectReferenceAdapter) As Textures.ITexture2DAdapter Implements IMeshLODAdapter.ResolveTexture
             ' A fresh registry is created per call, so no resolution state is shared between
             ' calls.
             Dim resolvingResult = DiffuseMaterialResolvers.MaterialResolver.ResolveDiffuseTexture(_package, materialRef, New DiffuseMaterialResolvers.MaterialRegistry())

@@ -193,7 +193,7 @@ Namespace Adapters.Objects.Meshes
         Public Function ResolveMaterial() As DiffuseMaterialResolvers.ResolvingResult Implements IMeshSectionAdapter.ResolveMaterial
             Dim resolvingResult = DiffuseMaterialResolvers.MaterialResolver.ResolveDiffuseTexture(_package, _materialRef, New DiffuseMaterialResolvers.MaterialRegistry())
 
-            If resolvingResult.ReferenceType = Enums.ReferenceType.Export Then
+            If resolvingResult.ReferenceType = ReferenceType.Export Then
                 Dim mat = resolvingResult.Texture
             End If
 

@@ -1,5 +1,4 @@
 Imports System.IO
-Imports UPK.Utils.Adapters.Objects.Exports
 Imports UPK.Utils.Adapters.Objects.Properties
 Imports UPK.Utils.BinaryExports
 Imports UPK.Utils.Core

@@ -52,7 +52,7 @@ Namespace Adapters.Objects.Meshes
             MyBase.New(package, adapterFactory, objectDescriptor, value)
         End Sub
 
-        Public ReadOnly Property Bounds As FBoxSphereBounds
+        Public ReadOnly Property Bounds As FBoxSphereBounds Implements IStaticMeshAdapter.Bounds
             Get
                 Return _bounds
             End Get

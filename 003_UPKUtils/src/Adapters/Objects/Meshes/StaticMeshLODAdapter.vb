@@ -1,4 +1,3 @@
-Imports UPK.Utils.Adapters.Objects.Geometry
 Imports UPK.Utils.BinaryExports
 Imports UPK.Utils.Core.Meshes
 Imports UPK.Utils.Core.Meshes.Statics

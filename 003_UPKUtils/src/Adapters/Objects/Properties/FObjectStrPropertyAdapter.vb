@@ -1,6 +1,5 @@
 Imports System.Collections.Generic
 Imports UPK.Utils.Core
-Imports UPK.Utils.Extensions
 Imports UPK.Utils.IO.Writers
 Imports UPK.Utils.IO.Readers
 Imports UPK.Utils.PackageProfiles

@@ -2,7 +2,6 @@ Imports System.Collections.Generic
 Imports System.IO
 Imports UPK.Utils.Core
 Imports UPK.Utils.BinaryExports
-Imports UPK.Utils.Extensions
 Imports UPK.Utils.IO.Writers
 Imports UPK.Utils.IO.Readers
 Imports UPK.Utils.PackageProfiles

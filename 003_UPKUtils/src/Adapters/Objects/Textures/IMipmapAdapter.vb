@@ -15,7 +15,7 @@ Namespace Adapters.Objects.Textures
         ReadOnly Property IsSupportedSize As Boolean
         ReadOnly Property BulkDataOnDisk As UDataBlockRange
         ReadOnly Property ByteBulkData As FByteBulkData
-        Sub Read(reader As IUBinaryReader, loadMode As FByteBulkDataLoadMode, isImporting As Boolean)
+        Overloads Sub Read(reader As IUBinaryReader, loadMode As FByteBulkDataLoadMode, isImporting As Boolean)
         ''' <summary>
         ''' Nullable minOffset: passing Nothing gives no minimum.
         ''' </summary>

@@ -122,6 +122,12 @@ Namespace Adapters.Objects.Textures
             End Get
         End Property
 
+        Public ReadOnly Property IsExternalFile As Boolean Implements IMipmapStorage.IsExternalFile
+            Get
+                Return StorageType = BulkDataStorageType.ExternalFile
+            End Get
+        End Property
+
         Public ReadOnly Property IsSupportedSize As Boolean Implements IMipmapAdapter.IsSupportedSize
             Get
                 Return (_value.SizeX > 0 AndAlso _value.SizeX <= UConstants.MaxSupportedTextureSize) AndAlso

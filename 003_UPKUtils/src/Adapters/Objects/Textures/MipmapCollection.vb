@@ -44,9 +44,9 @@ Namespace Adapters.Objects.Textures
 
         Public ReadOnly Property StorageType As StorageType
             Get
-                ' Worked out once and cached; None means not yet decided. Reading it before any
+                ' Worked out once and cached; Undetermined means not yet decided. Reading it before any
                 ' mip is loaded caches EmptyMipmaps, because All over an empty list is True.
-                If _storageType = StorageType.None Then
+                If _storageType = StorageType.Undetermined Then
                     If _mipCount = 0 Then
                         _storageType = StorageType.NoMipmaps
                     ElseIf _mips.All(Function(x) x.IsEmpty AndAlso x.StorageType <> BulkDataStorageType.ExternalFile) Then
@@ -67,7 +67,7 @@ Namespace Adapters.Objects.Textures
                                 End If
                             ElseIf _mips.Any(Function(x) x.StorageType = BulkDataStorageType.LocalSeparateData) Then
                                 _storageType = StorageType.LocalSeparateData
-                            ElseIf _mips.Any(Function(x) x.StorageType <> BulkDataStorageType.ExternalFile AndAlso x.CompressionFlag <> CompressionFlag.NoFlags) Then
+                            ElseIf _mips.Any(Function(x) x.StorageType <> BulkDataStorageType.ExternalFile AndAlso x.CompressionFlag <> CompressionFlag.None) Then
                                 _storageType = StorageType.LocalCompressedData
                             Else
                                 _storageType = StorageType.Local

@@ -1,6 +1,5 @@
 Imports UPK.Utils.Debug
 Imports UPK.Utils.PackageProfiles
-Imports UPK.Utils.Exceptions
 Imports UPK.Utils.Adapters.Objects.Properties
 Imports UPK.Utils.TexturePacks
 Imports UPK.Utils.Adapters.Objects.Textures
@@ -199,12 +198,12 @@ Public Class Texture2DAdapter
 		End Get
 	End Property
 
-	Public ReadOnly Property Header As Texture2DHeader
+	Public ReadOnly Property Header As Texture2DHeader Implements ITexture2DAdapter.Header
 		Get
 			Return _header
 		End Get
 	End Property
-	Public ReadOnly Property ExtraData As Texture2DExtraData
+	Public ReadOnly Property ExtraData As Texture2DExtraData Implements ITexture2DAdapter.ExtraData
 		Get
 			Return _extraData
 		End Get
@@ -234,7 +233,7 @@ Public Class Texture2DAdapter
 		_mipmapCollection.ShiftLocalOffsets(increment, profile)
 		_extraData.ShiftLocalOffsets(increment, profile)
 	End Sub
-	Public Function GetHasMipmap(bulkDataOffset As Long) As Boolean
+	Public Function GetHasMipmap(bulkDataOffset As Long) As Boolean Implements ITexture2DAdapter.GetHasMipmap
 		Dim firstMip = GetMipmaps(MipLoadMode.FirstUsed, AccessMode.ReadOnly).FirstOrDefault
 		Dim hasFirstMip As Boolean = False
 
@@ -431,7 +430,7 @@ Public Class Texture2DAdapter
 		Return totalSize
 	End Function
 
-	Public Function GetExternalData(data As IBulkDataStorage, externalStorageResolver As IExternalStorageResolver, index As Integer, throwErrors As Boolean) As Byte()
+	Public Function GetExternalData(data As IBulkDataStorage, externalStorageResolver As IExternalStorageResolver, index As Integer, throwErrors As Boolean) As Byte() Implements IExternalDataResolver.GetExternalData
 		' Source order: the PSF storage when the profile has a PSF table, otherwise another
 		' package when there is no cache name, otherwise the TFC.
 		If _package.Profile.Summary.HasPSFTable Then
@@ -452,7 +451,7 @@ Public Class Texture2DAdapter
 		Return tfcFile?.GetData(data, _package.Profile)
 	End Function
 
-	Public Sub ClearExternalData(data As IBulkDataStorage, resolver As IExternalStorageResolver, throwErrors As Boolean)
+	Public Sub ClearExternalData(data As IBulkDataStorage, resolver As IExternalStorageResolver, throwErrors As Boolean) Implements IExternalDataResolver.ClearExternalData
 		' Only TFC-stored data is cleared; package and PSF storage are left untouched.
 		If Not String.IsNullOrEmpty(TextureFileCacheName) Then
 			Dim tfcFile = GetTFC(resolver, data.Offset, throwErrors)
@@ -503,7 +502,7 @@ Public Class Texture2DAdapter
 		' The base read loads no mips; mip data is read later on demand.
 		Read(reader, MipLoadMode.None, AccessMode.ReadOnly, profile, False)
 	End Sub
-	Public Sub Read(reader As IUBinaryReader, mipLoadMode As MipLoadMode, dataLoadMode As AccessMode, profile As IPackageProfile, throwMipmapErrors As Boolean)
+	Public Overloads Sub Read(reader As IUBinaryReader, mipLoadMode As MipLoadMode, dataLoadMode As AccessMode, profile As IPackageProfile, throwMipmapErrors As Boolean)
 		Dim startOffset = reader.Position
 
 		ReadWithLoadMode(reader, mipLoadMode, dataLoadMode, profile, throwMipmapErrors)
@@ -511,7 +510,7 @@ Public Class Texture2DAdapter
 		EndRead(startOffset, reader.Position, profile)
 	End Sub
 
-	Public Function GetTFCName(resolver As IExternalStorageResolver, offset As Long) As String
+	Public Function GetTFCName(resolver As IExternalStorageResolver, offset As Long) As String Implements IExternalDataResolver.GetTFCName
 		' When the TFC cannot be resolved the name is built from the property, so a name is still
 		' reported for missing caches.
 		If GetTFC(resolver, offset, False) Is Nothing Then
@@ -521,14 +520,14 @@ Public Class Texture2DAdapter
 		End If
 	End Function
 
-	Public Function GetTFC(resolver As IExternalStorageResolver, offset As Long, throwError As Boolean) As ITFC
+	Public Function GetTFC(resolver As IExternalStorageResolver, offset As Long, throwError As Boolean) As ITFC Implements IExternalDataResolver.GetTFC
 		If String.IsNullOrEmpty(TextureFileCacheName) Then
 			Return Nothing
 		End If
 		Return resolver.GetTFC(_package.PackageFolder, TextureFileCacheName, offset, throwError)
 	End Function
 
-	Public Sub ClearImageData(resolver As IExternalStorageResolver, throwErrors As Boolean)
+	Public Sub ClearImageData(resolver As IExternalStorageResolver, throwErrors As Boolean) Implements ITexture2DAdapter.ClearImageData
 		_mipmapCollection.ClearImageData(resolver, throwErrors)
 	End Sub
 
@@ -546,7 +545,7 @@ Public Class Texture2DAdapter
 		_pixelFormatName = Nothing
 	End Sub
 
-	Public Function GetLocalSeparateData(index As Integer) As Byte()
+	Public Function GetLocalSeparateData(index As Integer) As Byte() Implements IExternalDataResolver.GetLocalSeparateData
 		Dim bulkData = _package.GetBulkDataStorage(BulkDataId, index)
 		Dim diskData As Byte() = {}
 		Using reader = _package.CreateReader(bulkData.Offset)
@@ -554,7 +553,7 @@ Public Class Texture2DAdapter
 		End Using
 		Return diskData
 	End Function
-	Public Sub WriteLocalSeparateData(diskData As Byte(), index As Integer)
+	Public Sub WriteLocalSeparateData(diskData As Byte(), index As Integer) Implements IExternalDataResolver.WriteLocalSeparateData
 		Dim bulkData = _package.GetBulkDataStorage(BulkDataId, index)
 		' Data is overwritten in place with no offset shifting, so the new bytes must match the
 		' stored disk size exactly.
@@ -565,7 +564,7 @@ Public Class Texture2DAdapter
 			writer.WriteBytes(diskData)
 		End Using
 	End Sub
-	Public Sub WritePSFData(uncompressedData As Byte(), index As Integer)
+	Public Sub WritePSFData(uncompressedData As Byte(), index As Integer) Implements IExternalDataResolver.WritePSFData
 		_package.PSFStorage.WriteDataBlock(BulkDataId, index, uncompressedData)
 	End Sub
 
@@ -762,7 +761,7 @@ Public Class Texture2DAdapter
 		End Get
 	End Property
 
-	Public ReadOnly Property PSFFileInfo As System.IO.FileInfo
+	Public ReadOnly Property PSFFileInfo As System.IO.FileInfo Implements ITexture2DAdapter.PSFFileInfo
 		Get
 			Return New System.IO.FileInfo(System.IO.Path.ChangeExtension(_package.FileInfo.FullName, UConstants.PSFExtension))
 		End Get

@@ -3,7 +3,7 @@ Public Class TextureTypeProvider
     Private Shared _digitChars As IEnumerable(Of Char) = {"0"c, "1"c, "2"c, "3"c, "4"c, "5"c, "6"c, "7"c, "8"c, "9"c}
 
     Public Shared Function GetTextureType(textureName As String, isSingleMipMap As Boolean) As TextureType
-        Dim textureType = TextureType.Other
+        Dim textureType As TextureType = TextureType.Other
 
         ' Digits are removed first, so "Rock_D01" becomes "Rock_D" and matches "_d".
         Dim name = New String(textureName.Where(Function(x) Not _digitChars.Contains(x)).ToArray())

@@ -1,7 +1,7 @@
 Namespace Adapters.Objects.Textures
-Public Class UPixelFormatUtils
+Public Module UPixelFormatUtils
 
-    Public Shared Function GetPixelFormatFolder(pixelFormat As UPixelFormat) As String
+    Public Function GetPixelFormatFolder(pixelFormat As UPixelFormat) As String
         ' These 8-bit-per-channel formats share one folder. Every other format uses its enum name.
         If pixelFormat = UPixelFormat.PF_A8R8G8B8 OrElse pixelFormat = UPixelFormat.PF_G8 OrElse pixelFormat = UPixelFormat.PF_V8U8 OrElse pixelFormat = UPixelFormat.PF_B8G8R8A8 Then
             Return "B8G8R8A8"
@@ -10,9 +10,10 @@ Public Class UPixelFormatUtils
         End If
     End Function
 
-    Public Shared Function GetHasAlphaChannel(pixelFormat As UPixelFormat) As Boolean
+    <System.Runtime.CompilerServices.Extension>
+    Public Function GetHasAlphaChannel(pixelFormat As UPixelFormat) As Boolean
         ' Only these five formats report alpha. All others return False.
         Return pixelFormat = UPixelFormat.PF_DXT3 OrElse pixelFormat = UPixelFormat.PF_DXT5 OrElse pixelFormat = UPixelFormat.PF_BC7 OrElse pixelFormat = UPixelFormat.PF_A8R8G8B8 OrElse pixelFormat = UPixelFormat.PF_B8G8R8A8
     End Function
-End Class
+End Module
 End Namespace

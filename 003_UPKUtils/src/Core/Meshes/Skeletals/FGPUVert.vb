@@ -27,11 +27,11 @@ Namespace Core.Meshes.Skeletals
         ''' <returns></returns>
         Public MustOverride Function GetUV(index As Integer) As FMeshUVFloat Implements IVertex.GetUV
 
-        Public Property Tangent As FPackedNormal
-        Public Property Binormal As FPackedNormal
-        Public Property Normal As FPackedNormal
-        Public Property BoneIndices As Byte()
-        Public Property BoneWeights As Byte()
+        Public Property Tangent As FPackedNormal Implements IVertex.Tangent
+        Public Property Binormal As FPackedNormal Implements IVertex.Binormal
+        Public Property Normal As FPackedNormal Implements IVertex.Normal
+        Public Property BoneIndices As Byte() Implements IVertex.BoneIndices
+        Public Property BoneWeights As Byte() Implements IVertex.BoneWeights
 
         ''' <summary>
         ''' This sets how many UV entries ReadData consumes. The default constructor leaves it at

@@ -1,10 +1,8 @@
-Imports UPK.Utils.DirectXModels.Animations
 Imports UPK.Utils.IO
 Imports UPK.Utils.IO.Readers
 Imports UPK.Utils.IO.Writers
 Imports UPK.Utils.Meshes
 Imports UPK.Utils.PackageProfiles
-Imports UPK.Utils.UI.TypeConverters
 
 
 Namespace Core.Meshes.Skeletals

@@ -3,7 +3,6 @@ Imports UPK.Utils.Meshes
 Imports UPK.Utils.IO.Readers
 Imports UPK.Utils.IO.Writers
 Imports UPK.Utils.PackageProfiles
-Imports UPK.Utils.Core.Interfaces
 Imports UPK.Utils.IO
 Imports UPK.Utils.Core
 

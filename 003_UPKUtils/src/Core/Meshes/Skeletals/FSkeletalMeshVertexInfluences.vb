@@ -1,4 +1,3 @@
-Imports UPK.Utils.Attributes
 Imports UPK.Utils.IO.Readers
 Imports UPK.Utils.IO.Writers
 Imports UPK.Utils.PackageProfiles

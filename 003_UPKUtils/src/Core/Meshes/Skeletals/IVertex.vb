@@ -1,6 +1,17 @@
 Namespace Core.Meshes.Skeletals
     Public Interface IVertex
 
+#Region "Properties"
+        ReadOnly Property Tangent As FPackedNormal
+        ReadOnly Property Binormal As FPackedNormal
+        ReadOnly Property Normal As FPackedNormal
+        ''' <summary>
+        ''' Four bytes each; a weight of 255 is the full influence.
+        ''' </summary>
+        ReadOnly Property BoneIndices As Byte()
+        ReadOnly Property BoneWeights As Byte()
+#End Region
+
 #Region "Methods"
         ''' <summary>
         ''' Position needs the mesh origin and extension, so a vertex alone cannot give its

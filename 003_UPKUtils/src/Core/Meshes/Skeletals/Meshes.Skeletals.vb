@@ -16,9 +16,9 @@ Namespace Core.Meshes.Skeletals
         Implements IVertex
 
         Public Property Pos As FVector
-        Public Property Tangent As FPackedNormal
-        Public Property Binormal As FPackedNormal
-        Public Property Normal As FPackedNormal
+        Public Property Tangent As FPackedNormal Implements IVertex.Tangent
+        Public Property Binormal As FPackedNormal Implements IVertex.Binormal
+        Public Property Normal As FPackedNormal Implements IVertex.Normal
         Public Property UV As IEnumerable(Of FMeshUVFloat)
         Public Property Color As FColor
 
@@ -56,6 +56,8 @@ Namespace Core.Meshes.Skeletals
         Protected MustOverride Sub WriteBoneWeightData(writer As IUBinaryWriter, profile As IPackageProfile)
         Protected MustOverride Function GetCalculatedBoneWeightDataSize(profile As IPackageProfile) As Long
 
+        Public MustOverride ReadOnly Property BoneIndices As Byte() Implements IVertex.BoneIndices
+        Public MustOverride ReadOnly Property BoneWeights As Byte() Implements IVertex.BoneWeights
         Public MustOverride Overloads Sub SetBoneWeights(boneIndices As Byte(), boneWeights As Byte()) Implements IVertex.SetBoneWeights
 
         ''' <summary>

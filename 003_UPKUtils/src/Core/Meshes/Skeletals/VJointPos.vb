@@ -93,7 +93,7 @@ Namespace Core.Meshes.Skeletals
                 size = size + 4
             End If
             If profile.Mesh.VJointPos.HasSize Then
-                size = size + Size.GetCalculatedLocalDataSize(profile)
+                size = size + Me.Size.GetCalculatedLocalDataSize(profile)
             End If
             Return size
         End Function

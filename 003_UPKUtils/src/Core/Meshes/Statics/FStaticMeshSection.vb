@@ -1,4 +1,3 @@
-Imports UPK.Utils.Meshes.Formatters
 
 Namespace Core.Meshes.Statics
 

@@ -1,7 +1,7 @@
 Imports System.Windows.Input
 Imports UPK.Explorer.Packages.Objects.ValueEditors
-Imports UPK.Presentation
-Imports UPK.Presentation.Dialogs
+Imports EVBENIA.Presentation
+Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Utils
 Imports UPK.Utils.Adapters.Objects.Properties
 

@@ -1,5 +1,5 @@
 Imports System.Windows.Controls
-Imports UPK.Presentation
+Imports EVBENIA.Presentation
 
 Namespace Packages.Objects.ValueEditors.SimpleTypes
 

@@ -20,7 +20,7 @@ Namespace Adapters.Objects.Materials.Expressions
         ''' <summary>
         ''' Returns only the 4 bytes of the index; no base size is added here.
         ''' </summary>
-        Protected Overrides Function GetCalculatedExpressionDataSize(profile As IPackageProfile) As Long
+        Protected Overrides Function GetExtraDataSize(profile As IPackageProfile) As Long
             Return 4L
         End Function
 

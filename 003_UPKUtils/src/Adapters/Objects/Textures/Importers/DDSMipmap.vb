@@ -71,11 +71,11 @@ Namespace Adapters.Objects.Textures.Importers
 		' Methods
 		Public Function GetMipmap(mipIndex As Integer, offset As Long, profile As IPackageProfile, compressionFlag As CompressionFlag) As FTexture2DMipMap Implements IExternalMipmap.GetMipmap
 			Dim data As Byte() = _imageData
-			' The profile may substitute the compression method. Default leaves the data
+			' The profile may substitute the compression method. None leaves the data
 			' uncompressed.
 			Dim currentCompression As CompressionFlag = profile.GetRecompressionMethod(compressionFlag)
 
-			If currentCompression <> CompressionFlag.Default Then
+			If currentCompression <> CompressionFlag.None Then
 				data = CompressedChunk.CreateDiskData(data, profile, currentCompression)
 			End If
 

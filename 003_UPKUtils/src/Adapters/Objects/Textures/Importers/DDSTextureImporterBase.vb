@@ -55,7 +55,7 @@ Namespace Adapters.Objects.Textures.Importers
 			Return CreateExportMipMap(mipmap.SizeX, mipmap.SizeY, mipData, compressionFlag, isExternalFile)
 		End Function
 
-		Protected MustOverride Function CreateExportMipMap(sizeX As UInteger, sizeY As UInteger, textureData As Byte(), compressionFlag As CompressionFlag, isExternalFile As Boolean) As TExportMip
+		Protected MustOverride Overloads Function CreateExportMipMap(sizeX As UInteger, sizeY As UInteger, textureData As Byte(), compressionFlag As CompressionFlag, isExternalFile As Boolean) As TExportMip
 
 		''' <summary>
 		''' The first mip has no parent. Once a mip is the last storage mip, every later mip is

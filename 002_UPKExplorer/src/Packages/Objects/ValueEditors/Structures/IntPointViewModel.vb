@@ -1,0 +1,64 @@
+Imports UPK.Utils.Core
+
+Namespace Packages.Objects.ValueEditors.Structures
+    ''' <summary>
+    ''' Edits an FIntPoint through bindable copies of X and Y; OnSave writes both back in one Update call.
+    ''' </summary>
+    Public Class IntPointViewModel
+        Inherits EditableObjectDataViewModelBase
+
+        Private ReadOnly _value As FIntPoint
+
+        Private _xValue As Integer
+        Private _yValue As Integer
+
+        Public Sub New(value As FIntPoint)
+            _value = value
+
+            _xValue = value.X
+            _yValue = value.Y
+        End Sub
+
+        Public Overrides ReadOnly Property DataType As String
+            Get
+                Return "IntPoint"
+            End Get
+        End Property
+
+        Public Property XValue As Integer
+            Get
+                Return _xValue
+            End Get
+            Set(value As Integer)
+                If value <> _xValue Then
+                    _xValue = value
+                    IsDirty = True
+                    OnPropertyChanged()
+                End If
+            End Set
+        End Property
+
+        Public Property YValue As Integer
+            Get
+                Return _yValue
+            End Get
+            Set(value As Integer)
+                If value <> _yValue Then
+                    _yValue = value
+                    IsDirty = True
+                    OnPropertyChanged()
+                End If
+            End Set
+        End Property
+
+        Public Overrides ReadOnly Property RowCount As Integer
+            Get
+                Return 1
+            End Get
+        End Property
+
+        Protected Overrides Sub OnSave()
+            _value.Update(XValue, YValue)
+        End Sub
+    End Class
+End Namespace

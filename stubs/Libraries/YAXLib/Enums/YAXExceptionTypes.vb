@@ -1,0 +1,6 @@
+' Small replacement for YAXLib, which no registry serves; members = only those the project calls.
+Namespace YAXLib.Enums
+    Public Enum YAXExceptionTypes
+        Ignore
+    End Enum
+End Namespace
