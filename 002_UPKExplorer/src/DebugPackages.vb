@@ -69,7 +69,7 @@ Public Class DebugPackages
         Try
             ' Header reading and adapter creation share one Try, so any failure is reported as
             ' NotSupported or PackageHeaderParsingError with the package's compression info.
-            package.ReadHeader(platform, CompressionFlag.Initial)
+            package.ReadHeader(platform, CompressionFlag.LZX)
             adapter = New PackageAdapter(package, Utils.GameProfiles.ObjectDescriptors, game)
         Catch ex As NotSupportedException
             validationErrorResult = New PackageScanResult(upkFile, rootDirectory, packageId, package.CompressionFlag, package.IsFullyCompressed, ParsingStatus.NotSupported, $"{ex.Message}")
@@ -100,8 +100,8 @@ Public Class DebugPackages
                     x.GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, True)
                 End Sub,
                 Function(x) StorageTypes.SupportedStorageType.Contains(x.StorageType) AndAlso
-                    Not x.PixelFormat = UPixelFormat.Unknown AndAlso
-                    Not x.PixelFormat = UPixelFormat.Invalid,
+                    Not x.PixelFormat = UPixelFormat.Undefined AndAlso
+                    Not x.PixelFormat = UPixelFormat.NotSupported,
                 ParsingStatus.TextureParsingError,
                 Function(s, t) GetScanResultMessage(s, t, "texture", "s")
             )
@@ -275,7 +275,7 @@ Public Class DebugPackages
         Try
             Dim package = UPKPackage.GetPackage(fileInfo, packageFolder)
             Dim adapter As IPackageAdapter = Nothing
-            package.ReadHeader(platform, CompressionFlag.Initial)
+            package.ReadHeader(platform, CompressionFlag.LZX)
             adapter = New PackageAdapter(package, Utils.GameProfiles.ObjectDescriptors, packageFolder.GameComponent.Game)
 
             If adapter.GetTextures().Any() AndAlso package.IsCompressed Then

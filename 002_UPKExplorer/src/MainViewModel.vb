@@ -414,7 +414,7 @@ Public Class MainViewModel
                                        ' opened below.
                                        If IsDebug Then
                                            Dim stats = New Stats()
-                                           UPK.Utils.Debug.CurrentDebugLevel.Value = UPK.Utils.Debug.DebugLevel.NoCheck
+                                           UPK.Utils.Debug.CurrentDebugLevel.Value = UPK.Utils.Debug.DebugLevel.None
                                            DebugPackages.ScanPackage(file, stats, packageFolder, resolver, selectedProfile.Platform)
 
                                            If IsDebug Then

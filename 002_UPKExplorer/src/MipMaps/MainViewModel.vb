@@ -112,7 +112,7 @@ Namespace MipMaps
             ' dimensions from the bytes.
             If Workspace.Mode = Mode.Development Then
 
-                If imageData.Data Is Nothing = False AndAlso texture.EncodingProfile.Platform = Platforms.Textures Then
+                If imageData.Data Is Nothing = False AndAlso texture.EncodingProfile.Platform = Platforms.XBox360 Then
                     Dim coords = PixelFormatInfo.Create(texture.PixelFormat).CreateConverter(texture.EncodingProfile).GetDataSizeXY(Me._sizeX, Me._sizeY, imageData.Data)
                     Me._dataSizeX = CUInt(coords.X)
                     Me._dataSizeY = CUInt(coords.Y)
@@ -142,7 +142,7 @@ Namespace MipMaps
                 If imageData.HasLoadingError Then
                     MyBase.IsSupported = False
                     MyBase.ErrorMessage = imageData.LoadingErrorMessage
-                ElseIf value.StorageType = BulkDataStorageType.ExternalFileCompressed AndAlso texture.StorageType = UPK.Utils.Adapters.Objects.Textures.StorageType.TfcTexture Then
+                ElseIf value.StorageType = BulkDataStorageType.ExternalFile AndAlso texture.StorageType = UPK.Utils.Adapters.Objects.Textures.StorageType.TFC Then
                     MyBase.IsSupported = True
                     MyBase.IsEmpty = False
                 ElseIf Not value.IsSupportedSize Then
@@ -157,7 +157,7 @@ Namespace MipMaps
             ' replaces all of that, suffix included.
             Me._storageName = UPK.Utils.UConstants.LocalStorageName
 
-            If value.StorageType = BulkDataStorageType.ExternalFileCompressed Then Me._storageName = tfcName
+            If value.StorageType = BulkDataStorageType.ExternalFile Then Me._storageName = tfcName
 
             If value.CompressionFlag <> CompressionFlag.None Then
                 Me._storageName &= $" ({value.CompressionFlag})"
@@ -165,7 +165,7 @@ Namespace MipMaps
             If value.IsSubmip Then Me._storageName = UConstants.SubmipStorageName
             ' Applied after the status checks, so BC5 and unknown formats end unsupported even
             ' where a branch above set IsSupported to True.
-            If texture.PixelFormat = UPixelFormat.PF_BC5 OrElse texture.PixelFormat = UPixelFormat.PF_Unknown Then
+            If texture.PixelFormat = UPixelFormat.PF_BC5 OrElse texture.PixelFormat = UPixelFormat.NotSupported Then
                 MyBase.IsSupported = False
             End If
 

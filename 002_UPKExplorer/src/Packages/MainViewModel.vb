@@ -614,15 +614,15 @@ Namespace Packages
                                    ' and each key is added at most once, so Dictionary.Add never
                                    ' meets a duplicate.
                                    If (Not _names Is Nothing AndAlso _names.IsDirty) Then
-                                       tableSizeDiff.Add(DataBlockKeys.Names, _names.SizeDiff)
+                                       tableSizeDiff.Add(DataBlockKeys.NameArray, _names.SizeDiff)
                                        _names.Save()
                                    End If
                                    If (Not _objectImports Is Nothing AndAlso _objectImports.IsDirty) Then
-                                       tableSizeDiff.Add(DataBlockKeys.Import, _objectImports.SizeDiff)
+                                       tableSizeDiff.Add(DataBlockKeys.ImportArray, _objectImports.SizeDiff)
                                        _objectImports.Save()
                                    End If
                                    If (Not _objectExports Is Nothing AndAlso _objectExports.IsDirty) Then
-                                       tableSizeDiff.Add(DataBlockKeys.Export, _objectExports.SizeDiff)
+                                       tableSizeDiff.Add(DataBlockKeys.ExportArray, _objectExports.SizeDiff)
                                        _objectExports.Save()
                                    End If
 

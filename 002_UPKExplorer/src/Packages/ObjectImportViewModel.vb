@@ -113,7 +113,7 @@ Public Class ObjectImportViewModel
         _TypeName = value.TypeName.ToString()
         _Name = value.Name.ToString()
         ' A null owner shows the shared null constant instead of a type and index pair.
-        If value.Owner.ReferenceType = ReferenceType.Null Then
+        If value.Owner.ReferenceType = ReferenceType.None Then
             _OwnerRef = UConstants.Null
         Else
             ' For example, index 3 renders as the reference type name followed by "[3]".

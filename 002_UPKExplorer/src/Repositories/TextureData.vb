@@ -37,11 +37,11 @@ Public Class TextureData
         _isMainGame = Not gameComponent.IsDLC
 
         ' Textures without mips are reported as unsupported but not as errors.
-        If _texture.StorageType = StorageType.NoMip Then
+        If _texture.StorageType = StorageType.NoMipmaps Then
             _tfc = UConstants.NoMipmapStorageName
             _isSupported = False
             _hasError = False
-        ElseIf _texture.StorageType = StorageType.ExternalPackageStorage Then
+        ElseIf _texture.StorageType = StorageType.ExternalPackage Then
             Dim shouldDeclareIsMissing As Boolean = True
 
             'VERY IMPORTANT NOTE
@@ -70,7 +70,7 @@ Public Class TextureData
                 _hasError = True
             End If
 
-        ElseIf _texture.StorageType = StorageType.PlayStationStorage Then
+        ElseIf _texture.StorageType = StorageType.PSF Then
 
             'In PlayStation Packages (MGS V), textures are located in .psf (Play station files) anywhere on the system
             'If found, the searched path is altered to the extracted dds folder of the .psf file
@@ -89,19 +89,19 @@ Public Class TextureData
                 _hasError = True
             End If
 
-        ElseIf _texture.StorageType = StorageType.NoData Then
+        ElseIf _texture.StorageType = StorageType.EmptyMipmaps Then
             _tfc = UConstants.EmptyMipmapStorageName
             _isSupported = False
             _hasError = False
-        ElseIf _texture.StorageType = StorageType.CorruptedStorage Then
+        ElseIf _texture.StorageType = StorageType.MipmapErrors Then
             _tfc = UConstants.MipmapErrorStorageName
             _isSupported = False
             _hasError = True
-        ElseIf _texture.StorageType = StorageType.ExternalPackageStorageSeparateData Then
+        ElseIf _texture.StorageType = StorageType.LocalSeparateData Then
             _tfc = UConstants.LocalSeparateDataStorageName
             _isSupported = True
             _hasError = False
-        ElseIf _texture.StorageType = StorageType.ExternalPackageStorageBatmanStyle Then
+        ElseIf _texture.StorageType = StorageType.LocalCompressedData Then
             _tfc = UConstants.LocalStorageName
             _isSupported = True
             _hasError = False
@@ -118,7 +118,7 @@ Public Class TextureData
         If _isSupported AndAlso
            firstUsedMipmap IsNot Nothing AndAlso
            Not String.IsNullOrEmpty(texture.TextureFileCacheName) AndAlso
-           firstUsedMipmap.StorageType = BulkDataStorageType.InTFC Then
+           firstUsedMipmap.StorageType = BulkDataStorageType.ExternalFile Then
 
             ' Index 0 is the first TFC. This only runs for supported textures whose first used mip
             ' lives in a named TFC, and it replaces the storage name chosen above.
@@ -145,11 +145,11 @@ Public Class TextureData
         If duplicateIdCheck = DuplicateIdCheck.Error Then
             ' Applied last so that a duplicate id result wins over every storage and format
             ' result. Error and Checksum both mark the texture unsupported with an error.
-            _textureType = TextureType.DuplicateError
+            _textureType = TextureType.DuplicateId
             _hasError = True
             _isSupported = False
         ElseIf duplicateIdCheck = DuplicateIdCheck.Checksum Then
-            _textureType = TextureType.DuplicateChecksumError
+            _textureType = TextureType.DuplicateIdChecksum
             _hasError = True
             _isSupported = False
         End If

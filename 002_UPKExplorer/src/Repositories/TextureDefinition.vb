@@ -124,7 +124,7 @@ Public Class TextureDefinition
             End If
         End If
 
-        If check = DuplicateIdCheck.None AndAlso duplicateIdCheckMode >= DuplicateIdCheckMode.MipMapCheck Then
+        If check = DuplicateIdCheck.None AndAlso duplicateIdCheckMode >= DuplicateIdCheckMode.MipmapProperties Then
             'Storage type
             If check = DuplicateIdCheck.None Then
                 If instance.GetStorageType <> _reference.GetStorageType Then check = DuplicateIdCheck.Error

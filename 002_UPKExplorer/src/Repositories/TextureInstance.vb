@@ -109,7 +109,7 @@ Public Class TextureInstance
         If Not _isFirstMipLoaded Then
             ' This replaces _mips with the first mip only. It is skipped after GetMips because
             ' that also sets _isFirstMipLoaded.
-            _mips = Texture.GetMipmaps(MipLoadMode.FirstOnly, AccessMode.Normal, False)
+            _mips = Texture.GetMipmaps(MipLoadMode.FirstUsed, AccessMode.ReadOnly, False)
             _isFirstMipLoaded = True
         End If
         Return _mips.FirstOrDefault
@@ -117,7 +117,7 @@ Public Class TextureInstance
 
     Public Function GetMips() As IEnumerable(Of IMipmapAdapter) Implements ITextureInstance.GetMips
         If Not _areAllMipsLoaded Then
-            _mips = Texture.GetMipmaps(MipLoadMode.All, AccessMode.Normal, False)
+            _mips = Texture.GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, False)
             ' Both flags are set so that a later GetFirstMip reuses the full list instead of
             ' reloading it.
             _isFirstMipLoaded = True

@@ -84,7 +84,7 @@ Public Class TextureRepository
                         gameComponent As IGameComponent) Implements ITextureRepository.Register
         Dim instance = New TextureInstance(package, texture, gameComponent)
 
-        If instance.GetStorageType = StorageType.DefaultStorage Then
+        If instance.GetStorageType = StorageType.ExternalPackage Then
             Dim proxyId = instance.Texture.ObjectId.GetProxyId
             ' This expects a first mip. Its offset is captured before ClearMipData drops the mip
             ' list.

@@ -96,11 +96,11 @@ Namespace TextureCollections
       ' Formats are visited in enum order. A non-custom format gets a filter only if some texture
       ' uses it.
       For Each pixelFormat In formats
-        ' Custom expands into one unchecked, not-supported filter per distinct format name,
+        ' NotSupported expands into one unchecked, not-supported filter per distinct format name,
         ' sorted. The predicate compares names only.
-        If pixelFormat = UPixelFormat.Custom Then
+        If pixelFormat = UPixelFormat.NotSupported Then
           Dim customFormats = allTextures.
-            Where(Function(x) x.PixelFormat = UPixelFormat.Custom).
+            Where(Function(x) x.PixelFormat = UPixelFormat.NotSupported).
             Select(Function(x) x.PixelFormatName).
             Distinct.
             OrderBy(Function(x) x).

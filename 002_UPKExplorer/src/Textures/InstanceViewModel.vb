@@ -32,7 +32,7 @@ Public Class InstanceViewModel
         If instance Is Nothing Then Throw New ArgumentNullException("instance")
 
         ' Called before any texture value is read; the returned mipmaps are discarded.
-        instance.Texture.GetMipmaps(MipLoadMode.Current, AccessMode.ReadOnly, False)
+        instance.Texture.GetMipmaps(MipLoadMode.FirstUsed, AccessMode.ReadOnly, False)
 
         With instance
             _Name = CType(.Package, IPackageHeaderAdapter).RelativePathFileName
@@ -48,7 +48,7 @@ Public Class InstanceViewModel
 
             ' StorageType returns _StorageType, so this line must stay after that field is
             ' assigned.
-            _UsesTFC = StorageType = StorageType.ExternalTextureFileCache
+            _UsesTFC = StorageType = StorageType.TFC
             ' The cache name is read whether or not UsesTFC is true.
             _TFC = CType(.Texture, IExternalDataResolver).TextureFileCacheName
 

@@ -53,7 +53,7 @@ Public Class MipmapsViewModel
       _showMD5 = showMD5
       If texture.MipmapCount > 0 Then
          Dim mips As IEnumerable(Of IMipmapAdapter) = Array.Empty(Of IMipmapAdapter)
-         mips = texture.GetMipmaps(MipLoadMode.All, AccessMode.Read, False)
+         mips = texture.GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, False)
          ' Both zero and one mipmap count as single. Every item is built with this flag.
          _isSingleMipmap = mips.Count <= 1
          If mips.Any Then

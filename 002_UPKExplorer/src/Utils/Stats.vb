@@ -82,7 +82,7 @@ Namespace Utils
                 End If
 
                 ' Unknown pixel formats are left out of the format counts.
-                If Not texture.PixelFormat = UPixelFormat.Unknown Then
+                If Not texture.PixelFormat = UPixelFormat.NotSupported Then
                     If _textureFormats.ContainsKey(texture.PixelFormat) Then
                         _textureFormats(texture.PixelFormat) += 1
                     Else

@@ -43,7 +43,7 @@ Namespace Utils
             End If
 
             If _instance.Data.FirstUsedMipmap IsNot Nothing Then
-                Dim mipmap = _instance.Texture.GetMipmaps(MipLoadMode.Lowest, AccessMode.[ReadOnly], False).First()
+                Dim mipmap = _instance.Texture.GetMipmaps(MipLoadMode.FirstUsed, AccessMode.[ReadOnly], False).First()
             End If
             If _instance.Data.FirstUsedMipmap IsNot Nothing Then
                 Dim mipmapImageData = _instance.Data.FirstUsedMipmap.GetImageData(resolver, True)

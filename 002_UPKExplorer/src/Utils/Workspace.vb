@@ -190,11 +190,11 @@ Namespace Utils
         '  For Textures
         Private Shared Function GetGameWorkingFolder(ByVal gameComponent As IGameComponent) As String
             ' Layout is WorkingFolder\[Platform]\game mapping name\DLC mapping name. The platform
-            ' part is skipped for Platforms.None and the DLC part for components that are not DLC.
+            ' part is skipped for Platforms.Unknown and the DLC part for components that are not DLC.
             Dim gameFolder = My.Settings.WorkingFolder
 
             ' Platform
-            If gameComponent.Game.Platform <> Platforms.None Then gameFolder = Path.Combine(gameFolder, $"[{gameComponent.Game.Platform}]")
+            If gameComponent.Game.Platform <> Platforms.Unknown Then gameFolder = Path.Combine(gameFolder, $"[{gameComponent.Game.Platform}]")
 
             ' Game
             gameFolder = Path.Combine(gameFolder, gameComponent.Game.TFCMappingFileName)

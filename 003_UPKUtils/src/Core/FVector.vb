@@ -146,6 +146,23 @@ Namespace Core
             Return StringValue
         End Function
 
+        ''' <summary>
+        ''' Vectors with the same coordinates are equal: FBXFile.Write merges vertices and HalfEdge
+        ''' pairs edges by position, and BoneBase compares bone translations to a precision.
+        ''' </summary>
+        Public Overrides Function Equals(obj As Object) As Boolean
+            Dim other = TryCast(obj, FVector)
+            Return other IsNot Nothing AndAlso X = other.X AndAlso Y = other.Y AndAlso Z = other.Z
+        End Function
+
+        Public Overloads Function Equals(other As FVector, decimals As Int32) As Boolean
+            Return other IsNot Nothing AndAlso Numerics.AreEqual(X, other.X, decimals) AndAlso Numerics.AreEqual(Y, other.Y, decimals) AndAlso Numerics.AreEqual(Z, other.Z, decimals)
+        End Function
+
+        Public Overrides Function GetHashCode() As Integer
+            Return HashCode.Combine(X, Y, Z)
+        End Function
+
 #End Region
 
     End Class

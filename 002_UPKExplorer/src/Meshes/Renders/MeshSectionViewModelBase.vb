@@ -372,9 +372,9 @@ Namespace Meshes.Renders
             ' UPKNotExists shows the error texture, and IndexNull shows the import texture.
             ' Everything else gets the default texture.
             If bytes Is Nothing Then
-                If (_meshSection.MaterialReference Is Nothing OrElse _diffuseTexture.ReferenceType = ReferenceType.UPKNotExists) AndAlso Utils.Workspace.Mode = Utils.Mode.Development Then
+                If (_meshSection.MaterialReference Is Nothing OrElse _diffuseTexture.ReferenceType = ReferenceType.None) AndAlso Utils.Workspace.Mode = Utils.Mode.Development Then
                     _textureFactory = Function() New System.Windows.Media.Imaging.BitmapImage(New Uri("pack://application:,,,/Ressources/ErrorTexture.png"))
-                ElseIf _diffuseTexture.ReferenceType = ReferenceType.IndexNull AndAlso Utils.Workspace.Mode = Utils.Mode.Development Then
+                ElseIf _diffuseTexture.ReferenceType = ReferenceType.Import AndAlso Utils.Workspace.Mode = Utils.Mode.Development Then
                     _textureFactory = Function() New System.Windows.Media.Imaging.BitmapImage(New Uri("pack://application:,,,/Ressources/ImportTexture.png"))
                 Else
                     _textureFactory = Function() New System.Windows.Media.Imaging.BitmapImage(New Uri("pack://application:,,,/Ressources/DefaultTexture.png"))

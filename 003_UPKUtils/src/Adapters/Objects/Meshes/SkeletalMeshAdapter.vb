@@ -406,6 +406,9 @@ Namespace Adapters.Objects.Meshes
             If Not originalMaterialIndex.HasValue Then
                 Throw New ArgumentNullException(NameOf(originalMaterialIndex))
             End If
+            ' The section adapter keeps the index it was created with, which an earlier edit of the
+            ' same section may have changed; the section itself holds the current one.
+            originalMaterialIndex = _lods.Items(lodIndex).Sections.Items(sectionIndex).MaterialIndex
 
             ' The size is taken before and after the edit. The difference shifts the LOD data that
             ' follows. For example, 1000 bytes before and 1004 after gives an increment of 4.

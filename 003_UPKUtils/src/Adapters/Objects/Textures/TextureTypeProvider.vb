@@ -28,7 +28,7 @@ Public Class TextureTypeProvider
 
         ' Single-mip textures with no recognised suffix are classed as UI.
         If isSingleMipMap Then
-            If textureType = Nothing OrElse textureType = TextureType.Other Then
+            If textureType = TextureType.Other Then
                 textureType = TextureType.UI
             End If
         End If
