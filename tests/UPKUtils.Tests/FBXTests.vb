@@ -1,7 +1,4 @@
 Imports System.IO
-Imports UPK.Utils.Core
-Imports UPK.Utils.Core.Meshes
-Imports UPK.Utils.Core.Meshes.Skeletals
 Imports UPK.Utils.FBX
 Imports UPK.Utils.Meshes
 

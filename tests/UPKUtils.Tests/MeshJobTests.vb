@@ -324,6 +324,23 @@ Public Class MeshJobTests
         Assert.Equal(TestMeshes.Geometry().TriangleIndices, saved.GetLODs().Single().GetGeometryData().TriangleIndices)
     End Sub
 
+    ''' <summary>Sections drawing from one shared chunk read their chunk's vertex counts.</summary>
+    <Fact>
+    Public Sub SkeletalSectionsShareAChunk()
+        Dim b As New TestPackageBuilder()
+        Dim wood = b.AddExport("Material", "M_Wood", b.Props())
+        Dim stone = b.AddExport("Material", "M_Stone", b.Props())
+        b.AddSkeletalMesh("Hand", TestMeshes.Geometry(), {wood, stone}, sharedChunk:=True)
+        Dim lod = OpenSample(b).GetSkeletalMeshes().Single().GetLODs().Single()
+
+        Dim sections = lod.GetMeshSections().ToArray()
+        Assert.Equal({2, 1}, sections.Select(Function(x) x.FaceCount))
+        Assert.Equal({"M_Wood", "M_Stone"}, sections.Select(Function(x) x.MaterialReference.ReferenceName))
+        ' Vertices 1, 2 and 4 have two bones.
+        Assert.All(sections, Sub(x) Assert.Equal((4, 3), (x.RigidVertexCount.Value, x.SoftVertexCount.Value)))
+        Assert.Equal(7, lod.GetMeshData().GeometryData.VertexBoneWeights.Count)
+    End Sub
+
     ''' <summary>
     ''' An FBX skeleton whose Arm sits 2 units further: "update skeleton" moves the mesh's Arm, "morph
     ''' geometry" moves the vertices weighted to Arm back onto the mesh's skeleton, "keep" changes neither.

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports UPK.Utils.Adapters
+Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.Compressions
 Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GameProfiles
@@ -75,7 +76,8 @@ Public Class OpenGameTests
         selectedGame.LoadIdRemappings(Nothing)
         Dim gameInstance = Installations.GameInstance.Create(folder, selectedGame)
         Dim component = gameInstance.ValidComponents.First().Component
-        Dim loaded = LoadFolders(calls, component.Game, component.PackageFolders, gameInstance.GameDir, True)
+        ' No remapping file: the user accepts to generate it, which loads every folder of the game.
+        Dim loaded = LoadFolders(calls, component.Game, component.Game.AllFolders, gameInstance.GameDir, True)
 
         ' The shipped profile first, then one generic profile per little-endian platform.
         Assert.Equal({"Dishonored", "Unknown game v801.30", "Unknown game v801.30", "Unknown game v801.30"}, gameInfos.Select(Function(x) x.DisplayName))
@@ -108,7 +110,7 @@ Public Class OpenGameTests
         Dim stubs = loaded.Packages.ToDictionary(Function(x) x.RelativePathFileNameLowerCase, Function(x) New List(Of ObjectRemapping))
         For Each duplicate In loaded.Packages.SelectMany(Function(p) p.GetTextureIds().Select(Function(id) (Package:=p, Id:=id.Id))).GroupBy(Function(x) x.Id).Where(Function(x) x.Count() > 1)
             For suffix = 1 To duplicate.Count() - 1
-                stubs(duplicate(suffix).Package.RelativePathFileNameLowerCase).Add(ObjectRemapping.Create(duplicate.Key, suffix))
+                stubs(duplicate.ElementAt(suffix).Package.RelativePathFileNameLowerCase).Add(ObjectRemapping.Create(duplicate.Key, suffix))
             Next
         Next
         Dim mapping = GameRemapping.Create(stubs.Select(Function(x) PackageRemapping.Create(x.Key, If(x.Value.Any, x.Value.ToArray(), Nothing))).OrderBy(Function(x) x.Path).ToArray())

@@ -4,7 +4,8 @@
 '   Dim geometry = TestMeshes.Geometry()                        ' 7 vertices, sections of 2 and 1 triangles, Root/Arm skeleton
 '   b.AddStaticMesh("Crate", geometry, {mat1, mat2})            ' one material reference per section
 '   b.AddSkeletalMesh("Hand", geometry, {mat1, mat2})           ' skeleton from geometry.Bones, weights from VertexBoneWeights,
-'                                                               ' LODInfo(0).bEnableShadowCasting on for every section
+'                                                               ' LODInfo(0).bEnableShadowCasting on for every section;
+'                                                               ' sharedChunk:=True makes the sections share one chunk
 ' TestMeshes.Sample() is the standard mesh package: texture Wood_D, materials M_Wood (Texture = Wood_D) and M_Stone, static
 ' mesh Crate and skeletal mesh Hand on that geometry.
 Imports System.IO
@@ -82,16 +83,16 @@ Public Module TestMeshes
     End Function
 
     <Extension>
-    Public Function AddSkeletalMesh(b As TestPackageBuilder, name As String, data As IExtendedGeometryData, materials As Integer()) As Integer
+    Public Function AddSkeletalMesh(b As TestPackageBuilder, name As String, data As IExtendedGeometryData, materials As Integer(), Optional sharedChunk As Boolean = False) As Integer
         ' LODInfo(0).bEnableShadowCasting: one flag byte per section, all on.
         Dim flags = BitConverter.GetBytes(data.SectionTriangleCounts.Count()).Concat(Enumerable.Repeat(CByte(1), data.SectionTriangleCounts.Count())).ToArray()
         Dim lodInfo = BitConverter.GetBytes(1).Concat(b.Tag("bEnableShadowCasting", "ArrayProperty", flags)).Concat(b.NameRef("None")).ToArray()
         Dim props = b.Props(b.Tag("LODInfo", "ArrayProperty", lodInfo))
         Dim boneNames = data.Bones.Select(Function(x) b.AddName(x.Name)).ToArray()
-        Return b.AddExport("SkeletalMesh", name, Function(objectOffset) SkeletalMeshData(b.Profile, props, boneNames, data, materials, objectOffset))
+        Return b.AddExport("SkeletalMesh", name, Function(objectOffset) SkeletalMeshData(b.Profile, props, boneNames, data, materials, sharedChunk, objectOffset))
     End Function
 
-    Private Function SkeletalMeshData(p As IPackageProfile, props As Byte(), boneNames As Integer(), data As IExtendedGeometryData, materials As Integer(), objectOffset As Long) As Byte()
+    Private Function SkeletalMeshData(p As IPackageProfile, props As Byte(), boneNames As Integer(), data As IExtendedGeometryData, materials As Integer(), sharedChunk As Boolean, objectOffset As Long) As Byte()
         Dim bones = data.Bones.ToList()
         Return Bytes(p, Sub(w, ms)
                             w.WriteBytes(props)
@@ -117,7 +118,7 @@ Public Module TestMeshes
                             skeleton.Write(w, p)
                             w.WriteInt32(bones.Count) ' skeletal depth
                             w.WriteInt32(1) ' LOD count
-                            SkeletalLOD(data, materials.Length, objectOffset + ms.Length, p).Write(w, p)
+                            SkeletalLOD(data, materials.Length, sharedChunk, objectOffset + ms.Length, p).Write(w, p)
                             Call New TArray(Of FNameWithInt32)().Write(w, p)
                         End Sub)
     End Function
@@ -152,7 +153,8 @@ Public Module TestMeshes
         Return lod
     End Function
 
-    Private Function SkeletalLOD(data As IExtendedGeometryData, materialCount As Integer, offset As Long, p As IPackageProfile) As FStaticLODModel
+    ''' <summary>With sharedChunk, every section draws from one chunk holding all vertices and bones.</summary>
+    Private Function SkeletalLOD(data As IExtendedGeometryData, materialCount As Integer, sharedChunk As Boolean, offset As Long, p As IPackageProfile) As FStaticLODModel
         Dim lod As New FStaticLODModel With {
             .Sections = New TArray(Of FSkelMeshSection)(),
             .IndexBuffer = New FSkelIndexBuffer With {.ItemSize = 2, .Indices16 = New TBulkArray(Of UInt16ArrayItem)()},
@@ -168,7 +170,20 @@ Public Module TestMeshes
         lod.Chunks.AddItem(New FSkelMeshChunk With {.RigidVerts = New TArray(Of FRigidVertex)(), .SoftVerts = New TArray(Of FSoftVertex)(), .Bones = New TArray(Of Int16ArrayItem)()})
         lod.IndexBuffer.Indices16.AddItem(New UInt16ArrayItem())
 
-        lod.LoadGeometry(data, New BoneMap(data.VertexBoneWeights, data.Bones), p)
+        Dim loaded As New ExtendedGeometryData()
+        loaded.MergeGeometry(data)
+        Dim counts = data.SectionTriangleCounts.ToArray()
+        If sharedChunk Then
+            loaded.SectionTriangleCounts = {counts.Sum()}
+            loaded.SectionVertexCounts = {data.SectionVertexCounts.Sum()}
+        End If
+        lod.LoadGeometry(loaded, New BoneMap(data.VertexBoneWeights, data.Bones), p)
+        If sharedChunk Then
+            lod.Sections.Items(0).NumTriangles = counts(0)
+            For i = 1 To counts.Length - 1
+                lod.Sections.AddItem(New FSkelMeshSection With {.ChunkIndex = 0, .FirstTriangleIndex = counts.Take(i).Sum() * 3, .NumTriangles = counts(i)})
+            Next
+        End If
         For i = 1 To materialCount - 1
             lod.Sections.Items(i).MaterialIndex = CShort(i)
         Next

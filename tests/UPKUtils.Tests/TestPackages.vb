@@ -4,16 +4,18 @@
 ' summary is written by hand, field by field in the order FPackageFileSummary reads it for the profile.
 '   Dim b As New TestPackageBuilder()
 '   Dim group = b.AddExport("Package", "Group1", {})                                  ' returns the export reference (1-based)
-'   b.AddExport("Material", "Mat1", b.Props(b.IntProp("Count", 3), b.NameProp("Kind", "Stone")), group)
+'   b.AddExport("Material", "Mat1", b.MaterialData({}, b.IntProp("Count", 3), b.NameProp("Kind", "Stone")), group)
+'   b.AddExport("ObjectRedirector", "Thing", b.Props(b.ObjectProp("DestinationObject", group)))
 '   b.AddExport("Texture2D", "Tex1", Function(offset) MakeTextureData(offset))      ' data that needs its own file offset
 '   Dim file = b.Write(Path.Combine(TestPackages.NewFolder(), "Sample.upk"), CompressionFlag.LZO)
 ' AddName/AddImport/AddClass return a name index / an import reference (-1 for the first import). Object data is
 ' raw bytes: Props() gives the net index, the tags and the closing None; IntProp/FloatProp/BoolProp/NameProp/
-' ObjectProp/StrProp/ByteProp/StructProp/Tag build one tag each (names are added on the fly). A data function
-' is called once with offset 0 to size the object and once with its final offset (its size must not change).
+' ObjectProp/StrProp/ByteProp/StructProp/Tag build one tag each (names are added on the fly); MaterialData(textures,
+' tags) is a whole Material (properties and material resource). A data function is called once with offset 0
+' to size the object and once with its final offset (its size must not change).
 ' Write(path, flag) compresses everything after the summary in 1 MiB chunks (ZLIB, LZO, LZ4; LZX and Oodle
 ' chunks hold raw blocks, since their stand-ins cannot compress, so reading them fails in the codec).
-' TestPackages.Sample() is the standard small package (a group, a material with properties, a plain object).
+' TestPackages.Sample() is the standard small package (a group, a material with three properties, a plain object).
 Imports System.IO
 Imports UPK.Utils.Compressions
 Imports UPK.Utils.Core
@@ -152,6 +154,33 @@ Public Class TestPackageBuilder
 
     Public Function StructProp(name As String, structName As String, data As Byte()) As Byte()
         Return Tag(name, "StructProperty", data, structName)
+    End Function
+
+    ''' <summary>
+    ''' A Material: the given tags and a Texture property per texture, then the material resource as MaterialAdapter
+    ''' reads it for file versions 656 to 852 (no strings, the textures in the reference map and the referenced textures).
+    ''' </summary>
+    Public Function MaterialData(textures As Integer(), ParamArray tags As Byte()()) As Byte()
+        If Profile.Id.FileVersion < 656 OrElse Profile.Id.FileVersion >= 853 Then Throw New NotSupportedException($"No material data for profile {Profile.Id}")
+        Dim properties = Props(tags.Concat(textures.Select(Function(x) ObjectProp("Texture", x))).ToArray())
+        Return properties.Concat(Bytes(Sub(w)
+                                           w.WriteInt32(0)
+                                           w.WriteInt32(textures.Length)
+                                           For Each t In textures
+                                               w.WriteInt32(t)
+                                               w.WriteInt32(0)
+                                           Next
+                                           w.WriteInt32(0)
+                                           w.WriteNullBytes(16)
+                                           w.WriteInt32(0)
+                                           w.WriteInt32(textures.Length)
+                                           For Each t In textures
+                                               w.WriteInt32(t)
+                                           Next
+                                           w.WriteNullBytes(24)
+                                           w.WriteInt32(0)
+                                           w.WriteInt32(0)
+                                       End Sub)).ToArray()
     End Function
 #End Region
 
@@ -317,7 +346,7 @@ Public Module TestPackages
     Public Function Sample() As TestPackageBuilder
         Dim b As New TestPackageBuilder()
         Dim group = b.AddExport("Package", "Group1", {})
-        b.AddExport("Material", "Mat1", b.Props(b.IntProp("Count", 3), b.FloatProp("Scale", 1.5F), b.NameProp("Kind", "Stone")), group)
+        b.AddExport("Material", "Mat1", b.MaterialData({}, b.IntProp("Count", 3), b.FloatProp("Scale", 1.5F), b.NameProp("Kind", "Stone")), group)
         b.AddExport("ObjectRedirector", "Thing", New Byte() {0, 0, 0, 0, 1, 2, 3, 4})
         Return b
     End Function

@@ -15,10 +15,5 @@ Namespace Compressions
         ''' -1 has every bit set, so HasFlag on Unknown is true for any flag.
         ''' </summary>
         Unknown = -1
-        ''' <summary>
-        ''' As an LZX recompression target (ReadHeader, PackageProfile): keep the initial LZX
-        ''' compression. It is LZX under another name.
-        ''' </summary>
-        Initial = LZX
     End Enum
 End Namespace

@@ -11,10 +11,5 @@ Namespace Core
         ''' Local under the name that the mip adapter uses.
         ''' </summary>
         AlwaysLoad = Local
-        ''' <summary>
-        ''' Names that the explorer uses for an external file (a TFC, another package, a PSF).
-        ''' </summary>
-        ExternalFileCompressed = ExternalFile
-        InTFC = ExternalFile
     End Enum
 End Namespace

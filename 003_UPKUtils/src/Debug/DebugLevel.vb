@@ -6,9 +6,5 @@ Namespace Debug
         None = 0
         Minimal = 1
         Verbose = 2
-        ''' <summary>
-        ''' The level the explorer sets for a debug scan. Like None, it prints nothing.
-        ''' </summary>
-        NoCheck = None
     End Enum
 End Namespace

@@ -172,9 +172,8 @@ Public Class SkeletalMeshLODAdapter
         Dim sections = New List(Of MeshSectionAdapter)
         For sectionIndex = 0 To _value.Sections.Count - 1
             Dim section = _value.Sections.Items(sectionIndex)
-            ' Chunks are read with the section index, so the LOD model must hold at least as many
-            ' chunks as sections, in matching order.
-            Dim chunk = _value.Chunks.Items(sectionIndex)
+            ' Sections name their chunk; several sections may share one.
+            Dim chunk = _value.Chunks.Items(section.ChunkIndex)
             Dim materialIndex = section.MaterialIndex
             Dim material = mesh.GetMaterialReferences()(materialIndex)
 
