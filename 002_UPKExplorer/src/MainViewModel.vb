@@ -772,6 +772,8 @@ Public Class MainViewModel
                                            If adapter IsNot Nothing Then
                                                textureProvider.TryRegisterPackageTextures(adapter, pair.GameComponent, errors)
                                                list.Add(adapter)
+                                               ' Debug mode gathers the statistics printed once loading ends.
+                                               If IsDebug Then stats.RegisterPackage(adapter, externalStorageResolver)
                                                ' ClearCache runs once the package's textures are
                                                ' registered. The adapter stays in list and is later
                                                ' passed to the view or to CreateMapping.

@@ -366,30 +366,34 @@ Public Class MeshJobTests
     End Sub
 
     ''' <summary>
-    ''' Weights that fail validation (a vertex short of a full share, one over it) are counted, and
-    ''' the normalize choice gives every vertex a full share again.
+    ''' Weights that fail validation (vertex 0 short of a full share and without Root, vertex 5 over a
+    ''' full share) are counted, then handled as chosen in the validation dialog: normalize gives both
+    ''' a full share, assign-to-root tops vertex 0 up with Root, drop-extra-weights keeps them.
     ''' </summary>
-    <Fact>
-    Public Sub InvalidWeightsAreNormalized()
+    <Theory>
+    <InlineData(WeightChoice.Normalize, 255, 1, 255)>
+    <InlineData(WeightChoice.AssignToRoot, 255, 2, 383)>
+    <InlineData(WeightChoice.DropExtraWeights, 102, 1, 383)>
+    Public Sub InvalidWeightsAreHandledAsChosen(choice As WeightChoice, vertex0Sum As Integer, vertex0Bones As Integer, vertex5Sum As Integer)
         Dim source = TestMeshes.Geometry()
         Dim weights = source.VertexBoneWeights.ToDictionary(Function(x) x.Key, Function(x) x.Value)
-        weights(0) = {New UE3WeighedVertex(0, "Root", 102)}
+        weights(0) = {New UE3WeighedVertex(0, "Arm", 102)}
         weights(5) = {New UE3WeighedVertex(5, "Root", 128), New UE3WeighedVertex(5, "Arm", 255)}
         source.VertexBoneWeights = weights
         Dim file = WriteFBX(source, "Weights.fbx")
         Dim package = OpenSample()
         Dim mesh = package.GetSkeletalMeshes().Single()
 
-        Dim stats = ImportFBX(package, mesh, mesh.GetLODs().Single(), file, WeightChoice.Normalize)
+        Dim stats = ImportFBX(package, mesh, mesh.GetLODs().Single(), file, choice)
 
         Assert.False(stats.IsValid)
         Assert.Equal(2, stats.InvalidWeightCount)
         Assert.Equal(0.4, stats.MinWeight, 3)
         Assert.Equal(1.502, stats.MaxWeight, 3)
         Dim saved = Open(SaveCopy(package, mesh)).GetSkeletalMeshes().Single().GetLODs().Single().GetMeshData().GeometryData.VertexBoneWeights
-        Assert.All(saved.Values, Sub(x) Assert.Equal(255, x.Sum(Function(y) y.BoneWeightByte)))
-        Assert.Equal("Root", saved(0).Single().BoneName)
-        Assert.Equal({"Arm", "Root"}, saved(5).Select(Function(x) x.BoneName).OrderBy(Function(x) x))
+        Assert.Equal((vertex0Sum, vertex0Bones), (saved(0).Sum(Function(x) x.BoneWeightByte), saved(0).Count()))
+        Assert.Equal(vertex5Sum, saved(5).Sum(Function(x) x.BoneWeightByte))
+        Assert.Equal(255, saved(2).Sum(Function(x) x.BoneWeightByte))
     End Sub
 
     ''' <summary>An FBX weighted to a bone the mesh's skeleton lacks is refused before the LOD changes.</summary>

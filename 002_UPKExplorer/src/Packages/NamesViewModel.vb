@@ -114,7 +114,7 @@ Public Class NamesViewModel
     ''' reused or created. Suffix 0 means no suffix.
     ''' </summary>
     Public Function GetOrCreateName(ByVal value As String) As UNameIndex Implements INameManager.GetOrCreateName
-        Dim findName = Me.Items.FirstOrDefault(Function(x) x.Value = value)
+        Dim findName = _items.FirstOrDefault(Function(x) x.Value = value)
         Dim nameIndex As Integer = -1
         Dim nameSuffix = 0
 
@@ -126,7 +126,7 @@ Public Class NamesViewModel
             nameSuffix = splitAsset.Item2
 
             ' The base name is only searched for when a numeric suffix was parsed.
-            If nameSuffix > 0 Then findName = Me.Items.FirstOrDefault(Function(x) x.Value = splitAsset.Item1)
+            If nameSuffix > 0 Then findName = _items.FirstOrDefault(Function(x) x.Value = splitAsset.Item1)
 
             If findName IsNot Nothing Then
                 nameIndex = findName.Index

@@ -17,6 +17,10 @@ Namespace Packages
 		Private ReadOnly _entrySize As Integer
 		Private ReadOnly _value As IObjectExportAdapter
 		Private _markedAsDeleted As Boolean
+		''' <summary>
+		''' The name at load, for undo (a copy: Rename updates the loaded name index in place).
+		''' </summary>
+		Private ReadOnly _originalName As UNameIndex
 
 #End Region
 
@@ -44,6 +48,7 @@ Namespace Packages
 			_Size = value.SerializedData.Size
 			_ForcedExport = value.ForcedExport
 			_Adapter = value
+			_originalName = value.ObjectName.NameIndex.Clone()
 		End Sub
 
 #End Region
@@ -107,6 +112,8 @@ Namespace Packages
 			IsDirty = False
 		End Sub
 		Protected Overrides Sub RestoreValue()
+			MarkedAsDeleted = False
+			Adapter.Rename(_originalName.Clone())
 		End Sub
 
 #End Region

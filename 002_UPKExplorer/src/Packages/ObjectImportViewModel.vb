@@ -27,6 +27,11 @@ Public Class ObjectImportViewModel
 
     Private _EntrySize As Integer
     Private _EditCommand As ICommand
+    ''' <summary>
+    ''' The values at load, for undo. Copies, because the adapter's name adapters update the loaded
+    ''' name indices in place.
+    ''' </summary>
+    Private ReadOnly _original As (PackageName As UNameIndex, TypeName As UNameIndex, Name As UNameIndex, OwnerRef As Integer)
 
     Public Sub New(index As Integer, value As IObjectImportAdapter, profile As PackageProfiles.IPackageProfile, dialogService As IPackageDialogService, isNew As Boolean)
         MyBase.New(index, isNew)
@@ -42,6 +47,7 @@ Public Class ObjectImportViewModel
         RefreshStringValues(value, profile)
         ' Calculated once from the profile at construction.
         _EntrySize = CInt(value.Value.GetCalculatedLocalDataSize(profile))
+        _original = (value.Value.PackageName.Clone(), value.Value.TypeName.Clone(), value.Value.Name.Clone(), value.Value.Owner.Index)
         EditCommand = New AsyncRelayCommand(AddressOf EditCommandExecute)
     End Sub
 
@@ -105,7 +111,8 @@ Public Class ObjectImportViewModel
     End Sub
 
     Protected Overrides Sub RestoreValue()
-
+        _value.Update(_original.PackageName.Clone(), _original.TypeName.Clone(), _original.Name.Clone(), UObjectReference.Create(_original.OwnerRef))
+        RefreshStringValues(_value, _profile)
     End Sub
 
     Private Sub RefreshStringValues(value As IObjectImportAdapter, profile As PackageProfiles.IPackageProfile)

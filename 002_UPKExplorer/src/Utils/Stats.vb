@@ -31,6 +31,7 @@ Namespace Utils
         End Sub
 
         Public Sub PrintMaxLocalMipSize()
+            Console.WriteLine($"Max local mip size: {_maxLocalMipSize}")
         End Sub
 
         Public Sub RegisterCompressedChunkSizes(compSize As Integer, uncompSize As Integer)
@@ -44,6 +45,7 @@ Namespace Utils
         End Sub
 
         Public Sub PrintMaxCompressedChunkSizes()
+            Console.WriteLine($"Max compressed chunk size: {_maxCompSize}, max uncompressed chunk size: {_maxUncompSize}")
         End Sub
 
         Public Sub RegisterPackage(adapter As IPackageAdapter, resolver As IExternalStorageResolver)
@@ -98,16 +100,21 @@ Namespace Utils
         End Sub
 
         Public Sub Print()
+            Console.WriteLine($"{_textureNames.Count} texture(s), {_textureKeys.Count} unique id(s)")
             ' Ordering by key puts the empty-key bucket, which holds textures without a TFC,
             ' first.
             Dim orderedTfcs = _tfcs.ToArray().OrderBy(Function(x) x.Key)
 
             For Each tfc In orderedTfcs
                 If String.IsNullOrEmpty(tfc.Key) Then
+                    Console.WriteLine($"No TFC: {tfc.Value} texture(s)")
+                Else
+                    Console.WriteLine($"{tfc.Key}: {tfc.Value} texture(s)")
                 End If
             Next
 
             For Each item In _textureFormats
+                Console.WriteLine($"{item.Key}: {item.Value} texture(s)")
             Next
         End Sub
 

@@ -113,7 +113,7 @@ Namespace Adapters
                     ' Path separators become dots before the patch extension is appended. For
                     ' example, "CookedPC\Startup.upk" becomes "CookedPC.Startup.upk" followed by
                     ' the extension. The result is cached after the first call.
-                    _packagePatchFileName = _value.RelativePathFileName.Replace("\", ".") & UConstants.PackagePatchExtension
+                    _packagePatchFileName = _value.RelativePathFileName.Replace("\", ".").Replace(Path.DirectorySeparatorChar, "."c) & UConstants.PackagePatchExtension
                 End If
                 Return _packagePatchFileName
             End Get

@@ -226,7 +226,11 @@ Namespace Packages.Objects
                 Return New ObjectUpdateResult(_objectAdapter, False, True, True, 0, originalSize, 0)
             End If
 
-            If _isObjectUpdated Then _objectAdapter.MarkedAsUpdated = True
+            If _isObjectUpdated Then
+                ' The updater writes the whole object, so the data no tab has read is loaded first.
+                _objectAdapter.LoadAllData()
+                _objectAdapter.MarkedAsUpdated = True
+            End If
             Return New ObjectUpdateResult(_objectAdapter, _isNameUpdated, _isObjectUpdated, False, propertySizeIncrement, originalSize, CInt(_objectAdapter.GetCalculatedLocalDataSize(_package.Profile)))
         End Function
 #End Region

@@ -691,7 +691,9 @@ Namespace Adapters.Objects
 
             End If
 
-            Me.Read(reader, profile)
+            ' A second read only skips the properties, which may have been edited since, so their
+            ' read size is checked on the first read only.
+            If Me._arePropertiesLoaded Then Me.ReadData(reader, profile) Else Me.Read(reader, profile)
 
             ' The tail is read only once, from where property reading stopped.
             If Me._serializedData Is Nothing Then
@@ -721,8 +723,10 @@ Namespace Adapters.Objects
             End If
 
             'Return if already loaded
+            ' The reader goes to where the properties ended when they were read: edited properties
+            ' may have another size than the bytes still in the package.
             If Me._arePropertiesLoaded Then
-                reader.Seek(Me.GetPropertiesCalculatedLocalDataSize(profile), SeekOrigin.Current)
+                reader.Seek(Me._serializedDataRange.Offset, SeekOrigin.Begin)
 
                 Return
 

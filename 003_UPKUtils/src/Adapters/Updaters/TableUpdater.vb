@@ -41,7 +41,7 @@ Namespace Adapters.Updaters
                 Dim newEntry = _adapter.CreateObjectImportEntry(x)
                 _adapter.AddObjectImportEntry(newEntry)
             End Sub, _
-            Sub(x, y) x.Update(x.PackageName.NameIndex, x.TypeName.NameIndex, x.Name.NameIndex, x.Owner.Value))
+            Sub(x, y) x.Update(y.PackageName, y.TypeName, y.Name, y.Owner))
         End Function
 
         ''' <summary>
