@@ -1,7 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Data
-
 ''' <summary>
 ''' Virtualizing stack panel that stacks in the direction given by the attached
 ''' VirtualStackPanel.Orientation it inherits from its ancestors (Vertical by default).

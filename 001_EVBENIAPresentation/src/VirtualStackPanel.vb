@@ -1,6 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Controls
-
 ''' <summary>
 ''' Virtualizing stack panel that owns two inherited attached properties: Orientation (set on an
 ''' ancestor, followed by OrientedVirtualStackPanel) and Stretching.

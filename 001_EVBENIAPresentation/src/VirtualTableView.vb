@@ -1,6 +1,3 @@
-Imports System.Windows.Controls
-Imports System.Windows.Data
-
 ''' <summary>
 ''' Row-virtualised table of a list view model: rows come from the DataContext's Items, one
 ''' column per public property of the row view model, and the selection is bound to SelectedItem.

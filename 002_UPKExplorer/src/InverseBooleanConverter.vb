@@ -1,7 +1,3 @@
-Imports System.Globalization
-Imports System.Windows.Data
-Imports System.Windows.Markup
-
 ''' <summary>
 ''' Negates a Boolean both ways. It is its own markup extension, so XAML can use it inline as
 ''' {local:InverseBooleanConverter} as well as through a resource key.

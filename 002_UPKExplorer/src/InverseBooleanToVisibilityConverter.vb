@@ -1,6 +1,3 @@
-Imports System.Globalization
-Imports System.Windows.Data
-
 ''' <summary>
 ''' The reverse of BooleanToVisibilityConverter: True gives Collapsed and False gives Visible.
 ''' </summary>

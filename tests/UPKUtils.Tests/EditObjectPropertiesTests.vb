@@ -1,4 +1,3 @@
-Imports System.IO
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Properties
 Imports UPK.Utils.Core

@@ -1,5 +1,3 @@
-Imports System.Globalization
-Imports System.IO
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects
 Imports UPK.Utils.Adapters.Updaters.Results

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports UPK.Utils.Installations
 
 ''' <summary>

@@ -8,8 +8,6 @@
 '                                                               ' sharedChunk:=True makes the sections share one chunk
 ' TestMeshes.Sample() is the standard mesh package: texture Wood_D, materials M_Wood (Texture = Wood_D) and M_Stone, static
 ' mesh Crate and skeletal mesh Hand on that geometry.
-Imports System.IO
-Imports System.Runtime.CompilerServices
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.Compressions
 Imports UPK.Utils.Core

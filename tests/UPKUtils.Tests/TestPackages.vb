@@ -16,7 +16,6 @@
 ' Write(path, flag) compresses everything after the summary in 1 MiB chunks (ZLIB, LZO, LZ4; LZX and Oodle
 ' chunks hold raw blocks, since their stand-ins cannot compress, so reading them fails in the codec).
 ' TestPackages.Sample() is the standard small package (a group, a material with three properties, a plain object).
-Imports System.IO
 Imports UPK.Utils.Compressions
 Imports UPK.Utils.Core
 Imports UPK.Utils.GameProfiles

@@ -7,8 +7,6 @@
 '   b.AddTexture("Tex2", UPixelFormat.PF_DXT1, mips, tfc:=NewTFC(folder, "Textures"), externalCount:=2)
 ' Mip i is (SizeX >> i) x (SizeY >> i); Nothing as a mip's data writes an empty (unused) mip. TFC mips are LZO chunks
 ' appended to the .tfc file. Workspace mirrors 002's Utils/Workspace paths under a test working folder.
-Imports System.IO
-Imports System.Runtime.CompilerServices
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.Compressions

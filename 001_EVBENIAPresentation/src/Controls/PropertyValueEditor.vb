@@ -1,6 +1,3 @@
-Imports System.Windows.Controls
-Imports System.Windows.Data
-
 Namespace Controls
 ''' <summary>
 ''' Shows the value editor of the property view model in its DataContext (its Content), with the

@@ -1,5 +1,3 @@
-Imports System.Windows.Input
-
 Namespace Dialogs
 ''' <summary>
 ''' Dialog closed either by OpenCommand (confirm) or by CancelCommand; callers read IsCancelled

@@ -1,5 +1,3 @@
-Imports System.Threading.Tasks
-
 Namespace Dialogs
 ''' <summary>
 ''' Shows child dialogs through the bindable Dialog property (the view puts a ContentControl on

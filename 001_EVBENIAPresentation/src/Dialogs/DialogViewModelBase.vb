@@ -1,6 +1,3 @@
-Imports System.Threading.Tasks
-Imports System.Windows.Input
-
 Namespace Dialogs
 ''' <summary>
 ''' Base of every content and dialog view model: it closes itself by raising Closed, and shows

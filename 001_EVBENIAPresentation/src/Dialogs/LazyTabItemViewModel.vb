@@ -1,6 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Media
-
 Namespace Dialogs
 ''' <summary>
 ''' Tab whose content view model is created by the factory the first time Content is read (when

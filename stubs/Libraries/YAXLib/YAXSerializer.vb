@@ -10,10 +10,6 @@
 '   joined by SeparateBy);
 ' - nulls: YAXDontSerializeIfNull skips a Nothing value, otherwise it is written empty;
 ' - missing on read: with YAXErrorIfMissed(Ignore) the member keeps its default, otherwise a XmlException is thrown.
-Imports System.Collections
-Imports System.Globalization
-Imports System.Reflection
-Imports System.Xml.Linq
 Imports YAXLib.Attributes
 Imports YAXLib.Enums
 

@@ -1,6 +1,3 @@
-Imports System.Globalization
-Imports System.Windows.Data
-
 Namespace Ressources.Styles
 ''' <summary>
 ''' Compares an enum value with the enum value given as parameter: True when they are equal, and

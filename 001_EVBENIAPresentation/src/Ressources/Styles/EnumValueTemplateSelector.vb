@@ -1,7 +1,3 @@
-Imports System.Windows
-Imports System.Windows.Controls
-Imports System.Windows.Media
-
 Namespace Ressources.Styles
 ''' <summary>
 ''' Picks SingleMaterialTemplate when the items control that hosts the content (e.g. the

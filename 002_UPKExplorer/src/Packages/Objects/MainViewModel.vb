@@ -1,6 +1,3 @@
-Imports System.ComponentModel
-Imports System.IO
-Imports System.Windows.Input
 Imports UPK.Explorer.Utils
 Imports EVBENIA.Presentation
 Imports EVBENIA.Presentation.Dialogs

@@ -1,4 +1,3 @@
-Imports System.Windows.Input
 Imports EVBENIA.Presentation
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Core

@@ -1,4 +1,3 @@
-Imports System.Windows.Input
 Imports EVBENIA.Presentation
 Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Explorer.Packages.Objects.Properties
