@@ -3,7 +3,6 @@ Imports UPK.Utils
 Imports UPK.Explorer.Utils
 Imports UPK.Explorer.PackageCollections
 Imports UPK.Explorer.Services
-Imports System.ComponentModel
 
 Public Class GameContentView
 End Class

@@ -12,16 +12,16 @@ Imports UPK.Utils.PackageProfiles
 Public Class DDSTests
     Implements IDisposable
 
-    Private ReadOnly _dir As DirectoryInfo = Directory.CreateTempSubdirectory("upk_dds_")
+    Private ReadOnly _folder As DirectoryInfo = Directory.CreateTempSubdirectory("upk_dds_")
 
     Private Shared Function Profile(platform As Platforms) As IPackageProfile
         Return New PackageProfile(868, 0, platform, CompressionFlag.None)
     End Function
 
     Private Function WriteFile(name As String, data As Byte()) As FileInfo
-        Dim fi As New FileInfo(Path.Combine(_dir.FullName, name))
-        File.WriteAllBytes(fi.FullName, data)
-        Return fi
+        Dim written As New FileInfo(Path.Combine(_folder.FullName, name))
+        File.WriteAllBytes(written.FullName, data)
+        Return written
     End Function
 
     ''' <summary>
@@ -54,7 +54,7 @@ Public Class DDSTests
                 Return {200, 0, 0, 0, 0, 0, 0, 0, 50, 0, 0, 0, 0, 0, 0, 0}
             Case UPixelFormat.PF_A8R8G8B8
                 rows = {red, blue, green, clearGreen}
-                Return rows.SelectMany(Function(r) Enumerable.Repeat(r, 4).SelectMany(Function(p) p)).ToArray()
+                Return rows.SelectMany(Function(row) Enumerable.Repeat(row, 4).SelectMany(Function(pixel) pixel)).ToArray()
             Case UPixelFormat.PF_G8
                 ' each grey byte widens to an opaque grey BGRA pixel
                 rows = {New Byte() {10, 10, 10, 255}, New Byte() {20, 20, 20, 255}, New Byte() {30, 30, 30, 255}, New Byte() {40, 40, 40, 255}}
@@ -74,18 +74,18 @@ Public Class DDSTests
     Public Sub ExportedDDSDecodesToKnownBGRA(format As UPixelFormat, ddsFormat As UPixelFormat)
         Dim rows As Byte()() = Nothing
         Dim raw = KnownBlock(format, rows)
-        Dim pc = Profile(Platforms.PC)
+        Dim pcProfile = Profile(Platforms.PC)
 
-        Dim dds = DDSFile.FromFile(WriteFile("t.dds", DXT.CreateDDS(4, 4, format, pc.TextureEncoding, raw)))
+        Dim dds = DDSFile.FromFile(WriteFile("t.dds", DXT.CreateDDS(4, 4, format, pcProfile.TextureEncoding, raw)))
 
         Assert.Equal(ddsFormat, dds.PixelFormat)
         Assert.Equal({4UI, 4UI, 1UI}, {dds.SizeX, dds.SizeY, CUInt(dds.MipCount)})
         Dim size As New Coords(4, 4)
         ' the package's own data decodes as the DDS data does
-        Dim expected = rows.SelectMany(Function(r) Enumerable.Repeat(r, 4).SelectMany(Function(p) p)).ToArray()
-        Dim converter = PixelFormatInfo.Create(format).CreateConverter(pc.TextureEncoding)
+        Dim expected = rows.SelectMany(Function(row) Enumerable.Repeat(row, 4).SelectMany(Function(pixel) pixel)).ToArray()
+        Dim converter = PixelFormatInfo.Create(format).CreateConverter(pcProfile.TextureEncoding)
         Assert.Equal(expected, converter.ToBGRAImageData(size, size, 0, raw))
-        Dim ddsConverter = PixelFormatInfo.Create(dds.PixelFormat).CreateConverter(pc.TextureEncoding)
+        Dim ddsConverter = PixelFormatInfo.Create(dds.PixelFormat).CreateConverter(pcProfile.TextureEncoding)
         Assert.Equal(expected, ddsConverter.ToBGRAImageData(size, size, 0, dds.Mips(0).RawImageData))
     End Sub
 
@@ -94,15 +94,15 @@ Public Class DDSTests
         ' 8x8 DXT1: mips 8x8, 4x4, then 2x2 and 1x1 which still take one whole 4x4 block each
         Dim mips = {Enumerable.Range(0, 32).Select(Function(i) CByte(i)).ToArray(),
                     Enumerable.Repeat(CByte(1), 8).ToArray(), Enumerable.Repeat(CByte(2), 8).ToArray(), Enumerable.Repeat(CByte(3), 8).ToArray()}
-        Dim fi = WriteFile("chain.dds", DXT.CreateDDS(8, 8, UPixelFormat.PF_DXT1, mips))
+        Dim chainFile = WriteFile("chain.dds", DXT.CreateDDS(8, 8, UPixelFormat.PF_DXT1, mips))
 
-        Dim dds = DDSFile.FromFile(fi)
+        Dim dds = DDSFile.FromFile(chainFile)
         Assert.Equal(4, dds.MipCount)
-        Assert.Equal({8UI, 4UI, 4UI, 4UI}, dds.Mips.Select(Function(m) m.SizeX))
-        Assert.Equal(mips, dds.Mips.Select(Function(m) m.RawImageData))
+        Assert.Equal({8UI, 4UI, 4UI, 4UI}, dds.Mips.Select(Function(mip) mip.SizeX))
+        Assert.Equal(mips, dds.Mips.Select(Function(mip) mip.RawImageData))
 
         ' the header-only read behind the import list counts the mips without reading them
-        Dim stub = DDSFile.StubFromFile(fi)
+        Dim stub = DDSFile.StubFromFile(chainFile)
         Assert.Equal({8UI, 8UI}, {stub.SizeX, stub.SizeY})
         Assert.Equal(4, stub.MipCount)
         Assert.Empty(stub.Mips)
@@ -114,7 +114,6 @@ Public Class DDSTests
     ''' </summary>
     <Theory>
     <InlineData(Platforms.PS3, UPixelFormat.PF_A8R8G8B8, 16)>
-    <InlineData(Platforms.PS4, UPixelFormat.PF_DXT1, 64)>
     <InlineData(Platforms.XBox360, UPixelFormat.PF_DXT1, 128)>
     Public Sub ConsoleLayoutsRoundTrip(platform As Platforms, format As UPixelFormat, size As Integer)
         Dim info = PixelFormatInfo.Create(format)
@@ -127,17 +126,22 @@ Public Class DDSTests
         Assert.Equal(data, converter.ToDDSImageData(CUInt(size), CUInt(size), stored))
     End Sub
 
+    ''' <summary>The PS4 layout, checked block by block: stored in Morton order, restored for the preview.</summary>
     <Fact>
     Public Sub PS4LayoutStoresBlocksInMortonOrder()
         ' 64x64 DXT1 is one 16x16-block row of 8x8 tiles: the third stored block is block (0,1)
         Dim info = PixelFormatInfo.Create(UPixelFormat.PF_DXT1)
-        Dim data = Enumerable.Range(0, 16 * 16).SelectMany(Function(b) Enumerable.Repeat(CByte(b), 8)).ToArray()
-        Dim stored = info.CreateConverter(Profile(Platforms.PS4).TextureEncoding).FromDDSImageData(New Coords(64, 64), data)
+        Dim converter = info.CreateConverter(Profile(Platforms.PS4).TextureEncoding)
+        Dim data = Enumerable.Range(0, 16 * 16).SelectMany(Function(block) Enumerable.Repeat(CByte(block), 8)).ToArray()
+
+        Dim stored = converter.FromDDSImageData(New Coords(64, 64), data)
+
         Assert.Equal({0, 1, 16, 17, 2, 3, 18, 19}, Enumerable.Range(0, 8).Select(Function(i) CInt(stored(i * 8))))
+        Assert.Equal(data, converter.ToDDSImageData(64UI, 64UI, stored))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        _dir.Delete(True)
+        _folder.Delete(True)
     End Sub
 
 End Class

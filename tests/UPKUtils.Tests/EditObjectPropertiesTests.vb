@@ -9,28 +9,28 @@ Imports UPK.Utils.Core
 Public Class EditObjectPropertiesTests
     Private ReadOnly _calls As ExplorerCalls = ExplorerCalls.Started()
 
-    Friend Shared Function Floats(ParamArray v As Single()) As Byte()
-        Return v.SelectMany(Function(x) BitConverter.GetBytes(x)).ToArray()
+    Friend Shared Function Floats(ParamArray values As Single()) As Byte()
+        Return values.SelectMany(Function(x) BitConverter.GetBytes(x)).ToArray()
     End Function
 
-    Friend Shared Function Ints(ParamArray v As Integer()) As Byte()
-        Return v.SelectMany(Function(x) BitConverter.GetBytes(x)).ToArray()
+    Friend Shared Function Integers(ParamArray values As Integer()) As Byte()
+        Return values.SelectMany(Function(x) BitConverter.GetBytes(x)).ToArray()
     End Function
 
     ''' <summary>A group "Group1" holding a material instance "Mat" with one property of each editable kind, and "Thing".</summary>
     Friend Shared Function PropertyPackage() As TestPackageBuilder
-        Dim b As New TestPackageBuilder()
-        Dim group = b.AddExport("Package", "Group1", {})
-        Dim item = Function(v As Integer) b.Props(b.IntProp("Weight", v)).Skip(4).ToArray()
-        b.AddExport("MaterialInstanceConstant", "Mat", b.Props(
-            b.IntProp("Count", 3), b.FloatProp("Scale", 1.5F), b.BoolProp("bLit", False), b.ByteProp("Blend", "EBlendMode", "BLEND_Opaque"),
-            b.StrProp("Label", "Short"), b.NameProp("Kind", "Stone"), b.ObjectProp("Diffuse", group),
-            b.StructProp("Offset", "Vector", Floats(1, 2, 3)), b.StructProp("Turn", "Rotator", Ints(0, 0, 0)),
-            b.StructProp("Tint", "Color", {1, 2, 3, 4}), b.StructProp("Bounds", "Box", Floats(0, 0, 0, 1, 1, 1).Concat({CByte(1)}).ToArray()),
-            b.Tag("Layers", "ArrayProperty", Ints(2).Concat(item(5)).Concat(item(6)).ToArray()),
-            b.Tag("Priority", "ByteProperty", b.NameRef("None").Concat({CByte(2)}).ToArray(), size:=1)), group)
-        b.AddExport("ObjectRedirector", "Thing", New Byte() {0, 0, 0, 0, 1, 2, 3, 4})
-        Return b
+        Dim builder As New TestPackageBuilder()
+        Dim group = builder.AddExport("Package", "Group1", {})
+        Dim item = Function(weight As Integer) builder.Properties(builder.IntProperty("Weight", weight)).Skip(4).ToArray()
+        builder.AddExport("MaterialInstanceConstant", "Mat", builder.Properties(
+            builder.IntProperty("Count", 3), builder.FloatProperty("Scale", 1.5F), builder.BoolProperty("bLit", False), builder.ByteProperty("Blend", "EBlendMode", "BLEND_Opaque"),
+            builder.StringProperty("Label", "Short"), builder.NameProperty("Kind", "Stone"), builder.ObjectProperty("Diffuse", group),
+            builder.StructProperty("Offset", "Vector", Floats(1, 2, 3)), builder.StructProperty("Turn", "Rotator", Integers(0, 0, 0)),
+            builder.StructProperty("Tint", "Color", {1, 2, 3, 4}), builder.StructProperty("Bounds", "Box", Floats(0, 0, 0, 1, 1, 1).Concat({CByte(1)}).ToArray()),
+            builder.Tag("Layers", "ArrayProperty", Integers(2).Concat(item(5)).Concat(item(6)).ToArray()),
+            builder.Tag("Priority", "ByteProperty", builder.NameReference("None").Concat({CByte(2)}).ToArray(), size:=1)), group)
+        builder.AddExport("ObjectRedirector", "Thing", New Byte() {0, 0, 0, 0, 1, 2, 3, 4})
+        Return builder
     End Function
 
     Private Shared Function Shown(package As IPackageAdapter, name As String) As String()
@@ -43,27 +43,27 @@ Public Class EditObjectPropertiesTests
         ' The name pickers choose from the names table, so the new names are added there first.
         Dim granite = editor.AddName("Granite", False).Index
         Dim masked = editor.AddName("BLEND_Masked", False).Index
-        Dim mat = editor.Open("Mat")
+        Dim material = editor.Open("Mat")
 
-        mat.Edit(Sub() mat.Property(Of FObjectIntPropertyAdapter)("Count").UpdateIntValue(-7))
-        mat.Edit(Sub() mat.Property(Of FObjectFloatPropertyAdapter)("Scale").UpdateFloatValue(0.25F))
-        mat.Edit(Sub() mat.Property(Of FObjectBoolAsBytePropertyAdapter)("bLit").UpdateValue(1))
-        mat.Edit(Sub() mat.Property(Of FObjectByteAsEnumPropertyAdapter8)("Blend").Value.Update(New UNameIndex With {.NameIndex = masked}))
-        mat.Edit(Sub() mat.Property(Of FObjectByteAsEnumPropertyAdapter1)("Priority").UpdateByteValue(9))
-        Dim label = mat.Property(Of FObjectStrPropertyAdapter)("Label")
-        mat.Edit(Sub() label.UpdateStringValue("A much longer label", False), label.GetStringDataSize("A much longer label", label.Format) - label.GetStringDataSize("Short", label.Format))
-        mat.Edit(Sub() mat.Property(Of FObjectNamePropertyAdapter)("Kind").Value.Update(New UNameIndex With {.NameIndex = granite, .Suffix = 3}))
-        mat.Edit(Sub() mat.Property(Of FObjectReferencePropertyAdapter)("Diffuse").Value.Update(3))
-        mat.Edit(Sub() mat.Property(Of FObjectPropertyAdapter(Of FVector))("Offset").Value.Update(4, 5, 6))
-        mat.Edit(Sub() mat.Property(Of FObjectPropertyAdapter(Of FRotator))("Turn").Value.Update(90, 180, -90))
-        mat.Edit(Sub() mat.Property(Of FObjectPropertyAdapter(Of FColor))("Tint").Value.Update(10, 20, 30, 255))
-        Dim bounds = mat.Property(Of FObjectPropertyAdapter(Of FBox))("Bounds").Value
-        mat.Edit(Sub()
-                     bounds.Max.Update(2, 2, 2)
-                     bounds.Update(0)
-                 End Sub)
-        Dim layer = mat.Property(Of FObjectObjectArrayPropertyAdapter)("Layers").Items(1)
-        mat.Edit(Sub() layer.Properties.Values.OfType(Of FObjectIntPropertyAdapter)().Single().UpdateIntValue(60))
+        material.Edit(Sub() material.Property(Of FObjectIntPropertyAdapter)("Count").UpdateIntValue(-7))
+        material.Edit(Sub() material.Property(Of FObjectFloatPropertyAdapter)("Scale").UpdateFloatValue(0.25F))
+        material.Edit(Sub() material.Property(Of FObjectBoolAsBytePropertyAdapter)("bLit").UpdateValue(1))
+        material.Edit(Sub() material.Property(Of FObjectByteAsEnumPropertyAdapter8)("Blend").Value.Update(New UNameIndex With {.NameIndex = masked}))
+        material.Edit(Sub() material.Property(Of FObjectByteAsEnumPropertyAdapter1)("Priority").UpdateByteValue(9))
+        Dim label = material.Property(Of FObjectStrPropertyAdapter)("Label")
+        material.Edit(Sub() label.UpdateStringValue("A much longer label", False), label.GetStringDataSize("A much longer label", label.Format) - label.GetStringDataSize("Short", label.Format))
+        material.Edit(Sub() material.Property(Of FObjectNamePropertyAdapter)("Kind").Value.Update(New UNameIndex With {.NameIndex = granite, .Suffix = 3}))
+        material.Edit(Sub() material.Property(Of FObjectReferencePropertyAdapter)("Diffuse").Value.Update(3))
+        material.Edit(Sub() material.Property(Of FObjectPropertyAdapter(Of FVector))("Offset").Value.Update(4, 5, 6))
+        material.Edit(Sub() material.Property(Of FObjectPropertyAdapter(Of FRotator))("Turn").Value.Update(90, 180, -90))
+        material.Edit(Sub() material.Property(Of FObjectPropertyAdapter(Of FColor))("Tint").Value.Update(10, 20, 30, 255))
+        Dim bounds = material.Property(Of FObjectPropertyAdapter(Of FBox))("Bounds").Value
+        material.Edit(Sub()
+                          bounds.Max.Update(2, 2, 2)
+                          bounds.Update(0)
+                      End Sub)
+        Dim layer = material.Property(Of FObjectObjectArrayPropertyAdapter)("Layers").Items(1)
+        material.Edit(Sub() layer.Properties.Values.OfType(Of FObjectIntPropertyAdapter)().Single().UpdateIntValue(60))
 
         Dim copy = OpenPackageTests.OpenFile(_calls, editor.SaveCopy())
 
@@ -76,13 +76,13 @@ Public Class EditObjectPropertiesTests
     ''' <summary>An object of a class without its own adapter keeps the data after its properties when one grows.</summary>
     <Fact>
     Public Sub GrownPropertyKeepsTheDataAfterIt()
-        Dim b As New TestPackageBuilder()
-        b.AddExport("Emitter", "Fx", b.Props(b.StrProp("Label", "Short")).Concat({CByte(9), CByte(8), CByte(7), CByte(6)}).ToArray())
-        b.AddExport("ObjectRedirector", "Thing", New Byte() {0, 0, 0, 0, 1, 2, 3, 4})
-        Dim editor = New PackageEditor(OpenPackageTests.OpenFile(_calls, b.Write(Path.Combine(TestPackages.NewFolder(), "Fx.upk"))))
-        Dim fx = editor.Open("Fx")
-        Dim label = fx.Property(Of FObjectStrPropertyAdapter)("Label")
-        fx.Edit(Sub() label.UpdateStringValue("Much longer", False), 6)
+        Dim builder As New TestPackageBuilder()
+        builder.AddExport("Emitter", "Fx", builder.Properties(builder.StringProperty("Label", "Short")).Concat({CByte(9), CByte(8), CByte(7), CByte(6)}).ToArray())
+        builder.AddExport("ObjectRedirector", "Thing", New Byte() {0, 0, 0, 0, 1, 2, 3, 4})
+        Dim editor = New PackageEditor(OpenPackageTests.OpenFile(_calls, builder.Write(Path.Combine(TestPackages.NewFolder(), "Fx.upk"))))
+        Dim emitter = editor.Open("Fx")
+        Dim label = emitter.Property(Of FObjectStrPropertyAdapter)("Label")
+        emitter.Edit(Sub() label.UpdateStringValue("Much longer", False), 6)
 
         Dim copyFile = editor.SaveCopy()
         Dim copy = OpenPackageTests.OpenFile(_calls, copyFile)

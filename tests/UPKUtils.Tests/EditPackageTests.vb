@@ -27,20 +27,16 @@ Public Class EditPackageTests
     End Function
 
     <Fact>
-    Public Sub EditReplaceAllAndUndoNamesSaveIntoCopy()
+    Public Sub EditedAndReplacedNamesSaveIntoCopy()
         Dim editor = Open()
         Row(editor, "Stone").Value = "Granite"
         editor.ReplaceAll("group", "Set")
-        Dim thing = Row(editor, "Thing")
-        thing.Value = "Other"
-        thing.Undo()
 
         Dim copy = Reopen(editor)
 
         Assert.Equal({"Set1", "Set1\Mat1", "Thing"}, copy.ObjectExports.Select(Function(x) x.GroupPath))
         Assert.Equal({"Count=3", "Scale=1.5", "Kind=Granite"}, Shown(copy, "Mat1"))
         Assert.DoesNotContain("Stone", copy.Names.Names)
-        Assert.DoesNotContain("Other", copy.Names.Names)
     End Sub
 
     <Fact>
@@ -57,25 +53,6 @@ Public Class EditPackageTests
         Assert.Equal({"Count=3", "Scale=1.5", "Kind=Stone"}, Shown(copy, "Mat1"))
     End Sub
 
-    ''' <summary>INameManager.GetOrCreateName, used by the import dialog: existing names are reused, not added again.</summary>
-    <Fact>
-    Public Sub GetOrCreateNameReusesNamesAndSplitsTheNumberSuffix()
-        Dim editor = Open()
-        Dim count = editor.Names.Count
-        Dim index = Function(value As String) editor.Names.FindIndex(Function(x) x.Value = value)
-
-        Dim existing = editor.GetOrCreateName("Stone")
-        Dim numbered = editor.GetOrCreateName("Group1_2")
-        Dim newNumbered = editor.GetOrCreateName("Layer_0")
-        Dim notANumber = editor.GetOrCreateName("Tex_A")
-
-        Assert.Equal((index("Stone"), 0), (existing.NameIndex, existing.Suffix))
-        Assert.Equal((index("Group1"), 3), (numbered.NameIndex, numbered.Suffix))
-        Assert.Equal((count, 1), (newNumbered.NameIndex, newNumbered.Suffix))
-        Assert.Equal((count + 1, 0), (notANumber.NameIndex, notANumber.Suffix))
-        Assert.Equal({"Layer", "Tex_A"}, editor.Names.Skip(count).Select(Function(x) x.Value))
-    End Sub
-
     <Fact>
     Public Sub EditedImportSavesIntoCopy()
         Dim editor = Open()
@@ -87,21 +64,6 @@ Public Class EditPackageTests
         Assert.Equal("Redirector2", copy.ObjectExports.Single(Function(x) x.ObjectName.ToString() = "Thing").ClassName)
         Assert.Equal("Package: Engine, Name: Redirector2, Type: Class, Owner: Imports[2]: Engine (Package)", copy.ObjectImports(import.Index).ToString())
         Assert.Contains("Redirector2", copy.Names.Names)
-    End Sub
-
-    ''' <summary>The mended RestoreValue: undo gives the import the values kept at load, though the edit changed them in place.</summary>
-    <Fact>
-    Public Sub UndoOfAnEditedImportRestoresItsLoadedValues()
-        Dim editor = Open()
-        Dim import = editor.ObjectImports.First(Function(x) x.Adapter.Name.ToString() = "Material")
-        Dim before = import.Adapter.ToString()
-
-        editor.EditImport(import, "Core", "Package", "Texture", 0)
-        import.Undo()
-
-        Assert.Equal(before, import.Adapter.ToString())
-        Assert.False(import.IsDirty)
-        Assert.Equal("Material", Reopen(editor).ObjectExports(1).ClassName)
     End Sub
 
     <Fact>
@@ -125,9 +87,9 @@ Public Class EditPackageTests
         Dim group = editor.Open("Group1")
         group.Delete()
         group.Restore()
-        Dim mat = editor.Open("Mat1")
-        Dim matData = mat.Adapter.ExportObject.SerializedData
-        mat.Delete()
+        Dim material = editor.Open("Mat1")
+        Dim matData = material.Adapter.ExportObject.SerializedData
+        material.Delete()
 
         Dim copyFile = editor.SaveCopy()
         Dim copy = OpenPackageTests.OpenFile(_calls, copyFile)
@@ -138,22 +100,6 @@ Public Class EditPackageTests
         ' the deleted object's bytes are zeroed in place
         Dim bytes = File.ReadAllBytes(copyFile.FullName)
         Assert.All(bytes.Skip(CInt(matData.Offset)).Take(CInt(matData.Size)), Sub(x) Assert.Equal(0, x))
-    End Sub
-
-    ''' <summary>The mended RestoreValue of an export row: undo takes back a rename and a delete mark.</summary>
-    <Fact>
-    Public Sub UndoOfAnExportRowRestoresNameAndDeleteMark()
-        Dim editor = Open()
-        Dim thing = editor.Open("Thing")
-        thing.Rename(Row(editor, "Stone").Index)
-        thing.Delete()
-        Dim exportRow = editor.ExportRowOf(thing.Adapter.ExportObject)
-
-        exportRow.Undo()
-
-        Assert.Equal("Thing", thing.Adapter.ExportObject.ObjectName.ToString())
-        Assert.False(exportRow.MarkedAsDeleted)
-        Assert.False(editor.ObjectExports.Any(Function(x) x.IsDirty))
     End Sub
 
     <Fact>

@@ -61,37 +61,25 @@ Public Class PackageEditor
         Return header.Names.NameEntries.Count - 1
     End Function
 
-    ''' <summary>INameManager.GetOrCreateName: an exact match, else "Base_N" as Base with suffix N+1, else a new name.</summary>
+    ''' <summary>INameManager.GetOrCreateName for names without a number suffix: an exact match, else a new name.</summary>
     Public Function GetOrCreateName(value As String) As UNameIndex
         Dim found = Names.FirstOrDefault(Function(x) x.Value = value)
-        Dim suffix = 0
-        If found Is Nothing Then
-            Dim baseName = value
-            Dim underscore = value.LastIndexOf("_")
-            Dim number As Integer
-            If underscore <> -1 AndAlso Integer.TryParse(value.Substring(underscore + 1), number) Then
-                baseName = value.Substring(0, underscore)
-                suffix = number + 1
-            End If
-            If suffix > 0 Then found = Names.FirstOrDefault(Function(x) x.Value = baseName)
-            If found Is Nothing Then Return New UNameIndex With {.NameIndex = CreateName(baseName), .Suffix = suffix}
-        End If
-        Return New UNameIndex With {.NameIndex = found.Index, .Suffix = suffix}
+        Return New UNameIndex With {.NameIndex = If(found Is Nothing, CreateName(value), found.Index)}
     End Function
 #End Region
 
 #Region "Imports (ObjectImportsViewModel, CreateObjectImportViewModel)"
     ''' <summary>EditCommand after the dialog's OK: the texts become names (GetOrCreateName), then IObjectImportAdapter.Update.</summary>
     Public Sub EditImport(row As ImportRow, packageName As String, typeName As String, name As String, ownerRef As Integer)
-        Dim p = GetOrCreateName(packageName), t = GetOrCreateName(typeName), n = GetOrCreateName(name)
-        row.Adapter.Update(p, t, n, UObjectReference.Create(ownerRef))
+        Dim packageNameIndex = GetOrCreateName(packageName), typeNameIndex = GetOrCreateName(typeName), objectNameIndex = GetOrCreateName(name)
+        row.Adapter.Update(packageNameIndex, typeNameIndex, objectNameIndex, UObjectReference.Create(ownerRef))
         row.IsDirty = True
     End Sub
 
     ''' <summary>AddCommand after the dialog's OK: FObjectImport.Create, CreateObjectImportEntry, AddEntry.</summary>
     Public Function AddImport(packageName As String, typeName As String, name As String, ownerRef As Integer) As ImportRow
-        Dim p = GetOrCreateName(packageName), t = GetOrCreateName(typeName), n = GetOrCreateName(name)
-        Dim value = FObjectImport.Create(Package.Profile, p, t, n, UObjectReference.Create(ownerRef), Nothing)
+        Dim packageNameIndex = GetOrCreateName(packageName), typeNameIndex = GetOrCreateName(typeName), objectNameIndex = GetOrCreateName(name)
+        Dim value = FObjectImport.Create(Package.Profile, packageNameIndex, typeNameIndex, objectNameIndex, UObjectReference.Create(ownerRef), Nothing)
         AddImportEntry(Package.CreateObjectImportEntry(value))
         Return ObjectImports.Last()
     End Function
@@ -189,27 +177,19 @@ Public Class PackageEditor
 #End Region
 End Class
 
-''' <summary>TableItemViewModelBase: a row with its position, IsNew, IsDirty, size and undo.</summary>
+''' <summary>TableItemViewModelBase: a row with its position, IsNew, IsDirty and size.</summary>
 Public MustInherit Class EditorRow
     Public Property Index As Integer
     Public Property IsNew As Boolean
     Public Property IsDirty As Boolean
     Public MustOverride ReadOnly Property EntrySize As Integer
     Public MustOverride Sub Save()
-    Protected MustOverride Sub RestoreValue()
-
-    ''' <summary>UndoCommand on a row that was loaded (a new row is removed instead).</summary>
-    Public Sub Undo()
-        RestoreValue()
-        IsDirty = False
-    End Sub
 End Class
 
 ''' <summary>NamesViewModel's NameViewModel.</summary>
 Public Class NameRow
     Inherits EditorRow
     Public ReadOnly Property Entry As FNameEntry
-    Private ReadOnly _originalValue As String
     Private ReadOnly _isUnicode As Boolean
     Private ReadOnly _baseEntrySize As Integer
     Private _value As String
@@ -219,7 +199,6 @@ Public Class NameRow
         Me.IsNew = isNew
         Me.Entry = entry
         _value = entry.Name.Value
-        _originalValue = _value
         _isUnicode = entry.Name.Format = FStringFormat.Unicode
         _baseEntrySize = CInt(entry.GetCalculatedLocalDataSize(profile)) - DataSize
     End Sub
@@ -259,26 +238,19 @@ Public Class NameRow
             IsDirty = False
         End If
     End Sub
-
-    Protected Overrides Sub RestoreValue()
-        Entry.Update(_originalValue)
-        Value = _originalValue
-    End Sub
 End Class
 
-''' <summary>ObjectImportsViewModel's ObjectImportViewModel (with the original kept for undo).</summary>
+''' <summary>ObjectImportsViewModel's ObjectImportViewModel.</summary>
 Public Class ImportRow
     Inherits EditorRow
     Public ReadOnly Property Adapter As IObjectImportAdapter
     Private ReadOnly _entrySize As Integer
-    Private ReadOnly _original As (PackageName As UNameIndex, TypeName As UNameIndex, Name As UNameIndex, Owner As Integer)
 
     Public Sub New(index As Integer, adapter As IObjectImportAdapter, profile As UPK.Utils.PackageProfiles.IPackageProfile, isNew As Boolean)
         Me.Index = index
         Me.IsNew = isNew
         Me.Adapter = adapter
         _entrySize = CInt(adapter.Value.GetCalculatedLocalDataSize(profile))
-        _original = (adapter.Value.PackageName.Clone(), adapter.Value.TypeName.Clone(), adapter.Value.Name.Clone(), adapter.Value.Owner.Index)
     End Sub
 
     Public Overrides ReadOnly Property EntrySize As Integer
@@ -294,10 +266,6 @@ Public Class ImportRow
     Public Overrides Sub Save()
         IsDirty = False
     End Sub
-
-    Protected Overrides Sub RestoreValue()
-        Adapter.Update(_original.PackageName.Clone(), _original.TypeName.Clone(), _original.Name.Clone(), UObjectReference.Create(_original.Owner))
-    End Sub
 End Class
 
 ''' <summary>ObjectExportsViewModel's ObjectExportViewModel; renamed, deleted and restored through IObjectExportManager.</summary>
@@ -307,7 +275,6 @@ Public Class ExportRow
     Public Property MarkedAsDeleted As Boolean
     Private ReadOnly _package As IPackageAdapter
     Private ReadOnly _entrySize As Integer
-    Private ReadOnly _originalName As UNameIndex
 
     Public Sub New(index As Integer, package As IPackageAdapter, adapter As IObjectExportAdapter, isNew As Boolean)
         Me.Index = index
@@ -315,7 +282,6 @@ Public Class ExportRow
         Me.Adapter = adapter
         _package = package
         _entrySize = CInt(adapter.Value.GetCalculatedLocalDataSize(package.Profile))
-        _originalName = adapter.ObjectName.NameIndex.Clone()
     End Sub
 
     Public Overrides ReadOnly Property EntrySize As Integer
@@ -346,11 +312,6 @@ Public Class ExportRow
     Public Overrides Sub Save()
         If MarkedAsDeleted Then Adapter.Delete(_package)
         IsDirty = False
-    End Sub
-
-    Protected Overrides Sub RestoreValue()
-        MarkedAsDeleted = False
-        Adapter.Rename(_originalName.Clone())
     End Sub
 End Class
 

@@ -44,25 +44,25 @@ Public Class ExplorerCalls
             matches = Profiles.Where(Function(x) x.PackageFileVersion = packageId.FileVersion AndAlso x.PackageLicenseeVersion = packageId.LicenseeVersion AndAlso platforms.Contains(x.Platform)).ToArray()
             If Not matches.Any OrElse addGeneratedProfile Then
                 Dim allFolders = GameManager.GetAllPackagePaths(rootDirectory, rootDirectory)
-                For Each p In platforms
-                    matches = matches.Append(Game.CreateGenericProfile(packageId.FileVersion, packageId.LicenseeVersion, p.ToString, allFolders)).ToArray()
+                For Each platform In platforms
+                    matches = matches.Append(Game.CreateGenericProfile(packageId.FileVersion, packageId.LicenseeVersion, platform.ToString, allFolders)).ToArray()
                 Next
             End If
-        Catch ex As InvalidPackageSignatureException
+        Catch signatureError As InvalidPackageSignatureException
             If isSingleFile Then Throw
         End Try
         Return matches
     End Function
 
-    Public Function DetectGame(dir As DirectoryInfo, isSingleFile As Boolean, addGeneratedProfile As Boolean, Optional rootDirectory As DirectoryInfo = Nothing) As IEnumerable(Of IGame)
-        If rootDirectory Is Nothing Then rootDirectory = dir
+    Public Function DetectGame(directory As DirectoryInfo, isSingleFile As Boolean, addGeneratedProfile As Boolean, Optional rootDirectory As DirectoryInfo = Nothing) As IEnumerable(Of IGame)
+        If rootDirectory Is Nothing Then rootDirectory = directory
         Dim detectedGames As IEnumerable(Of IGame) = {}
-        For Each file In GameManager.GetPackageFiles(dir, False)
+        For Each file In GameManager.GetPackageFiles(directory, False)
             detectedGames = GetGames(file, rootDirectory, isSingleFile, addGeneratedProfile)
             If detectedGames.Any Then Return detectedGames
         Next
-        For Each d In dir.GetDirectories
-            detectedGames = DetectGame(d, isSingleFile, addGeneratedProfile, rootDirectory)
+        For Each subDirectory In directory.GetDirectories
+            detectedGames = DetectGame(subDirectory, isSingleFile, addGeneratedProfile, rootDirectory)
             If detectedGames.Any Then Exit For
         Next
         Return detectedGames

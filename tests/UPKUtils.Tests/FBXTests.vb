@@ -34,14 +34,14 @@ Public Class FBXTests
         Dim bytes = System.IO.File.ReadAllBytes(file.FullName)
         BitConverter.GetBytes(7500UI).CopyTo(bytes, 23)
         System.IO.File.WriteAllBytes(file.FullName, bytes)
-        Dim ex = Assert.Throws(Of NotSupportedException)(Function() New FBXFile().Read(file))
-        Assert.StartsWith("FBX file v7.5 (64 bits) is not supported.", ex.Message)
+        Dim thrown = Assert.Throws(Of NotSupportedException)(Function() New FBXFile().Read(file))
+        Assert.StartsWith("FBX file v7.5 (64 bits) is not supported.", thrown.Message)
 
         file = WriteFBX(FilePath("NoGeometry.fbx"), TestMeshes.Geometry())
         Dim content = System.Text.Encoding.Latin1.GetString(System.IO.File.ReadAllBytes(file.FullName))
         System.IO.File.WriteAllBytes(file.FullName, System.Text.Encoding.Latin1.GetBytes(content.Replace(ChrW(8) & "Geometry", ChrW(8) & "Geometrx")))
-        ex = Assert.Throws(Of NotSupportedException)(Function() New FBXFile().Read(file))
-        Assert.Equal("FBX does not contain any geometry", ex.Message)
+        thrown = Assert.Throws(Of NotSupportedException)(Function() New FBXFile().Read(file))
+        Assert.Equal("FBX does not contain any geometry", thrown.Message)
     End Sub
 
 End Class

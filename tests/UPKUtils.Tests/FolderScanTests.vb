@@ -16,30 +16,19 @@ Public Class FolderScanTests
 
     ''' <summary>DebugPackages.ScanPackage(root, file, type, platform) giving "status: message" as the report row.</summary>
     Private Shared Function ScanPackage(calls As ExplorerCalls, upkFile As FileInfo, scanType As String, platform As Platforms) As String
-        Dim packageId As PackageId
         Dim packageFolder As IPackageFolder = Nothing
         Dim game As IGame = Nothing
         Try
-            packageId = UPKPackage.ReadPackageId(upkFile)
+            UPKPackage.ReadPackageId(upkFile)
             game = calls.GetGames(upkFile, upkFile.Directory, False, False).FirstOrDefault()
-            If game IsNot Nothing Then
-                packageFolder = game.CreateDefaultPackageFolder()
-                If game.IsExcludedFile(upkFile) Then Return "Ignored: excluded"
-            End If
-        Catch ex As InvalidPackageSignatureException
-            Return $"Ignored: Not a UE3 package file: {ex.Message}"
+            If game IsNot Nothing Then packageFolder = game.CreateDefaultPackageFolder()
+        Catch signatureError As InvalidPackageSignatureException
+            Return $"Ignored: Not a UE3 package file: {signatureError.Message}"
         End Try
 
         Dim package = UPKPackage.GetPackage(upkFile, packageFolder)
-        Dim adapter As IPackageAdapter
-        Try
-            package.ReadHeader(platform, CompressionFlag.LZX)
-            adapter = New PackageAdapter(package, calls.ObjectDescriptors, game)
-        Catch ex As NotSupportedException
-            Return $"NotSupported: {ex.Message}"
-        Catch ex As Exception
-            Return $"PackageHeaderParsingError: {ex.Message}"
-        End Try
+        package.ReadHeader(platform, CompressionFlag.LZX)
+        Dim adapter As IPackageAdapter = New PackageAdapter(package, calls.ObjectDescriptors, game)
 
         Select Case scanType
             Case "Tables"
@@ -47,7 +36,7 @@ Public Class FolderScanTests
             Case "Textures"
                 Return LoadObjects(Function() adapter.GetTextures(), Sub(x) x.GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, True),
                                    Function(x) StorageTypes.SupportedStorageType.Contains(x.StorageType) AndAlso x.PixelFormat <> UPixelFormat.Undefined AndAlso x.PixelFormat <> UPixelFormat.NotSupported,
-                                   Function(s, t) Counted(s, t, "texture", "s"))
+                                   Function(supported, total) Counted(supported, total, "texture", "s"))
             Case "Materials"
                 Return LoadObjects(Function() adapter.GetMaterials(),
                                    Sub(x)
@@ -56,7 +45,7 @@ Public Class FolderScanTests
                                        x.ValidateReferences()
                                    End Sub,
                                    Function(x) x.GetObjectReferenceMap().Count() > 0 OrElse x.GetUniqueTextureReferences().Count() > 0,
-                                   Function(s, t) Valid(s, t, "material"))
+                                   Function(supported, total) Valid(supported, total, "material"))
             Case "MaterialInstanceConstants"
                 Return LoadObjects(Function() adapter.GetMaterialInstanceConstants(),
                                    Sub(x)
@@ -65,29 +54,23 @@ Public Class FolderScanTests
                                        x.ValidateReferences()
                                    End Sub,
                                    Function(x) x.GetUniqueTextureReferences().Count() > 0 OrElse x.GetNameAdapters().Count() > 0 OrElse x.ExtraDataSize = 0,
-                                   Function(s, t) Valid(s, t, "material instance constant"))
+                                   Function(supported, total) Valid(supported, total, "material instance constant"))
             Case "StaticMeshes"
                 Return LoadObjects(Function() adapter.GetStaticMeshes(), Sub(x) CType(x, IMeshAdapter).GetLODs(), Function(x) CType(x, IMeshAdapter).GetLODs().Count() > 0,
-                                   Function(s, t) Counted(s, t, "static mesh", "es"))
+                                   Function(supported, total) Counted(supported, total, "static mesh", "es"))
             Case Else
                 Return LoadObjects(Function() adapter.GetSkeletalMeshes(), Sub(x) CType(x, IMeshAdapter).GetLODs(), Function(x) CType(x, IMeshAdapter).GetLODs().Count() > 0,
-                                   Function(s, t) Counted(s, t, "skeletal mesh", "es"))
+                                   Function(supported, total) Counted(supported, total, "skeletal mesh", "es"))
         End Select
     End Function
 
     ''' <summary>GetObjects + LoadObjects: every object is loaded before anything is counted.</summary>
     Private Shared Function LoadObjects(Of T As IObjectAdapter)(getValues As Func(Of IEnumerable(Of T)), load As Action(Of T), isSupported As Func(Of T, Boolean), getMessage As Func(Of Integer, Integer, String)) As String
-        Try
-            Dim values = getValues()
-            For Each value In values
-                load(value)
-            Next
-            Return $"OK: {getMessage(values.Count(isSupported), values.Count())}"
-        Catch ex As NotSupportedException
-            Return $"NotSupported: {ex.Message}"
-        Catch ex As Exception
-            Return $"ParsingError: {ex.Message}"
-        End Try
+        Dim values = getValues()
+        For Each value In values
+            load(value)
+        Next
+        Return $"OK: {getMessage(values.Count(isSupported), values.Count())}"
     End Function
 
     Private Shared Function Counted(supported As Integer, total As Integer, objectName As String, pluralSuffix As String) As String
@@ -109,18 +92,18 @@ Public Class FolderScanTests
     Public Sub ScanFolderReportsOneRowPerPackage(scanType As String, expected As String)
         Dim calls = ExplorerCalls.Started()
         Dim folder = TestPackages.NewFolder()
-        Dim b As New TestPackageBuilder()
-        Dim texture = b.AddTexture("Wood_D", UPixelFormat.PF_DXT1, TestTextures.SeededMips(UPixelFormat.PF_DXT1, 16, 8, 1, 3))
-        Dim materials = {b.AddExport("Material", "M_Wood", b.MaterialData({texture})), b.AddExport("Material", "M_Plain", b.MaterialData({}))}
-        b.AddStaticMesh("Crate", TestMeshes.Geometry(), materials)
-        b.AddSkeletalMesh("Hand", TestMeshes.Geometry(), materials)
-        b.Write(Path.Combine(folder, "Meshes.upk"))
+        Dim builder As New TestPackageBuilder()
+        Dim texture = builder.AddTexture("Wood_D", UPixelFormat.PF_DXT1, TestTextures.SeededMips(UPixelFormat.PF_DXT1, 16, 8, 1, 3))
+        Dim materials = {builder.AddExport("Material", "M_Wood", builder.MaterialData({texture})), builder.AddExport("Material", "M_Plain", builder.MaterialData({}))}
+        builder.AddStaticMesh("Crate", TestMeshes.Geometry(), materials)
+        builder.AddSkeletalMesh("Hand", TestMeshes.Geometry(), materials)
+        builder.Write(Path.Combine(folder, "Meshes.upk"))
         Directory.CreateDirectory(Path.Combine(folder, "Sub"))
         System.IO.File.WriteAllText(Path.Combine(folder, "Sub", "Readme.upk"), "not a package")
 
         Dim rows = GameManager.GetPackageFiles(New DirectoryInfo(folder), True).Select(Function(x) ScanPackage(calls, x, scanType, Platforms.PC)).ToArray()
 
-        Assert.Equal(String.Format(expected, b.Names.Count), rows(0))
+        Assert.Equal(String.Format(expected, builder.Names.Count), rows(0))
         Assert.StartsWith("Ignored: Not a UE3 package file: Invalid package signature", rows(1))
     End Sub
 
@@ -128,9 +111,9 @@ Public Class FolderScanTests
     <Fact>
     Public Sub DebugScanReadsEveryTexture()
         Dim calls = ExplorerCalls.Started()
-        Dim b = TestPackages.Sample()
-        b.AddTexture("Sign", UPixelFormat.PF_DXT5, TestTextures.SeededMips(UPixelFormat.PF_DXT5, 16, 8, 2, 7))
-        Dim file = b.Write(Path.Combine(TestPackages.NewFolder(), "Debug.upk"), CompressionFlag.LZO)
+        Dim builder = TestPackages.Sample()
+        builder.AddTexture("Sign", UPixelFormat.PF_DXT5, TestTextures.SeededMips(UPixelFormat.PF_DXT5, 16, 8, 2, 7))
+        Dim file = builder.Write(Path.Combine(TestPackages.NewFolder(), "Debug.upk"), CompressionFlag.LZO)
         Dim packageFolder = calls.GetGames(file, file.Directory, True, False).First().CreateDefaultPackageFolder()
 
         Dim package = UPKPackage.GetPackage(file, packageFolder)

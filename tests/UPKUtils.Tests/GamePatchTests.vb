@@ -23,18 +23,18 @@ Public Class GamePatchTests
     End Sub
 
     ''' <summary>A package written into a Dishonored folder, which is then opened as a game (OpenGameAsync with its id remappings).</summary>
-    Private Function WriteInGame(b As TestPackageBuilder, name As String) As FileInfo
-        Return b.Write(Path.Combine(TestPackages.NewFolder(), "Dishonored", "DishonoredGame\CookedPCConsole", name))
+    Private Function WriteInGame(builder As TestPackageBuilder, name As String) As FileInfo
+        Return builder.Write(Path.Combine(TestPackages.NewFolder(), "Dishonored", "DishonoredGame\CookedPCConsole", name))
     End Function
 
     ''' <summary>OpenFolderAsync's LoadPackage for one file of the game, then the package editor of its row.</summary>
     Private Function Open(file As FileInfo) As PackageEditor
-        Dim gameDir = file.Directory.Parent
-        Dim game = _calls.DetectGame(gameDir, False, False).First()
+        Dim gameFolder = file.Directory.Parent
+        Dim game = _calls.DetectGame(gameFolder, False, False).First()
         game.LoadIdRemappings(New GameRemapping())
-        Dim gameInstance = UPK.Utils.Installations.GameInstance.Create(gameDir, game)
+        Dim gameInstance = UPK.Utils.Installations.GameInstance.Create(gameFolder, game)
         Dim component = gameInstance.ValidComponents.First().Component
-        Dim folder = component.Game.AllFolders.First(Function(x) x.GetAllDirectories(gameInstance.GameDir).Any(Function(d) d.FullName = file.DirectoryName))
+        Dim folder = component.Game.AllFolders.First(Function(x) x.GetAllDirectories(gameInstance.GameDir).Any(Function(directory) directory.FullName = file.DirectoryName))
         Return New PackageEditor(_calls.LoadPackage(file, folder, New UPK.Utils.ExternalStorages.ExternalStorageResolver(gameInstance.GameDir, component.Game), component.Game))
     End Function
 
@@ -52,10 +52,10 @@ Public Class GamePatchTests
         Dim engine = editor.ObjectImports.First(Function(x) x.Adapter.Name.ToString() = "Engine")
         editor.AddImport("Engine", "Texture2D", "Wall", -(engine.Index + 1))
         editor.Open("Thing").Rename(added.Index)
-        Dim mat = editor.Open("Mat")
-        mat.Edit(Sub() mat.Property(Of FObjectIntPropertyAdapter)("Count").UpdateIntValue(42))
-        Dim label = mat.Property(Of FObjectStrPropertyAdapter)("Label")
-        mat.Edit(Sub() label.UpdateStringValue("Longer label", False), 7)
+        Dim material = editor.Open("Mat")
+        material.Edit(Sub() material.Property(Of FObjectIntPropertyAdapter)("Count").UpdateIntValue(42))
+        Dim label = material.Property(Of FObjectStrPropertyAdapter)("Label")
+        material.Edit(Sub() label.UpdateStringValue("Longer label", False), 7)
         Dim component = editor.Package.PackageFolder.GameComponent
         Dim myMod = New Workspace().MyMod(component)
 
@@ -73,29 +73,13 @@ Public Class GamePatchTests
         Assert.Equal({"Count=42", "Scale=1.5", "bLit=0", "Blend=BLEND_Opaque", "Label=Longer label", "Kind=Granite"}, Shown(copy, "Mat"))
     End Sub
 
-    ''' <summary>An edited import is written as an update of an existing entry, which LoadGamePatch refuses.</summary>
-    <Fact>
-    Public Sub PatchWithAnEditedImportCannotBeLoaded()
-        Dim file = WriteInGame(TestPackages.Sample(), "Sample.upk")
-        Dim editor = Open(file)
-        Dim import = editor.ObjectImports.First(Function(x) x.Adapter.Name.ToString() = "ObjectRedirector")
-        editor.EditImport(import, "Engine", "Class", "Redirector2", import.Adapter.Owner.Value.Index)
-        Dim patchFile = editor.ExportGamePatch(New DirectoryInfo(TestPackages.NewFolder()))
-
-        Dim patch As New PackagePatch(patchFile.FullName)
-        patch.Read(editor.Package.Profile)
-        Dim ex = Assert.Throws(Of InvalidOperationException)(Sub() Open(file).LoadPatch(patchFile))
-
-        Assert.Equal((import.Index, False), (patch.ObjectImports.Entries.Single().Index, patch.ObjectImports.Entries.Single().IsNew))
-        Assert.Equal("LoadGamePatch: Object import udpate is not supported", ex.Message)
-    End Sub
-
     ''' <summary>
-    ''' The library's own patcher (IPackageUpdater.ApplyPatch, mended): an import update takes the patch entry's
-    ''' values; a new name of the patch lands after the package's names.
+    ''' An edited import is written as an update of an existing entry: the editor's LoadGamePatch refuses it,
+    ''' the library's own patcher (IPackageUpdater.ApplyPatch) gives the import the patch entry's values and
+    ''' puts the patch's new name after the package's names.
     ''' </summary>
     <Fact>
-    Public Sub ApplyPatchUpdatesImportsWithThePatchValues()
+    Public Sub PatchWithAnEditedImportIsRefusedByTheEditorAndAppliedByThePatcher()
         Dim file = WriteInGame(TestPackages.Sample(), "Sample.upk")
         Dim editor = Open(file)
         Dim import = editor.ObjectImports.First(Function(x) x.Adapter.Name.ToString() = "ObjectRedirector")
@@ -105,11 +89,14 @@ Public Class GamePatchTests
         Dim patch As New PackagePatch(patchFile.FullName)
         patch.Read(target.Profile)
 
+        Dim thrown = Assert.Throws(Of InvalidOperationException)(Sub() Open(file).LoadPatch(patchFile))
         target.Updater.ApplyPatch(patch)
         Dim copyFile = New FileInfo(Path.Combine(file.DirectoryName, "Patched.upk"))
         target.Updater.Write(copyFile)
         Dim copy = OpenPackageTests.OpenFile(_calls, New FileInfo(copyFile.FullName))
 
+        Assert.Equal((import.Index, False), (patch.ObjectImports.Entries.Single().Index, patch.ObjectImports.Entries.Single().IsNew))
+        Assert.Equal("LoadGamePatch: Object import udpate is not supported", thrown.Message)
         Assert.Equal("Redirector2", copy.ObjectExports.Single(Function(x) x.ObjectName.ToString() = "Thing").ClassName)
         Assert.Equal("Redirector2", copy.Names.Names.Last())
     End Sub

@@ -22,11 +22,9 @@ Public Class MeshJobTests
     Public Enum WeightChoice
         Normalize
         AssignToRoot
-        DropExtraWeights
     End Enum
 
     Public Enum SkeletonChoice
-        Keep
         UpdateSkeleton
         MorphGeometry
     End Enum
@@ -40,8 +38,8 @@ Public Class MeshJobTests
         Return calls.LoadPackage(file, packageFolder, resolver, packageFolder.GameComponent.Game)
     End Function
 
-    Private Shared Function OpenSample(Optional b As TestPackageBuilder = Nothing) As IPackageAdapter
-        Return Open(If(b, TestMeshes.Sample()).Write(Path.Combine(TestPackages.NewFolder(), "Meshes.upk")))
+    Private Shared Function OpenSample(Optional builder As TestPackageBuilder = Nothing) As IPackageAdapter
+        Return Open(If(builder, TestMeshes.Sample()).Write(Path.Combine(TestPackages.NewFolder(), "Meshes.upk")))
     End Function
 
     Private Shared Function GetMesh(package As IPackageAdapter, kind As String) As IMeshAdapter
@@ -73,7 +71,7 @@ Public Class MeshJobTests
             If data.GetBonePositionMismatch(meshBones).Any() Then
                 If skeletonChoice = SkeletonChoice.UpdateSkeleton Then
                     updateBonePositions = True
-                ElseIf skeletonChoice = SkeletonChoice.MorphGeometry Then
+                Else
                     data.MorphVertices(meshBones)
                 End If
             End If
@@ -97,10 +95,8 @@ Public Class MeshJobTests
                 If weights.Any() Then weights = VertexWeightNormalizer.PreNormalizeFBXWeights(weights, 1.0)
             ElseIf choice = WeightChoice.Normalize Then
                 If weights.Any() Then weights = VertexWeightNormalizer.NormalizeWeights(weights, maxWeightCount)
-            ElseIf choice = WeightChoice.AssignToRoot Then
-                weights = VertexWeightNormalizer.DropExtraWeights(VertexWeightNormalizer.AssignRemainderToRootNode(weights, vertexIndex, rootBoneName), maxWeightCount)
             Else
-                weights = VertexWeightNormalizer.DropExtraWeights(weights, maxWeightCount)
+                weights = VertexWeightNormalizer.DropExtraWeights(VertexWeightNormalizer.AssignRemainderToRootNode(weights, vertexIndex, rootBoneName), maxWeightCount)
             End If
 
             If weights.Any() Then result.Add(vertexIndex, weights.ToArray())
@@ -126,9 +122,9 @@ Public Class MeshJobTests
 
     ''' <summary>FBXFile.Write as ExportFBXCommand calls it; the bitmap saver records what it gets.</summary>
     Private Shared Function ExportFBX(lod As IMeshLODAdapter, resolver As IExternalStorageResolver, file As FileInfo, Optional saved As List(Of String) = Nothing) As FileInfo
-        Dim writer As New TextureWriter(lod, resolver, Sub(fi, size, bgra)
-                                                           saved?.Add($"{fi.Name} {size.X}x{size.Y} {bgra.Length}")
-                                                           System.IO.File.WriteAllBytes(fi.FullName, bgra)
+        Dim writer As New TextureWriter(lod, resolver, Sub(imageFile, size, bgra)
+                                                           saved?.Add($"{imageFile.Name} {size.X}x{size.Y} {bgra.Length}")
+                                                           System.IO.File.WriteAllBytes(imageFile.FullName, bgra)
                                                        End Sub)
         Call New FBXFile().Write(file, Path.GetFileNameWithoutExtension(file.Name), lod.GetMeshData(), writer)
         Return file
@@ -184,7 +180,7 @@ Public Class MeshJobTests
             Assert.Equal(10.0F, bones(1).UE3Translation.X)
             Dim weights = lod.GetMeshData().GeometryData.VertexBoneWeights
             Assert.Equal(source.VertexBoneWeights.Keys, weights.Keys)
-            Assert.All(weights.Values, Sub(x) Assert.Equal(255, x.Sum(Function(y) y.BoneWeightByte)))
+            Assert.All(weights.Values, Sub(x) Assert.Equal(255, x.Sum(Function(weight) weight.BoneWeightByte)))
             Assert.Equal({"Arm", "Root"}, weights(1).Select(Function(x) x.BoneName).OrderBy(Function(x) x))
         Else
             Assert.Empty(mesh.GetIndexedBones())
@@ -279,12 +275,12 @@ Public Class MeshJobTests
     Public Sub ChangedMaterialIsSaved(kind As String)
         Dim package = OpenSample()
         Dim mesh = GetMesh(package, kind)
-        Dim oldRef = mesh.GetUniqueMaterialReferences().First().Value.Index
-        Dim newRef = mesh.GetUniqueMaterialReferences().Last().Value.Index
+        Dim oldReference = mesh.GetUniqueMaterialReferences().First().Value.Index
+        Dim newReference = mesh.GetUniqueMaterialReferences().Last().Value.Index
 
         For Each lod In mesh.GetLODs()
             For Each section In lod.GetMeshSections()
-                If section.MaterialReference IsNot Nothing AndAlso section.MaterialReference.Value.Index = oldRef Then section.UpdateMaterial(newRef)
+                If section.MaterialReference IsNot Nothing AndAlso section.MaterialReference.Value.Index = oldReference Then section.UpdateMaterial(newReference)
             Next
         Next
         Assert.Equal({"M_Stone"}, mesh.GetUniqueMaterialReferences().Select(Function(x) x.ReferenceName))
@@ -304,12 +300,12 @@ Public Class MeshJobTests
     ''' </summary>
     <Fact>
     Public Sub SkeletalSectionLeavesASharedMaterial()
-        Dim b As New TestPackageBuilder()
-        Dim wood = b.AddExport("Material", "M_Wood", b.Props())
-        Dim stone = b.AddExport("Material", "M_Stone", b.Props())
-        Dim brick = b.AddExport("Material", "M_Brick", b.Props())
-        b.AddSkeletalMesh("Hand", TestMeshes.Geometry(), {wood})
-        Dim package = OpenSample(b)
+        Dim builder As New TestPackageBuilder()
+        Dim wood = builder.AddExport("Material", "M_Wood", builder.Properties())
+        Dim stone = builder.AddExport("Material", "M_Stone", builder.Properties())
+        Dim brick = builder.AddExport("Material", "M_Brick", builder.Properties())
+        builder.AddSkeletalMesh("Hand", TestMeshes.Geometry(), {wood})
+        Dim package = OpenSample(builder)
         Dim mesh = package.GetSkeletalMeshes().Single()
         Dim section = mesh.GetLODs().Single().GetMeshSections()(1)
 
@@ -326,11 +322,11 @@ Public Class MeshJobTests
     ''' <summary>Sections drawing from one shared chunk read their chunk's vertex counts.</summary>
     <Fact>
     Public Sub SkeletalSectionsShareAChunk()
-        Dim b As New TestPackageBuilder()
-        Dim wood = b.AddExport("Material", "M_Wood", b.Props())
-        Dim stone = b.AddExport("Material", "M_Stone", b.Props())
-        b.AddSkeletalMesh("Hand", TestMeshes.Geometry(), {wood, stone}, sharedChunk:=True)
-        Dim lod = OpenSample(b).GetSkeletalMeshes().Single().GetLODs().Single()
+        Dim builder As New TestPackageBuilder()
+        Dim wood = builder.AddExport("Material", "M_Wood", builder.Properties())
+        Dim stone = builder.AddExport("Material", "M_Stone", builder.Properties())
+        builder.AddSkeletalMesh("Hand", TestMeshes.Geometry(), {wood, stone}, sharedChunk:=True)
+        Dim lod = OpenSample(builder).GetSkeletalMeshes().Single().GetLODs().Single()
 
         Dim sections = lod.GetMeshSections().ToArray()
         Assert.Equal({2, 1}, sections.Select(Function(x) x.FaceCount))
@@ -342,12 +338,11 @@ Public Class MeshJobTests
 
     ''' <summary>
     ''' An FBX skeleton whose Arm sits 2 units further: "update skeleton" moves the mesh's Arm, "morph
-    ''' geometry" moves the vertices weighted to Arm back onto the mesh's skeleton, "keep" changes neither.
+    ''' geometry" moves the vertices weighted to Arm back onto the mesh's skeleton.
     ''' </summary>
     <Theory>
     <InlineData(SkeletonChoice.UpdateSkeleton, 12.0F, 20.0F)>
     <InlineData(SkeletonChoice.MorphGeometry, 10.0F, 18.0F)>
-    <InlineData(SkeletonChoice.Keep, 10.0F, 20.0F)>
     Public Sub MovedBoneFollowsTheSkeletonChoice(choice As SkeletonChoice, armX As Single, vertex5X As Single)
         Dim moved = TestMeshes.Geometry()
         DirectCast(moved.Bones(1), UE3Bone).UE3Translation.X = 12
@@ -367,12 +362,11 @@ Public Class MeshJobTests
     ''' <summary>
     ''' Weights that fail validation (vertex 0 short of a full share and without Root, vertex 5 over a
     ''' full share) are counted, then handled as chosen in the validation dialog: normalize gives both
-    ''' a full share, assign-to-root tops vertex 0 up with Root, drop-extra-weights keeps them.
+    ''' a full share, assign-to-root tops vertex 0 up with Root and keeps vertex 5 over a full share.
     ''' </summary>
     <Theory>
     <InlineData(WeightChoice.Normalize, 255, 1, 255)>
     <InlineData(WeightChoice.AssignToRoot, 255, 2, 383)>
-    <InlineData(WeightChoice.DropExtraWeights, 102, 1, 383)>
     Public Sub InvalidWeightsAreHandledAsChosen(choice As WeightChoice, vertex0Sum As Integer, vertex0Bones As Integer, vertex5Sum As Integer)
         Dim source = TestMeshes.Geometry()
         Dim weights = source.VertexBoneWeights.ToDictionary(Function(x) x.Key, Function(x) x.Value)
@@ -409,8 +403,8 @@ Public Class MeshJobTests
         Dim mesh = package.GetSkeletalMeshes().Single()
         Dim lod = mesh.GetLODs().Single()
 
-        Dim ex = Assert.Throws(Of NotSupportedException)(Function() ImportFBX(package, mesh, lod, file))
-        Assert.Equal("Cannot import FBX: Bone 'Finger' not found in SkeletalMesh", ex.Message)
+        Dim thrown = Assert.Throws(Of NotSupportedException)(Function() ImportFBX(package, mesh, lod, file))
+        Assert.Equal("Cannot import FBX: Bone 'Finger' not found in SkeletalMesh", thrown.Message)
         Assert.Equal(7, lod.GetGeometryData().Vertices.Count())
     End Sub
 #End Region

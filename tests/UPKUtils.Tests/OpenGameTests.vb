@@ -22,16 +22,16 @@ Public Class OpenGameTests
 
     ''' <summary>A Dishonored folder: two packages sharing a texture id, a file that is no package, an LZX package.</summary>
     Private Shared Function CreateGameFolder() As DirectoryInfo
-        Dim gameDir = Path.Combine(TestPackages.NewFolder(), "Dishonored")
-        Dim cooked = Path.Combine(gameDir, CookedFolder)
+        Dim gameFolder = Path.Combine(TestPackages.NewFolder(), "Dishonored")
+        Dim cooked = Path.Combine(gameFolder, CookedFolder)
         For Each name In {"Town", "Docks"}
-            Dim b = TestPackages.Sample()
-            b.AddTexture("Sign", UPixelFormat.PF_DXT1, TestTextures.SeededMips(UPixelFormat.PF_DXT1, 16, 8, 1, name.Length))
-            b.Write(Path.Combine(cooked, name & ".upk"))
+            Dim builder = TestPackages.Sample()
+            builder.AddTexture("Sign", UPixelFormat.PF_DXT1, TestTextures.SeededMips(UPixelFormat.PF_DXT1, 16, 8, 1, name.Length))
+            builder.Write(Path.Combine(cooked, name & ".upk"))
         Next
         System.IO.File.WriteAllText(Path.Combine(cooked, "Readme.upk"), "not a package")
         TestPackages.Sample().Write(Path.Combine(cooked, "Native.upk"), CompressionFlag.LZX)
-        Return New DirectoryInfo(gameDir)
+        Return New DirectoryInfo(gameFolder)
     End Function
 
     ''' <summary>The package loop of OpenFolderAsync, with the texture registration's GetTextures.</summary>
@@ -48,11 +48,9 @@ Public Class OpenGameTests
                             Dim remappingFile = ExplorerCalls.GetRemappingFileInfo(game.FileInfo)
                             result.Errors.Add(adapter.RelativePathFileName, $"Warning: Package not found in {remappingFile.Name}. Re-generating Id remapping file might be necessary.")
                         End If
-                    Catch ex As InvalidPackageSignatureException
-                    Catch ex As NotSupportedException
-                        result.Errors.Add(PackageFolder.GetPackageRelativePathName(directory, packageFile), $"Package not supported: {ex.Message}")
-                    Catch ex As Exception
-                        result.Errors.Add(PackageFolder.GetPackageRelativePathName(directory, packageFile), $"Unexpected package error {ex.GetType().Name}: {ex.Message}")
+                    Catch packageError As InvalidPackageSignatureException
+                    Catch packageError As Exception
+                        result.Errors.Add(PackageFolder.GetPackageRelativePathName(directory, packageFile), $"Unexpected package error {packageError.GetType().Name}: {packageError.Message}")
                     End Try
                     If adapter IsNot Nothing Then
                         adapter.GetTextures()
@@ -107,7 +105,7 @@ Public Class OpenGameTests
         ' IdRemappingsManager.CreateMapping: every package gets an entry; a texture id defined in several
         ' packages keeps its id in the first and gets suffixes 1, 2... in the others.
         Dim stubs = loaded.Packages.ToDictionary(Function(x) x.RelativePathFileNameLowerCase, Function(x) New List(Of ObjectRemapping))
-        For Each duplicate In loaded.Packages.SelectMany(Function(p) p.GetTextureIds().Select(Function(id) (Package:=p, Id:=id.Id))).GroupBy(Function(x) x.Id).Where(Function(x) x.Count() > 1)
+        For Each duplicate In loaded.Packages.SelectMany(Function(package) package.GetTextureIds().Select(Function(id) (Package:=package, Id:=id.Id))).GroupBy(Function(x) x.Id).Where(Function(x) x.Count() > 1)
             For suffix = 1 To duplicate.Count() - 1
                 stubs(duplicate.ElementAt(suffix).Package.RelativePathFileNameLowerCase).Add(ObjectRemapping.Create(duplicate.Key, suffix))
             Next

@@ -53,31 +53,30 @@ Public Class OpenPackageTests
         System.IO.File.WriteAllBytes(fileName, {1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12})
         Dim file As New FileInfo(fileName)
 
-        Dim ex = Assert.Throws(Of InvalidPackageSignatureException)(Function() calls.GetGames(file, file.Directory, True, False))
-        Assert.Contains("04030201", ex.Message)
+        Dim thrown = Assert.Throws(Of InvalidPackageSignatureException)(Function() calls.GetGames(file, file.Directory, True, False))
+        Assert.Contains("04030201", thrown.Message)
         ' In a folder, such a file yields no game instead.
         Assert.Empty(calls.GetGames(file, file.Directory, False, False))
     End Sub
 
-    <Theory>
-    <InlineData(CompressionFlag.LZX)>
-    <InlineData(CompressionFlag.Oodle)>
-    Public Sub NativeCompressionIsNotSupported(flag As CompressionFlag)
+    ''' <summary>Oodle here; LZX, the other codec without a managed implementation, in OpenGameTests.</summary>
+    <Fact>
+    Public Sub NativeCompressionIsNotSupported()
         Dim calls = ExplorerCalls.Started()
-        Dim file = TestPackages.Sample().Write(Path.Combine(TestPackages.NewFolder(), "Native.upk"), flag)
+        Dim file = TestPackages.Sample().Write(Path.Combine(TestPackages.NewFolder(), "Native.upk"), CompressionFlag.Oodle)
 
         ' The stand-in's NotSupportedException reaches the view model wrapped by Compressor.Decompress.
-        Dim ex = Assert.Throws(Of InvalidOperationException)(Function() OpenFile(calls, file))
-        Assert.StartsWith($"Error during {flag} decompression", ex.Message)
-        Assert.Contains("is not available", ex.Message)
+        Dim thrown = Assert.Throws(Of InvalidOperationException)(Function() OpenFile(calls, file))
+        Assert.StartsWith("Error during Oodle decompression", thrown.Message)
+        Assert.Contains("is not available", thrown.Message)
     End Sub
 
     <Fact>
     Public Sub UnknownVersionsGetAGenericProfile()
         Dim calls = ExplorerCalls.Started()
-        Dim b As New TestPackageBuilder(868, 0)
-        b.AddExport("ObjectRedirector", "Thing", New Byte(7) {})
-        Dim file = b.Write(Path.Combine(TestPackages.NewFolder(), "Other.upk"))
+        Dim builder As New TestPackageBuilder(868, 0)
+        builder.AddExport("ObjectRedirector", "Thing", New Byte(7) {})
+        Dim file = builder.Write(Path.Combine(TestPackages.NewFolder(), "Other.upk"))
 
         Dim candidates = calls.GetGames(file, file.Directory, True, False)
         Dim adapter = OpenFile(calls, file)

@@ -1,11 +1,11 @@
 ' Usage: StaticMesh and SkeletalMesh exports for TestPackageBuilder (shipped profile, Dishonored PC 801/30). Each LOD is a
 ' template model (one section, one chunk, one placeholder vertex/index in each stream) filled by the library's own
 ' LoadGeometry from an in-memory geometry, then written with the library's Write methods.
-'   Dim geometry = TestMeshes.Geometry()                        ' 7 vertices, sections of 2 and 1 triangles, Root/Arm skeleton
-'   b.AddStaticMesh("Crate", geometry, {mat1, mat2})            ' one material reference per section
-'   b.AddSkeletalMesh("Hand", geometry, {mat1, mat2})           ' skeleton from geometry.Bones, weights from VertexBoneWeights,
-'                                                               ' LODInfo(0).bEnableShadowCasting on for every section;
-'                                                               ' sharedChunk:=True makes the sections share one chunk
+'   Dim geometry = TestMeshes.Geometry()                          ' 7 vertices, sections of 2 and 1 triangles, Root/Arm skeleton
+'   builder.AddStaticMesh("Crate", geometry, {wood, stone})       ' one material reference per section
+'   builder.AddSkeletalMesh("Hand", geometry, {wood, stone})      ' skeleton from geometry.Bones, weights from VertexBoneWeights,
+'                                                                 ' LODInfo(0).bEnableShadowCasting on for every section;
+'                                                                 ' sharedChunk:=True makes the sections share one chunk
 ' TestMeshes.Sample() is the standard mesh package: texture Wood_D, materials M_Wood (Texture = Wood_D) and M_Stone, static
 ' mesh Crate and skeletal mesh Hand on that geometry.
 Imports UPK.Utils.Adapters.Objects.Textures
@@ -55,70 +55,70 @@ Public Module TestMeshes
     End Function
 
     Public Function Sample() As TestPackageBuilder
-        Dim b As New TestPackageBuilder()
-        Dim texture = b.AddTexture("Wood_D", UPixelFormat.PF_DXT1, TestTextures.BlockMips(UPixelFormat.PF_DXT1, 16, 8, 1))
-        Dim wood = b.AddExport("Material", "M_Wood", b.Props(b.ObjectProp("Texture", texture)))
-        Dim stone = b.AddExport("Material", "M_Stone", b.Props())
-        b.AddStaticMesh("Crate", Geometry(), {wood, stone})
-        b.AddSkeletalMesh("Hand", Geometry(), {wood, stone})
-        Return b
+        Dim builder As New TestPackageBuilder()
+        Dim texture = builder.AddTexture("Wood_D", UPixelFormat.PF_DXT1, TestTextures.BlockMips(UPixelFormat.PF_DXT1, 16, 8, 1))
+        Dim wood = builder.AddExport("Material", "M_Wood", builder.Properties(builder.ObjectProperty("Texture", texture)))
+        Dim stone = builder.AddExport("Material", "M_Stone", builder.Properties())
+        builder.AddStaticMesh("Crate", Geometry(), {wood, stone})
+        builder.AddSkeletalMesh("Hand", Geometry(), {wood, stone})
+        Return builder
     End Function
 
     <Extension>
-    Public Function AddStaticMesh(b As TestPackageBuilder, name As String, data As IExtendedGeometryData, materials As Integer()) As Integer
-        Dim p = b.Profile
-        Dim props = b.Props()
-        Return b.AddExport("StaticMesh", name, Function(objectOffset) Bytes(p, Sub(w, ms)
-                                                                                  w.WriteBytes(props)
-                                                                                  Bounds(data).Write(w, p)
-                                                                                  UObjectReference.Create(0).Write(w, p) ' body setup
-                                                                                  Call New TBulkArray(Of FkDOPNodeLegacy)().Write(w, p)
-                                                                                  Call New TBulkArray(Of FkDOPTriangle)().Write(w, p)
-                                                                                  w.WriteInt32(18) ' internal version
-                                                                                  w.WriteInt32(1) ' LOD count
-                                                                                  StaticLOD(data, materials, objectOffset + ms.Length, p).Write(w, p)
-                                                                              End Sub))
+    Public Function AddStaticMesh(builder As TestPackageBuilder, name As String, data As IExtendedGeometryData, materials As Integer()) As Integer
+        Dim profile = builder.Profile
+        Dim properties = builder.Properties()
+        Return builder.AddExport("StaticMesh", name, Function(objectOffset) Bytes(profile, Sub(writer, stream)
+                                                                                              writer.WriteBytes(properties)
+                                                                                              Bounds(data).Write(writer, profile)
+                                                                                              UObjectReference.Create(0).Write(writer, profile) ' body setup
+                                                                                              Call New TBulkArray(Of FkDOPNodeLegacy)().Write(writer, profile)
+                                                                                              Call New TBulkArray(Of FkDOPTriangle)().Write(writer, profile)
+                                                                                              writer.WriteInt32(18) ' internal version
+                                                                                              writer.WriteInt32(1) ' LOD count
+                                                                                              StaticLOD(data, materials, objectOffset + stream.Length, profile).Write(writer, profile)
+                                                                                          End Sub))
     End Function
 
     <Extension>
-    Public Function AddSkeletalMesh(b As TestPackageBuilder, name As String, data As IExtendedGeometryData, materials As Integer(), Optional sharedChunk As Boolean = False) As Integer
+    Public Function AddSkeletalMesh(builder As TestPackageBuilder, name As String, data As IExtendedGeometryData, materials As Integer(), Optional sharedChunk As Boolean = False) As Integer
         ' LODInfo(0).bEnableShadowCasting: one flag byte per section, all on.
         Dim flags = BitConverter.GetBytes(data.SectionTriangleCounts.Count()).Concat(Enumerable.Repeat(CByte(1), data.SectionTriangleCounts.Count())).ToArray()
-        Dim lodInfo = BitConverter.GetBytes(1).Concat(b.Tag("bEnableShadowCasting", "ArrayProperty", flags)).Concat(b.NameRef("None")).ToArray()
-        Dim props = b.Props(b.Tag("LODInfo", "ArrayProperty", lodInfo))
-        Dim boneNames = data.Bones.Select(Function(x) b.AddName(x.Name)).ToArray()
-        Return b.AddExport("SkeletalMesh", name, Function(objectOffset) SkeletalMeshData(b.Profile, props, boneNames, data, materials, sharedChunk, objectOffset))
+        Dim lodInfo = BitConverter.GetBytes(1).Concat(builder.Tag("bEnableShadowCasting", "ArrayProperty", flags)).Concat(builder.NameReference("None")).ToArray()
+        Dim properties = builder.Properties(builder.Tag("LODInfo", "ArrayProperty", lodInfo))
+        Dim boneNames = data.Bones.Select(Function(x) builder.AddName(x.Name)).ToArray()
+        Return builder.AddExport("SkeletalMesh", name, Function(objectOffset) SkeletalMeshData(builder.Profile, properties, boneNames, data, materials, sharedChunk, objectOffset))
     End Function
 
-    Private Function SkeletalMeshData(p As IPackageProfile, props As Byte(), boneNames As Integer(), data As IExtendedGeometryData, materials As Integer(), sharedChunk As Boolean, objectOffset As Long) As Byte()
+    Private Function SkeletalMeshData(profile As IPackageProfile, properties As Byte(), boneNames As Integer(), data As IExtendedGeometryData, materials As Integer(), sharedChunk As Boolean, objectOffset As Long) As Byte()
         Dim bones = data.Bones.ToList()
-        Return Bytes(p, Sub(w, ms)
-                            w.WriteBytes(props)
-                            Call New UNameIndex().Write(w, p) ' bone name: None
-                            Call New FVector().Write(w, p) ' offset
-                            w.WriteSingle(1.0F) ' radius
-                            Bounds(data).Write(w, p)
-                            Dim materialRefs As New TArray(Of UObjectReference)()
-                            materials.ToList().ForEach(Sub(x) materialRefs.AddItem(UObjectReference.Create(x)))
-                            materialRefs.Write(w, p)
-                            Call New FVector().Write(w, p) ' mesh origin
-                            Call New FRotator().Write(w, p)
-                            Call New TArray(Of ByteArrayItem)().Write(w, p) ' edge skeleton
-                            Dim skeleton As New TArray(Of FMeshBone)()
-                            For i = 0 To bones.Count - 1
-                                Dim bone = bones(i)
-                                skeleton.AddItem(New FMeshBone With {
-                                    .Name = New UNameIndex With {.NameIndex = boneNames(i)},
-                                    .BonePos = New VJointPos With {.Orientation = bone.UE3Rotation, .Position = bone.UE3Translation},
-                                    .ParentIndex = If(bone.Parent Is Nothing, i, bones.IndexOf(bone.Parent)),
-                                    .NumChildren = bones.Where(Function(x) x.Parent Is bone).Count()})
-                            Next
-                            skeleton.Write(w, p)
-                            w.WriteInt32(bones.Count) ' skeletal depth
-                            w.WriteInt32(1) ' LOD count
-                            SkeletalLOD(data, materials.Length, sharedChunk, objectOffset + ms.Length, p).Write(w, p)
-                            Call New TArray(Of FNameWithInt32)().Write(w, p)
-                        End Sub)
+        Return Bytes(profile, Sub(writer, stream)
+                                  writer.WriteBytes(properties)
+                                  Call New UNameIndex().Write(writer, profile) ' bone name: None
+                                  Call New FVector().Write(writer, profile) ' offset
+                                  writer.WriteSingle(1.0F) ' radius
+                                  Bounds(data).Write(writer, profile)
+                                  Dim materialReferences As New TArray(Of UObjectReference)()
+                                  materials.ToList().ForEach(Sub(x) materialReferences.AddItem(UObjectReference.Create(x)))
+                                  materialReferences.Write(writer, profile)
+                                  Call New FVector().Write(writer, profile) ' mesh origin
+                                  Call New FRotator().Write(writer, profile)
+                                  Call New TArray(Of ByteArrayItem)().Write(writer, profile) ' edge skeleton
+                                  Dim skeleton As New TArray(Of FMeshBone)()
+                                  For i = 0 To bones.Count - 1
+                                      Dim bone = bones(i)
+                                      skeleton.AddItem(New FMeshBone With {
+                                          .Name = New UNameIndex With {.NameIndex = boneNames(i)},
+                                          .BonePos = New VJointPos With {.Orientation = bone.UE3Rotation, .Position = bone.UE3Translation},
+                                          .ParentIndex = If(bone.Parent Is Nothing, i, bones.IndexOf(bone.Parent)),
+                                          .NumChildren = bones.Where(Function(x) x.Parent Is bone).Count()})
+                                  Next
+                                  skeleton.Write(writer, profile)
+                                  writer.WriteInt32(bones.Count) ' skeletal depth
+                                  writer.WriteInt32(1) ' LOD count
+                                  SkeletalLOD(data, materials.Length, sharedChunk, objectOffset + stream.Length, profile).Write(writer, profile)
+                                  Call New TArray(Of FNameWithInt32)().Write(writer, profile)
+                              End Sub)
     End Function
 
     Private Function Bounds(data As IGeometryData) As FBoxSphereBounds
@@ -128,11 +128,11 @@ Public Module TestMeshes
     End Function
 
     ''' <summary>Template model of the profile: one section, one placeholder in each stream LoadGeometry replaces.</summary>
-    Private Function StaticLOD(data As IExtendedGeometryData, materials As Integer(), offset As Long, p As IPackageProfile) As FStaticMeshLODModel
+    Private Function StaticLOD(data As IExtendedGeometryData, materials As Integer(), offset As Long, profile As IPackageProfile) As FStaticMeshLODModel
         Dim section As New FStaticMeshSection With {.Material = UObjectReference.Create(materials(0)), .EnableShadowCasting = 1, .TriangleIndexRanges = New TArray(Of Int32Pair)()}
         section.TriangleIndexRanges.AddItem(New Int32Pair())
         Dim lod As New FStaticMeshLODModel With {
-            .BulkData = FByteBulkData.Create(CompressionFlag.None, offset, New Byte() {}, 0, False, False, p),
+            .BulkData = FByteBulkData.Create(CompressionFlag.None, offset, New Byte() {}, 0, False, False, profile),
             .Sections = New TArray(Of FStaticMeshSection)(),
             .VertexStream = New FStaticMeshVertexStream With {.VertexSize = 12, .Verts = New TBulkArray(Of FVector)()},
             .UVStream = New FStaticMeshUVStream With {.UVSetCount = 2, .ItemSize = 24, .UseFullPrecisionUVs = 1, .HasStaticFloatUVs = True, .HasPosAndNormals = True, .UVs = New TBulkArray(Of FStaticMeshUVItem)()},
@@ -144,7 +144,7 @@ Public Module TestMeshes
         lod.UVStream.UVs.AddItem(New FStaticMeshUVItem With {.HasPosAndNormals = True, .HasUVFloat = True, .UVSetCount = 2, .Tangent = New FPackedNormal(), .Normal = New FPackedNormal()})
         lod.Indices.Indices.AddItem(New UInt16ArrayItem())
 
-        lod.LoadGeometry(data, p)
+        lod.LoadGeometry(data, profile)
         For i = 1 To materials.Length - 1
             lod.Sections.Items(i).Material.Update(materials(i))
         Next
@@ -152,14 +152,14 @@ Public Module TestMeshes
     End Function
 
     ''' <summary>With sharedChunk, every section draws from one chunk holding all vertices and bones.</summary>
-    Private Function SkeletalLOD(data As IExtendedGeometryData, materialCount As Integer, sharedChunk As Boolean, offset As Long, p As IPackageProfile) As FStaticLODModel
+    Private Function SkeletalLOD(data As IExtendedGeometryData, materialCount As Integer, sharedChunk As Boolean, offset As Long, profile As IPackageProfile) As FStaticLODModel
         Dim lod As New FStaticLODModel With {
             .Sections = New TArray(Of FSkelMeshSection)(),
             .IndexBuffer = New FSkelIndexBuffer With {.ItemSize = 2, .Indices16 = New TBulkArray(Of UInt16ArrayItem)()},
             .UsedBones = New TArray(Of Int16ArrayItem)(),
             .Chunks = New TArray(Of FSkelMeshChunk)(),
             .F24ByteArray = New TArray(Of ByteArrayItem)(),
-            .BulkData = FByteBulkData.Create(CompressionFlag.None, 0, New Byte() {}, 0, False, False, p),
+            .BulkData = FByteBulkData.Create(CompressionFlag.None, 0, New Byte() {}, 0, False, False, profile),
             .NumUVSets = 2,
             .GPUSkin = New FSkeletalMeshVertexBuffer With {.NumUVSets = 2, .UVSetCount = 2, .bUseFullPrecisionUVs = 1, .VertexType = VertexType.Float,
                                                            .MeshExtension = New FVector(), .MeshOrigin = New FVector(), .VertsFloat = New TBulkArray(Of FGPUVertFloat)()},
@@ -175,7 +175,7 @@ Public Module TestMeshes
             loaded.SectionTriangleCounts = {counts.Sum()}
             loaded.SectionVertexCounts = {data.SectionVertexCounts.Sum()}
         End If
-        lod.LoadGeometry(loaded, New BoneMap(data.VertexBoneWeights, data.Bones), p)
+        lod.LoadGeometry(loaded, New BoneMap(data.VertexBoneWeights, data.Bones), profile)
         If sharedChunk Then
             lod.Sections.Items(0).NumTriangles = counts(0)
             For i = 1 To counts.Length - 1
@@ -186,17 +186,17 @@ Public Module TestMeshes
             lod.Sections.Items(i).MaterialIndex = CShort(i)
         Next
         ' The bulk data follows everything but itself, the UV set count, the vertex buffer and the influences.
-        Dim tail = 16 + 4 + lod.GPUSkin.GetCalculatedLocalDataSize(p) + lod.ExtraVertexInfluences.GetCalculatedLocalDataSize(p)
-        lod.BulkData = FByteBulkData.Create(CompressionFlag.None, offset + lod.GetCalculatedLocalDataSize(p) - tail, New Byte() {}, 0, False, False, p)
+        Dim tail = 16 + 4 + lod.GPUSkin.GetCalculatedLocalDataSize(profile) + lod.ExtraVertexInfluences.GetCalculatedLocalDataSize(profile)
+        lod.BulkData = FByteBulkData.Create(CompressionFlag.None, offset + lod.GetCalculatedLocalDataSize(profile) - tail, New Byte() {}, 0, False, False, profile)
         lod.BulkData.ElementSize = 2
         Return lod
     End Function
 
-    Private Function Bytes(p As IPackageProfile, write As Action(Of IUBinaryWriter, MemoryStream)) As Byte()
-        Dim ms As New MemoryStream()
-        Using w As New UUncompressedBinaryWriter(ms, DataRange.FromSize(0, 0), p.Id.Endianness)
-            write(w, ms)
+    Private Function Bytes(profile As IPackageProfile, write As Action(Of IUBinaryWriter, MemoryStream)) As Byte()
+        Dim stream As New MemoryStream()
+        Using writer As New UUncompressedBinaryWriter(stream, DataRange.FromSize(0, 0), profile.Id.Endianness)
+            write(writer, stream)
         End Using
-        Return ms.ToArray()
+        Return stream.ToArray()
     End Function
 End Module

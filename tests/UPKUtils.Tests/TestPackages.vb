@@ -2,17 +2,17 @@
 ' 801/30, little-endian) through the library's own writers (FNameEntry.Create, FObjectImport.Create,
 ' FObjectExport.SetNull + Write, FCompressedChunkDefinition.Create, CompressedChunk.CreateDiskData); only the
 ' summary is written by hand, field by field in the order FPackageFileSummary reads it for the profile.
-'   Dim b As New TestPackageBuilder()
-'   Dim group = b.AddExport("Package", "Group1", {})                                  ' returns the export reference (1-based)
-'   b.AddExport("Material", "Mat1", b.MaterialData({}, b.IntProp("Count", 3), b.NameProp("Kind", "Stone")), group)
-'   b.AddExport("ObjectRedirector", "Thing", b.Props(b.ObjectProp("DestinationObject", group)))
-'   b.AddExport("Texture2D", "Tex1", Function(offset) MakeTextureData(offset))      ' data that needs its own file offset
-'   Dim file = b.Write(Path.Combine(TestPackages.NewFolder(), "Sample.upk"), CompressionFlag.LZO)
+'   Dim builder As New TestPackageBuilder()
+'   Dim group = builder.AddExport("Package", "Group1", {})                            ' returns the export reference (1-based)
+'   builder.AddExport("Material", "Mat1", builder.MaterialData({}, builder.IntProperty("Count", 3), builder.NameProperty("Kind", "Stone")), group)
+'   builder.AddExport("ObjectRedirector", "Thing", builder.Properties(builder.ObjectProperty("DestinationObject", group)))
+'   builder.AddExport("Texture2D", "Tex1", Function(offset) MakeTextureData(offset)) ' data that needs its own file offset
+'   Dim file = builder.Write(Path.Combine(TestPackages.NewFolder(), "Sample.upk"), CompressionFlag.LZO)
 ' AddName/AddImport/AddClass return a name index / an import reference (-1 for the first import). Object data is
-' raw bytes: Props() gives the net index, the tags and the closing None; IntProp/FloatProp/BoolProp/NameProp/
-' ObjectProp/StrProp/ByteProp/StructProp/Tag build one tag each (names are added on the fly); MaterialData(textures,
-' tags) is a whole Material (properties and material resource). A data function is called once with offset 0
-' to size the object and once with its final offset (its size must not change).
+' raw bytes: Properties() gives the net index, the tags and the closing None; IntProperty/FloatProperty/
+' BoolProperty/NameProperty/ObjectProperty/StringProperty/ByteProperty/StructProperty/Tag build one tag each (names
+' are added on the fly); MaterialData(textures, tags) is a whole Material (properties and material resource). A data
+' function is called once with offset 0 to size the object and once with its final offset (its size must not change).
 ' Write(path, flag) compresses everything after the summary in 1 MiB chunks (ZLIB, LZO, LZ4; LZX and Oodle
 ' chunks hold raw blocks, since their stand-ins cannot compress, so reading them fails in the codec).
 ' TestPackages.Sample() is the standard small package (a group, a material with three properties, a plain object).
@@ -90,68 +90,68 @@ Public Class TestPackageBuilder
 
 #Region "Object data"
     ''' <summary>Object data of a class read through tagged properties: net index, tags, None.</summary>
-    Public Function Props(ParamArray tags As Byte()()) As Byte()
-        Return Bytes(Sub(w)
-                         If Profile.Object.HasNetIndex Then w.WriteInt32(0)
-                         For Each t In tags
-                             w.WriteBytes(t)
+    Public Function Properties(ParamArray tags As Byte()()) As Byte()
+        Return Bytes(Sub(writer)
+                         If Profile.Object.HasNetIndex Then writer.WriteInt32(0)
+                         For Each tagData In tags
+                             writer.WriteBytes(tagData)
                          Next
-                         w.WriteBytes(NameRef(UPK.Utils.UConstants.None))
+                         writer.WriteBytes(NameReference(UPK.Utils.UConstants.None))
                      End Sub)
     End Function
 
-    Public Function NameRef(value As String, Optional suffix As Integer = 0) As Byte()
+    Public Function NameReference(value As String, Optional suffix As Integer = 0) As Byte()
         Dim index = AddName(value)
-        Return Bytes(Sub(w)
-                         w.WriteInt32(index)
-                         w.WriteInt32(suffix)
+        Return Bytes(Sub(writer)
+                         writer.WriteInt32(index)
+                         writer.WriteInt32(suffix)
                      End Sub)
     End Function
 
     ''' <summary>One property tag followed by its value; size is the value's length unless given.</summary>
     Public Function Tag(name As String, type As String, value As Byte(), Optional structName As String = Nothing, Optional size As Integer? = Nothing) As Byte()
-        Return Bytes(Sub(w)
-                         w.WriteBytes(NameRef(name))
-                         w.WriteBytes(NameRef(type))
-                         w.WriteInt32(If(size, value.Length))
-                         w.WriteInt32(0)
-                         If structName IsNot Nothing Then w.WriteBytes(NameRef(structName))
-                         w.WriteBytes(value)
+        Return Bytes(Sub(writer)
+                         writer.WriteBytes(NameReference(name))
+                         writer.WriteBytes(NameReference(type))
+                         writer.WriteInt32(If(size, value.Length))
+                         writer.WriteInt32(0)
+                         If structName IsNot Nothing Then writer.WriteBytes(NameReference(structName))
+                         writer.WriteBytes(value)
                      End Sub)
     End Function
 
-    Public Function IntProp(name As String, value As Integer) As Byte()
+    Public Function IntProperty(name As String, value As Integer) As Byte()
         Return Tag(name, "IntProperty", BitConverter.GetBytes(value))
     End Function
 
-    Public Function FloatProp(name As String, value As Single) As Byte()
+    Public Function FloatProperty(name As String, value As Single) As Byte()
         Return Tag(name, "FloatProperty", BitConverter.GetBytes(value))
     End Function
 
-    Public Function BoolProp(name As String, value As Boolean) As Byte()
+    Public Function BoolProperty(name As String, value As Boolean) As Byte()
         Dim data = If(Profile.Object.FPropertyTag.IsBoolPropertyStoredAsByte, {CByte(If(value, 1, 0))}, BitConverter.GetBytes(If(value, 1, 0)))
         Return Tag(name, "BoolProperty", data, size:=0)
     End Function
 
-    Public Function NameProp(name As String, value As String) As Byte()
-        Return Tag(name, "NameProperty", NameRef(value))
+    Public Function NameProperty(name As String, value As String) As Byte()
+        Return Tag(name, "NameProperty", NameReference(value))
     End Function
 
-    Public Function ObjectProp(name As String, reference As Integer) As Byte()
+    Public Function ObjectProperty(name As String, reference As Integer) As Byte()
         Return Tag(name, "ObjectProperty", BitConverter.GetBytes(reference))
     End Function
 
-    Public Function StrProp(name As String, value As String) As Byte()
-        Return Tag(name, "StrProperty", Bytes(Sub(w) FString.CreateASCIISTring(value).Write(w)))
+    Public Function StringProperty(name As String, value As String) As Byte()
+        Return Tag(name, "StrProperty", Bytes(Sub(writer) FString.CreateASCIISTring(value).Write(writer)))
     End Function
 
     ''' <summary>An enum byte in its 8-byte form (enum name, value name) as profiles from 633 read it.</summary>
-    Public Function ByteProp(name As String, enumName As String, value As String) As Byte()
-        Dim data = NameRef(enumName).Concat(NameRef(value)).ToArray()
+    Public Function ByteProperty(name As String, enumName As String, value As String) As Byte()
+        Dim data = NameReference(enumName).Concat(NameReference(value)).ToArray()
         Return Tag(name, "ByteProperty", data, size:=8)
     End Function
 
-    Public Function StructProp(name As String, structName As String, data As Byte()) As Byte()
+    Public Function StructProperty(name As String, structName As String, data As Byte()) As Byte()
         Return Tag(name, "StructProperty", data, structName)
     End Function
 
@@ -161,25 +161,25 @@ Public Class TestPackageBuilder
     ''' </summary>
     Public Function MaterialData(textures As Integer(), ParamArray tags As Byte()()) As Byte()
         If Profile.Id.FileVersion < 656 OrElse Profile.Id.FileVersion >= 853 Then Throw New NotSupportedException($"No material data for profile {Profile.Id}")
-        Dim properties = Props(tags.Concat(textures.Select(Function(x) ObjectProp("Texture", x))).ToArray())
-        Return properties.Concat(Bytes(Sub(w)
-                                           w.WriteInt32(0)
-                                           w.WriteInt32(textures.Length)
-                                           For Each t In textures
-                                               w.WriteInt32(t)
-                                               w.WriteInt32(0)
-                                           Next
-                                           w.WriteInt32(0)
-                                           w.WriteNullBytes(16)
-                                           w.WriteInt32(0)
-                                           w.WriteInt32(textures.Length)
-                                           For Each t In textures
-                                               w.WriteInt32(t)
-                                           Next
-                                           w.WriteNullBytes(24)
-                                           w.WriteInt32(0)
-                                           w.WriteInt32(0)
-                                       End Sub)).ToArray()
+        Dim propertyData = Properties(tags.Concat(textures.Select(Function(x) ObjectProperty("Texture", x))).ToArray())
+        Return propertyData.Concat(Bytes(Sub(writer)
+                                             writer.WriteInt32(0)
+                                             writer.WriteInt32(textures.Length)
+                                             For Each texture In textures
+                                                 writer.WriteInt32(texture)
+                                                 writer.WriteInt32(0)
+                                             Next
+                                             writer.WriteInt32(0)
+                                             writer.WriteNullBytes(16)
+                                             writer.WriteInt32(0)
+                                             writer.WriteInt32(textures.Length)
+                                             For Each texture In textures
+                                                 writer.WriteInt32(texture)
+                                             Next
+                                             writer.WriteNullBytes(24)
+                                             writer.WriteInt32(0)
+                                             writer.WriteInt32(0)
+                                         End Sub)).ToArray()
     End Function
 #End Region
 
@@ -193,32 +193,32 @@ Public Class TestPackageBuilder
     Public Function Build(Optional compression As CompressionFlag = CompressionFlag.None) As Byte()
         ' Sizing the object data first also adds the names its tags use.
         Dim sizes = _exports.Select(Function(x) CLng(x.Data(0).Length)).ToArray()
-        Dim nameData = Bytes(Sub(w) _names.ForEach(Sub(n) FNameEntry.Create(Profile, n, False, Nothing).Write(w, Profile)))
-        Dim importData = Bytes(Sub(w) _imports.ForEach(Sub(x) FObjectImport.Create(Profile, NameIndex(x.PackageName), NameIndex(x.ClassName), NameIndex(x.ObjectName), UObjectReference.Create(x.Owner), Nothing).Write(w, Profile)))
+        Dim nameData = Bytes(Sub(writer) _names.ForEach(Sub(name) FNameEntry.Create(Profile, name, False, Nothing).Write(writer, Profile)))
+        Dim importData = Bytes(Sub(writer) _imports.ForEach(Sub(x) FObjectImport.Create(Profile, NameIndex(x.PackageName), NameIndex(x.ClassName), NameIndex(x.ObjectName), UObjectReference.Create(x.Owner), Nothing).Write(writer, Profile)))
         Dim exportTableSize = ExportTable(New Long(sizes.Length - 1) {}, sizes).Length
         Dim dependsSize = 4 * _exports.Count
         Dim payloadSize = nameData.Length + importData.Length + exportTableSize + dependsSize + sizes.Sum()
         Dim chunkCount = If(compression = CompressionFlag.None, 0, CInt(Math.Ceiling(payloadSize / ChunkSize)))
 
         ' Uncompressed offsets count the chunk table as its count only; on disk the chunks follow the whole table.
-        Dim l As New Layout With {.Compression = compression}
-        l.NameOffset = Summary(l, 0).Length
-        Dim diskSummarySize = Summary(l, chunkCount).Length
-        l.ImportOffset = l.NameOffset + nameData.Length
-        l.ExportOffset = l.ImportOffset + importData.Length
-        l.DependsOffset = l.ExportOffset + exportTableSize
-        l.HeaderSize = CInt(l.DependsOffset + dependsSize)
+        Dim layout As New Layout With {.Compression = compression}
+        layout.NameOffset = Summary(layout, 0).Length
+        Dim diskSummarySize = Summary(layout, chunkCount).Length
+        layout.ImportOffset = layout.NameOffset + nameData.Length
+        layout.ExportOffset = layout.ImportOffset + importData.Length
+        layout.DependsOffset = layout.ExportOffset + exportTableSize
+        layout.HeaderSize = CInt(layout.DependsOffset + dependsSize)
         Dim offsets(sizes.Length - 1) As Long
         Dim objectData As New List(Of Byte)
         For i = 0 To _exports.Count - 1
-            offsets(i) = l.HeaderSize + objectData.Count
+            offsets(i) = layout.HeaderSize + objectData.Count
             Dim nameCount = _names.Count
             Dim data = _exports(i).Data(offsets(i))
             If data.Length <> sizes(i) OrElse _names.Count <> nameCount Then Throw New InvalidOperationException($"Object data of export {i} changed with its offset")
             objectData.AddRange(data)
         Next
         Dim payload = nameData.Concat(importData).Concat(ExportTable(offsets, sizes)).Concat(New Byte(dependsSize - 1) {}).Concat(objectData).ToArray()
-        If compression = CompressionFlag.None Then Return Summary(l, 0).Concat(payload).ToArray()
+        If compression = CompressionFlag.None Then Return Summary(layout, 0).Concat(payload).ToArray()
 
         ' The stand-ins of LZX and Oodle cannot compress: such chunks keep raw blocks under the package's flag.
         Dim diskFlag = If(compression = CompressionFlag.LZX OrElse compression = CompressionFlag.Oodle, CompressionFlag.None, compression)
@@ -227,11 +227,11 @@ Public Class TestPackageBuilder
         For i = 0 To chunkCount - 1
             Dim part = payload.Skip(i * ChunkSize).Take(ChunkSize).ToArray()
             Dim disk = CompressedChunk.CreateDiskData(part, Profile, diskFlag)
-            l.Chunks.Add(FCompressedChunkDefinition.Create(l.NameOffset + i * ChunkSize, part.Length, diskOffset, disk.Length, Profile))
+            layout.Chunks.Add(FCompressedChunkDefinition.Create(layout.NameOffset + i * ChunkSize, part.Length, diskOffset, disk.Length, Profile))
             diskOffset += disk.Length
             chunks.Add(disk)
         Next
-        Return Summary(l, chunkCount).Concat(chunks.SelectMany(Function(x) x)).ToArray()
+        Return Summary(layout, chunkCount).Concat(chunks.SelectMany(Function(x) x)).ToArray()
     End Function
 
     Private Class Layout
@@ -242,7 +242,7 @@ Public Class TestPackageBuilder
     End Class
 
     Private Function ExportTable(offsets As Long(), sizes As Long()) As Byte()
-        Return Bytes(Sub(w)
+        Return Bytes(Sub(writer)
                          For i = 0 To _exports.Count - 1
                              Dim export As New FObjectExport()
                              export.SetNull(Profile)
@@ -251,71 +251,71 @@ Public Class TestPackageBuilder
                              export.ObjectName.NameIndex = _exports(i).ObjectName
                              export.SerializedData.Offset = offsets(i)
                              export.SerializedData.Size = sizes(i)
-                             export.Write(w, Profile)
+                             export.Write(writer, Profile)
                          Next
                      End Sub)
     End Function
 
     ''' <summary>The summary in FPackageFileSummary.ReadData order for the profile, then the extra data.</summary>
-    Private Function Summary(l As Layout, chunkCount As Integer) As Byte()
-        Dim s = Profile.Summary
-        If s.Midway.IsMidwayEngine OrElse s.Arrays.HasObfuscatedNameCountIfPackageFlag <> 0 OrElse Profile.FCompressedChunkDefinition.HasGroups Then
+    Private Function Summary(layout As Layout, chunkCount As Integer) As Byte()
+        Dim summaryProfile = Profile.Summary
+        If summaryProfile.Midway.IsMidwayEngine OrElse summaryProfile.Arrays.HasObfuscatedNameCountIfPackageFlag <> 0 OrElse Profile.FCompressedChunkDefinition.HasGroups Then
             Throw New NotSupportedException($"The test package builder does not write profile {Profile.Id}")
         End If
-        If l.Compression <> CompressionFlag.None AndAlso Not s.HasCompressionFlagsAndChunks Then Throw New NotSupportedException($"Profile {Profile.Id} has no compressed chunks")
+        If layout.Compression <> CompressionFlag.None AndAlso Not summaryProfile.HasCompressionFlagsAndChunks Then Throw New NotSupportedException($"Profile {Profile.Id} has no compressed chunks")
         Const packageFlags As Integer = &H8
-        Return Bytes(Sub(w)
-                         w.WriteUInt32(UPK.Utils.UConstants.LittleEndianPackageSignature)
-                         w.WriteUInt16(Profile.Id.FileVersion)
-                         w.WriteUInt16(Profile.Id.LicenseeVersion)
-                         w.WriteNullBytes(s.Header.UnknownByteCount_AfterLicenseeVersion)
-                         If s.Header.HasHeaderSize Then w.WriteInt32(l.HeaderSize)
-                         w.WriteNullBytes(s.Header.UnknownByteCount_AfterHeaderSize)
-                         If s.Header.HasPackageGroup Then FString.CreateASCIISTring(UPK.Utils.UConstants.None).Write(w)
-                         w.WriteInt32(packageFlags)
-                         If s.Header.HasUnknownInt32_AfterPackageFlags AndAlso (s.Header.HasUnknownInt32_AfterPackageFlagsIfPackageFlag = 0UI OrElse (packageFlags And s.Header.HasUnknownInt32_AfterPackageFlagsIfPackageFlag) <> 0) Then w.WriteInt32(0)
-                         WriteArray(w, _names.Count, l.NameOffset)
-                         WriteArray(w, _exports.Count, l.ExportOffset)
-                         w.WriteNullBytes(s.Arrays.UnknownByteCount_AfterExportArray)
-                         WriteArray(w, _imports.Count, l.ImportOffset)
-                         w.WriteNullBytes(s.Arrays.UnknownByteCount_AfterImportArray)
-                         If s.HasDependsOffset Then w.WriteUInt32(l.DependsOffset)
-                         If s.HasSerializedOffset Then
-                             If s.HasSerializedOffset64 Then w.WriteInt64(l.HeaderSize) Else w.WriteUInt32(l.HeaderSize)
+        Return Bytes(Sub(writer)
+                         writer.WriteUInt32(UPK.Utils.UConstants.LittleEndianPackageSignature)
+                         writer.WriteUInt16(Profile.Id.FileVersion)
+                         writer.WriteUInt16(Profile.Id.LicenseeVersion)
+                         writer.WriteNullBytes(summaryProfile.Header.UnknownByteCount_AfterLicenseeVersion)
+                         If summaryProfile.Header.HasHeaderSize Then writer.WriteInt32(layout.HeaderSize)
+                         writer.WriteNullBytes(summaryProfile.Header.UnknownByteCount_AfterHeaderSize)
+                         If summaryProfile.Header.HasPackageGroup Then FString.CreateASCIISTring(UPK.Utils.UConstants.None).Write(writer)
+                         writer.WriteInt32(packageFlags)
+                         If summaryProfile.Header.HasUnknownInt32_AfterPackageFlags AndAlso (summaryProfile.Header.HasUnknownInt32_AfterPackageFlagsIfPackageFlag = 0UI OrElse (packageFlags And summaryProfile.Header.HasUnknownInt32_AfterPackageFlagsIfPackageFlag) <> 0) Then writer.WriteInt32(0)
+                         WriteArray(writer, _names.Count, layout.NameOffset)
+                         WriteArray(writer, _exports.Count, layout.ExportOffset)
+                         writer.WriteNullBytes(summaryProfile.Arrays.UnknownByteCount_AfterExportArray)
+                         WriteArray(writer, _imports.Count, layout.ImportOffset)
+                         writer.WriteNullBytes(summaryProfile.Arrays.UnknownByteCount_AfterImportArray)
+                         If summaryProfile.HasDependsOffset Then writer.WriteUInt32(layout.DependsOffset)
+                         If summaryProfile.HasSerializedOffset Then
+                             If summaryProfile.HasSerializedOffset64 Then writer.WriteInt64(layout.HeaderSize) Else writer.WriteUInt32(layout.HeaderSize)
                          End If
-                         w.WriteNullBytes(s.UnknownByteCount_AfterSerializedOffset)
-                         If s.HasUnknownInt32_BeforeGuid Then w.WriteInt32(0)
-                         If s.HasGuid Then w.WriteBytes(Guid.Parse("5b3f0e0a-1c2d-4e5f-8a9b-0c1d2e3f4a5b").ToByteArray())
-                         If s.HasGenerations Then
-                             w.WriteInt32(1)
-                             If s.HasGenerationsGuid Then w.WriteNullBytes(16)
-                             w.WriteInt32(_exports.Count)
-                             w.WriteInt32(_names.Count)
-                             w.WriteInt32(0)
+                         writer.WriteNullBytes(summaryProfile.UnknownByteCount_AfterSerializedOffset)
+                         If summaryProfile.HasUnknownInt32_BeforeGuid Then writer.WriteInt32(0)
+                         If summaryProfile.HasGuid Then writer.WriteBytes(Guid.Parse("5b3f0e0a-1c2d-4e5f-8a9b-0c1d2e3f4a5b").ToByteArray())
+                         If summaryProfile.HasGenerations Then
+                             writer.WriteInt32(1)
+                             If summaryProfile.HasGenerationsGuid Then writer.WriteNullBytes(16)
+                             writer.WriteInt32(_exports.Count)
+                             writer.WriteInt32(_names.Count)
+                             writer.WriteInt32(0)
                          End If
-                         w.WriteNullBytes(s.UnknownByteCount_AfterGenerations)
-                         If s.HasEngineVersion Then w.WriteInt32(8788)
-                         If s.HasCookerVersion Then w.WriteInt32(0)
-                         w.WriteNullBytes(s.UnknownByteCount_AfterCookerVersion)
-                         If s.HasFStringDictionary_AfterCookerVersion Then w.WriteInt32(0)
-                         w.WriteNullBytes(s.UnknownByteCount_AfterFStringDictionary)
-                         If s.HasCompressionFlagsAndChunks Then
-                             w.WriteInt32(CInt(l.Compression))
-                             w.WriteInt32(chunkCount)
+                         writer.WriteNullBytes(summaryProfile.UnknownByteCount_AfterGenerations)
+                         If summaryProfile.HasEngineVersion Then writer.WriteInt32(8788)
+                         If summaryProfile.HasCookerVersion Then writer.WriteInt32(0)
+                         writer.WriteNullBytes(summaryProfile.UnknownByteCount_AfterCookerVersion)
+                         If summaryProfile.HasFStringDictionary_AfterCookerVersion Then writer.WriteInt32(0)
+                         writer.WriteNullBytes(summaryProfile.UnknownByteCount_AfterFStringDictionary)
+                         If summaryProfile.HasCompressionFlagsAndChunks Then
+                             writer.WriteInt32(CInt(layout.Compression))
+                             writer.WriteInt32(chunkCount)
                              For i = 0 To chunkCount - 1
-                                 If i < l.Chunks.Count Then l.Chunks(i).Write(w, Profile) Else w.WriteNullBytes(FCompressedChunkDefinition.Create(0, 0, 0, 0, Profile).GetCalculatedLocalDataSize(Profile))
+                                 If i < layout.Chunks.Count Then layout.Chunks(i).Write(writer, Profile) Else writer.WriteNullBytes(FCompressedChunkDefinition.Create(0, 0, 0, 0, Profile).GetCalculatedLocalDataSize(Profile))
                              Next
                          End If
-                         w.WriteNullBytes(s.UnknownByteCount_AfterCompressionChunkDefinitions)
-                         If s.HasPackageName Then FString.CreateASCIISTring("Package").Write(w)
-                         If s.HasPSFTable Then w.WriteInt32(0)
-                         If s.HasBulkDataTable Then w.WriteInt32(0)
+                         writer.WriteNullBytes(summaryProfile.UnknownByteCount_AfterCompressionChunkDefinitions)
+                         If summaryProfile.HasPackageName Then FString.CreateASCIISTring("Package").Write(writer)
+                         If summaryProfile.HasPSFTable Then writer.WriteInt32(0)
+                         If summaryProfile.HasBulkDataTable Then writer.WriteInt32(0)
                      End Sub)
     End Function
 
-    Private Sub WriteArray(w As IUBinaryWriter, count As Integer, offset As Long)
-        w.WriteInt32(count)
-        If Profile.Summary.Arrays.HasOffsets64 Then w.WriteInt64(offset) Else w.WriteUInt32(offset)
+    Private Sub WriteArray(writer As IUBinaryWriter, count As Integer, offset As Long)
+        writer.WriteInt32(count)
+        If Profile.Summary.Arrays.HasOffsets64 Then writer.WriteInt64(offset) Else writer.WriteUInt32(offset)
     End Sub
 
     Private Shared Function NameIndex(index As Integer) As UNameIndex
@@ -323,11 +323,11 @@ Public Class TestPackageBuilder
     End Function
 
     Private Function Bytes(write As Action(Of IUBinaryWriter)) As Byte()
-        Dim ms As New MemoryStream()
-        Using w As New UUncompressedBinaryWriter(ms, DataRange.FromSize(0, 0), Profile.Id.Endianness)
-            write(w)
+        Dim stream As New MemoryStream()
+        Using writer As New UUncompressedBinaryWriter(stream, DataRange.FromSize(0, 0), Profile.Id.Endianness)
+            write(writer)
         End Using
-        Return ms.ToArray()
+        Return stream.ToArray()
     End Function
 #End Region
 End Class
@@ -343,10 +343,10 @@ Public Module TestPackages
 
     ''' <summary>A group "Group1" holding a material "Mat1" with three properties, and a plain object "Thing".</summary>
     Public Function Sample() As TestPackageBuilder
-        Dim b As New TestPackageBuilder()
-        Dim group = b.AddExport("Package", "Group1", {})
-        b.AddExport("Material", "Mat1", b.MaterialData({}, b.IntProp("Count", 3), b.FloatProp("Scale", 1.5F), b.NameProp("Kind", "Stone")), group)
-        b.AddExport("ObjectRedirector", "Thing", New Byte() {0, 0, 0, 0, 1, 2, 3, 4})
-        Return b
+        Dim builder As New TestPackageBuilder()
+        Dim group = builder.AddExport("Package", "Group1", {})
+        builder.AddExport("Material", "Mat1", builder.MaterialData({}, builder.IntProperty("Count", 3), builder.FloatProperty("Scale", 1.5F), builder.NameProperty("Kind", "Stone")), group)
+        builder.AddExport("ObjectRedirector", "Thing", New Byte() {0, 0, 0, 0, 1, 2, 3, 4})
+        Return builder
     End Function
 End Module

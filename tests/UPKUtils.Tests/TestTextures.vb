@@ -1,10 +1,10 @@
 ' Usage: Texture2D exports for TestPackageBuilder (shipped profile, Dishonored PC 801/30), written with the library's own
 ' writers (FByteBulkData.Create, FTexture2DMipMap.Write); tagged properties SizeX, SizeY, Format (EPixelFormat byte), and
 ' TextureFileCacheName when mips sit in a .tfc file.
-'   Dim mips = SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, seed)   ' 16x8, 8x4, 4x2 (one block) of distinct bytes
-'   Dim tiles = BlockMips(UPixelFormat.PF_DXT5, 16, 8, 3, rows)   ' block formats only: the known DDSTests block repeated
-'   b.AddTexture("Tex1", UPixelFormat.PF_DXT1, mips)               ' 16x8 (default size), all mips in the package
-'   b.AddTexture("Tex2", UPixelFormat.PF_DXT1, mips, tfc:=NewTFC(folder, "Textures"), externalCount:=2)
+'   Dim mips = SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, seed)     ' 16x8, 8x4, 4x2 (one block) of distinct bytes
+'   Dim tiles = BlockMips(UPixelFormat.PF_DXT5, 16, 8, 3, rows)     ' block formats only: the known DDSTests block repeated
+'   builder.AddTexture("Tex1", UPixelFormat.PF_DXT1, mips)          ' 16x8 (default size), all mips in the package
+'   builder.AddTexture("Tex2", UPixelFormat.PF_DXT1, mips, tfc:=NewTFC(folder, "Textures"), externalCount:=2)
 ' Mip i is (SizeX >> i) x (SizeY >> i); Nothing as a mip's data writes an empty (unused) mip. TFC mips are LZO chunks
 ' appended to the .tfc file. Workspace mirrors 002's Utils/Workspace paths under a test working folder.
 Imports UPK.Utils.Adapters
@@ -42,52 +42,52 @@ Public Module TestTextures
     Public Function SeededMips(format As UPixelFormat, sizeX As Integer, sizeY As Integer, count As Integer, seed As Integer) As Byte()()
         Dim info = PixelFormatInfo.Create(format)
         Return Enumerable.Range(0, count).Select(Function(i) Enumerable.Range(0, info.GetImageDataSize(New Coords(Math.Max(info.BlockSizeX, sizeX >> i), Math.Max(info.BlockSizeY, sizeY >> i)))) _
-                                                     .Select(Function(n) CByte((n * 31 + i * 7 + seed) And &HFF)).ToArray()).ToArray()
+                                                     .Select(Function(index) CByte((index * 31 + i * 7 + seed) And &HFF)).ToArray()).ToArray()
     End Function
 
     ''' <summary>Adds a Texture2D export: mips(0) is sizeX x sizeY; the first externalCount mips go to the tfc file.</summary>
     <Extension>
-    Public Function AddTexture(b As TestPackageBuilder, name As String, format As UPixelFormat, mips As Byte()(), Optional sizeX As Integer = 16, Optional sizeY As Integer = 8,
+    Public Function AddTexture(builder As TestPackageBuilder, name As String, format As UPixelFormat, mips As Byte()(), Optional sizeX As Integer = 16, Optional sizeY As Integer = 8,
                                Optional tfc As TFCFile = Nothing, Optional externalCount As Integer = 0, Optional group As Integer = 0) As Integer
-        Dim profile = b.Profile
-        Dim tags As New List(Of Byte()) From {b.IntProp("SizeX", sizeX), b.IntProp("SizeY", sizeY), b.ByteProp("Format", "EPixelFormat", format.ToString())}
+        Dim profile = builder.Profile
+        Dim tags As New List(Of Byte()) From {builder.IntProperty("SizeX", sizeX), builder.IntProperty("SizeY", sizeY), builder.ByteProperty("Format", "EPixelFormat", format.ToString())}
         ' External mips: LZO chunks appended to the tfc file once, their place recorded for the bulk headers.
         Dim external As New List(Of Tuple(Of Long, Integer))
         If tfc IsNot Nothing Then
-            tags.Add(b.NameProp("TextureFileCacheName", tfc.Name))
+            tags.Add(builder.NameProperty("TextureFileCacheName", tfc.Name))
             For i = 0 To externalCount - 1
                 Dim disk = CompressedChunk.CreateDiskData(mips(i), profile, CompressionFlag.LZO)
                 Dim offset = If(File.Exists(tfc.FilePath), New FileInfo(tfc.FilePath).Length, 0L)
-                Using fs As New FileStream(tfc.FilePath, FileMode.Append)
-                    fs.Write(disk, 0, disk.Length)
+                Using cacheStream As New FileStream(tfc.FilePath, FileMode.Append)
+                    cacheStream.Write(disk, 0, disk.Length)
                 End Using
                 external.Add(Tuple.Create(offset, disk.Length))
             Next
         End If
-        Dim props = b.Props(tags.ToArray())
-        Return b.AddExport("Texture2D", name, Function(objectOffset)
-                                                  Dim ms As New MemoryStream()
-                                                  Using w As New UUncompressedBinaryWriter(ms, DataRange.FromSize(0, 0), profile.Id.Endianness)
-                                                      w.WriteBytes(props)
-                                                      ' source art: empty local bulk data
-                                                      FByteBulkData.Create(CompressionFlag.None, objectOffset + ms.Length, New Byte() {}, 0, False, False, profile).Write(w, profile)
-                                                      w.WriteInt32(mips.Length)
-                                                      For i = 0 To mips.Length - 1
-                                                          Dim bulk As FByteBulkData
-                                                          If i < external.Count Then
-                                                              bulk = FByteBulkData.Create(CompressionFlag.LZO, external(i).Item1, external(i).Item2, mips(i).Length, True, False, profile)
-                                                          ElseIf mips(i) Is Nothing Then
-                                                              bulk = FByteBulkData.Create(CompressionFlag.None, objectOffset + ms.Length, New Byte() {}, 0, False, True, profile)
-                                                          Else
-                                                              bulk = FByteBulkData.Create(CompressionFlag.None, objectOffset + ms.Length, mips(i), mips(i).Length, False, False, profile)
-                                                          End If
-                                                          Dim mip As New FTexture2DMipMap(bulk, CUInt(Math.Max(1, sizeX >> i)), CUInt(Math.Max(1, sizeY >> i)), profile)
-                                                          mip.Write(w, profile)
-                                                      Next
-                                                      w.WriteNullBytes(16) ' texture file cache guid
-                                                  End Using
-                                                  Return ms.ToArray()
-                                              End Function, group)
+        Dim properties = builder.Properties(tags.ToArray())
+        Return builder.AddExport("Texture2D", name, Function(objectOffset)
+                                                        Dim stream As New MemoryStream()
+                                                        Using writer As New UUncompressedBinaryWriter(stream, DataRange.FromSize(0, 0), profile.Id.Endianness)
+                                                            writer.WriteBytes(properties)
+                                                            ' source art: empty local bulk data
+                                                            FByteBulkData.Create(CompressionFlag.None, objectOffset + stream.Length, New Byte() {}, 0, False, False, profile).Write(writer, profile)
+                                                            writer.WriteInt32(mips.Length)
+                                                            For i = 0 To mips.Length - 1
+                                                                Dim bulk As FByteBulkData
+                                                                If i < external.Count Then
+                                                                    bulk = FByteBulkData.Create(CompressionFlag.LZO, external(i).Item1, external(i).Item2, mips(i).Length, True, False, profile)
+                                                                ElseIf mips(i) Is Nothing Then
+                                                                    bulk = FByteBulkData.Create(CompressionFlag.None, objectOffset + stream.Length, New Byte() {}, 0, False, True, profile)
+                                                                Else
+                                                                    bulk = FByteBulkData.Create(CompressionFlag.None, objectOffset + stream.Length, mips(i), mips(i).Length, False, False, profile)
+                                                                End If
+                                                                Dim mip As New FTexture2DMipMap(bulk, CUInt(Math.Max(1, sizeX >> i)), CUInt(Math.Max(1, sizeY >> i)), profile)
+                                                                mip.Write(writer, profile)
+                                                            Next
+                                                            writer.WriteNullBytes(16) ' texture file cache guid
+                                                        End Using
+                                                        Return stream.ToArray()
+                                                    End Function, group)
     End Function
 
     ''' <summary>002's Utils/Workspace paths: WorkingFolder\[Platform]\Game[\DLC]\(Exports|Imports)\format folder.</summary>

@@ -16,7 +16,7 @@ Imports UPK.Utils.TexturePacks.TFCs
 Public Class TextureJobTests
 
     Private ReadOnly _calls As ExplorerCalls = ExplorerCalls.Started()
-    Private ReadOnly _ws As New Workspace()
+    Private ReadOnly _workspace As New Workspace()
     Private _resolver As IExternalStorageResolver
 
     ''' <summary>The package editor's open (OpenPackageTests.OpenFile), keeping the resolver the texture tabs get.</summary>
@@ -32,7 +32,7 @@ Public Class TextureJobTests
         Dim mip = texture.GetMipmaps(MipLoadMode.FirstUsed, AccessMode.ReadOnly, False).First()
         Dim imageData = mip.GetImageData(_resolver, True)
         If Not imageData.HasLoadingError Then
-            Dim file = _ws.ExportFile(package.PackageFolder.GameComponent, texture.ExportObject.ObjectId, texture.PixelFormat)
+            Dim file = _workspace.ExportFile(package.PackageFolder.GameComponent, texture.ExportObject.ObjectId, texture.PixelFormat)
             file.Directory.Create()
             System.IO.File.WriteAllBytes(file.FullName, DXT.CreateDDS(mip.SizeX, mip.SizeY, texture.PixelFormat, texture.EncodingProfile, imageData.Data))
         End If
@@ -44,24 +44,24 @@ Public Class TextureJobTests
     ''' <summary>Exports every texture of the package; the written files under Exports, each read back.</summary>
     Private Function ExportAll(package As IPackageAdapter, ByRef errors As String()) As Dictionary(Of String, IDDSFile)
         errors = package.GetTextures().Select(Function(x) ExportDDS(package, x)).ToArray()
-        Dim exports = Path.Combine(_ws.GameWorkingFolder(package.PackageFolder.GameComponent), "Exports")
+        Dim exports = Path.Combine(_workspace.GameWorkingFolder(package.PackageFolder.GameComponent), "Exports")
         Return Directory.GetFiles(exports, "*", SearchOption.AllDirectories).ToDictionary(
             Function(x) Path.GetRelativePath(exports, x).Replace(Path.DirectorySeparatorChar, "\"c), Function(x) DDSFile.FromFile(New FileInfo(x)))
     End Function
 
     <Fact>
     Public Sub ExportTexturesWritesEachTextureAsDDSInItsFormatFolder()
-        Dim b As New TestPackageBuilder()
-        Dim env = b.AddExport("Package", "Env", {})
+        Dim builder As New TestPackageBuilder()
+        Dim group = builder.AddExport("Package", "Env", {})
         Dim dxt1 = SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 1)
         Dim dxt5 = SeededMips(UPixelFormat.PF_DXT5, 16, 8, 2, 2)
         Dim bc5 = SeededMips(UPixelFormat.PF_BC5, 16, 8, 1, 3)
         Dim argb = SeededMips(UPixelFormat.PF_A8R8G8B8, 16, 8, 2, 4)
-        b.AddTexture("Diffuse", UPixelFormat.PF_DXT1, dxt1, group:=env)
-        b.AddTexture("Mask", UPixelFormat.PF_DXT5, dxt5, group:=env)
-        b.AddTexture("Normal", UPixelFormat.PF_BC5, bc5, group:=env)
-        b.AddTexture("UI", UPixelFormat.PF_A8R8G8B8, argb, group:=env)
-        Dim package = Open(b.Write(Path.Combine(TestPackages.NewFolder(), "Level.upk")))
+        builder.AddTexture("Diffuse", UPixelFormat.PF_DXT1, dxt1, group:=group)
+        builder.AddTexture("Mask", UPixelFormat.PF_DXT5, dxt5, group:=group)
+        builder.AddTexture("Normal", UPixelFormat.PF_BC5, bc5, group:=group)
+        builder.AddTexture("UI", UPixelFormat.PF_A8R8G8B8, argb, group:=group)
+        Dim package = Open(builder.Write(Path.Combine(TestPackages.NewFolder(), "Level.upk")))
 
         Dim errors As String() = Nothing
         Dim exported = ExportAll(package, errors)
@@ -76,17 +76,17 @@ Public Class TextureJobTests
     <Fact>
     Public Sub ExportTakesTheFirstUsedMipFromThePackageOrItsTextureFileCache()
         Dim folder = TestPackages.NewFolder()
-        Dim b As New TestPackageBuilder()
+        Dim builder As New TestPackageBuilder()
         Dim dxt1 = SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 1)
         Dim streamed = SeededMips(UPixelFormat.PF_DXT1, 32, 32, 4, 5)
         ' the two largest mips in Textures.tfc, the rest in the package
-        b.AddTexture("Streamed", UPixelFormat.PF_DXT1, streamed, 32, 32, NewTFC(folder, "Textures"), 2)
+        builder.AddTexture("Streamed", UPixelFormat.PF_DXT1, streamed, 32, 32, NewTFC(folder, "Textures"), 2)
         ' top mip cooked out: the first used mip is the second one
-        b.AddTexture("Stripped", UPixelFormat.PF_DXT1, {Nothing, dxt1(1), dxt1(2)})
+        builder.AddTexture("Stripped", UPixelFormat.PF_DXT1, {Nothing, dxt1(1), dxt1(2)})
         ' its texture file cache is missing: nothing is written
         Dim lost = NewTFC(folder, "Lost")
-        b.AddTexture("Lost", UPixelFormat.PF_DXT1, dxt1, tfc:=lost, externalCount:=1)
-        Dim package = Open(b.Write(Path.Combine(folder, "Level.upk")))
+        builder.AddTexture("Lost", UPixelFormat.PF_DXT1, dxt1, tfc:=lost, externalCount:=1)
+        Dim package = Open(builder.Write(Path.Combine(folder, "Level.upk")))
         File.Delete(lost.FilePath)
 
         ' the storage the texture list shows and filters on
@@ -115,12 +115,12 @@ Public Class TextureJobTests
         Dim component = package.PackageFolder.GameComponent
         Dim textures = package.GetTextures()
         Dim found As New Dictionary(Of String, FileInfo)
-        For Each pf In UPK.Utils.UConstants.SupportedPixelFormats
-            Dim folder = _ws.ImportFolder(component, pf)
+        For Each pixelFormat In UPK.Utils.UConstants.SupportedPixelFormats
+            Dim folder = _workspace.ImportFolder(component, pixelFormat)
             If Not folder.Exists Then Continue For
             For Each file In folder.EnumerateFiles("*.dds")
                 Dim id = ObjectIdentifier.GetObjectId(file)
-                If textures.Any(Function(x) x.Id = id AndAlso x.PixelFormat = pf) Then found.Add(id, file)
+                If textures.Any(Function(x) x.Id = id AndAlso x.PixelFormat = pixelFormat) Then found.Add(id, file)
             Next
         Next
         files = found
@@ -135,32 +135,32 @@ Public Class TextureJobTests
     <Fact>
     Public Sub InspectTextureDecodesEachMipForThePreview()
         Dim folder = TestPackages.NewFolder()
-        Dim b As New TestPackageBuilder()
+        Dim builder As New TestPackageBuilder()
         Dim rows As Byte()() = Nothing
-        b.AddTexture("Glass", UPixelFormat.PF_DXT5, BlockMips(UPixelFormat.PF_DXT5, 16, 8, 3, rows), tfc:=NewTFC(folder, "Textures"), externalCount:=1)
-        Dim texture = Open(b.Write(Path.Combine(folder, "Level.upk"))).GetTextures().Single()
+        builder.AddTexture("Glass", UPixelFormat.PF_DXT5, BlockMips(UPixelFormat.PF_DXT5, 16, 8, 3, rows), tfc:=NewTFC(folder, "Textures"), externalCount:=1)
+        Dim texture = Open(builder.Write(Path.Combine(folder, "Level.upk"))).GetTextures().Single()
 
         ' MipmapsViewModel + MipMaps.MainViewModel.GetImage (TextureConverter.GetBitmap without full data)
         Dim converter = PixelFormatInfo.Create(texture.PixelFormat).CreateConverter(texture.EncodingProfile)
         Dim previews = texture.GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, False).Select(
-            Function(m) converter.ToBGRAImageData(New Coords(m.SizeX, m.SizeY), New Coords(m.LastMipSizeX, m.LastMipSizeY), m.SubMipIndex, m.GetImageData(_resolver, True).Data))
+            Function(mip) converter.ToBGRAImageData(New Coords(mip.SizeX, mip.SizeY), New Coords(mip.LastMipSizeX, mip.LastMipSizeY), mip.SubMipIndex, mip.GetImageData(_resolver, True).Data))
 
-        Dim expected = {(16, 8), (8, 4), (4, 2)}.Select(Function(s) Enumerable.Range(0, s.Item2).SelectMany(Function(y) Enumerable.Repeat(rows(y Mod 4), s.Item1).SelectMany(Function(p) p)).ToArray())
+        Dim expected = {(16, 8), (8, 4), (4, 2)}.Select(Function(size) Enumerable.Range(0, size.Item2).SelectMany(Function(y) Enumerable.Repeat(rows(y Mod 4), size.Item1).SelectMany(Function(pixel) pixel)).ToArray())
         Assert.Equal(expected, previews)
     End Sub
 
     <Fact>
     Public Sub RefreshMatchesImportFilesWithTheirImportErrors()
         Dim folder = TestPackages.NewFolder()
-        Dim b As New TestPackageBuilder()
-        Dim env = b.AddExport("Package", "Env", {})
+        Dim builder As New TestPackageBuilder()
+        Dim group = builder.AddExport("Package", "Env", {})
         For Each name In {"Wall", "Floor", "Sign"}
-            b.AddTexture(name, UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 1), group:=env)
+            builder.AddTexture(name, UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 1), group:=group)
         Next
-        b.AddTexture("Sky", UPixelFormat.PF_DXT5, SeededMips(UPixelFormat.PF_DXT5, 16, 8, 3, 2), group:=env)
-        Dim package = Open(b.Write(Path.Combine(folder, "Level.upk")))
-        Dim dxt1 = _ws.ImportFolder(package.PackageFolder.GameComponent, UPixelFormat.PF_DXT1)
-        Dim dxt5 = _ws.ImportFolder(package.PackageFolder.GameComponent, UPixelFormat.PF_DXT5)
+        builder.AddTexture("Sky", UPixelFormat.PF_DXT5, SeededMips(UPixelFormat.PF_DXT5, 16, 8, 3, 2), group:=group)
+        Dim package = Open(builder.Write(Path.Combine(folder, "Level.upk")))
+        Dim dxt1 = _workspace.ImportFolder(package.PackageFolder.GameComponent, UPixelFormat.PF_DXT1)
+        Dim dxt5 = _workspace.ImportFolder(package.PackageFolder.GameComponent, UPixelFormat.PF_DXT5)
         WriteDDS(dxt1, "Env.Wall", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 32, 16, 4, 3), 32, 16)
         WriteDDS(dxt1, "Env.Floor", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 16, 3, 3), 16, 16)
         WriteDDS(dxt1, "Env.Sign", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 1, 3), 16, 8)
@@ -190,11 +190,11 @@ Public Class TextureJobTests
     <InlineData("Wall", UPixelFormat.PF_DXT1, 48, 24, 3, False, "Cannot import DDS with resolution 48x24. Resolution must be a power of 2 (1, 2, 4, 8...) ratio of the package texture: 16x8")>
     Public Sub ImportErrorRules(textureName As String, ddsFormat As UPixelFormat, sizeX As Integer, sizeY As Integer, mipCount As Integer, mustMatchResolution As Boolean, expected As String)
         Dim folder = TestPackages.NewFolder()
-        Dim b As New TestPackageBuilder()
-        b.AddTexture("Wall", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 1))
-        b.AddTexture("Icon", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 1, 1))
-        b.AddTexture("Gray", UPixelFormat.PF_G8, SeededMips(UPixelFormat.PF_G8, 16, 8, 2, 1))
-        Dim texture = Open(b.Write(Path.Combine(folder, "Level.upk"))).GetTextures().Single(Function(x) x.ObjectName = textureName)
+        Dim builder As New TestPackageBuilder()
+        builder.AddTexture("Wall", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 1))
+        builder.AddTexture("Icon", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 1, 1))
+        builder.AddTexture("Gray", UPixelFormat.PF_G8, SeededMips(UPixelFormat.PF_G8, 16, 8, 2, 1))
+        Dim texture = Open(builder.Write(Path.Combine(folder, "Level.upk"))).GetTextures().Single(Function(x) x.ObjectName = textureName)
         Dim dds = WriteDDS(New DirectoryInfo(folder), textureName, ddsFormat, SeededMips(ddsFormat, sizeX, sizeY, mipCount, 2), CUInt(sizeX), CUInt(sizeY))
 
         Assert.Equal(expected, DDSFile.StubFromFile(dds).GetImportErrorMessage(texture.GetTextureInfo(), mustMatchResolution))
@@ -203,21 +203,21 @@ Public Class TextureJobTests
     <Fact>
     Public Sub InjectTexturesWritesACopyWhoseTexturesHoldTheDDSImages()
         Dim folder = TestPackages.NewFolder()
-        Dim b As New TestPackageBuilder()
-        Dim env = b.AddExport("Package", "Env", {})
-        b.AddTexture("Wall", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 1), group:=env)
-        b.AddTexture("Streamed", UPixelFormat.PF_DXT5, SeededMips(UPixelFormat.PF_DXT5, 32, 32, 4, 2), 32, 32, NewTFC(folder, "Textures"), 2, env)
-        b.AddTexture("Sky", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 1), group:=env)
+        Dim builder As New TestPackageBuilder()
+        Dim group = builder.AddExport("Package", "Env", {})
+        builder.AddTexture("Wall", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 1), group:=group)
+        builder.AddTexture("Streamed", UPixelFormat.PF_DXT5, SeededMips(UPixelFormat.PF_DXT5, 32, 32, 4, 2), 32, 32, NewTFC(folder, "Textures"), 2, group)
+        builder.AddTexture("Sky", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 1), group:=group)
         Dim untouched = SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 4)
-        b.AddTexture("Door", UPixelFormat.PF_DXT1, untouched, group:=env)
-        Dim file = b.Write(Path.Combine(folder, "Level.upk"))
+        builder.AddTexture("Door", UPixelFormat.PF_DXT1, untouched, group:=group)
+        Dim file = builder.Write(Path.Combine(folder, "Level.upk"))
         Dim package = Open(file)
-        Dim importDir = _ws.ImportFolder(package.PackageFolder.GameComponent, UPixelFormat.PF_DXT1)
+        Dim importFolder = _workspace.ImportFolder(package.PackageFolder.GameComponent, UPixelFormat.PF_DXT1)
         Dim wall = SeededMips(UPixelFormat.PF_DXT1, 32, 16, 4, 7)
         Dim streamed = SeededMips(UPixelFormat.PF_DXT5, 32, 32, 4, 8)
-        WriteDDS(importDir, "Env.Wall", UPixelFormat.PF_DXT1, wall, 32, 16)
-        WriteDDS(_ws.ImportFolder(package.PackageFolder.GameComponent, UPixelFormat.PF_DXT5), "Env.Streamed", UPixelFormat.PF_DXT5, streamed, 32, 32)
-        WriteDDS(importDir, "Env.Sky", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 8, 8, 2, 7), 8, 8)
+        WriteDDS(importFolder, "Env.Wall", UPixelFormat.PF_DXT1, wall, 32, 16)
+        WriteDDS(_workspace.ImportFolder(package.PackageFolder.GameComponent, UPixelFormat.PF_DXT5), "Env.Streamed", UPixelFormat.PF_DXT5, streamed, 32, 32)
+        WriteDDS(importFolder, "Env.Sky", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 8, 8, 2, 7), 8, 8)
         Dim files As Dictionary(Of String, FileInfo) = Nothing
         Refresh(package, files)
 
@@ -227,8 +227,8 @@ Public Class TextureJobTests
         For Each texture In package.GetTextures(files.Keys.ToArray())
             Try
                 updates.Add(New TextureUpdate(texture, texture.GetDDSTextureData(files(texture.Id)), Nothing))
-            Catch ex As Exception
-                injectionErrors.Add(texture.Id, ex.Message)
+            Catch injectionError As Exception
+                injectionErrors.Add(texture.Id, injectionError.Message)
             End Try
         Next
         Dim copy As New FileInfo(Path.Combine(file.DirectoryName, $"{Path.GetFileNameWithoutExtension(file.Name)}_copy{file.Extension}"))
@@ -240,51 +240,51 @@ Public Class TextureJobTests
         Dim injected = copyPackage.GetTextures().ToDictionary(Function(x) x.ObjectName)
         ' every level from the DDS size down to one pixel; levels under one block repeat the last block
         Dim wallMips = injected("Wall").GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, True)
-        Assert.Equal({"32x16", "16x8", "8x4", "4x4", "4x4", "4x4"}, wallMips.Select(Function(m) $"{m.SizeX}x{m.SizeY}"))
-        Assert.Equal(wall.Concat({wall(3), wall(3)}), wallMips.Select(Function(m) m.GetImageData(_resolver, True).Data))
+        Assert.Equal({"32x16", "16x8", "8x4", "4x4", "4x4", "4x4"}, wallMips.Select(Function(mip) $"{mip.SizeX}x{mip.SizeY}"))
+        Assert.Equal(wall.Concat({wall(3), wall(3)}), wallMips.Select(Function(mip) mip.GetImageData(_resolver, True).Data))
         ' injected into the package itself, no longer from the texture file cache
         Dim streamedMips = injected("Streamed").GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, True)
-        Assert.All(streamedMips, Sub(m) Assert.False(m.IsExternalFile))
-        Assert.Equal(streamed, streamedMips.Take(4).Select(Function(m) m.GetImageData(_resolver, True).Data))
-        Assert.Equal(untouched, injected("Door").GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, True).Select(Function(m) m.GetImageData(_resolver, True).Data))
+        Assert.All(streamedMips, Sub(mip) Assert.False(mip.IsExternalFile))
+        Assert.Equal(streamed, streamedMips.Take(4).Select(Function(mip) mip.GetImageData(_resolver, True).Data))
+        Assert.Equal(untouched, injected("Door").GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, True).Select(Function(mip) mip.GetImageData(_resolver, True).Data))
         Assert.Equal(16, injected("Sky").SizeX)
         ' the copy's texture exports the injected image
         ExportDDS(copyPackage, injected("Wall"))
-        Dim exported = _ws.ExportFile(package.PackageFolder.GameComponent, injected("Wall").ExportObject.ObjectId, UPixelFormat.PF_DXT1)
+        Dim exported = _workspace.ExportFile(package.PackageFolder.GameComponent, injected("Wall").ExportObject.ObjectId, UPixelFormat.PF_DXT1)
         Assert.Equal(wall(0), DDSFile.FromFile(exported).Mips(0).RawImageData)
     End Sub
 
     <Fact>
     Public Sub ExportTFCBuildsTexturePackAndMappingFile()
         Dim folder = TestPackages.NewFolder()
-        Dim b As New TestPackageBuilder()
-        Dim env = b.AddExport("Package", "Env", {})
-        b.AddTexture("Streamed", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 32, 32, 4, 1), 32, 32, NewTFC(folder, "Textures"), 2, env)
-        b.AddTexture("Wall", UPixelFormat.PF_DXT5, SeededMips(UPixelFormat.PF_DXT5, 16, 8, 3, 1), group:=env)
-        Dim package = Open(b.Write(Path.Combine(folder, "Level.upk")))
+        Dim builder As New TestPackageBuilder()
+        Dim group = builder.AddExport("Package", "Env", {})
+        builder.AddTexture("Streamed", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 32, 32, 4, 1), 32, 32, NewTFC(folder, "Textures"), 2, group)
+        builder.AddTexture("Wall", UPixelFormat.PF_DXT5, SeededMips(UPixelFormat.PF_DXT5, 16, 8, 3, 1), group:=group)
+        Dim package = Open(builder.Write(Path.Combine(folder, "Level.upk")))
         Dim component = package.PackageFolder.GameComponent
         Dim streamed = SeededMips(UPixelFormat.PF_DXT1, 32, 32, 4, 5)
         Dim wall = SeededMips(UPixelFormat.PF_DXT5, 16, 8, 3, 6)
-        WriteDDS(_ws.ImportFolder(component, UPixelFormat.PF_DXT1), "Env.Streamed", UPixelFormat.PF_DXT1, streamed, 32, 32)
-        WriteDDS(_ws.ImportFolder(component, UPixelFormat.PF_DXT5), "Env.Wall", UPixelFormat.PF_DXT5, wall, 16, 8)
+        WriteDDS(_workspace.ImportFolder(component, UPixelFormat.PF_DXT1), "Env.Streamed", UPixelFormat.PF_DXT1, streamed, 32, 32)
+        WriteDDS(_workspace.ImportFolder(component, UPixelFormat.PF_DXT5), "Env.Wall", UPixelFormat.PF_DXT5, wall, 16, 8)
         Dim files As Dictionary(Of String, FileInfo) = Nothing
         Refresh(package, files)
-        Dim packDir = _ws.MyMod(component)
-        packDir.Create()
-        System.IO.File.WriteAllBytes(Path.Combine(packDir.FullName, "Texture2D_7.tfc"), {1, 2, 3})
+        Dim packFolder = _workspace.MyMod(component)
+        packFolder.Create()
+        System.IO.File.WriteAllBytes(Path.Combine(packFolder.FullName, "Texture2D_7.tfc"), {1, 2, 3})
 
         ' ExportAsync: old mapping and tfc files go, one pair of factories serves every texture
-        For Each f In packDir.GetFiles().Where(Function(x) x.Extension = UPK.Utils.UConstants.TFCMappingExtension OrElse x.Extension = UPK.Utils.UConstants.TFCExtension)
-            f.Delete()
+        For Each oldFile In packFolder.GetFiles().Where(Function(x) x.Extension = UPK.Utils.UConstants.TFCMappingExtension OrElse x.Extension = UPK.Utils.UConstants.TFCExtension)
+            oldFile.Delete()
         Next
         Dim localFactory As New LocalTFCFactory
         Dim externalFactory As New ExternalTFCFactory
         Dim entries = package.GetTextures().Where(Function(x) files.ContainsKey(x.Id)).Select(
-            Function(x) x.GetExportTextureEntry(files(x.Id), packDir, package.PackageFolder, MappingFile.CurrentVersion, component.Game.EnableCustomTFCs, localFactory, externalFactory)).ToArray()
-        Dim mappingPath = Path.Combine(packDir.FullName, $"{component.TFCMappingFileName}{UPK.Utils.UConstants.TFCMappingExtension}")
+            Function(x) x.GetExportTextureEntry(files(x.Id), packFolder, package.PackageFolder, MappingFile.CurrentVersion, component.Game.EnableCustomTFCs, localFactory, externalFactory)).ToArray()
+        Dim mappingPath = Path.Combine(packFolder.FullName, $"{component.TFCMappingFileName}{UPK.Utils.UConstants.TFCMappingExtension}")
         Call New MappingFile(mappingPath, entries, MappingFile.CurrentVersion).Write()
 
-        Assert.Equal({"Dishonored.TFCMapping", "LocalMips_0.tfc", "Texture2D_0.tfc"}, packDir.GetFiles().Select(Function(x) x.Name).OrderBy(Function(x) x))
+        Assert.Equal({"Dishonored.TFCMapping", "LocalMips_0.tfc", "Texture2D_0.tfc"}, packFolder.GetFiles().Select(Function(x) x.Name).OrderBy(Function(x) x))
         Dim mapping As New MappingFile(mappingPath)
         mapping.Read()
         Assert.Equal(MappingFile.CurrentVersion, mapping.Version)
@@ -292,10 +292,10 @@ Public Class TextureJobTests
         ' the levels as large as the package's smallest tfc mip go to the pack's tfc, the others to the local mips
         Assert.Equal(("Texture2D_0", 6, 32UI, 32UI), (read("Env\Streamed").TFCFullName, read("Env\Streamed").MipCount, read("Env\Streamed").SizeX, read("Env\Streamed").SizeY))
         Assert.Equal({"ExternalFile LZO", "ExternalFile LZO", "Local None", "Local None", "Local None", "Local None"},
-                     read("Env\Streamed").GetMips(packDir, 0, package.Profile).Select(Function(m) $"{m.StorageType} {m.CompressionFlag}"))
+                     read("Env\Streamed").GetMips(packFolder, 0, package.Profile).Select(Function(mip) $"{mip.StorageType} {mip.CompressionFlag}"))
         Assert.Equal((False, 5, 16UI, 8UI), (read("Env\Wall").HasTFC, read("Env\Wall").MipCount, read("Env\Wall").SizeX, read("Env\Wall").SizeY))
-        Assert.Equal(streamed.Concat({streamed(3), streamed(3)}), read("Env\Streamed").GetMipmapDDSImageData(packDir, package.Profile, UPixelFormat.PF_DXT1))
-        Assert.Equal(wall.Concat({wall(2), wall(2)}), read("Env\Wall").GetMipmapDDSImageData(packDir, package.Profile, UPixelFormat.PF_DXT5))
+        Assert.Equal(streamed.Concat({streamed(3), streamed(3)}), read("Env\Streamed").GetMipmapDDSImageData(packFolder, package.Profile, UPixelFormat.PF_DXT1))
+        Assert.Equal(wall.Concat({wall(2), wall(2)}), read("Env\Wall").GetMipmapDDSImageData(packFolder, package.Profile, UPixelFormat.PF_DXT5))
     End Sub
 
 End Class

@@ -7,7 +7,6 @@ Public MustInherit Class DialogViewModelBase
     Inherits ViewModelBase
     Implements IDialogDisplayer
 
-    Private ReadOnly _isEmbedded As Boolean
     Private ReadOnly _closeCommand As ICommand
 
     ''' <summary>
@@ -17,22 +16,15 @@ Public MustInherit Class DialogViewModelBase
     Friend Displayer As IDialogDisplayer
 
     ''' <summary>
-    ''' True is passed only by the property panel and the property detail popups it shows, which
-    ''' live inside an object's detail rather than in the main window.
+    ''' isEmbedded is True only for the property panel and the property detail popups it shows,
+    ''' which live inside an object's detail rather than in the main window; nothing reads it.
     ''' </summary>
     Protected Sub New(ByVal isEmbedded As Boolean)
-        _isEmbedded = isEmbedded
         ' AddressOf an Overridable member, so an override of Close runs.
         _closeCommand = New RelayCommand(AddressOf Close)
     End Sub
 
     Public Event Closed As EventHandler
-
-    Public ReadOnly Property IsEmbedded As Boolean
-        Get
-            Return _isEmbedded
-        End Get
-    End Property
 
     ''' <summary>
     ''' Lets a view close the dialog (e.g. an OK button on a notification or an error list).

@@ -27,15 +27,8 @@ Namespace MeshCollections
             _externalStorageResolver = externalStorageResolver
         End Sub
 
-        Public ReadOnly Property IsSinglePackage As Boolean
-            Get
-                Return _isSinglePackage
-            End Get
-        End Property
-
         Public Overrides Sub Initialize()
-            ' Not awaited. The meshes are read on a worker thread and the first one is selected
-            ' once the list is loaded.
+            ' Not awaited. The meshes are read on a worker thread and listed once all are read.
             InitializeAsync()
         End Sub
 

@@ -108,7 +108,7 @@ Namespace MipMaps
             Me._dataSizeX = Me._sizeX
             Me._dataSizeY = Me._sizeY
             ' Data size starts equal to the logical size. Only in development mode, with data
-            ' present and the Textures platform profile, does the converter derive the actual data
+            ' present and the Xbox 360 encoding profile, does the converter derive the actual data
             ' dimensions from the bytes.
             If Workspace.Mode = Mode.Development Then
 

@@ -93,7 +93,7 @@ Namespace TextureCollections
       Dim viewModel As New FilterCollectionViewModel(allTextures)
       Dim filterVMs As New List(Of FilterViewModel)
 
-      ' Formats are visited in enum order. A non-custom format gets a filter only if some texture
+      ' Formats are visited in enum order. Any other format gets a filter only if some texture
       ' uses it.
       For Each pixelFormat In formats
         ' NotSupported expands into one unchecked, not-supported filter per distinct format name,

@@ -71,8 +71,7 @@ Public Class MainViewModel
             End If
         End If
 
-        ' The third argument is True only for Cubemap textures (UPK.Utils has no separate cubemap
-        ' array type).
+        ' The third argument is True only for Cubemap textures.
         _mipmaps = New MipmapsViewModel(definition.Reference, resolver, (_textureData.TextureType = TextureType.Cubemap))
 
         ' The count in the header is fixed now. The lambda returns the existing _mipmaps, which

@@ -32,7 +32,6 @@ Namespace Core
         ''' local bytes and no offsets to update. The Int64 and the index start at 0.
         ''' </summary>
         Public Sub New(bulkData As FByteBulkData, sizeX As UInteger, sizeY As UInteger, profile As IPackageProfile)
-            If Not profile.FTexture2DMipMap.IsSupported Then Throw New NotSupportedException(profile.FTexture2DMipMap.UnsupportedProfileMessage)
             _byteBulkData = bulkData
             _sizeX = sizeX
             _sizeY = sizeY
@@ -102,10 +101,7 @@ Namespace Core
         ''' </summary>
         Public ReadOnly Property LocalDataSizeOnDisk As Long
             Get
-                Dim size As Long = _byteBulkData.LocalDataOnDiskSize
-                If _x360GammaData IsNot Nothing Then size += _x360GammaData.LocalDataOnDiskSize
-                If _unknownZeroSizeStorage IsNot Nothing Then size += _unknownZeroSizeStorage.LocalDataOnDiskSize
-                Return size
+                Return GetBulkDataBlocks().Sum(Function(x) x.LocalDataOnDiskSize)
             End Get
         End Property
 #End Region
@@ -120,10 +116,6 @@ Namespace Core
         Public Sub Print(Optional prefix As String = "")
             _byteBulkData.Print(prefix)
         End Sub
-
-        Public Overrides Function ToString() As String
-            Return $"{_sizeX}x{_sizeY} {_byteBulkData}"
-        End Function
 
         Public Overrides Sub Read(reader As IUBinaryReader, profile As IPackageProfile)
             Read(reader, profile, FByteBulkDataLoadMode.HeaderWithLocalData)

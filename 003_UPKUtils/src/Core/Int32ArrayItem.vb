@@ -21,10 +21,6 @@ Namespace Core
 		Public Sub New()
 		End Sub
 
-		Public Sub New(value As Integer)
-			_value = value
-		End Sub
-
 		Protected Overrides Sub ReadData(reader As IUBinaryReader, profile As IPackageProfile)
 			_value = reader.ReadInt32
 		End Sub

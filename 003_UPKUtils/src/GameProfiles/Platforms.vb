@@ -10,9 +10,5 @@ Namespace GameProfiles
         XBox360 = 3
         [Switch] = 4
         WiiU = 5
-        ''' <summary>
-        ''' No platform: the name the explorer uses for Unknown.
-        ''' </summary>
-        None = Unknown
     End Enum
 End Namespace

@@ -9,11 +9,5 @@ Public Enum DataBlockKeys
     ExportArray
     DependsData
     SerializedData
-    ''' <summary>
-    ''' The short names the explorer uses for the three tables.
-    ''' </summary>
-    Names = NameArray
-    Import = ImportArray
-    Export = ExportArray
 End Enum
 End Namespace

@@ -1,7 +1,6 @@
 ' Small replacement for Microsoft.WindowsAPICodePack.Dialogs (Windows API Code Pack), which no registry serves; members = only those the project calls.
 Namespace Microsoft.WindowsAPICodePack.Dialogs
     Public Enum CommonFileDialogResult
-        None = 0
         Ok = 1
         Cancel = 2
     End Enum

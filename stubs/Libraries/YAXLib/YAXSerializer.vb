@@ -175,7 +175,7 @@ Namespace YAXLib
 
         Private Shared Function IsSimple(type As Type) As Boolean
             Dim t = If(Nullable.GetUnderlyingType(type), type)
-            Return t.IsPrimitive OrElse t.IsEnum OrElse t Is GetType(String) OrElse t Is GetType(Decimal) OrElse t Is GetType(DateTime)
+            Return t.IsPrimitive OrElse t.IsEnum OrElse t Is GetType(String)
         End Function
 
         ''' <summary>The item type of an array or IEnumerable(Of T), else Nothing (strings are not collections).</summary>

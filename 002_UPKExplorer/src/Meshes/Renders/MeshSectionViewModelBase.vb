@@ -368,9 +368,9 @@ Namespace Meshes.Renders
                                                   End Sub)
 
             _textureCoordinates = _textureCoordinatesFactory.Invoke()
-            ' No image data. In Development mode, a missing reference or a reference of type
-            ' UPKNotExists shows the error texture, and IndexNull shows the import texture.
-            ' Everything else gets the default texture.
+            ' No image data. In Development mode, a missing reference or a texture reference that
+            ' resolves to nothing (None) shows the error texture, and an import shows the import
+            ' texture. Everything else gets the default texture.
             If bytes Is Nothing Then
                 If (_meshSection.MaterialReference Is Nothing OrElse _diffuseTexture.ReferenceType = ReferenceType.None) AndAlso Utils.Workspace.Mode = Utils.Mode.Development Then
                     _textureFactory = Function() New System.Windows.Media.Imaging.BitmapImage(New Uri("pack://application:,,,/Ressources/ErrorTexture.png"))

@@ -14,10 +14,6 @@ Public Class BoolArrayProperty
         MyBase.New("b"c)
     End Sub
 
-    Public Sub New(ByVal value As IEnumerable(Of Byte))
-        MyBase.New("b"c, value)
-    End Sub
-
     ''' <summary>
     ''' This must stay 1 to match the byte read and written for each item.
     ''' </summary>

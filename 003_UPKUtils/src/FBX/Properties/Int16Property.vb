@@ -18,15 +18,6 @@ Public Class Int16Property
     End Sub
 
     ''' <summary>
-    ''' Initializes a new instance of the <see cref="Int16Property"/> class.
-    ''' </summary>
-    ''' <param name="value">The value.</param>
-    Public Sub New(ByVal value As Int16)
-        Me.New()
-        _value = value
-    End Sub
-
-    ''' <summary>
     ''' Gets the size of the data: the type code byte plus the 2-byte value.
     ''' </summary>
     Public Overrides ReadOnly Property DataSize As UInt32

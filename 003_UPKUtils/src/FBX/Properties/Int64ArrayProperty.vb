@@ -14,10 +14,6 @@ Public Class Int64ArrayProperty
         MyBase.New("l"c)
     End Sub
 
-    Public Sub New(ByVal value As IEnumerable(Of Int64))
-        MyBase.New("l"c, value)
-    End Sub
-
     ''' <summary>
     ''' This must stay 8 to match the int64 read and written for each item.
     ''' </summary>

@@ -33,12 +33,6 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
 
         Public ReadOnly Property EditCommand As ICommand
 
-        Public ReadOnly Property IsNull As Boolean
-            Get
-                Return _reference = 0
-            End Get
-        End Property
-
         Public Property ValueString As String
             Get
                 Return _valueString
@@ -75,7 +69,6 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
             Dim oldReference = _reference
             _reference = dialog.Value
             ValueString = _package.GetObjectReferenceString(_reference)
-            OnPropertyChanged(NameOf(IsNull))
 
             If _onChanged Is Nothing Then
                 IsDirty = True

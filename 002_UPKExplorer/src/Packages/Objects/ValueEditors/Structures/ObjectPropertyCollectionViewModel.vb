@@ -24,12 +24,6 @@ Namespace Packages.Objects.ValueEditors.Structures
             InitProperties()
         End Sub
 
-        Public ReadOnly Property PropInfo As IPropertyInfo
-            Get
-                Return _propInfo
-            End Get
-        End Property
-
         Public Overrides ReadOnly Property DataType As String
             Get
                 Return _propInfo.DataType

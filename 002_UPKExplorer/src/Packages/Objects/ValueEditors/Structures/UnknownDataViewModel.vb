@@ -39,14 +39,14 @@ Namespace Packages.Objects.ValueEditors.Structures
         Public Overrides ReadOnly Property RowCount As Integer
             Get
                 ' One row per 32 bytes, at least one.
-                Return Math.Max(ByteCount \ 32, 1)
+                Return Math.Max(ByteCount \ PropertiesConstants.BytesPerRow, 1)
             End Get
         End Property
 
         Public ReadOnly Property CanShowHex As Boolean
             Get
                 ' Values over 32 bytes are not shown inline and need the detail dialog.
-                Return ByteCount <= 32
+                Return ByteCount <= PropertiesConstants.MaxDisplayByteCount
             End Get
         End Property
 
