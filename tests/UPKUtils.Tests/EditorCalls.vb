@@ -1,96 +1,104 @@
+Imports EVBENIA.Presentation.Dialogs
+Imports UPK.Explorer.Packages
+Imports PropertiesViewModel = UPK.Explorer.Packages.Objects.Properties.MainViewModel
+Imports UPK.Explorer.Packages.Objects.Properties
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects
 Imports UPK.Utils.Adapters.Updaters.Results
 Imports UPK.Utils.BinaryExports
 Imports UPK.Utils.Core
+Imports UPK.Utils.ExternalStorages
+Imports UPK.Utils.GameProfiles
 Imports UPK.Utils.GamePatches
 Imports UPK.Utils.Packages
 
 ''' <summary>
-''' The 003 calls of 002's package editor, row by row as its view models make them (002 is a Windows
-''' program the tests cannot reference): Packages/MainViewModel (SaveCommand, ExportGamePatch,
-''' LoadPatchCommand), NamesViewModel, ObjectImportsViewModel, ObjectExportsViewModel, ObjectCollection and
-''' Objects/MainViewModel. Dialogs are replaced by their results; tables are built at once instead of lazily.
+''' 002's Packages/MainViewModel, whose WPF base keeps it from loading here, in its calls: it opens 002's own
+''' tables (NamesViewModel, ObjectImportsViewModel, ObjectExportsViewModel) as its tabs do, is their
+''' IPackageDialogService, and saves a copy, exports and loads a game patch as its commands do. The dialogs it
+''' shows are answered by the test, in order, through Answers.
 ''' </summary>
 Public Class PackageEditor
+    Inherits DialogDisplayerViewModelBase
+    Implements IPackageDialogService
+
     Public ReadOnly Property Package As IPackageAdapter
-    Public ReadOnly Property Names As New List(Of NameRow)
-    Public ReadOnly Property ObjectImports As New List(Of ImportRow)
-    Public ReadOnly Property ObjectExports As New List(Of ExportRow)
+    Public ReadOnly Property GameComponent As IGameComponent
+    Public ReadOnly Property Resolver As IExternalStorageResolver
+    Public ReadOnly Property TextureProvider As UPK.Explorer.Utils.ITextureRepositoryProvider
+    ''' <summary>The user's answers to the dialogs shown, in order: each fills its dialog in and closes it.</summary>
+    Public ReadOnly Property Answers As New Queue(Of Action(Of DialogViewModelBase))
     ''' <summary>The details opened in the Objects tab; Nothing until the tab exists (ObjectCollection).</summary>
     Public Property Objects As List(Of ObjectDetail)
-    Private ReadOnly _totals As Long()
+    Private _names As NamesViewModel
+    Private _objectImports As ObjectImportsViewModel
+    Private _objectExports As ObjectExportsViewModel
+    Private _objectCollection As UPK.Explorer.Packages.ObjectCollection.MainViewModel
 
-    Public Sub New(package As IPackageAdapter)
+    Public Sub New(package As IPackageAdapter, gameComponent As IGameComponent, externalStorageResolver As IExternalStorageResolver, repoProvider As UPK.Explorer.Utils.ITextureRepositoryProvider)
+        MyBase.New(False)
         Me.Package = package
-        Dim header = DirectCast(package, IPackageHeaderAdapter)
-        Names.AddRange(header.Names.NameEntries.Select(Function(x, i) New NameRow(i, x, package.Profile, False)))
-        ObjectImports.AddRange(package.ObjectImports.Select(Function(x, i) New ImportRow(i, x, package.Profile, False)))
-        ObjectExports.AddRange(package.ObjectExports.Select(Function(x, i) New ExportRow(i, package, x, False)))
-        _totals = {Names.Sum(Function(x) x.EntrySize), ObjectImports.Sum(Function(x) x.EntrySize), ObjectExports.Sum(Function(x) x.EntrySize)}
+        Me.GameComponent = gameComponent
+        Resolver = externalStorageResolver
+        TextureProvider = repoProvider
     End Sub
 
-    ''' <summary>TableViewModelBase.SizeDiff: the rows' sizes now minus at load (table 0 names, 1 imports, 2 exports).</summary>
-    Public Function SizeDiff(rows As IEnumerable(Of EditorRow), table As Integer) As Integer
-        Return CInt(rows.Sum(Function(x) x.EntrySize) - _totals(table))
-    End Function
-
-#Region "Names (NamesViewModel)"
-    ''' <summary>ReplaceAllCommand over the rows the search filter shows (value contains the filter, any case).</summary>
-    Public Sub ReplaceAll(searchFilter As String, replaceString As String)
-        For Each row In Names.Where(Function(x) x.Value.ToLower().Contains(searchFilter.ToLower())).ToArray()
-            row.Value = row.Value.Replace(searchFilter, replaceString, True, CultureInfo.InvariantCulture)
-        Next
+    ''' <summary>The answer to the next dialog: the user fills it in and confirms it (its OK button).</summary>
+    Public Sub Confirm(Of T As CancellableDialogViewModelBase)(fill As Action(Of T))
+        Answers.Enqueue(Sub(dialog)
+                            fill(DirectCast(dialog, T))
+                            DirectCast(dialog, T).OpenCommand.Execute(Nothing)
+                        End Sub)
     End Sub
 
-    ''' <summary>AddCommand with the CreateName dialog's value: CreateEntry (template = last row's entry), AddEntry.</summary>
-    Public Function AddName(value As String, isUnicode As Boolean) As NameRow
-        AddNameEntry(FNameEntry.Create(Package.Profile, value, isUnicode, Names.LastOrDefault()?.Entry))
-        Return Names.Last()
+    Public Overrides Function ShowDialogAsync(vm As DialogViewModelBase) As Task(Of Boolean)
+        Dim shown = MyBase.ShowDialogAsync(vm)
+        Answers.Dequeue()(vm)
+        Return shown
     End Function
 
-    Private Sub AddNameEntry(entry As FNameEntry)
-        Names.Add(New NameRow(Names.Count, entry, Package.Profile, True) With {.IsDirty = True})
-        DirectCast(Package, IPackageHeaderAdapter).Names.AddNameEntry(entry)
-    End Sub
+#Region "Tabs (CreateNamesViewModel, CreateObjectImportsViewModel, CreateObjectExportsViewModel)"
+    Public ReadOnly Property Names As NamesViewModel
+        Get
+            If _names Is Nothing Then
+                _names = New NamesViewModel(Package, Me)
+                _names.Initialize()
+            End If
+            Return _names
+        End Get
+    End Property
 
-    ''' <summary>INameManager.CreateName.</summary>
-    Public Function CreateName(name As String) As Integer
-        Dim header = DirectCast(Package, IPackageHeaderAdapter)
-        AddNameEntry(FNameEntry.Create(header.Profile, name, False, header.Names.NameEntries.Last))
-        Return header.Names.NameEntries.Count - 1
-    End Function
+    Public ReadOnly Property ObjectImports As ObjectImportsViewModel
+        Get
+            If _objectImports Is Nothing Then
+                _objectImports = New ObjectImportsViewModel(Package, Me)
+                _objectImports.Initialize()
+            End If
+            Return _objectImports
+        End Get
+    End Property
 
-    ''' <summary>INameManager.GetOrCreateName for names without a number suffix: an exact match, else a new name.</summary>
-    Public Function GetOrCreateName(value As String) As UNameIndex
-        Dim found = Names.FirstOrDefault(Function(x) x.Value = value)
-        Return New UNameIndex With {.NameIndex = If(found Is Nothing, CreateName(value), found.Index)}
-    End Function
-#End Region
+    Public ReadOnly Property ObjectExports As ObjectExportsViewModel
+        Get
+            If _objectExports Is Nothing Then
+                _objectExports = New ObjectExportsViewModel(Package)
+                _objectExports.Initialize()
+            End If
+            Return _objectExports
+        End Get
+    End Property
 
-#Region "Imports (ObjectImportsViewModel, CreateObjectImportViewModel)"
-    ''' <summary>EditCommand after the dialog's OK: the texts become names (GetOrCreateName), then IObjectImportAdapter.Update.</summary>
-    Public Sub EditImport(row As ImportRow, packageName As String, typeName As String, name As String, ownerRef As Integer)
-        Dim packageNameIndex = GetOrCreateName(packageName), typeNameIndex = GetOrCreateName(typeName), objectNameIndex = GetOrCreateName(name)
-        row.Adapter.Update(packageNameIndex, typeNameIndex, objectNameIndex, UObjectReference.Create(ownerRef))
-        row.IsDirty = True
-    End Sub
+    ''' <summary>The Objects tab (CreateObjectsViewModel, then its Initialize).</summary>
+    Public ReadOnly Property ObjectCollection As UPK.Explorer.Packages.ObjectCollection.MainViewModel
+        Get
+            If _objectCollection Is Nothing Then
+                _objectCollection = New UPK.Explorer.Packages.ObjectCollection.MainViewModel(Package, Me, GameComponent, Resolver, True)
+                _objectCollection.Initialize()
+            End If
+            Return _objectCollection
+        End Get
+    End Property
 
-    ''' <summary>AddCommand after the dialog's OK: FObjectImport.Create, CreateObjectImportEntry, AddEntry.</summary>
-    Public Function AddImport(packageName As String, typeName As String, name As String, ownerRef As Integer) As ImportRow
-        Dim packageNameIndex = GetOrCreateName(packageName), typeNameIndex = GetOrCreateName(typeName), objectNameIndex = GetOrCreateName(name)
-        Dim value = FObjectImport.Create(Package.Profile, packageNameIndex, typeNameIndex, objectNameIndex, UObjectReference.Create(ownerRef), Nothing)
-        AddImportEntry(Package.CreateObjectImportEntry(value))
-        Return ObjectImports.Last()
-    End Function
-
-    Private Sub AddImportEntry(entry As IObjectImportAdapter)
-        ObjectImports.Add(New ImportRow(ObjectImports.Count, entry, Package.Profile, True) With {.IsDirty = True})
-        Package.AddObjectImportEntry(entry)
-    End Sub
-#End Region
-
-#Region "Objects (ObjectCollection, Objects.MainViewModel)"
     ''' <summary>Selecting an object in the Objects tab: ObjectSummaryViewModel.CreateDetail.</summary>
     Public Function Open(objectName As String) As ObjectDetail
         If Objects Is Nothing Then Objects = New List(Of ObjectDetail)
@@ -102,29 +110,69 @@ Public Class PackageEditor
         End If
         Return detail
     End Function
+#End Region
 
-    Public Function ExportRowOf(export As IObjectExportAdapter) As ExportRow
-        Return ObjectExports.First(Function(x) ReferenceEquals(x.Adapter, export))
+#Region "IPackageDialogService"
+    Public ReadOnly Property NameManager As INameManager Implements IPackageDialogService.NameManager
+        Get
+            Return Names
+        End Get
+    End Property
+
+    Public ReadOnly Property ObjectExportManager As IObjectExportManager Implements IPackageDialogService.ObjectExportManager
+        Get
+            Return ObjectExports
+        End Get
+    End Property
+
+    Public ReadOnly Property ObjectManager As IObjectManager Implements IPackageDialogService.ObjectManager
+        Get
+            Return _objectCollection
+        End Get
+    End Property
+
+    Public Function CreateNewNameViewModel() As UPK.Explorer.Packages.Dialogs.CreateNameViewModel Implements IPackageDialogService.CreateNewNameViewModel
+        Return New UPK.Explorer.Packages.Dialogs.CreateNameViewModel()
+    End Function
+
+    Public Function CreateNewObjectImportViewModel() As UPK.Explorer.Packages.Dialogs.CreateObjectImportViewModel Implements IPackageDialogService.CreateNewObjectImportViewModel
+        Return New UPK.Explorer.Packages.Dialogs.CreateObjectImportViewModel(Package, Me)
+    End Function
+
+    Public Function CreateEditObjectImportViewModel(value As IObjectImportAdapter) As UPK.Explorer.Packages.Dialogs.CreateObjectImportViewModel Implements IPackageDialogService.CreateEditObjectImportViewModel
+        Return New UPK.Explorer.Packages.Dialogs.CreateObjectImportViewModel(Package, value, Me)
+    End Function
+
+    Public Function CreateSelectNameViewModel(nameIndex As Integer, suffix As Integer) As UPK.Explorer.Packages.Dialogs.SelectNames.MainViewModel Implements IPackageDialogService.CreateSelectNameViewModel
+        Return New UPK.Explorer.Packages.Dialogs.SelectNames.MainViewModel(Package.Names.Names, nameIndex, suffix, True, True)
+    End Function
+
+    Public Function CreateSelectObjectReferenceViewModel(reference As Integer, Optional classNameFilter As String = Nothing) As UPK.Explorer.Packages.Dialogs.SelectObjectReferences.MainViewModel Implements IPackageDialogService.CreateSelectObjectReferenceViewModel
+        Return New UPK.Explorer.Packages.Dialogs.SelectObjectReferences.MainViewModel(Package, reference, classNameFilter)
+    End Function
+
+    Public Function CreateImportObjectsDialog(sourceObjectName As String, targetPath As String, targetName As String, canRename As Boolean, parentPackageName As String, names As IEnumerable(Of NameEntryExport), objectReferences As IEnumerable(Of ObjectReferenceEntryExport)) As UPK.Explorer.Packages.Dialogs.ImportObjects.MainViewModel Implements IPackageDialogService.CreateImportObjectsDialog
+        Return New UPK.Explorer.Packages.Dialogs.ImportObjects.MainViewModel(Package, sourceObjectName, targetPath, targetName, canRename, parentPackageName, names, objectReferences, Me)
     End Function
 #End Region
 
 #Region "Save a copy, game patch"
-    ''' <summary>SaveCommand: dirty tables (SizeDiff, then Save), the objects, UpdateTables, Write to name_copy.ext.</summary>
+    ''' <summary>SaveCommandExecuteAsync: the dirty tables (SizeDiff, then Save), the objects, UpdateTables, Write to name_copy.ext.</summary>
     Public Function SaveCopy() As FileInfo
         Dim file = Package.FileInfo
         Dim copyFile As New FileInfo(Path.Combine(file.DirectoryName, $"{Path.GetFileNameWithoutExtension(file.FullName)}_copy{file.Extension}"))
         Dim tableSizeDiff As New Dictionary(Of DataBlockKeys, Integer)()
-        If Names.Any(Function(x) x.IsDirty) Then
-            tableSizeDiff.Add(DataBlockKeys.NameArray, SizeDiff(Names, 0))
-            Names.ForEach(Sub(x) x.Save())
+        If _names IsNot Nothing AndAlso _names.IsDirty Then
+            tableSizeDiff.Add(DataBlockKeys.NameArray, _names.SizeDiff)
+            _names.Save()
         End If
-        If ObjectImports.Any(Function(x) x.IsDirty) Then
-            tableSizeDiff.Add(DataBlockKeys.ImportArray, SizeDiff(ObjectImports, 1))
-            ObjectImports.ForEach(Sub(x) x.Save())
+        If _objectImports IsNot Nothing AndAlso _objectImports.IsDirty Then
+            tableSizeDiff.Add(DataBlockKeys.ImportArray, _objectImports.SizeDiff)
+            _objectImports.Save()
         End If
-        If ObjectExports.Any(Function(x) x.IsDirty) Then
-            tableSizeDiff.Add(DataBlockKeys.ExportArray, SizeDiff(ObjectExports, 2))
-            ObjectExports.ForEach(Sub(x) x.Save())
+        If _objectExports IsNot Nothing AndAlso _objectExports.IsDirty Then
+            tableSizeDiff.Add(DataBlockKeys.ExportArray, _objectExports.SizeDiff)
+            _objectExports.Save()
         End If
         If Objects IsNot Nothing Then
             Dim updatedObjects As New List(Of ObjectUpdateResult)()
@@ -140,33 +188,25 @@ Public Class PackageEditor
         Return New FileInfo(copyFile.FullName)
     End Function
 
-    ''' <summary>ExportGamePatch: each table's GetPackagePatchEntry and the dirty objects' updates, written as a PackagePatch.</summary>
+    ''' <summary>ExportGamePatch: each opened table's GetPackagePatchEntry and the dirty objects' updates, written as a PackagePatch.</summary>
     Public Function ExportGamePatch(gamePatchDirectory As DirectoryInfo) As FileInfo
-        Dim nameUpdate = New TableUpdate(Of FNameEntry)(Names.Where(Function(x) Not x.IsNew).Count(), Names.Where(Function(x) x.IsDirty).Select(Function(x) x.GetEntryUpdate()).ToArray())
-        Dim importUpdate = New TableUpdate(Of FObjectImport)(ObjectImports.Where(Function(x) Not x.IsNew).Count(), ObjectImports.Where(Function(x) x.IsDirty).Select(Function(x) x.GetEntryUpdate()).ToArray())
-        Dim exportUpdate = New TableUpdate(Of FObjectExport)(ObjectExports.Where(Function(x) Not x.IsNew).Count(), ObjectExports.Where(Function(x) x.IsDirty).Select(Function(x) x.GetEntryUpdate()).ToArray())
-        Dim objectUpdates As IEnumerable(Of ObjectUpdate) = If(Objects Is Nothing, Array.Empty(Of ObjectUpdate)(), Objects.Where(Function(x) x.IsDirty).Select(Function(x) x.GetPackagePatchEntry()).ToArray())
+        Dim nameUpdate = If(_names Is Nothing, New TableUpdate(Of FNameEntry)(Package.Names.Names.Count(), Array.Empty(Of TableEntryUpdate(Of FNameEntry))()), _names.GetPackagePatchEntry())
+        Dim importUpdate = If(_objectImports Is Nothing, New TableUpdate(Of FObjectImport)(Package.ObjectImports.Count(), Array.Empty(Of TableEntryUpdate(Of FObjectImport))()), _objectImports.GetPackagePatchEntry())
+        Dim exportUpdate = If(_objectExports Is Nothing, New TableUpdate(Of FObjectExport)(Package.ObjectExports.Count(), Array.Empty(Of TableEntryUpdate(Of FObjectExport))()), _objectExports.GetPackagePatchEntry())
         Dim exportFileName = Path.Combine(gamePatchDirectory.FullName, Package.PackagePatchFileName)
+        Dim objectUpdates As IEnumerable(Of ObjectUpdate) = If(Objects Is Nothing, Array.Empty(Of ObjectUpdate)(), Objects.Where(Function(x) x.IsDirty).Select(Function(x) x.GetPackagePatchEntry()).ToArray())
         Call New PackagePatch(exportFileName, nameUpdate, importUpdate, exportUpdate, objectUpdates).Write(Package.Profile)
         Return New FileInfo(exportFileName)
     End Function
 
-    ''' <summary>LoadPatchCommand on a fresh editor: PackagePatch.Read, each table's LoadGamePatch, the objects' LoadGamePatch.</summary>
+    ''' <summary>LoadPatchCommandExecuteAsync on a fresh editor: PackagePatch.Read, each table's LoadGamePatch, the objects' LoadGamePatch.</summary>
     Public Sub LoadPatch(exportFile As FileInfo)
         Dim patch As New PackagePatch(exportFile.FullName)
         patch.Read(Package.Profile)
         If patch.ObjectUpdates.Any() AndAlso Objects Is Nothing Then Objects = New List(Of ObjectDetail)
-        For Each item In patch.Names.Entries.OrderBy(Function(x) x.Index).ToArray()
-            If item.IsNew Then CreateName(item.Value.Value) Else Names(item.Index).Value = item.Value.Value
-        Next
-        For Each item In patch.ObjectImports.Entries.OrderBy(Function(x) x.Index).ToArray()
-            If Not item.IsNew Then Throw New InvalidOperationException("LoadGamePatch: Object import udpate is not supported")
-            AddImportEntry(Package.CreateObjectImportEntry(item.Value))
-        Next
-        For Each item In patch.ObjectExports.Entries.OrderBy(Function(x) x.Index).ToArray()
-            If item.IsNew Then Throw New NotSupportedException("new exports are not mirrored")
-            ExportRowOf(Package.ObjectExports(item.Index)).Rename(item.Value.ObjectName)
-        Next
+        If patch.Names.Entries.Any Then Names.LoadGamePatch(patch.Names)
+        If patch.ObjectImports.Entries.Any Then ObjectImports.LoadGamePatch(patch.ObjectImports)
+        If patch.ObjectExports.Entries.Any Then ObjectExports.LoadGamePatch(patch.ObjectExports)
         ' ObjectCollection.LoadGamePatch: existing objects only (no job adds exports).
         Dim remapper As New NullReferenceRemapper()
         For Each update In patch.ObjectUpdates.OrderBy(Function(x) x.ObjectExportIndex).ToArray()
@@ -177,153 +217,16 @@ Public Class PackageEditor
 #End Region
 End Class
 
-''' <summary>TableItemViewModelBase: a row with its position, IsNew, IsDirty and size.</summary>
-Public MustInherit Class EditorRow
-    Public Property Index As Integer
-    Public Property IsNew As Boolean
-    Public Property IsDirty As Boolean
-    Public MustOverride ReadOnly Property EntrySize As Integer
-    Public MustOverride Sub Save()
-End Class
-
-''' <summary>NamesViewModel's NameViewModel.</summary>
-Public Class NameRow
-    Inherits EditorRow
-    Public ReadOnly Property Entry As FNameEntry
-    Private ReadOnly _isUnicode As Boolean
-    Private ReadOnly _baseEntrySize As Integer
-    Private _value As String
-
-    Public Sub New(index As Integer, entry As FNameEntry, profile As UPK.Utils.PackageProfiles.IPackageProfile, isNew As Boolean)
-        Me.Index = index
-        Me.IsNew = isNew
-        Me.Entry = entry
-        _value = entry.Name.Value
-        _isUnicode = entry.Name.Format = FStringFormat.Unicode
-        _baseEntrySize = CInt(entry.GetCalculatedLocalDataSize(profile)) - DataSize
-    End Sub
-
-    Public Property Value As String
-        Get
-            Return _value
-        End Get
-        Set(value As String)
-            If value <> _value Then
-                _value = value
-                IsDirty = True
-            End If
-        End Set
-    End Property
-
-    Private ReadOnly Property DataSize As Integer
-        Get
-            Return If(_isUnicode, _value.Length * 2, _value.Length)
-        End Get
-    End Property
-
-    Public Overrides ReadOnly Property EntrySize As Integer
-        Get
-            Return _baseEntrySize + DataSize
-        End Get
-    End Property
-
-    Public Function GetEntryUpdate() As TableEntryUpdate(Of FNameEntry)
-        Entry.Update(_value)
-        Return New TableEntryUpdate(Of FNameEntry)(Index, Entry, IsNew)
-    End Function
-
-    Public Overrides Sub Save()
-        If IsDirty Then
-            Entry.Update(_value)
-            IsDirty = False
-        End If
-    End Sub
-End Class
-
-''' <summary>ObjectImportsViewModel's ObjectImportViewModel.</summary>
-Public Class ImportRow
-    Inherits EditorRow
-    Public ReadOnly Property Adapter As IObjectImportAdapter
-    Private ReadOnly _entrySize As Integer
-
-    Public Sub New(index As Integer, adapter As IObjectImportAdapter, profile As UPK.Utils.PackageProfiles.IPackageProfile, isNew As Boolean)
-        Me.Index = index
-        Me.IsNew = isNew
-        Me.Adapter = adapter
-        _entrySize = CInt(adapter.Value.GetCalculatedLocalDataSize(profile))
-    End Sub
-
-    Public Overrides ReadOnly Property EntrySize As Integer
-        Get
-            Return _entrySize
-        End Get
-    End Property
-
-    Public Function GetEntryUpdate() As TableEntryUpdate(Of FObjectImport)
-        Return New TableEntryUpdate(Of FObjectImport)(Index, Adapter.Value, IsNew)
-    End Function
-
-    Public Overrides Sub Save()
-        IsDirty = False
-    End Sub
-End Class
-
-''' <summary>ObjectExportsViewModel's ObjectExportViewModel; renamed, deleted and restored through IObjectExportManager.</summary>
-Public Class ExportRow
-    Inherits EditorRow
-    Public ReadOnly Property Adapter As IObjectExportAdapter
-    Public Property MarkedAsDeleted As Boolean
-    Private ReadOnly _package As IPackageAdapter
-    Private ReadOnly _entrySize As Integer
-
-    Public Sub New(index As Integer, package As IPackageAdapter, adapter As IObjectExportAdapter, isNew As Boolean)
-        Me.Index = index
-        Me.IsNew = isNew
-        Me.Adapter = adapter
-        _package = package
-        _entrySize = CInt(adapter.Value.GetCalculatedLocalDataSize(package.Profile))
-    End Sub
-
-    Public Overrides ReadOnly Property EntrySize As Integer
-        Get
-            Return _entrySize
-        End Get
-    End Property
-
-    Public Function GetEntryUpdate() As TableEntryUpdate(Of FObjectExport)
-        Return New TableEntryUpdate(Of FObjectExport)(Index, Adapter.Value, IsNew)
-    End Function
-
-    Public Sub Rename(nameIndex As UNameIndex)
-        Adapter.Rename(nameIndex)
-        IsDirty = True
-    End Sub
-
-    Public Sub Delete()
-        MarkedAsDeleted = True
-        IsDirty = True
-    End Sub
-
-    Public Sub Restore()
-        MarkedAsDeleted = False
-        IsDirty = False
-    End Sub
-
-    Public Overrides Sub Save()
-        If MarkedAsDeleted Then Adapter.Delete(_package)
-        IsDirty = False
-    End Sub
-End Class
-
 ''' <summary>
-''' Objects.MainViewModel for one object: its properties tab (value editors whose OnSave runs at save, with the
-''' panel's SizeDiff), Rename/Delete/Restore through the exports table, Save, GetPackagePatchEntry, LoadGamePatch.
+''' 002's Packages/Objects/MainViewModel for one object (its tabs take WPF brushes, so it cannot load here), in
+''' its calls: the Properties tab is 002's Properties.MainViewModel; Rename, Delete and Restore go through the
+''' exports table; Save, GetPackagePatchEntry and LoadGamePatch as there.
 ''' </summary>
 Public Class ObjectDetail
     Public ReadOnly Property Adapter As IObjectAdapter
     Public ReadOnly Property MarkedAsDeleted As Boolean
     Private ReadOnly _editor As PackageEditor
-    Private ReadOnly _pendingEdits As New List(Of Action)
+    Private _properties As PropertiesViewModel
     Private _propertySizeDiff As Integer
     Private _isObjectUpdated, _isNameUpdated As Boolean
 
@@ -332,51 +235,57 @@ Public Class ObjectDetail
         Me.Adapter = adapter
     End Sub
 
-    Public ReadOnly Property IsDirty As Boolean
+    ''' <summary>The Properties tab (CreatePropertiesViewModel), made when first shown.</summary>
+    Public ReadOnly Property Properties As PropertiesViewModel
         Get
-            Return _isObjectUpdated OrElse _isNameUpdated OrElse MarkedAsDeleted OrElse _pendingEdits.Any()
+            If _properties Is Nothing Then _properties = New PropertiesViewModel(Adapter, _editor)
+            Return _properties
         End Get
     End Property
 
-    Public Function [Property](Of T As Properties.FObjectPropertyAdapterBase)(name As String) As T
-        Return Adapter.ObjectProperties.OfType(Of T)().First(Function(x) x.Name = name)
+    ''' <summary>The value editor of a property of the Properties tab.</summary>
+    Public Function Editor(Of T)(name As String) As T
+        Return DirectCast(CObj(Properties.Properties.OfType(Of EditablePropertyViewModel)().First(Function(x) x.TagName = name).Content), T)
     End Function
 
-    ''' <summary>A value editor made dirty: its OnSave (the adapter's Update* call) runs when the object is saved.</summary>
-    Public Sub Edit(onSave As Action, Optional sizeDiff As Integer = 0)
-        _pendingEdits.Add(onSave)
-        _propertySizeDiff += sizeDiff
-    End Sub
+    Public ReadOnly Property IsDirty As Boolean
+        Get
+            Return _isObjectUpdated OrElse _isNameUpdated OrElse MarkedAsDeleted OrElse (_properties IsNot Nothing AndAlso _properties.IsDirty)
+        End Get
+    End Property
 
-    ''' <summary>RenameCommand with a name picked in SelectNames: the exports table renames the entry.</summary>
-    Public Sub Rename(nameIndex As Integer, Optional suffix As Integer = 0)
-        _editor.ExportRowOf(Adapter.ExportObject).Rename(New UNameIndex With {.NameIndex = nameIndex, .Suffix = suffix})
+    ''' <summary>RenameCommandExecuteAsync: the name picked in SelectNames renames the export through the exports table.</summary>
+    Public Async Function RenameAsync() As Task
+        Dim nameIndex = Adapter.ExportObject.ObjectName.NameIndex
+        Dim dialog = _editor.CreateSelectNameViewModel(nameIndex.NameIndex, nameIndex.Suffix)
+        Await _editor.ShowDialogAsync(dialog)
+        If dialog.IsCancelled OrElse dialog.SelectedItem Is Nothing Then Return
+        _editor.ObjectExportManager.RenameExport(Adapter.ExportObject, New UNameIndex() With {.NameIndex = dialog.SelectedItem.Index, .Suffix = dialog.Suffix})
         _isNameUpdated = True
-    End Sub
+    End Function
 
     Public Sub Delete()
-        _editor.ExportRowOf(Adapter.ExportObject).Delete()
+        _editor.ObjectExportManager.DeleteExport(Adapter.ExportObject)
         _MarkedAsDeleted = True
     End Sub
 
     Public Sub Restore()
-        _editor.ExportRowOf(Adapter.ExportObject).Restore()
+        _editor.ObjectExportManager.RestoreExport(Adapter.ExportObject)
         _MarkedAsDeleted = False
     End Sub
 
-    ''' <summary>SetIsDirty: the object's data was replaced (an FBX or a binary data import).</summary>
+    ''' <summary>IMeshManager.SetIsDirty, and the end of a binary data import: the object's data was replaced.</summary>
     Public Sub SetIsDirty()
         _isObjectUpdated = True
     End Sub
 
     Private Sub ApplyEdits()
-        If _pendingEdits.Any() Then _isObjectUpdated = True
-        _pendingEdits.ForEach(Sub(x) x())
-        _pendingEdits.Clear()
+        If _properties IsNot Nothing AndAlso _properties.IsDirty Then _isObjectUpdated = True
+        If _properties IsNot Nothing Then _properties.Save()
     End Sub
 
     Public Function Save() As ObjectUpdateResult
-        Dim propertySizeIncrement = _propertySizeDiff
+        Dim propertySizeIncrement = _propertySizeDiff + If(_properties Is Nothing, 0, _properties.SizeDiff)
         ApplyEdits()
         Dim originalSize = CInt(Adapter.ExportObject.SerializedData.Size)
         If MarkedAsDeleted Then Return New ObjectUpdateResult(Adapter, False, True, True, 0, originalSize, 0)
@@ -392,10 +301,12 @@ Public Class ObjectDetail
         Return Adapter.GetPackagePatchEntry()
     End Function
 
+    ''' <summary>LoadGamePatch: the object takes the patch's data; the tabs are made again from it.</summary>
     Public Sub LoadGamePatch(update As ObjectUpdate, refRemapper As IReferenceRemapper)
         Dim errors = Adapter.LoadObjectUpdate(update, _editor.Package.Names.NameProvider, refRemapper).Where(Function(x) x.Key = "Error").Select(Function(x) x.Value).ToArray()
         If errors.Any() Then Throw New InvalidOperationException($"{Adapter.ExportObject.ObjectName}: {String.Join(Environment.NewLine, errors)}")
         _isObjectUpdated = True
+        _properties = Nothing
         _propertySizeDiff = 0
     End Sub
 End Class

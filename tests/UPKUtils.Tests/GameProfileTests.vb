@@ -1,21 +1,22 @@
 Imports UPK.Utils.Installations
 
 ''' <summary>
-''' Job "start" (MainViewModel.InitializeAsync): the data files shipped with 002 load through the 003 readers,
-''' each profile is validated, and one that fails validation is listed without stopping the start.
+''' Job "start" (MainViewModel.InitializeAsync): 002's Utils.GameProfiles loads the data files shipped with it,
+''' validates each profile, and lists one that fails validation without stopping the start.
 ''' </summary>
 Public Class GameProfileTests
 
     <Fact>
     Public Sub StartLoadsTheShippedDataFiles()
-        Dim calls As New ExplorerCalls()
-
-        Dim invalidProfiles = calls.Initialize(AppContext.BaseDirectory)
+        Dim invalidProfiles = ExplorerCalls.Start()
 
         Assert.Empty(invalidProfiles)
-        Assert.Equal({".upk"}, calls.PackageExtensions.Values)
-        Assert.NotNull(calls.ObjectDescriptors.GetDescriptor("Texture2D"))
-        Dim game = Assert.Single(calls.Profiles)
+        Assert.Equal({".upk"}, UPK.Explorer.Utils.GameProfiles.PackageExtensions.Values)
+        Assert.NotNull(UPK.Explorer.Utils.GameProfiles.ObjectDescriptors.GetDescriptor("Texture2D"))
+        Dim folder = TestPackages.NewFolder()
+        TestPackages.Sample().Write(Path.Combine(folder, "A.upk"))
+        System.IO.File.WriteAllBytes(Path.Combine(folder, "B.txt"), {})
+        Dim game = Assert.Single(UPK.Explorer.Utils.GameProfiles.DetectGame(New DirectoryInfo(folder), False, False))
         Assert.Equal("Dishonored", game.DisplayName)
         Assert.Equal({801US, 30US}, {game.PackageFileVersion, game.PackageLicenseeVersion})
         Assert.Equal(UPK.Utils.GameProfiles.Platforms.PC, game.Platform)
@@ -23,9 +24,6 @@ Public Class GameProfileTests
         Assert.Equal({0, 5000, 6000, 7000}, game.SortedCustomTFCStartIndices)
         Assert.Equal("Dishonored.xml", game.FileInfo.Name)
         ' GameManager.Initialize: the extensions decide which files count as packages.
-        Dim folder = TestPackages.NewFolder()
-        System.IO.File.WriteAllBytes(Path.Combine(folder, "A.upk"), {})
-        System.IO.File.WriteAllBytes(Path.Combine(folder, "B.txt"), {})
         Assert.Equal({"A.upk"}, GameManager.GetPackageFiles(New DirectoryInfo(folder)).Select(Function(x) x.Name))
     End Sub
 
@@ -39,12 +37,12 @@ Public Class GameProfileTests
         ' Id remapping files share the folders and the extension but are not profiles.
         Directory.CreateDirectory(Path.Combine(root, "GameProfiles", "IdRemappings"))
         System.IO.File.WriteAllText(Path.Combine(root, "GameProfiles", "IdRemappings", "Dishonored.IdRemappings.xml"), "<IdRemapping />")
-        Dim calls As New ExplorerCalls()
 
-        Dim invalidProfiles = calls.Initialize(root)
+        Dim invalidProfiles = ExplorerCalls.Start(root)
 
         Assert.Equal("Broken.xml", Assert.Single(invalidProfiles).Key)
-        Assert.StartsWith("The following game components share the same TFCMapping filename", invalidProfiles("Broken.xml"))
-        Assert.Equal("Dishonored.xml", Assert.Single(calls.Profiles).FileInfo.Name)
+        Assert.StartsWith("The following game components share the same TFCMapping filename:", invalidProfiles("Broken.xml"))
+        Dim file = TestPackages.Sample().Write(Path.Combine(TestPackages.NewFolder(), "Sample.upk"))
+        Assert.Equal("Dishonored.xml", Assert.Single(UPK.Explorer.Utils.GameProfiles.GetGames(file, file.Directory, True, False)).FileInfo.Name)
     End Sub
 End Class
