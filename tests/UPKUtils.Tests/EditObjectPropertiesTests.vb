@@ -1,13 +1,21 @@
+Imports UPK.Explorer.Packages.Dialogs
+Imports UPK.Explorer.Packages.Objects
+Imports UPK.Explorer.Packages.Objects.Properties
+Imports UPK.Explorer.Packages.Objects.Properties.Arrays
+Imports UPK.Explorer.Packages.Objects.ValueEditors.SimpleTypes
+Imports UPK.Explorer.Packages.Objects.ValueEditors.Structures
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Properties
-Imports UPK.Utils.Core
 
 ''' <summary>
-''' Job "edit object properties" (Objects.Properties.MainViewModel, PropertyFactory): each value editor's OnSave
-''' is the FObject*PropertyAdapter Update* call below; the package editor saves them into the copy.
+''' Job "edit object properties": the Properties tab (Objects.Properties.MainViewModel, PropertyFactory) with the
+''' value editor of each property kind set as the user sets it; the package editor saves them into the copy.
 ''' </summary>
 Public Class EditObjectPropertiesTests
-    Private ReadOnly _calls As ExplorerCalls = ExplorerCalls.Started()
+
+    Public Sub New()
+        ExplorerCalls.Start()
+    End Sub
 
     Friend Shared Function Floats(ParamArray values As Single()) As Byte()
         Return values.SelectMany(Function(x) BitConverter.GetBytes(x)).ToArray()
@@ -33,59 +41,90 @@ Public Class EditObjectPropertiesTests
         Return builder
     End Function
 
+
     Private Shared Function Shown(package As IPackageAdapter, name As String) As String()
         Return package.GetObject(package.ObjectExports.First(Function(x) x.ObjectName.ToString() = name)).ObjectProperties.Select(Function(x) $"{x.Name}={x.ValueString}").ToArray()
     End Function
 
+    ''' <summary>SelectObjectReferences answered with the export of that name.</summary>
+    Friend Shared Sub PickExport(editor As PackageEditor, objectName As String)
+        editor.Confirm(Of SelectObjectReferences.MainViewModel)(Sub(picker)
+                                                                    picker.IsExport = True
+                                                                    Dim exportList = DirectCast(picker.Content, SelectObjectReferences.SelectObjectExportViewModel)
+                                                                    exportList.SelectedItem = exportList.Items.First(Function(x) x.Name = objectName)
+                                                                End Sub)
+    End Sub
+
+    ''' <summary>SelectNames answered with that name and number.</summary>
+    Friend Shared Sub PickName(editor As PackageEditor, name As String, Optional suffix As Integer = 0)
+        editor.Confirm(Of SelectNames.MainViewModel)(Sub(dialog)
+                                                         dialog.SelectedItem = dialog.Items.First(Function(x) x.Value = name)
+                                                         dialog.Suffix = suffix
+                                                     End Sub)
+    End Sub
+
     <Fact>
     Public Sub EditEachPropertyKindSavesIntoCopy()
-        Dim editor = New PackageEditor(OpenPackageTests.OpenFile(_calls, PropertyPackage().Write(Path.Combine(TestPackages.NewFolder(), "Props.upk"))))
+        Dim editor = ExplorerCalls.OpenFile(PropertyPackage().Write(Path.Combine(TestPackages.NewFolder(), "Props.upk")))
         ' The name pickers choose from the names table, so the new names are added there first.
-        Dim granite = editor.AddName("Granite", False).Index
-        Dim masked = editor.AddName("BLEND_Masked", False).Index
+        EditPackageTests.AddName(editor, "Granite", False)
+        EditPackageTests.AddName(editor, "BLEND_Masked", False)
         Dim material = editor.Open("Mat")
 
-        material.Edit(Sub() material.Property(Of FObjectIntPropertyAdapter)("Count").UpdateIntValue(-7))
-        material.Edit(Sub() material.Property(Of FObjectFloatPropertyAdapter)("Scale").UpdateFloatValue(0.25F))
-        material.Edit(Sub() material.Property(Of FObjectBoolAsBytePropertyAdapter)("bLit").UpdateValue(1))
-        material.Edit(Sub() material.Property(Of FObjectByteAsEnumPropertyAdapter8)("Blend").Value.Update(New UNameIndex With {.NameIndex = masked}))
-        material.Edit(Sub() material.Property(Of FObjectByteAsEnumPropertyAdapter1)("Priority").UpdateByteValue(9))
-        Dim label = material.Property(Of FObjectStrPropertyAdapter)("Label")
-        material.Edit(Sub() label.UpdateStringValue("A much longer label", False), label.GetStringDataSize("A much longer label", label.Format) - label.GetStringDataSize("Short", label.Format))
-        material.Edit(Sub() material.Property(Of FObjectNamePropertyAdapter)("Kind").Value.Update(New UNameIndex With {.NameIndex = granite, .Suffix = 3}))
-        material.Edit(Sub() material.Property(Of FObjectReferencePropertyAdapter)("Diffuse").Value.Update(3))
-        material.Edit(Sub() material.Property(Of FObjectPropertyAdapter(Of FVector))("Offset").Value.Update(4, 5, 6))
-        material.Edit(Sub() material.Property(Of FObjectPropertyAdapter(Of FRotator))("Turn").Value.Update(90, 180, -90))
-        material.Edit(Sub() material.Property(Of FObjectPropertyAdapter(Of FColor))("Tint").Value.Update(10, 20, 30, 255))
-        Dim bounds = material.Property(Of FObjectPropertyAdapter(Of FBox))("Bounds").Value
-        material.Edit(Sub()
-                          bounds.Max.Update(2, 2, 2)
-                          bounds.Update(0)
-                      End Sub)
-        Dim layer = material.Property(Of FObjectObjectArrayPropertyAdapter)("Layers").Items(1)
-        material.Edit(Sub() layer.Properties.Values.OfType(Of FObjectIntPropertyAdapter)().Single().UpdateIntValue(60))
+        material.Editor(Of IntViewModel)("Count").IntValue = -7
+        material.Editor(Of FloatViewModel)("Scale").FloatValue = 0.25F
+        material.Editor(Of BoolAsByteViewModel)("bLit").BoolValue = True
+        PickName(editor, "BLEND_Masked")
+        ExplorerCalls.Click(material.Editor(Of EnumWithNameViewModel)("Blend").EnumValue.EditCommand).Wait()
+        material.Editor(Of EnumWithByteViewModel)("Priority").EnumValue.ByteValue = 9
+        material.Editor(Of StringViewModel)("Label").StringValue = "A much longer label"
+        PickName(editor, "Granite", 3)
+        ExplorerCalls.Click(material.Editor(Of NameViewModel)("Kind").EditCommand).Wait()
+        PickExport(editor, "Thing")
+        ExplorerCalls.Click(material.Editor(Of ObjectReferenceViewModel)("Diffuse").EditCommand).Wait()
+        Dim offset = material.Editor(Of VectorViewModel)("Offset")
+        offset.XValue = 4
+        offset.YValue = 5
+        offset.ZValue = 6
+        Dim turn = material.Editor(Of RotatorViewModel)("Turn")
+        turn.PitchValue = 90
+        turn.YawValue = 180
+        turn.RollValue = -90
+        Dim tint = material.Editor(Of ColorViewModel)("Tint")
+        tint.RValue = 10
+        tint.GValue = 20
+        tint.BValue = 30
+        tint.AValue = 255
+        Dim bounds = material.Editor(Of BoxViewModel)("Bounds").Properties.Cast(Of NamedEditableValueViewModel)().ToArray()
+        Dim boundsMax = DirectCast(bounds(1).Content, VectorViewModel)
+        boundsMax.XValue = 2
+        boundsMax.YValue = 2
+        boundsMax.ZValue = 2
+        DirectCast(bounds(2).Content, BoolAsByteViewModel).BoolValue = False
+        Dim layers = material.Properties.Properties.OfType(Of ArrayPropertyViewModel)().Single()
+        Dim layer = DirectCast(layers.Items(1).Content, ObjectPropertyCollectionViewModel).Properties.Cast(Of EditablePropertyViewModel)().Single()
+        DirectCast(layer.Content, IntViewModel).IntValue = 60
 
-        Dim copy = OpenPackageTests.OpenFile(_calls, editor.SaveCopy())
+        Dim copy = ExplorerCalls.OpenFile(editor.SaveCopy()).Package
 
         Assert.Equal({"Count=-7", "Scale=0.25", "bLit=1", "Blend=BLEND_Masked", "Label=A much longer label", "Kind=Granite_2",
-                      "Diffuse=Exports[2]: Thing (ObjectRedirector)", "Offset=X:4, Y:5 Z:6", "Turn=Pitch:90°, Yaw:180°, Roll:-90°", "Tint=#FF1E140A",
+                      "Diffuse=Exports[2]: Thing (ObjectRedirector)", "Offset=X:4, Y:5 Z:6", "Turn=Pitch:90°, Yaw:180°, Roll:-90°", "Tint=#FF0A141E",
                       "Bounds=Min X:0, Y:0 Z:0, Max X:2, Y:2 Z:2, IsValid 0", "Layers=", "Priority=9"}, Shown(copy, "Mat"))
-        Dim layers = copy.GetObject(copy.ObjectExports(1)).ObjectProperties.OfType(Of FObjectObjectArrayPropertyAdapter)().Single()
-        Assert.Equal({5, 60}, layers.Items.Select(Function(x) x.Properties.Values.OfType(Of FObjectIntPropertyAdapter)().Single().Value))
+        Dim savedLayers = copy.GetObject(copy.ObjectExports(1)).ObjectProperties.OfType(Of FObjectObjectArrayPropertyAdapter)().Single()
+        Assert.Equal({5, 60}, savedLayers.Items.Select(Function(x) x.Properties.Values.OfType(Of FObjectIntPropertyAdapter)().Single().Value))
     End Sub
+
     ''' <summary>An object of a class without its own adapter keeps the data after its properties when one grows.</summary>
     <Fact>
     Public Sub GrownPropertyKeepsTheDataAfterIt()
         Dim builder As New TestPackageBuilder()
         builder.AddExport("Emitter", "Fx", builder.Properties(builder.StringProperty("Label", "Short")).Concat({CByte(9), CByte(8), CByte(7), CByte(6)}).ToArray())
         builder.AddExport("ObjectRedirector", "Thing", New Byte() {0, 0, 0, 0, 1, 2, 3, 4})
-        Dim editor = New PackageEditor(OpenPackageTests.OpenFile(_calls, builder.Write(Path.Combine(TestPackages.NewFolder(), "Fx.upk"))))
-        Dim emitter = editor.Open("Fx")
-        Dim label = emitter.Property(Of FObjectStrPropertyAdapter)("Label")
-        emitter.Edit(Sub() label.UpdateStringValue("Much longer", False), 6)
+        Dim editor = ExplorerCalls.OpenFile(builder.Write(Path.Combine(TestPackages.NewFolder(), "Fx.upk")))
+        editor.Open("Fx").Editor(Of StringViewModel)("Label").StringValue = "Much longer"
 
         Dim copyFile = editor.SaveCopy()
-        Dim copy = OpenPackageTests.OpenFile(_calls, copyFile)
+        Dim copy = ExplorerCalls.OpenFile(copyFile).Package
 
         Dim bytes = File.ReadAllBytes(copyFile.FullName)
         Dim data = Function(i As Integer) bytes.Skip(CInt(copy.ObjectExports(i).SerializedData.Offset)).Take(CInt(copy.ObjectExports(i).SerializedData.Size)).ToArray()

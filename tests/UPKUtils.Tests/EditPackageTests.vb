@@ -1,3 +1,5 @@
+Imports UPK.Explorer.Packages
+Imports UPK.Explorer.Packages.Dialogs
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Compressions
 Imports UPK.Utils.Core
@@ -7,18 +9,21 @@ Imports UPK.Utils.Core
 ''' imports and exports, and save a copy (SaveCommand) that opens again with the changes.
 ''' </summary>
 Public Class EditPackageTests
-    Private ReadOnly _calls As ExplorerCalls = ExplorerCalls.Started()
 
-    Private Function Open(Optional flag As CompressionFlag = CompressionFlag.None) As PackageEditor
-        Return New PackageEditor(OpenPackageTests.OpenFile(_calls, TestPackages.Sample().Write(Path.Combine(TestPackages.NewFolder(), "Sample.upk"), flag)))
+    Public Sub New()
+        ExplorerCalls.Start()
+    End Sub
+
+    Private Shared Function Open(Optional flag As CompressionFlag = CompressionFlag.None) As PackageEditor
+        Return ExplorerCalls.OpenFile(TestPackages.Sample().Write(Path.Combine(TestPackages.NewFolder(), "Sample.upk"), flag))
     End Function
 
-    Private Function Reopen(editor As PackageEditor) As IPackageAdapter
-        Return OpenPackageTests.OpenFile(_calls, editor.SaveCopy())
+    Private Shared Function Reopen(editor As PackageEditor) As IPackageAdapter
+        Return ExplorerCalls.OpenFile(editor.SaveCopy()).Package
     End Function
 
-    Private Shared Function Row(editor As PackageEditor, value As String) As NameRow
-        Return editor.Names.First(Function(x) x.Value = value)
+    Private Shared Function Row(editor As PackageEditor, value As String) As NameViewModel
+        Return editor.Names.Items.First(Function(x) x.Value = value)
     End Function
 
     Private Shared Function Shown(package As IPackageAdapter, objectName As String) As String()
@@ -26,12 +31,59 @@ Public Class EditPackageTests
         Return package.GetObject(export).ObjectProperties.Select(Function(x) $"{x.Name}={x.ValueString}").ToArray()
     End Function
 
+    ''' <summary>AddCommand of the names tab with the CreateName dialog filled in.</summary>
+    Friend Shared Function AddName(editor As PackageEditor, value As String, isUnicode As Boolean) As NameViewModel
+        editor.Confirm(Of CreateNameViewModel)(Sub(dialog)
+                                                   dialog.Value = value
+                                                   dialog.IsUnicode = isUnicode
+                                               End Sub)
+        ExplorerCalls.Click(editor.Names.AddCommand).Wait()
+        Return editor.Names.Items.Last()
+    End Function
+
+    ''' <summary>AddCommand of the imports tab: the texts typed in, the owner picked among the imports.</summary>
+    Friend Shared Function AddImport(editor As PackageEditor, packageName As String, typeName As String, name As String, owner As String) As ObjectImportViewModel
+        editor.Confirm(Of CreateObjectImportViewModel)(Sub(dialog)
+                                                           dialog.PackageValueString = packageName
+                                                           dialog.TypeValueString = typeName
+                                                           dialog.NameValueString = name
+                                                           editor.Confirm(Of SelectObjectReferences.MainViewModel)(
+                                                               Sub(picker)
+                                                                   picker.IsImport = True
+                                                                   Dim importList = DirectCast(picker.Content, SelectObjectReferences.SelectObjectImportViewModel)
+                                                                   importList.SelectedItem = importList.Items.First(Function(x) x.Name = owner)
+                                                               End Sub)
+                                                           ExplorerCalls.Click(dialog.EditOwnerCommand).Wait()
+                                                       End Sub)
+        ExplorerCalls.Click(editor.ObjectImports.AddCommand).Wait()
+        Return editor.ObjectImports.Items.Last()
+    End Function
+
+    ''' <summary>EditCommand of an import row with the name typed anew.</summary>
+    Friend Shared Sub RenameImport(editor As PackageEditor, import As ObjectImportViewModel, name As String)
+        editor.Confirm(Of CreateObjectImportViewModel)(Sub(dialog) dialog.NameValueString = name)
+        ExplorerCalls.Click(import.EditCommand).Wait()
+    End Sub
+
+    ''' <summary>RenameCommand of an object, with a name and a number picked in SelectNames.</summary>
+    Friend Shared Sub Rename(editor As PackageEditor, objectName As String, name As String, Optional suffix As Integer = 0)
+        editor.Confirm(Of SelectNames.MainViewModel)(Sub(dialog)
+                                                         dialog.SelectedItem = dialog.Items.First(Function(x) x.Value = name)
+                                                         dialog.Suffix = suffix
+                                                     End Sub)
+        editor.Open(objectName).RenameAsync().Wait()
+    End Sub
+
     <Fact>
     Public Sub EditedAndReplacedNamesSaveIntoCopy()
         Dim editor = Open()
         Row(editor, "Stone").Value = "Granite"
-        editor.ReplaceAll("group", "Set")
+        Row(editor, "Thing").Value = "Post"
+        ExplorerCalls.Click(Row(editor, "Post").UndoCommand).Wait()
+        editor.Names.SearchFilter = "group"
+        editor.Names.ReplaceString = "Set"
 
+        ExplorerCalls.Click(editor.Names.ReplaceAllCommand).Wait()
         Dim copy = Reopen(editor)
 
         Assert.Equal({"Set1", "Set1\Mat1", "Thing"}, copy.ObjectExports.Select(Function(x) x.GroupPath))
@@ -42,9 +94,11 @@ Public Class EditPackageTests
     <Fact>
     Public Sub AddedNamesSaveIntoCopy()
         Dim editor = Open()
-        Dim count = editor.Names.Count
-        editor.AddName("Added", False)
-        editor.AddName("Wide", True)
+        Dim count = editor.Names.ItemCount
+        AddName(editor, "Added", False)
+        AddName(editor, "Wide", True)
+        AddName(editor, "Dropped", False)
+        ExplorerCalls.Click(editor.Names.Items.Last().UndoCommand).Wait()
 
         Dim copy = Reopen(editor)
 
@@ -56,25 +110,24 @@ Public Class EditPackageTests
     <Fact>
     Public Sub EditedImportSavesIntoCopy()
         Dim editor = Open()
-        Dim import = editor.ObjectImports.First(Function(x) x.Adapter.Name.ToString() = "ObjectRedirector")
+        Dim import = editor.ObjectImports.Items.First(Function(x) x.Name = "ObjectRedirector")
 
-        editor.EditImport(import, "Engine", "Class", "Redirector2", import.Adapter.Owner.Value.Index)
+        RenameImport(editor, import, "Redirector2")
         Dim copy = Reopen(editor)
 
         Assert.Equal("Redirector2", copy.ObjectExports.Single(Function(x) x.ObjectName.ToString() = "Thing").ClassName)
-        Assert.Equal("Package: Engine, Name: Redirector2, Type: Class, Owner: Imports[2]: Engine (Package)", copy.ObjectImports(import.Index).ToString())
+        Assert.Equal("Package: Core, Name: Redirector2, Type: Class, Owner: Imports[2]: Engine (Package)", copy.ObjectImports(import.Index).ToString())
         Assert.Contains("Redirector2", copy.Names.Names)
     End Sub
 
     <Fact>
     Public Sub AddedImportSavesIntoCopy()
         Dim editor = Open()
-        Dim engine = editor.ObjectImports.First(Function(x) x.Adapter.Name.ToString() = "Engine")
 
-        Dim added = editor.AddImport("Engine", "Texture2D", "Wall", -(engine.Index + 1))
+        Dim added = AddImport(editor, "Engine", "Texture2D", "Wall", "Engine")
         Dim copy = Reopen(editor)
 
-        Assert.Equal(editor.ObjectImports.Count, copy.ObjectImports.Count())
+        Assert.Equal(editor.ObjectImports.ItemCount, copy.ObjectImports.Count())
         Assert.Equal("Package: Engine, Name: Wall, Type: Texture2D, Owner: Imports[2]: Engine (Package)", copy.ObjectImports(added.Index).ToString())
         Assert.Equal({"Group1", "Group1\Mat1", "Thing"}, copy.ObjectExports.Select(Function(x) x.GroupPath))
     End Sub
@@ -83,7 +136,7 @@ Public Class EditPackageTests
     <Fact>
     Public Sub RenamedDeletedAndRestoredExportsSaveIntoCopy()
         Dim editor = Open()
-        editor.Open("Thing").Rename(Row(editor, "Stone").Index, 2)
+        Rename(editor, "Thing", "Stone", 2)
         Dim group = editor.Open("Group1")
         group.Delete()
         group.Restore()
@@ -92,7 +145,7 @@ Public Class EditPackageTests
         material.Delete()
 
         Dim copyFile = editor.SaveCopy()
-        Dim copy = OpenPackageTests.OpenFile(_calls, copyFile)
+        Dim copy = ExplorerCalls.OpenFile(copyFile).Package
 
         Assert.Equal({"Group1", "None", "Stone_1"}, copy.ObjectExports.Select(Function(x) x.ObjectName.ToString()))
         Assert.Equal(0L, copy.ObjectExports(1).SerializedData.Size)
@@ -106,8 +159,8 @@ Public Class EditPackageTests
     Public Sub CopyOfACompressedPackageOpensWithTheChanges()
         Dim editor = Open(CompressionFlag.LZO)
         Row(editor, "Stone").Value = "Granite"
-        editor.AddName("Added", False)
-        editor.Open("Thing").Rename(Row(editor, "Added").Index)
+        AddName(editor, "Added", False)
+        Rename(editor, "Thing", "Added")
 
         Dim copy = Reopen(editor)
 
@@ -122,10 +175,10 @@ Public Class EditPackageTests
         Dim editor = Open()
         Row(editor, "Stone").Value = "S"
 
+        Assert.Equal(-4, editor.Names.SizeDiff)
         Dim copyFile = editor.SaveCopy()
-        Dim copy = OpenPackageTests.OpenFile(_calls, copyFile)
+        Dim copy = ExplorerCalls.OpenFile(copyFile).Package
 
-        Assert.Equal(-4, editor.SizeDiff(editor.Names, 0))
         Assert.Equal(editor.Package.FileInfo.Length, copyFile.Length)
         Assert.Equal(editor.Package.ObjectExports.Select(Function(x) x.SerializedData.Offset), copy.ObjectExports.Select(Function(x) x.SerializedData.Offset))
         Assert.Equal({"Count=3", "Scale=1.5", "Kind=S"}, Shown(copy, "Mat1"))

@@ -47,7 +47,7 @@ Public Class PackageEditor
     Public Sub Confirm(Of T As CancellableDialogViewModelBase)(fill As Action(Of T))
         Answers.Enqueue(Sub(dialog)
                             fill(DirectCast(dialog, T))
-                            DirectCast(dialog, T).OpenCommand.Execute(Nothing)
+                            ExplorerCalls.Click(DirectCast(dialog, T).OpenCommand)
                         End Sub)
     End Sub
 
@@ -278,6 +278,39 @@ Public Class ObjectDetail
     Public Sub SetIsDirty()
         _isObjectUpdated = True
     End Sub
+
+    ''' <summary>ExportBinaryDataCommandExecuteAsync: the object's data to the workspace's ObjectBinaryData folder; the message shown.</summary>
+    Public Function ExportBinaryData() As String
+        Dim filePath = Path.Combine(UPK.Explorer.Utils.Workspace.GetExportBinaryDataFolderPath(_editor.GameComponent), Adapter.ObjectId.GetFileName(UPK.Utils.UConstants.BinaryExportExtension))
+        Adapter.GetBinaryDataExport(filePath).Write()
+        Return $"{Adapter.ExportObject.ObjectName} exported to {filePath}"
+    End Function
+
+    ''' <summary>
+    ''' ImportBinaryDataCommandExecuteAsync with the file picked in its open dialog: ObjectImporter's three steps,
+    ''' their dialogs answered through the editor; a cancelled or failed import reads the object back.
+    ''' </summary>
+    Public Async Function ImportBinaryDataAsync(fileName As String) As Task
+        Dim isImported = False
+        Dim file As New ObjectBinaryDataExport(fileName)
+        file.Read()
+        Dim sourceObjectName = Path.GetFileNameWithoutExtension(fileName)
+        Dim name = Adapter.ExportObject.ObjectName.ToString()
+        Dim targetPath = Adapter.ExportObject.GroupPath.Substring(0, Adapter.ExportObject.GroupPath.Length - name.Length)
+        Dim importer As New UPK.Explorer.Packages.Objects.ObjectImporter()
+        Dim loadResult = Await importer.LoadBinaryDataExport(Adapter, file, sourceObjectName, targetPath, name, False, _editor)
+        If loadResult IsNot Nothing Then
+            Dim remappings = Await importer.GetImportRemappings(Adapter, file, sourceObjectName, targetPath, loadResult.TargetObjectName, False, _editor)
+            If remappings IsNot Nothing Then isImported = Await importer.FinalizeImport(Adapter, file, loadResult, remappings, sourceObjectName, _editor)
+        End If
+        If isImported Then
+            _isObjectUpdated = True
+        Else
+            Adapter.ClearData()
+            Adapter.LoadAllData()
+        End If
+        _properties = Nothing
+    End Function
 
     Private Sub ApplyEdits()
         If _properties IsNot Nothing AndAlso _properties.IsDirty Then _isObjectUpdated = True

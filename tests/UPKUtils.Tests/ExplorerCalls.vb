@@ -1,3 +1,5 @@
+Imports System.Windows.Input
+Imports EVBENIA.Presentation
 Imports UPK.Explorer
 Imports UPK.Explorer.Repositories
 Imports UPK.Explorer.Services
@@ -54,6 +56,14 @@ Public Module ExplorerCalls
         textureProvider.RegisterPackageTextures(adapter, packageFolder.GameComponent)
         textureProvider.LoadTextures(False)
         Return New PackageEditor(adapter, packageFolder.GameComponent, resolver, textureProvider)
+    End Function
+
+    ''' <summary>A click on a button bound to the command: refused while the command cannot run, awaited when it is async.</summary>
+    Public Function Click(command As ICommand) As Task
+        Assert.True(command.CanExecute(Nothing), "the button is disabled")
+        If TypeOf command Is IAsyncCommand Then Return DirectCast(command, IAsyncCommand).ExecuteAsync(Nothing)
+        command.Execute(Nothing)
+        Return Task.CompletedTask
     End Function
 
     ''' <summary>A copy of the shipped data files in a new folder, for tests that add files next to them.</summary>

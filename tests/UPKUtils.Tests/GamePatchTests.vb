@@ -1,7 +1,7 @@
+Imports UPK.Explorer.Packages.Objects.ValueEditors.SimpleTypes
+Imports UPK.Explorer.Utils
 Imports UPK.Utils.Adapters
-Imports UPK.Utils.Adapters.Objects.Properties
 Imports UPK.Utils.GamePatches
-Imports UPK.Utils.GameProfiles
 Imports UPK.Utils.GameProfiles.IdRemappings
 
 ''' <summary>
@@ -9,33 +9,26 @@ Imports UPK.Utils.GameProfiles.IdRemappings
 ''' each dirty package's ExportGamePatch) and "load an existing patch into the editor" (LoadPatchCommand).
 ''' </summary>
 Public Class GamePatchTests
-    Private ReadOnly _calls As ExplorerCalls = ExplorerCalls.Started()
 
-    ''' <summary>GamePatchFactory.CreateGamePatchStub: the four XML files next to the package patches.</summary>
-    Private Sub CreateGamePatchStub(gamePatchDirectory As DirectoryInfo, gameComponent As IGameComponent)
-        If Not gamePatchDirectory.Exists Then gamePatchDirectory.Create()
-        _calls.PackageExtensions.ToXmlFile(Path.Combine(gamePatchDirectory.FullName, PackageExtensions.ExportFileName))
-        _calls.ObjectDescriptors.ToXmlFile(Path.Combine(gamePatchDirectory.FullName, UPK.Utils.ObjectDescriptors.ObjectDescriptors.ExportFileName))
-        Dim gameFile = Path.Combine(gamePatchDirectory.FullName, Game.ExportFileName)
-        gameComponent.Game.ToXmlFile(gameFile)
-        ' IdRemappingsManager.GetRemappingFileInfo(gameFile, isTexturePack:=True): beside the game file.
-        gameComponent.Game.IdRemappings.ToXmlFile(Path.Combine(gamePatchDirectory.FullName, Path.GetFileNameWithoutExtension(gameFile) & UPK.Utils.UConstants.IdRemappingsFileSuffix))
+    Public Sub New()
+        ExplorerCalls.Start()
     End Sub
 
     ''' <summary>A package written into a Dishonored folder, which is then opened as a game (OpenGameAsync with its id remappings).</summary>
-    Private Function WriteInGame(builder As TestPackageBuilder, name As String) As FileInfo
+    Private Shared Function WriteInGame(builder As TestPackageBuilder, name As String) As FileInfo
         Return builder.Write(Path.Combine(TestPackages.NewFolder(), "Dishonored", "DishonoredGame\CookedPCConsole", name))
     End Function
 
     ''' <summary>OpenFolderAsync's LoadPackage for one file of the game, then the package editor of its row.</summary>
-    Private Function Open(file As FileInfo) As PackageEditor
+    Private Shared Function Open(file As FileInfo) As PackageEditor
         Dim gameFolder = file.Directory.Parent
-        Dim game = _calls.DetectGame(gameFolder, False, False).First()
+        Dim game = UPK.Explorer.Utils.GameProfiles.DetectGame(gameFolder, False, False).First()
         game.LoadIdRemappings(New GameRemapping())
         Dim gameInstance = UPK.Utils.Installations.GameInstance.Create(gameFolder, game)
         Dim component = gameInstance.ValidComponents.First().Component
         Dim folder = component.Game.AllFolders.First(Function(x) x.GetAllDirectories(gameInstance.GameDir).Any(Function(directory) directory.FullName = file.DirectoryName))
-        Return New PackageEditor(_calls.LoadPackage(file, folder, New UPK.Utils.ExternalStorages.ExternalStorageResolver(gameInstance.GameDir, component.Game), component.Game))
+        Dim resolver As New UPK.Utils.ExternalStorages.ExternalStorageResolver(gameInstance.GameDir, component.Game)
+        Return New PackageEditor(ExplorerCalls.LoadPackage(file, folder, resolver, component.Game), component, resolver, Nothing)
     End Function
 
     Private Shared Function Shown(package As IPackageAdapter, objectName As String) As String()
@@ -47,27 +40,24 @@ Public Class GamePatchTests
     Public Sub GamePatchIsWrittenAndLoadsBackWithTheSameEdits()
         Dim file = WriteInGame(EditObjectPropertiesTests.PropertyPackage(), "Props.upk")
         Dim editor = Open(file)
-        editor.Names.First(Function(x) x.Value = "Stone").Value = "Granite"
-        Dim added = editor.AddName("Added", False)
-        Dim engine = editor.ObjectImports.First(Function(x) x.Adapter.Name.ToString() = "Engine")
-        editor.AddImport("Engine", "Texture2D", "Wall", -(engine.Index + 1))
-        editor.Open("Thing").Rename(added.Index)
+        editor.Names.Items.First(Function(x) x.Value = "Stone").Value = "Granite"
+        EditPackageTests.AddName(editor, "Added", False)
+        EditPackageTests.AddImport(editor, "Engine", "Texture2D", "Wall", "Engine")
+        EditPackageTests.Rename(editor, "Thing", "Added")
         Dim material = editor.Open("Mat")
-        material.Edit(Sub() material.Property(Of FObjectIntPropertyAdapter)("Count").UpdateIntValue(42))
-        Dim label = material.Property(Of FObjectStrPropertyAdapter)("Label")
-        material.Edit(Sub() label.UpdateStringValue("Longer label", False), 7)
-        Dim component = editor.Package.PackageFolder.GameComponent
-        Dim myMod = New Workspace().MyMod(component)
+        material.Editor(Of IntViewModel)("Count").IntValue = 42
+        material.Editor(Of StringViewModel)("Label").StringValue = "Longer label"
+        Dim myMod = New DirectoryInfo(UPK.Explorer.Utils.Workspace.GetExportTexturePackFolderPath(editor.GameComponent))
 
-        CreateGamePatchStub(myMod, component)
+        GamePatchFactory.CreateGamePatchStub(myMod, editor.GameComponent)
         Dim patchFile = editor.ExportGamePatch(myMod)
         Dim fresh = Open(file)
         fresh.LoadPatch(patchFile)
-        Dim copy = OpenPackageTests.OpenFile(_calls, fresh.SaveCopy())
+        Dim copy = ExplorerCalls.OpenFile(fresh.SaveCopy()).Package
 
         Assert.Equal({"DishonoredGame.CookedPCConsole.Props.upk.PackagePatch", "GameProfile.IdRemappings.xml", "GameProfile.xml", "ObjectDescriptors.xml", "PackageExtensions.xml"},
                      myMod.GetFiles().Select(Function(x) x.Name).OrderBy(Function(x) x, StringComparer.Ordinal))
-        Assert.True(fresh.Names.Last().IsNew AndAlso fresh.ObjectImports.Last().IsNew)
+        Assert.True(fresh.Names.Items.Last().IsNew AndAlso fresh.ObjectImports.Items.Last().IsNew)
         Assert.Equal({"Group1", "Group1\Mat", "Added"}, copy.ObjectExports.Select(Function(x) x.GroupPath))
         Assert.Equal("Package: Engine, Name: Wall, Type: Texture2D, Owner: Imports[2]: Engine (Package)", copy.ObjectImports.Last().ToString())
         Assert.Equal({"Count=42", "Scale=1.5", "bLit=0", "Blend=BLEND_Opaque", "Label=Longer label", "Kind=Granite"}, Shown(copy, "Mat"))
@@ -82,8 +72,8 @@ Public Class GamePatchTests
     Public Sub PatchWithAnEditedImportIsRefusedByTheEditorAndAppliedByThePatcher()
         Dim file = WriteInGame(TestPackages.Sample(), "Sample.upk")
         Dim editor = Open(file)
-        Dim import = editor.ObjectImports.First(Function(x) x.Adapter.Name.ToString() = "ObjectRedirector")
-        editor.EditImport(import, "Engine", "Class", "Redirector2", import.Adapter.Owner.Value.Index)
+        Dim import = editor.ObjectImports.Items.First(Function(x) x.Name = "ObjectRedirector")
+        EditPackageTests.RenameImport(editor, import, "Redirector2")
         Dim patchFile = editor.ExportGamePatch(New DirectoryInfo(TestPackages.NewFolder()))
         Dim target = Open(file).Package
         Dim patch As New PackagePatch(patchFile.FullName)
@@ -93,7 +83,7 @@ Public Class GamePatchTests
         target.Updater.ApplyPatch(patch)
         Dim copyFile = New FileInfo(Path.Combine(file.DirectoryName, "Patched.upk"))
         target.Updater.Write(copyFile)
-        Dim copy = OpenPackageTests.OpenFile(_calls, New FileInfo(copyFile.FullName))
+        Dim copy = ExplorerCalls.OpenFile(New FileInfo(copyFile.FullName)).Package
 
         Assert.Equal((import.Index, False), (patch.ObjectImports.Entries.Single().Index, patch.ObjectImports.Entries.Single().IsNew))
         Assert.Equal("LoadGamePatch: Object import udpate is not supported", thrown.Message)
