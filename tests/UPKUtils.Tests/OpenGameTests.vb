@@ -1,3 +1,6 @@
+Imports UPK.Explorer.Repositories
+Imports UPK.Explorer.Services
+Imports UPK.Explorer.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.Compressions
@@ -18,6 +21,22 @@ Public Class OpenGameTests
     Private Class LoadResult
         Public Packages As New List(Of IPackageAdapter)
         Public Errors As New Dictionary(Of String, String)
+        Public Textures As TextureRepositoryProvider
+    End Class
+
+    ''' <summary>The progress view's busyness service, which the texture repository reports to.</summary>
+    Private Class IdleBusyness
+        Implements IBusynessService
+        Public ReadOnly Property IsBusy As Boolean Implements IBusynessService.IsBusy
+        Public ReadOnly Property IsCancelling As Boolean Implements IBusynessService.IsCancelling
+        Public Sub SetBusyness(message As String) Implements IBusynessService.SetBusyness
+        End Sub
+        Public Sub SetBusyness(message As String, count As Integer) Implements IBusynessService.SetBusyness
+        End Sub
+        Public Sub SetProgress(value As Integer, Optional name As String = Nothing) Implements IBusynessService.SetProgress
+        End Sub
+        Public Sub SetIdleness() Implements IBusynessService.SetIdleness
+        End Sub
     End Class
 
     ''' <summary>A Dishonored folder: two packages sharing a texture id, a file that is no package, an LZX package.</summary>
@@ -34,10 +53,11 @@ Public Class OpenGameTests
         Return New DirectoryInfo(gameFolder)
     End Function
 
-    ''' <summary>The package loop of OpenFolderAsync, with the texture registration's GetTextures.</summary>
+    ''' <summary>The package loop of OpenFolderAsync, with its texture registration.</summary>
     Private Shared Function LoadFolders(calls As ExplorerCalls, game As IGame, folders As IEnumerable(Of IPackageFolder), directory As DirectoryInfo, generating As Boolean) As LoadResult
         Dim result As New LoadResult()
         Dim resolver As New ExternalStorageResolver(directory, game)
+        result.Textures = New TextureRepositoryProvider(resolver, DuplicateIdCheckMode.None, generating OrElse game.IsUnknownGame, directory)
         For Each pair In folders
             For Each folder In pair.GetAllDirectories(directory)
                 For Each packageFile In GameManager.GetPackageFiles(folder, False).Where(Function(x) Not game.IsExcludedFile(x)).OrderBy(Function(x) x.Name)
@@ -53,7 +73,7 @@ Public Class OpenGameTests
                         result.Errors.Add(PackageFolder.GetPackageRelativePathName(directory, packageFile), $"Unexpected package error {packageError.GetType().Name}: {packageError.Message}")
                     End Try
                     If adapter IsNot Nothing Then
-                        adapter.GetTextures()
+                        result.Textures.TryRegisterPackageTextures(adapter, pair.GameComponent, result.Errors)
                         result.Packages.Add(adapter)
                         adapter.ClearCache()
                     End If
@@ -67,6 +87,16 @@ Public Class OpenGameTests
     Public Sub OpenGameLoadsTheComponentFoldersAndListsPackageErrors()
         Dim calls = ExplorerCalls.Started()
         Dim folder = CreateGameFolder()
+        ' A texture stored in another package: Quay.upk holds Rocks.Stones.T_Pebble, its mips at their offsets in Rocks.upk.
+        Dim cooked = Path.Combine(folder.FullName, CookedFolder)
+        Dim rocks As New TestPackageBuilder()
+        Dim pebble = TestTextures.SeededMips(UPixelFormat.PF_DXT1, 16, 8, 2, 9)
+        rocks.AddTexture("T_Pebble", UPixelFormat.PF_DXT1, pebble, group:=rocks.AddExport("Package", "Stones", {}))
+        Dim rocksFile = rocks.Write(Path.Combine(cooked, "Rocks.upk"))
+        Dim offsets = OpenPackageTests.OpenFile(calls, rocksFile).GetTextures().Single().GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly).Select(Function(x) x.BulkDataOnDisk.Offset).ToArray()
+        Dim quay As New TestPackageBuilder()
+        quay.AddTexture("T_Pebble", UPixelFormat.PF_DXT1, pebble, tfc:=New TestTextures.TFCFile With {.Offsets = offsets}, group:=quay.AddExport("Package", "Stones", {}, quay.AddExport("Package", "Rocks", {})))
+        quay.Write(Path.Combine(cooked, "Quay.upk"))
 
         Dim gameInfos = calls.DetectGame(folder, False, True)
         Dim selectedGame = gameInfos.First()
@@ -75,6 +105,8 @@ Public Class OpenGameTests
         Dim component = gameInstance.ValidComponents.First().Component
         ' No remapping file: the user accepts to generate it, which loads every folder of the game.
         Dim loaded = LoadFolders(calls, component.Game, component.Game.AllFolders, gameInstance.GameDir, True)
+        ServiceLocator.Instance.RegisterService(Of IBusynessService)(New IdleBusyness())
+        loaded.Textures.LoadTextures(True)
 
         ' The shipped profile first, then one generic profile per little-endian platform.
         Assert.Equal({"Dishonored", "Unknown game v801.30", "Unknown game v801.30", "Unknown game v801.30"}, gameInfos.Select(Function(x) x.DisplayName))
@@ -82,10 +114,17 @@ Public Class OpenGameTests
         ' DLC folders are absent: such DLCs are neither valid nor invalid.
         Assert.Equal({"Dishonored"}, gameInstance.ValidComponents.Select(Function(x) x.DisplayName))
         Assert.Empty(gameInstance.InValidComponents)
-        Assert.Equal(4, GameManager.GetPackageFileCount(component.PackageFolders.Single().GetAllDirectories(folder), selectedGame))
-        Assert.Equal({"Docks.upk", "Town.upk"}, loaded.Packages.Select(Function(x) x.FileInfo.Name))
-        Assert.Equal(Path.Combine(CookedFolder, "Town.upk"), loaded.Packages(1).RelativePathFileName)
-        Assert.Equal("Sign", loaded.Packages(1).GetTextures().Single().ExportObject.ObjectName.ToString())
+        Assert.Equal(6, GameManager.GetPackageFileCount(component.PackageFolders.Single().GetAllDirectories(folder), selectedGame))
+        Assert.Equal({"Docks.upk", "Quay.upk", "Rocks.upk", "Town.upk"}, loaded.Packages.Select(Function(x) x.FileInfo.Name))
+        Assert.Equal(Path.Combine(CookedFolder, "Town.upk"), loaded.Packages(3).RelativePathFileName)
+        Assert.Equal("Sign", loaded.Packages(3).GetTextures().Single().ExportObject.ObjectName.ToString())
+        ' The proxy resolves to its source, which shows one user; Show/hide proxies lists it, not exportable, storage Rocks.upk.
+        Dim repository = loaded.Textures.TextureRepository
+        Dim source = repository.Textures.Single(Function(x) x.Reference.Texture.ObjectName = "T_Pebble")
+        Assert.Equal(("Rocks.upk", 1), (source.Reference.Package.FileInfo.Name, source.Proxies.Count()))
+        ' what the row's TFC and CanExport read (TextureSummaryViewModel itself reads My.Settings, which does not load here)
+        Dim proxy = repository.AllTextures.Single(Function(x) x.Reference.Package.FileInfo.Name = "Quay.upk")
+        Assert.Equal(("Rocks.upk", False), (proxy.GetStorageName(), proxy.Reference.Data.IsSupported))
         ' The file that is not a package is skipped; the LZX package is listed.
         Dim packageError = Assert.Single(loaded.Errors)
         Assert.Equal(Path.Combine(CookedFolder, "Native.upk"), packageError.Key)

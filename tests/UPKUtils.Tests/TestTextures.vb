@@ -5,6 +5,7 @@
 '   Dim tiles = BlockMips(UPixelFormat.PF_DXT5, 16, 8, 3, rows)     ' block formats only: the known DDSTests block repeated
 '   builder.AddTexture("Tex1", UPixelFormat.PF_DXT1, mips)          ' 16x8 (default size), all mips in the package
 '   builder.AddTexture("Tex2", UPixelFormat.PF_DXT1, mips, tfc:=NewTFC(folder, "Textures"), externalCount:=2)
+'   builder.AddTexture("Tex3", UPixelFormat.PF_DXT1, mips, tfc:=New TFCFile With {.Offsets = offsets}) ' first mips at these offsets of another package
 ' Mip i is (SizeX >> i) x (SizeY >> i); Nothing as a mip's data writes an empty (unused) mip. TFC mips are LZO chunks
 ' appended to the .tfc file. Workspace mirrors 002's Utils/Workspace paths under a test working folder.
 Imports UPK.Utils.Adapters
@@ -22,6 +23,8 @@ Public Module TestTextures
     Public Class TFCFile
         Public Property Name As String
         Public Property FilePath As String
+        ''' <summary>Instead of a .tfc file: the offsets of the first mips in another package (no cache name, nothing appended).</summary>
+        Public Property Offsets As Long()
     End Class
 
     Public Function NewTFC(folder As String, name As String) As TFCFile
@@ -53,7 +56,9 @@ Public Module TestTextures
         Dim tags As New List(Of Byte()) From {builder.IntProperty("SizeX", sizeX), builder.IntProperty("SizeY", sizeY), builder.ByteProperty("Format", "EPixelFormat", format.ToString())}
         ' External mips: LZO chunks appended to the tfc file once, their place recorded for the bulk headers.
         Dim external As New List(Of Tuple(Of Long, Integer))
-        If tfc IsNot Nothing Then
+        If tfc?.Offsets IsNot Nothing Then
+            external.AddRange(tfc.Offsets.Select(Function(offset, i) Tuple.Create(offset, mips(i).Length)))
+        ElseIf tfc IsNot Nothing Then
             tags.Add(builder.NameProperty("TextureFileCacheName", tfc.Name))
             For i = 0 To externalCount - 1
                 Dim disk = CompressedChunk.CreateDiskData(mips(i), profile, CompressionFlag.LZO)
@@ -75,7 +80,7 @@ Public Module TestTextures
                                                             For i = 0 To mips.Length - 1
                                                                 Dim bulk As FByteBulkData
                                                                 If i < external.Count Then
-                                                                    bulk = FByteBulkData.Create(CompressionFlag.LZO, external(i).Item1, external(i).Item2, mips(i).Length, True, False, profile)
+                                                                    bulk = FByteBulkData.Create(If(tfc.Offsets Is Nothing, CompressionFlag.LZO, CompressionFlag.None), external(i).Item1, external(i).Item2, mips(i).Length, True, False, profile)
                                                                 ElseIf mips(i) Is Nothing Then
                                                                     bulk = FByteBulkData.Create(CompressionFlag.None, objectOffset + stream.Length, New Byte() {}, 0, False, True, profile)
                                                                 Else

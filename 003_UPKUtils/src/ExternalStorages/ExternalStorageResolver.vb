@@ -15,7 +15,7 @@ Namespace ExternalStorages
     ''' lifetime of this object.
     ''' </summary>
     Public Class ExternalStorageResolver
-        Implements IExternalStorageResolver
+        Implements IExternalStorageResolver, IPackageResolver
 
         Private ReadOnly _tfcResolver As ITFCResolver
         Private ReadOnly _packageResolver As IPackageResolver
@@ -28,14 +28,14 @@ Namespace ExternalStorages
         ''' <summary>
         ''' Register a package that will be used as external package for data lookup.
         ''' </summary>
-        Public Sub RegisterPackage(ByVal package As IPackageAdapter) Implements IExternalStorageResolver.RegisterPackage
+        Public Sub RegisterPackage(ByVal package As IPackageAdapter) Implements IExternalStorageResolver.RegisterPackage, IPackageResolver.RegisterPackage
             _packageResolver.RegisterPackage(package)
         End Sub
 
         ''' <summary>
         ''' Returns the texture source package of the one requested
         ''' </summary>
-        Public Function GetTextureSourcePackage(ByVal id As IObjectIdentifier, ByVal bulkDataOffset As Long) As IExternalPackage Implements IExternalStorageResolver.GetTextureSourcePackage
+        Public Function GetTextureSourcePackage(ByVal id As IObjectIdentifier, ByVal bulkDataOffset As Long) As IExternalPackage Implements IExternalStorageResolver.GetTextureSourcePackage, IPackageResolver.GetTextureSourcePackage
             ' Returns Nothing when no registered package has a source texture with a mipmap at
             ' bulkDataOffset.
             Return _packageResolver.GetTextureSourcePackage(id, bulkDataOffset)
