@@ -95,6 +95,8 @@ Public Class DDSTests
         Dim mips = {Enumerable.Range(0, 32).Select(Function(i) CByte(i)).ToArray(),
                     Enumerable.Repeat(CByte(1), 8).ToArray(), Enumerable.Repeat(CByte(2), 8).ToArray(), Enumerable.Repeat(CByte(3), 8).ToArray()}
         Dim chainFile = WriteFile("chain.dds", DXT.CreateDDS(8, 8, UPixelFormat.PF_DXT1, mips))
+        ' dwMipMapCount (byte 28) counts the main image, as other tools write and read it
+        Assert.Equal(4UI, BitConverter.ToUInt32(File.ReadAllBytes(chainFile.FullName), 28))
 
         Dim dds = DDSFile.FromFile(chainFile)
         Assert.Equal(4, dds.MipCount)

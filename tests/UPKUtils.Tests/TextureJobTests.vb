@@ -163,6 +163,7 @@ Public Class TextureJobTests
         Dim dxt5 = _workspace.ImportFolder(package.PackageFolder.GameComponent, UPixelFormat.PF_DXT5)
         WriteDDS(dxt1, "Env.Wall", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 32, 16, 4, 3), 32, 16)
         WriteDDS(dxt1, "Env.Floor", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 16, 3, 3), 16, 16)
+        ' one level, its dwMipMapCount 1
         WriteDDS(dxt1, "Env.Sign", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 1, 3), 16, 8)
         WriteDDS(dxt5, "Env.Sky", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 16, 8, 3, 3), 16, 8)
         ' no such texture, and a texture of another format: not listed
@@ -213,8 +214,9 @@ Public Class TextureJobTests
         Dim file = builder.Write(Path.Combine(folder, "Level.upk"))
         Dim package = Open(file)
         Dim importFolder = _workspace.ImportFolder(package.PackageFolder.GameComponent, UPixelFormat.PF_DXT1)
-        Dim wall = SeededMips(UPixelFormat.PF_DXT1, 32, 16, 4, 7)
-        Dim streamed = SeededMips(UPixelFormat.PF_DXT5, 32, 32, 4, 8)
+        ' a whole non-square chain down to 1x1, and a partial chain of two levels
+        Dim wall = SeededMips(UPixelFormat.PF_DXT1, 32, 16, 6, 7)
+        Dim streamed = SeededMips(UPixelFormat.PF_DXT5, 32, 32, 2, 8)
         WriteDDS(importFolder, "Env.Wall", UPixelFormat.PF_DXT1, wall, 32, 16)
         WriteDDS(_workspace.ImportFolder(package.PackageFolder.GameComponent, UPixelFormat.PF_DXT5), "Env.Streamed", UPixelFormat.PF_DXT5, streamed, 32, 32)
         WriteDDS(importFolder, "Env.Sky", UPixelFormat.PF_DXT1, SeededMips(UPixelFormat.PF_DXT1, 8, 8, 2, 7), 8, 8)
@@ -238,14 +240,16 @@ Public Class TextureJobTests
         Assert.Equal("Cannot import DDS with resolution 8x8. Different aspect ratio from package texture: 16x8", Assert.Single(injectionErrors).Value)
         Dim copyPackage = Open(copy)
         Dim injected = copyPackage.GetTextures().ToDictionary(Function(x) x.ObjectName)
-        ' every level from the DDS size down to one pixel; levels under one block repeat the last block
+        ' every level of the DDS down to one pixel; levels under one block take a whole block
         Dim wallMips = injected("Wall").GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, True)
         Assert.Equal({"32x16", "16x8", "8x4", "4x4", "4x4", "4x4"}, wallMips.Select(Function(mip) $"{mip.SizeX}x{mip.SizeY}"))
-        Assert.Equal(wall.Concat({wall(3), wall(3)}), wallMips.Select(Function(mip) mip.GetImageData(_resolver, True).Data))
+        Assert.Equal(wall, wallMips.Select(Function(mip) mip.GetImageData(_resolver, True).Data))
         ' injected into the package itself, no longer from the texture file cache
         Dim streamedMips = injected("Streamed").GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, True)
         Assert.All(streamedMips, Sub(mip) Assert.False(mip.IsExternalFile))
-        Assert.Equal(streamed, streamedMips.Take(4).Select(Function(mip) mip.GetImageData(_resolver, True).Data))
+        ' after the chain, 8x8 takes the blocks (2 row, 2 col) of 16x16: 0, 2, 8 and 10
+        Dim halved = {0, 2, 8, 10}.SelectMany(Function(block) streamed(1).Skip(block * 16).Take(16)).ToArray()
+        Assert.Equal(streamed.Append(halved), streamedMips.Take(3).Select(Function(mip) mip.GetImageData(_resolver, True).Data))
         Assert.Equal(untouched, injected("Door").GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, True).Select(Function(mip) mip.GetImageData(_resolver, True).Data))
         Assert.Equal(16, injected("Sky").SizeX)
         ' the copy's texture exports the injected image
@@ -264,7 +268,7 @@ Public Class TextureJobTests
         Dim package = Open(builder.Write(Path.Combine(folder, "Level.upk")))
         Dim component = package.PackageFolder.GameComponent
         Dim streamed = SeededMips(UPixelFormat.PF_DXT1, 32, 32, 4, 5)
-        Dim wall = SeededMips(UPixelFormat.PF_DXT5, 16, 8, 3, 6)
+        Dim wall = SeededMips(UPixelFormat.PF_DXT5, 16, 8, 5, 6)
         WriteDDS(_workspace.ImportFolder(component, UPixelFormat.PF_DXT1), "Env.Streamed", UPixelFormat.PF_DXT1, streamed, 32, 32)
         WriteDDS(_workspace.ImportFolder(component, UPixelFormat.PF_DXT5), "Env.Wall", UPixelFormat.PF_DXT5, wall, 16, 8)
         Dim files As Dictionary(Of String, FileInfo) = Nothing
@@ -295,7 +299,7 @@ Public Class TextureJobTests
                      read("Env\Streamed").GetMips(packFolder, 0, package.Profile).Select(Function(mip) $"{mip.StorageType} {mip.CompressionFlag}"))
         Assert.Equal((False, 5, 16UI, 8UI), (read("Env\Wall").HasTFC, read("Env\Wall").MipCount, read("Env\Wall").SizeX, read("Env\Wall").SizeY))
         Assert.Equal(streamed.Concat({streamed(3), streamed(3)}), read("Env\Streamed").GetMipmapDDSImageData(packFolder, package.Profile, UPixelFormat.PF_DXT1))
-        Assert.Equal(wall.Concat({wall(2), wall(2)}), read("Env\Wall").GetMipmapDDSImageData(packFolder, package.Profile, UPixelFormat.PF_DXT5))
+        Assert.Equal(wall, read("Env\Wall").GetMipmapDDSImageData(packFolder, package.Profile, UPixelFormat.PF_DXT5))
     End Sub
 
 End Class

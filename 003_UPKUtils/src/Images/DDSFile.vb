@@ -18,8 +18,7 @@ Namespace Images
         Private _mips As IEnumerable(Of IDDSFileMip)
         Private _mipCount As Integer
         ''' <summary>
-        ''' MipCount is the number of levels actually read. It can be lower than the header count
-        ''' plus one when levels shrink to zero and are skipped.
+        ''' MipCount is the number of levels actually read: the header count, or one when it is 0.
         ''' </summary>
         Private Sub New(header As DDSHeader, mips As IEnumerable(Of IDDSFileMip))
             If mips Is Nothing Then Throw New ArgumentNullException(NameOf(mips))
@@ -117,10 +116,9 @@ Namespace Images
                     reader.ReadUInt32() 'DDS identifier
                     Dim header As New DDSHeader()
                     header.Read(reader, True)
-                    ' MipMapCount does not include the main image, hence the plus one. This
-                    ' matches FromStream, which reads the main level plus MipMapCount further
-                    ' levels.
-                    Return New DDSFile(header, header.MipMapCount + 1)
+                    ' MipMapCount includes the main image; 0 means the main image only. This
+                    ' matches FromStream, which reads that many levels.
+                    Return New DDSFile(header, Math.Max(1UI, header.MipMapCount))
                 End Using
             End Using
         End Function
@@ -151,12 +149,11 @@ Namespace Images
                 mipList.Add(mainMip)
                 Dim mipWidth As Integer = header.Width
                 Dim mipHeight As Integer = header.Height
-                For i As Long = 0 To header.MipMapCount - 1
-                    ' Here / is floating-point division, and assigning back to Integer rounds half
-                    ' to even. 256 halves to 128 and so on down to 1, then 0.5 rounds to 0. The
-                    ' zero check below relies on that 0 to stop reading.
-                    mipWidth /= 2
-                    mipHeight /= 2
+                ' MipMapCount includes the main image, so the levels after it are one fewer.
+                For i As Long = 1 To header.MipMapCount - 1
+                    ' Each side halves to no less than 1: 16x4 goes on with 8x2, 4x1, 2x1, 1x1.
+                    mipWidth = Math.Max(1, mipWidth \ 2)
+                    mipHeight = Math.Max(1, mipHeight \ 2)
 
                     ' A level smaller than one block still takes whole blocks, so the read size is
                     ' rounded up. With 4x4 blocks, a 2x2 level is read as 4x4, and the mip records
@@ -164,11 +161,8 @@ Namespace Images
                     Dim roundMipX As UInteger = Numerics.RoundMultipleUp(mipWidth, formatInfo.BlockSizeX)
                     Dim roundMipY As UInteger = Numerics.RoundMultipleUp(mipHeight, formatInfo.BlockSizeY)
 
-                    'Skip all mips over the max image size
-                    If mipWidth <> 0 AndAlso mipHeight <> 0 Then
-                        Dim mipFile As DDSFileMip = DDSFileMip.ReadMip(reader, roundMipX, roundMipY, header.UPixelFormat)
-                        mipList.Add(mipFile)
-                    End If
+                    Dim mipFile As DDSFileMip = DDSFileMip.ReadMip(reader, roundMipX, roundMipY, header.UPixelFormat)
+                    mipList.Add(mipFile)
                 Next
 
                 result = New DDSFile(header, mipList)

@@ -6,7 +6,7 @@ Namespace Images
 
         ''' <summary>
         ''' Converts the raw data into DDS layout with the converter for this format and profile,
-        ''' then writes a single image with no mip count.
+        ''' then writes a single image with a mip count of 1.
         ''' </summary>
         Public Shared Function CreateDDS(sizeX As UInteger, sizeY As UInteger, pixelFormat As UPixelFormat, profile As PackageProfiles.ITextureEncodingProfile, rawImageData As Byte()) As Byte()
             Dim ddsImgData As Byte() = Images.Converters.PixelFormatInfo.Create(pixelFormat).CreateConverter(profile).ToDDSImageData(sizeX, sizeY, rawImageData)
@@ -16,16 +16,14 @@ Namespace Images
 
         ''' <summary>
         ''' imageData is counted and then enumerated, so pass a materialized collection. MipMapCount
-        ''' is the image count minus one and is set only for more than one image: 10 images give 9.
+        ''' is the image count, the main image included: 10 images give 10.
         ''' </summary>
         Public Shared Function CreateDDS(sizeX As UInteger, sizeY As UInteger, pixelFormat As UPixelFormat, imageData As IEnumerable(Of Byte())) As Byte()
             Dim header As New DDSHeader
             header.Flags = UConstants.DXT.DDSD.CAPS Or UConstants.DXT.DDSD.HEIGHT Or UConstants.DXT.DDSD.WIDTH Or UConstants.DXT.DDSD.PIXELFORMAT
             header.Width = sizeX
             header.Height = sizeY
-            If imageData.Count > 1 Then
-                header.MipMapCount = CUInt(imageData.Count - 1)
-            End If
+            header.MipMapCount = CUInt(imageData.Count)
             header.PixelFormat = DDSPixelFormat.FromUPixelFormat(pixelFormat)
             header.Caps = UConstants.DXT.DDSCAPS.TEXTURE
             header.DXT10Header = DDSDXT10Header.FromUPixelFormat(pixelFormat)

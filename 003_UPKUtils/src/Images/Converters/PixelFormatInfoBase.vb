@@ -67,16 +67,19 @@ Public MustInherit Class PixelFormatInfoBase
     End Function
 
     ''' <summary>
-    ''' Output block i is copied from input block 2i, in raw data order. Throws when the previous
-    ''' data is too short for the requested size.
+    ''' Output block (row, col) is copied from input block (2 row, 2 col): for a 16x16 DXT1, the
+    ''' 8x8 level takes blocks 0, 2, 8 and 10. Throws when the previous data is too short for the
+    ''' requested size.
     ''' </summary>
     Private Function GetDDSHalfSizeMip(previousMip As IDDSFileMip, outputSizeX As UInt32, outputSizeY As UInt32) As Byte()
         Dim outputImageData = New Byte() {}
         Dim blockPixelCount = BlockSizeX * BlockSizeY
         Dim outputBlockCount = (outputSizeX * outputSizeY) \ blockPixelCount
         Dim outputBlockCount2 = outputBlockCount - 1
+        Dim outputBlocksPerRow = outputSizeX \ BlockSizeX
+        Dim inputBlocksPerRow = previousMip.SizeX \ BlockSizeX
         For index As Int32 = 0 To outputBlockCount2
-            Dim outputOffset = index * 2 * BlockDataSize
+            Dim outputOffset = (2 * (index \ outputBlocksPerRow) * inputBlocksPerRow + 2 * (index Mod outputBlocksPerRow)) * BlockDataSize
 
             Dim part1 = previousMip.RawImageData.Skip(outputOffset).Take(BlockDataSize)
             outputImageData = outputImageData.Concat(part1).ToArray()
