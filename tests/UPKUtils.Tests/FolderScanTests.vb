@@ -1,8 +1,9 @@
+Imports UPK.Explorer
+Imports UPK.Explorer.Utils
 Imports UPK.Utils.Adapters
-Imports UPK.Utils.Adapters.Objects
-Imports UPK.Utils.Adapters.Objects.Meshes
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.Compressions
+Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GameProfiles
 Imports UPK.Utils.Images.Converters
 Imports UPK.Utils.Installations
@@ -10,77 +11,13 @@ Imports UPK.Utils.Packages
 
 ''' <summary>
 ''' Jobs "scan a folder" (OpenFolderTestCommand -> DebugPackages.ScanPackage, one row per package and scan type)
-''' and "debug scan of one package", through the 003 calls DebugPackages makes.
+''' and "debug scan of one package" (OpenFileCommand with IsDebug), through 002's DebugPackages and Stats.
 ''' </summary>
 Public Class FolderScanTests
 
-    ''' <summary>DebugPackages.ScanPackage(root, file, type, platform) giving "status: message" as the report row.</summary>
-    Private Shared Function ScanPackage(calls As ExplorerCalls, upkFile As FileInfo, scanType As String, platform As Platforms) As String
-        Dim packageFolder As IPackageFolder = Nothing
-        Dim game As IGame = Nothing
-        Try
-            UPKPackage.ReadPackageId(upkFile)
-            game = calls.GetGames(upkFile, upkFile.Directory, False, False).FirstOrDefault()
-            If game IsNot Nothing Then packageFolder = game.CreateDefaultPackageFolder()
-        Catch signatureError As InvalidPackageSignatureException
-            Return $"Ignored: Not a UE3 package file: {signatureError.Message}"
-        End Try
-
-        Dim package = UPKPackage.GetPackage(upkFile, packageFolder)
-        package.ReadHeader(platform, CompressionFlag.LZX)
-        Dim adapter As IPackageAdapter = New PackageAdapter(package, calls.ObjectDescriptors, game)
-
-        Select Case scanType
-            Case "Tables"
-                Return $"OK: {adapter.Names.Names.Count()} names, {adapter.ObjectImports.Count()} imports, {adapter.ObjectExports.Count()} exports"
-            Case "Textures"
-                Return LoadObjects(Function() adapter.GetTextures(), Sub(x) x.GetMipmaps(MipLoadMode.All, AccessMode.ReadOnly, True),
-                                   Function(x) StorageTypes.SupportedStorageType.Contains(x.StorageType) AndAlso x.PixelFormat <> UPixelFormat.Undefined AndAlso x.PixelFormat <> UPixelFormat.NotSupported,
-                                   Function(supported, total) Counted(supported, total, "texture", "s"))
-            Case "Materials"
-                Return LoadObjects(Function() adapter.GetMaterials(),
-                                   Sub(x)
-                                       x.GetObjectReferenceMap()
-                                       x.GetUniqueTextureReferences()
-                                       x.ValidateReferences()
-                                   End Sub,
-                                   Function(x) x.GetObjectReferenceMap().Count() > 0 OrElse x.GetUniqueTextureReferences().Count() > 0,
-                                   Function(supported, total) Valid(supported, total, "material"))
-            Case "MaterialInstanceConstants"
-                Return LoadObjects(Function() adapter.GetMaterialInstanceConstants(),
-                                   Sub(x)
-                                       x.GetUniqueTextureReferences()
-                                       x.GetNameAdapters()
-                                       x.ValidateReferences()
-                                   End Sub,
-                                   Function(x) x.GetUniqueTextureReferences().Count() > 0 OrElse x.GetNameAdapters().Count() > 0 OrElse x.ExtraDataSize = 0,
-                                   Function(supported, total) Valid(supported, total, "material instance constant"))
-            Case "StaticMeshes"
-                Return LoadObjects(Function() adapter.GetStaticMeshes(), Sub(x) CType(x, IMeshAdapter).GetLODs(), Function(x) CType(x, IMeshAdapter).GetLODs().Count() > 0,
-                                   Function(supported, total) Counted(supported, total, "static mesh", "es"))
-            Case Else
-                Return LoadObjects(Function() adapter.GetSkeletalMeshes(), Sub(x) CType(x, IMeshAdapter).GetLODs(), Function(x) CType(x, IMeshAdapter).GetLODs().Count() > 0,
-                                   Function(supported, total) Counted(supported, total, "skeletal mesh", "es"))
-        End Select
-    End Function
-
-    ''' <summary>GetObjects + LoadObjects: every object is loaded before anything is counted.</summary>
-    Private Shared Function LoadObjects(Of T As IObjectAdapter)(getValues As Func(Of IEnumerable(Of T)), load As Action(Of T), isSupported As Func(Of T, Boolean), getMessage As Func(Of Integer, Integer, String)) As String
-        Dim values = getValues()
-        For Each value In values
-            load(value)
-        Next
-        Return $"OK: {getMessage(values.Count(isSupported), values.Count())}"
-    End Function
-
-    Private Shared Function Counted(supported As Integer, total As Integer, objectName As String, pluralSuffix As String) As String
-        Return If(total = 0, $"No {objectName}", $"{supported}/{total} supported {objectName}({pluralSuffix})")
-    End Function
-
-    Private Shared Function Valid(supported As Integer, total As Integer, objectName As String) As String
-        If total = 0 Then Return $"No {objectName}"
-        Return $"{total} valid {objectName}(s)" & If(total > supported, $", including {total - supported} without any names/object references", "")
-    End Function
+    Public Sub New()
+        ExplorerCalls.Start()
+    End Sub
 
     <Theory>
     <InlineData("Tables", "OK: {0} names, 5 imports, 5 exports")>
@@ -90,7 +27,6 @@ Public Class FolderScanTests
     <InlineData("StaticMeshes", "OK: 1/1 supported static mesh(es)")>
     <InlineData("SkeletalMeshes", "OK: 1/1 supported skeletal mesh(es)")>
     Public Sub ScanFolderReportsOneRowPerPackage(scanType As String, expected As String)
-        Dim calls = ExplorerCalls.Started()
         Dim folder = TestPackages.NewFolder()
         Dim builder As New TestPackageBuilder()
         Dim texture = builder.AddTexture("Wood_D", UPixelFormat.PF_DXT1, TestTextures.SeededMips(UPixelFormat.PF_DXT1, 16, 8, 1, 3))
@@ -101,32 +37,44 @@ Public Class FolderScanTests
         Directory.CreateDirectory(Path.Combine(folder, "Sub"))
         System.IO.File.WriteAllText(Path.Combine(folder, "Sub", "Readme.upk"), "not a package")
 
-        Dim rows = GameManager.GetPackageFiles(New DirectoryInfo(folder), True).Select(Function(x) ScanPackage(calls, x, scanType, Platforms.PC)).ToArray()
+        Dim root As New DirectoryInfo(folder)
+        Dim rows = GameManager.GetPackageFiles(root, True).Select(Function(x) DebugPackages.ScanPackage(root, x, [Enum].Parse(Of ScanPackageType)(scanType), Platforms.PC)).Select(Function(x) $"{x.Status}: {x.Message}").ToArray()
 
         Assert.Equal(String.Format(expected, builder.Names.Count), rows(0))
         Assert.StartsWith("Ignored: Not a UE3 package file: Invalid package signature", rows(1))
     End Sub
 
-    ''' <summary>The debug scan of one package (OpenFileCommand with IsDebug): every texture read at its data offset.</summary>
+    ''' <summary>The debug scan of one package (OpenFileCommand with IsDebug): every texture read at its data offset, then the statistics printed.</summary>
     <Fact>
     Public Sub DebugScanReadsEveryTexture()
-        Dim calls = ExplorerCalls.Started()
         Dim builder = TestPackages.Sample()
-        builder.AddTexture("Sign", UPixelFormat.PF_DXT5, TestTextures.SeededMips(UPixelFormat.PF_DXT5, 16, 8, 2, 7))
+        For Each name In {"Sign", "Wall", "Door"}
+            builder.AddTexture(name, UPixelFormat.PF_DXT5, TestTextures.SeededMips(UPixelFormat.PF_DXT5, 16, 8, 2, 7))
+        Next
         Dim file = builder.Write(Path.Combine(TestPackages.NewFolder(), "Debug.upk"), CompressionFlag.LZO)
-        Dim packageFolder = calls.GetGames(file, file.Directory, True, False).First().CreateDefaultPackageFolder()
-
+        Dim selectedProfile = UPK.Explorer.Utils.GameProfiles.GetGames(file, file.Directory, True, False).First()
+        Dim resolver As New ExternalStorageResolver(file.Directory, selectedProfile)
+        Dim packageFolder = selectedProfile.CreateDefaultPackageFolder()
+        Dim stats As New Stats()
+        UPK.Utils.Debug.CurrentDebugLevel.Value = UPK.Utils.Debug.DebugLevel.None
+        ' DebugPackages.ScanPackage(file, stats, ...): its Catch shows a MessageBox, so it cannot load here; its calls.
         Dim package = UPKPackage.GetPackage(file, packageFolder)
         package.ReadHeader(packageFolder.GameComponent.Game.Platform, CompressionFlag.LZX)
-        Dim adapter = New PackageAdapter(package, calls.ObjectDescriptors, packageFolder.GameComponent.Game)
+        Dim adapter = New PackageAdapter(package, UPK.Explorer.Utils.GameProfiles.ObjectDescriptors, packageFolder.GameComponent.Game)
         For Each texture In adapter.GetTextures()
             Using reader = package.CreateDataReader(texture.ExportObject.SerializedData.Offset)
                 texture.Read(reader, package.Profile)
             End Using
         Next
+        stats.RegisterPackage(adapter, resolver)
 
-        Dim read = adapter.GetTextures().Single()
-        Assert.Equal("Sign", read.Id)
-        Assert.Equal(UPixelFormat.PF_DXT5, read.PixelFormat)
+        Dim printed As New StringWriter()
+        Dim consoleOut = Console.Out
+        Console.SetOut(printed)
+        stats.Print()
+        Console.SetOut(consoleOut)
+
+        ' The textures stored in the package count under "No TFC".
+        Assert.Equal({"3 texture(s), 3 unique id(s)", "No TFC: 3 texture(s)", "PF_DXT5: 3 texture(s)"}, printed.ToString().Split(Environment.NewLine, StringSplitOptions.RemoveEmptyEntries))
     End Sub
 End Class

@@ -1,16 +1,17 @@
+Imports UPK.Explorer.Repositories
+Imports UPK.Explorer.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.Compressions
 Imports UPK.Utils.ExternalStorages
 Imports UPK.Utils.GameProfiles
-Imports UPK.Utils.GameProfiles.IdRemappings
 Imports UPK.Utils.Images.Converters
 Imports UPK.Utils.Installations
 Imports UPK.Utils.Packages
 
 ''' <summary>
 ''' Jobs "open a game folder" (OpenGameCommand -> OpenGameAsync -> OpenFolderAsync) and "generate the id
-''' remappings file", through the 003 calls of MainViewModel and IdRemappingsManager.
+''' remappings file", through 002's GameProfiles, IdRemappingsManager and TextureRepositoryProvider.
 ''' </summary>
 Public Class OpenGameTests
     Private Shared ReadOnly CookedFolder As String = "DishonoredGame\CookedPCConsole"
@@ -18,7 +19,12 @@ Public Class OpenGameTests
     Private Class LoadResult
         Public Packages As New List(Of IPackageAdapter)
         Public Errors As New Dictionary(Of String, String)
+        Public TextureProvider As TextureRepositoryProvider
     End Class
+
+    Public Sub New()
+        ExplorerCalls.Start()
+    End Sub
 
     ''' <summary>A Dishonored folder: two packages sharing a texture id, a file that is no package, an LZX package.</summary>
     Private Shared Function CreateGameFolder() As DirectoryInfo
@@ -34,26 +40,34 @@ Public Class OpenGameTests
         Return New DirectoryInfo(gameFolder)
     End Function
 
-    ''' <summary>The package loop of OpenFolderAsync, with the texture registration's GetTextures.</summary>
-    Private Shared Function LoadFolders(calls As ExplorerCalls, game As IGame, folders As IEnumerable(Of IPackageFolder), directory As DirectoryInfo, generating As Boolean) As LoadResult
+    ''' <summary>
+    ''' The package loop of OpenFolderAsync (MainViewModel cannot load here), in its calls; the duplicate check
+    ''' is OpenGameAsync's in Standard mode. Generating (outputIdRemappings set) loads every folder of the game.
+    ''' </summary>
+    Private Shared Function LoadFolders(component As IGameComponent, directory As DirectoryInfo, outputIdRemappings As FileInfo) As LoadResult
         Dim result As New LoadResult()
+        Dim game = component.Game
         Dim resolver As New ExternalStorageResolver(directory, game)
-        For Each pair In folders
+        result.TextureProvider = New TextureRepositoryProvider(resolver, If(outputIdRemappings Is Nothing AndAlso Not game.IsUnknownGame, DuplicateIdCheckMode.None, DuplicateIdCheckMode.ImageDataCheckSum),
+                                                               outputIdRemappings IsNot Nothing OrElse game.IsUnknownGame, directory)
+        For Each pair In If(outputIdRemappings Is Nothing, component.PackageFolders, game.AllFolders)
             For Each folder In pair.GetAllDirectories(directory)
-                For Each packageFile In GameManager.GetPackageFiles(folder, False).Where(Function(x) Not game.IsExcludedFile(x)).OrderBy(Function(x) x.Name)
+                For Each packageFile In GameManager.GetPackageFiles(folder, False).Where(Function(x) Not game.IsExcludedFile(x))
                     Dim adapter As IPackageAdapter = Nothing
                     Try
-                        adapter = calls.LoadPackage(packageFile, pair, resolver, game)
-                        If Not generating AndAlso Not game.IsUnknownGame AndAlso adapter.IdRemappings Is Nothing Then
-                            Dim remappingFile = ExplorerCalls.GetRemappingFileInfo(game.FileInfo)
+                        adapter = ExplorerCalls.LoadPackage(packageFile, pair, resolver, game)
+                        If outputIdRemappings Is Nothing AndAlso Not game.IsUnknownGame AndAlso adapter.IdRemappings Is Nothing Then
+                            Dim remappingFile = IdRemappingsManager.GetRemappingFileInfo(game.FileInfo, False)
                             result.Errors.Add(adapter.RelativePathFileName, $"Warning: Package not found in {remappingFile.Name}. Re-generating Id remapping file might be necessary.")
                         End If
                     Catch packageError As InvalidPackageSignatureException
+                    Catch packageError As NotSupportedException
+                        result.Errors.Add(PackageFolder.GetPackageRelativePathName(directory, packageFile), $"Package not supported: {packageError.Message}")
                     Catch packageError As Exception
                         result.Errors.Add(PackageFolder.GetPackageRelativePathName(directory, packageFile), $"Unexpected package error {packageError.GetType().Name}: {packageError.Message}")
                     End Try
                     If adapter IsNot Nothing Then
-                        adapter.GetTextures()
+                        result.TextureProvider.TryRegisterPackageTextures(adapter, pair.GameComponent, result.Errors)
                         result.Packages.Add(adapter)
                         adapter.ClearCache()
                     End If
@@ -65,27 +79,28 @@ Public Class OpenGameTests
 
     <Fact>
     Public Sub OpenGameLoadsTheComponentFoldersAndListsPackageErrors()
-        Dim calls = ExplorerCalls.Started()
         Dim folder = CreateGameFolder()
 
-        Dim gameInfos = calls.DetectGame(folder, False, True)
+        Dim gameInfos = UPK.Explorer.Utils.GameProfiles.DetectGame(folder, False, True)
         Dim selectedGame = gameInfos.First()
-        selectedGame.LoadIdRemappings(Nothing)
+        selectedGame.LoadIdRemappings(IdRemappingsManager.GetIdRemappingsFile(selectedGame.FileInfo))
         Dim gameInstance = Installations.GameInstance.Create(folder, selectedGame)
-        Dim component = gameInstance.ValidComponents.First().Component
         ' No remapping file: the user accepts to generate it, which loads every folder of the game.
-        Dim loaded = LoadFolders(calls, component.Game, component.Game.AllFolders, gameInstance.GameDir, True)
+        Dim outputIdRemappings = IdRemappingsManager.GetRemappingFileInfo(selectedGame.FileInfo, False)
+        Dim component = gameInstance.ValidComponents.First().Component
+        Dim loaded = LoadFolders(component, gameInstance.GameDir, outputIdRemappings)
 
         ' The shipped profile first, then one generic profile per little-endian platform.
         Assert.Equal({"Dishonored", "Unknown game v801.30", "Unknown game v801.30", "Unknown game v801.30"}, gameInfos.Select(Function(x) x.DisplayName))
-        Assert.False(ExplorerCalls.GetRemappingFileInfo(selectedGame.FileInfo).Exists)
+        Assert.False(outputIdRemappings.Exists)
         ' DLC folders are absent: such DLCs are neither valid nor invalid.
         Assert.Equal({"Dishonored"}, gameInstance.ValidComponents.Select(Function(x) x.DisplayName))
         Assert.Empty(gameInstance.InValidComponents)
         Assert.Equal(4, GameManager.GetPackageFileCount(component.PackageFolders.Single().GetAllDirectories(folder), selectedGame))
-        Assert.Equal({"Docks.upk", "Town.upk"}, loaded.Packages.Select(Function(x) x.FileInfo.Name))
-        Assert.Equal(Path.Combine(CookedFolder, "Town.upk"), loaded.Packages(1).RelativePathFileName)
-        Assert.Equal("Sign", loaded.Packages(1).GetTextures().Single().ExportObject.ObjectName.ToString())
+        Assert.Equal({"Docks.upk", "Town.upk"}, loaded.Packages.Select(Function(x) x.FileInfo.Name).OrderBy(Function(x) x))
+        Dim town = loaded.Packages.Single(Function(x) x.FileInfo.Name = "Town.upk")
+        Assert.Equal(Path.Combine(CookedFolder, "Town.upk"), town.RelativePathFileName)
+        Assert.Equal("Sign", town.GetTextures().Single().ExportObject.ObjectName.ToString())
         ' The file that is not a package is skipped; the LZX package is listed.
         Dim packageError = Assert.Single(loaded.Errors)
         Assert.Equal(Path.Combine(CookedFolder, "Native.upk"), packageError.Key)
@@ -94,31 +109,25 @@ Public Class OpenGameTests
 
     <Fact>
     Public Sub GeneratedIdRemappingsAreReadBackAndUsed()
-        Dim root = ExplorerCalls.CopyDataFiles()
-        Dim calls As New ExplorerCalls()
-        calls.Initialize(root)
+        ExplorerCalls.Start(ExplorerCalls.CopyDataFiles())
         Dim folder = CreateGameFolder()
-        Dim game = calls.DetectGame(folder, False, True).First()
-        Dim outputIdRemappings = ExplorerCalls.GetRemappingFileInfo(game.FileInfo)
-        Dim loaded = LoadFolders(calls, game, game.AllFolders, folder, True)
+        Dim game = UPK.Explorer.Utils.GameProfiles.DetectGame(folder, False, True).First()
+        Dim component = Installations.GameInstance.Create(folder, game).ValidComponents.First().Component
+        Dim outputIdRemappings = IdRemappingsManager.GetRemappingFileInfo(game.FileInfo, False)
+        Dim loaded = LoadFolders(component, folder, outputIdRemappings)
 
-        ' IdRemappingsManager.CreateMapping: every package gets an entry; a texture id defined in several
-        ' packages keeps its id in the first and gets suffixes 1, 2... in the others.
-        Dim stubs = loaded.Packages.ToDictionary(Function(x) x.RelativePathFileNameLowerCase, Function(x) New List(Of ObjectRemapping))
-        For Each duplicate In loaded.Packages.SelectMany(Function(package) package.GetTextureIds().Select(Function(id) (Package:=package, Id:=id.Id))).GroupBy(Function(x) x.Id).Where(Function(x) x.Count() > 1)
-            For suffix = 1 To duplicate.Count() - 1
-                stubs(duplicate.ElementAt(suffix).Package.RelativePathFileNameLowerCase).Add(ObjectRemapping.Create(duplicate.Key, suffix))
-            Next
-        Next
-        Dim mapping = GameRemapping.Create(stubs.Select(Function(x) PackageRemapping.Create(x.Key, If(x.Value.Any, x.Value.ToArray(), Nothing))).OrderBy(Function(x) x.Path).ToArray())
+        ' The end of OpenFolderAsync when generating: the textures load, IdRemappingsManager.CreateMapping is written.
+        loaded.TextureProvider.LoadTextures(True)
+        Dim mapping = IdRemappingsManager.CreateMapping(loaded.TextureProvider.TextureRepository, loaded.Packages)
         If Not outputIdRemappings.Directory.Exists Then outputIdRemappings.Directory.Create()
         mapping.ToXmlFile(outputIdRemappings.FullName)
 
         ' Re-open the game: IdRemappingsManager.GetIdRemappingsFile, then IGame.LoadIdRemappings.
         TestPackages.Sample().Write(Path.Combine(folder.FullName, CookedFolder, "Late.upk"))
-        game.LoadIdRemappings(GameRemapping.FromXmlFile(ExplorerCalls.GetRemappingFileInfo(game.FileInfo).FullName))
-        Dim reloaded = LoadFolders(calls, game, game.AllFolders, folder, False)
+        game.LoadIdRemappings(IdRemappingsManager.GetIdRemappingsFile(game.FileInfo))
+        Dim reloaded = LoadFolders(component, folder, Nothing)
 
+        ' Every package gets an entry; the texture id defined in both packages keeps its id in one and gets suffix 1 in the other.
         Assert.Equal(2, game.IdRemappings.Packages.Count())
         Assert.Equal({"Sign", "Sign\\1"}, reloaded.Packages.Where(Function(x) x.IdRemappings IsNot Nothing).Select(Function(x) x.GetTextureIds().Single().Id).OrderBy(Function(x) x))
         ' A package missing from the file still loads, with a warning.

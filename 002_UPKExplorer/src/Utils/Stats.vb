@@ -73,7 +73,7 @@ Namespace Utils
                 ' Textures without a TFC name are counted under the empty-string key.
                 Dim tfcName As String = String.Empty
 
-                If texture.GetTFCName(resolver, 0) IsNot Nothing Then
+                If Not String.IsNullOrEmpty(texture.TextureFileCacheName) AndAlso texture.GetTFCName(resolver, 0) IsNot Nothing Then
                     tfcName = texture.GetTFCName(resolver, 0)
                 End If
 
