@@ -1,15 +1,21 @@
 Imports EVBENIA.Presentation.Dialogs
 Imports UPK.Explorer.Packages
 Imports PropertiesViewModel = UPK.Explorer.Packages.Objects.Properties.MainViewModel
+Imports UPK.Explorer.Packages.Objects.Meshes
 Imports UPK.Explorer.Packages.Objects.Properties
+Imports UPK.Utils
 Imports UPK.Utils.Adapters
 Imports UPK.Utils.Adapters.Objects
+Imports UPK.Utils.Adapters.Objects.Meshes
 Imports UPK.Utils.Adapters.Updaters.Results
 Imports UPK.Utils.BinaryExports
 Imports UPK.Utils.Core
 Imports UPK.Utils.ExternalStorages
+Imports UPK.Utils.FBX
+Imports UPK.Utils.FBX.Objects
 Imports UPK.Utils.GameProfiles
 Imports UPK.Utils.GamePatches
+Imports UPK.Utils.Meshes
 Imports UPK.Utils.Packages
 
 ''' <summary>
@@ -223,6 +229,7 @@ End Class
 ''' exports table; Save, GetPackagePatchEntry and LoadGamePatch as there.
 ''' </summary>
 Public Class ObjectDetail
+    Implements IMeshManager
     Public ReadOnly Property Adapter As IObjectAdapter
     Public ReadOnly Property MarkedAsDeleted As Boolean
     Private ReadOnly _editor As PackageEditor
@@ -275,7 +282,7 @@ Public Class ObjectDetail
     End Sub
 
     ''' <summary>IMeshManager.SetIsDirty, and the end of a binary data import: the object's data was replaced.</summary>
-    Public Sub SetIsDirty()
+    Public Sub SetIsDirty() Implements IMeshManager.SetIsDirty
         _isObjectUpdated = True
     End Sub
 
@@ -309,4 +316,137 @@ Public Class ObjectDetail
         _properties = Nothing
         _propertySizeDiff = 0
     End Sub
+
+#Region "IMeshManager: EditMeshMaterial, EditMeshSectionMaterial, ImportFBXAsync and GetImportWeights as there"
+    Public Event MeshSectionMaterialUpdated As EventHandler Implements IMeshManager.MeshSectionMaterialUpdated
+    Public Event MeshMaterialUpdating As EventHandler(Of MaterialUpdatedEventArgs) Implements IMeshManager.MeshMaterialUpdating
+    Public Event MeshMaterialUpdated As EventHandler Implements IMeshManager.MeshMaterialUpdated
+    ''' <summary>The user's answer to ImportFBXAsync's open file dialog.</summary>
+    Public Property ImportFileName As String
+
+    Public Sub EditMeshMaterial(oldRef As Integer, newRef As Integer) Implements IMeshManager.EditMeshMaterial
+        RaiseEvent MeshMaterialUpdating(Me, New MaterialUpdatedEventArgs(oldRef, newRef))
+        For Each lod In DirectCast(Adapter, IMeshAdapter).GetLODs()
+            For Each section In lod.GetMeshSections()
+                If section.MaterialReference IsNot Nothing AndAlso section.MaterialReference.Value.Index = oldRef Then section.UpdateMaterial(newRef)
+            Next
+        Next
+        SetIsDirty()
+        RaiseEvent MeshMaterialUpdated(Me, EventArgs.Empty)
+    End Sub
+
+    Public Async Function EditMeshSectionMaterial(section As IMeshSectionAdapter) As Task(Of Boolean) Implements IMeshManager.EditMeshSectionMaterial
+        Dim oldRef = If(section.MaterialReference Is Nothing, 0, section.MaterialReference.Value.Index)
+        Dim dialog = _editor.CreateSelectObjectReferenceViewModel(oldRef, UConstants.Material)
+        Await _editor.ShowDialogAsync(dialog)
+        If dialog.IsCancelled Then Return False
+        section.UpdateMaterial(dialog.Value)
+        SetIsDirty()
+        RaiseEvent MeshSectionMaterialUpdated(Me, EventArgs.Empty)
+        Return True
+    End Function
+
+    ''' <summary>CanEdit (no busy state here).</summary>
+    Public Function CanEditMeshSectionMaterial() As Boolean Implements IMeshManager.CanEditMeshSectionMaterial
+        Return Not MarkedAsDeleted
+    End Function
+
+    Public Function CanImportFBX() As Boolean Implements IMeshManager.CanImportFBX
+        Return Not MarkedAsDeleted
+    End Function
+
+    ''' <summary>From the file picked on (ImportFileName), without the busy bar and worker threads; the LODs tab it also reloads cannot load here.</summary>
+    Public Async Function ImportFBXAsync(mesh As IMeshAdapter, lod As IMeshLODAdapter) As Task Implements IMeshManager.ImportFBXAsync
+        Dim fi As New FileInfo(ImportFileName)
+        Dim errorMessage As String = Nothing
+        Try
+            Dim fbx As New FBXFile()
+            Dim geometries = fbx.Read(fi).ToArray()
+            If Not geometries.Any() Then
+                errorMessage = $"{fi.Name} holds no mesh."
+                Exit Try
+            End If
+            Dim geometry As IGeometryNode = geometries.First()
+            If geometries.Count() > 1 Then
+                Dim selectMesh As New Dialogs.SelectMeshViewModel(geometries)
+                Await _editor.ShowDialogAsync(selectMesh)
+                If selectMesh.IsCancelled Then Return
+                geometry = selectMesh.SelectedMesh
+            End If
+
+            Dim meshBones = If(mesh.GetIndexedBones(), Array.Empty(Of IBone)())
+            Dim rootBoneName = meshBones.FirstOrDefault(Function(x) x.Parent Is Nothing)?.Name
+            Dim importResult = fbx.GetGeometryData(geometry, rootBoneName)
+            Dim data = importResult.Data
+            Dim updateBonePositions = False
+
+            If TypeOf mesh Is ISkeletalMeshAdapter Then
+                Dim lodProfile = _editor.Package.Profile.Mesh.FStaticLODModel
+                Dim maxWeightCount = If(lodProfile.HasExtraBoneWeightArray, 6, 4)
+                Dim stats = importResult.GetWeightValidation(maxWeightCount)
+                Dim weightValidation As Dialogs.VertexWeightValidationViewModel = Nothing
+                If Not stats.IsValid Then
+                    weightValidation = New Dialogs.VertexWeightValidationViewModel(stats, maxWeightCount, lodProfile.HasExtraVertexInfluences)
+                    Await _editor.ShowDialogAsync(weightValidation)
+                    If weightValidation.IsCancelled Then Return
+                End If
+                data.VertexBoneWeights = GetImportWeights(data, weightValidation, maxWeightCount, rootBoneName)
+
+                Dim mismatches = data.GetBonePositionMismatch(meshBones).ToArray()
+                If mismatches.Any() Then
+                    Dim skeletonImport As New Dialogs.SelectSkeletonImportViewModel(mismatches.Length, meshBones.Count())
+                    Await _editor.ShowDialogAsync(skeletonImport)
+                    If skeletonImport.IsCancelled Then Return
+                    If skeletonImport.IsUpdateSkeleton Then
+                        updateBonePositions = True
+                    ElseIf skeletonImport.IsMorphGeometry Then
+                        data.MorphVertices(meshBones)
+                    End If
+                End If
+            End If
+
+            data.Validate(fi.Name, lod.MaxTriangleIndex)
+            Dim boneMap As New BoneMap(If(data.VertexBoneWeights, New Dictionary(Of Integer, IEnumerable(Of IWeighedVertex))), meshBones)
+            mesh.LoadGeometryData(lod.LODIndex, data, boneMap, updateBonePositions)
+
+            SetIsDirty()
+            mesh.ResetUniqueMaterialReferences()
+            ReloadProperties()
+            RaiseEvent MeshSectionMaterialUpdated(Me, EventArgs.Empty)
+        Catch ex As Exception
+            errorMessage = ex.Message
+        End Try
+
+        If errorMessage IsNot Nothing Then Await _editor.ShowDialogAsync(New Dialogs.MessageBoxViewModel("FBX import", errorMessage))
+    End Function
+
+    Private Sub ReloadProperties()
+        If _properties Is Nothing Then Return
+        ApplyEdits()
+        _propertySizeDiff += _properties.SizeDiff
+        _properties.Reload()
+    End Sub
+
+    Private Shared Function GetImportWeights(data As IExtendedGeometryData, validation As Dialogs.VertexWeightValidationViewModel, maxWeightCount As Integer, rootBoneName As String) As IReadOnlyDictionary(Of Integer, IEnumerable(Of IWeighedVertex))
+        Dim result As New Dictionary(Of Integer, IEnumerable(Of IWeighedVertex))
+        For vertexIndex = 0 To data.Vertices.Count() - 1
+            Dim weights As IEnumerable(Of IWeighedVertex) = Nothing
+            If data.VertexBoneWeights Is Nothing OrElse Not data.VertexBoneWeights.TryGetValue(vertexIndex, weights) Then weights = Array.Empty(Of IWeighedVertex)()
+
+            If validation Is Nothing Then
+                If weights.Any() Then weights = VertexWeightNormalizer.PreNormalizeFBXWeights(weights, 1.0)
+            ElseIf validation.IsNormalize Then
+                If weights.Any() Then weights = VertexWeightNormalizer.NormalizeWeights(weights, maxWeightCount)
+            ElseIf validation.IsAssignToRoot Then
+                ' A vertex already at a full share only gets the byte rounding fixed; the root bone takes the others' remainder.
+                weights = VertexWeightNormalizer.DropExtraWeights(If(weights.Sum(Function(x) x.BoneWeightDouble) >= 1.0, VertexWeightNormalizer.PreNormalizeFBXWeights(weights, 1.0), VertexWeightNormalizer.AssignRemainderToRootNode(weights, vertexIndex, rootBoneName)), maxWeightCount)
+            Else
+                weights = VertexWeightNormalizer.DropExtraWeights(weights, maxWeightCount)
+            End If
+
+            If weights.Any() Then result.Add(vertexIndex, weights.ToArray())
+        Next
+        Return result
+    End Function
+#End Region
 End Class

@@ -1,7 +1,6 @@
-Imports UPK.Utils.Adapters
-Imports UPK.Utils.Adapters.Objects
+Imports UPK.Explorer.Packages.Dialogs
+Imports UPK.Explorer.Packages.Objects
 Imports UPK.Utils.Adapters.Objects.Meshes
-Imports UPK.Utils.Adapters.Updaters.Results
 Imports UPK.Utils.Core
 Imports UPK.Utils.Core.Meshes
 Imports UPK.Utils.Core.Meshes.Skeletals
@@ -12,10 +11,10 @@ Imports UPK.Utils.Meshes
 
 ''' <summary>
 ''' The mesh jobs on the package of TestMeshes.Sample (static mesh Crate and skeletal mesh Hand on the
-''' same geometry, sections on M_Wood and M_Stone): browse and view (MeshCollections, Meshes), export a
-''' LOD to FBX (LODViewModelBase.ExportFBXCommand), import an FBX into a LOD and change materials (the
-''' object editor's IMeshManager, Packages.Objects.MainViewModel), saved as Packages.MainViewModel.SaveCommand
-''' saves the package copy.
+''' same geometry, sections on M_Wood and M_Stone): browse and view (002's MeshCollections and the mesh
+''' tabs), export a LOD to FBX (what LODViewModelBase.ExportFBXCommand calls), import an FBX into a LOD
+''' and change materials (the object editor's IMeshManager and its Materials tab, its dialogs answered),
+''' saved as Packages.MainViewModel.SaveCommand saves the package copy.
 ''' </summary>
 Public Class MeshJobTests
 
@@ -29,95 +28,35 @@ Public Class MeshJobTests
         MorphGeometry
     End Enum
 
-#Region "The view models' calls"
-    Private Shared Function Open(file As FileInfo, Optional ByRef resolver As ExternalStorageResolver = Nothing) As IPackageAdapter
-        Dim calls = ExplorerCalls.Started()
-        Dim profile = calls.GetGames(file, file.Directory, True, False).First()
-        resolver = New ExternalStorageResolver(file.Directory, profile)
-        Dim packageFolder = profile.CreateDefaultPackageFolder()
-        Return calls.LoadPackage(file, packageFolder, resolver, packageFolder.GameComponent.Game)
+    Public Sub New()
+        ExplorerCalls.Start()
+    End Sub
+
+#Region "The jobs' calls"
+    Private Shared Function OpenSample(Optional builder As TestPackageBuilder = Nothing) As PackageEditor
+        Return ExplorerCalls.OpenFile(If(builder, TestMeshes.Sample()).Write(Path.Combine(TestPackages.NewFolder(), "Meshes.upk")))
     End Function
 
-    Private Shared Function OpenSample(Optional builder As TestPackageBuilder = Nothing) As IPackageAdapter
-        Return Open(If(builder, TestMeshes.Sample()).Write(Path.Combine(TestPackages.NewFolder(), "Meshes.upk")))
+    Private Shared Function ObjectName(kind As String) As String
+        Return If(kind = "StaticMesh", "Crate", "Hand")
     End Function
 
-    Private Shared Function GetMesh(package As IPackageAdapter, kind As String) As IMeshAdapter
-        Return If(kind = "StaticMesh", DirectCast(package.GetStaticMeshes().Single(), IMeshAdapter), package.GetSkeletalMeshes().Single())
+    ''' <summary>The mesh selected in the Objects tab; its detail is the IMeshManager of its tabs.</summary>
+    Private Shared Function GetMesh(editor As PackageEditor, kind As String) As IMeshAdapter
+        Return DirectCast(editor.Open(ObjectName(kind)).Adapter, IMeshAdapter)
     End Function
 
-    ''' <summary>
-    ''' Packages.Objects.MainViewModel.ImportFBXAsync without its dialogs: the weight validation and
-    ''' skeleton choices are given. Returns the weight validation (Nothing for a static mesh).
-    ''' </summary>
-    Private Shared Function ImportFBX(package As IPackageAdapter, mesh As IMeshAdapter, lod As IMeshLODAdapter, file As FileInfo,
-                                      Optional weightChoice As WeightChoice = WeightChoice.Normalize,
-                                      Optional skeletonChoice As SkeletonChoice = SkeletonChoice.UpdateSkeleton) As VertexWeightStat
-        Dim fbx As New FBXFile()
-        Dim geometry = fbx.Read(file).First()
-        Dim meshBones = If(mesh.GetIndexedBones(), Array.Empty(Of IBone)())
-        Dim rootBoneName = meshBones.FirstOrDefault(Function(x) x.Parent Is Nothing)?.Name
-        Dim importResult = fbx.GetGeometryData(geometry, rootBoneName)
-        Dim data = importResult.Data
-        Dim updateBonePositions = False
-        Dim stats As VertexWeightStat = Nothing
-
-        If TypeOf mesh Is ISkeletalMeshAdapter Then
-            Dim lodProfile = package.Profile.Mesh.FStaticLODModel
-            Dim maxWeightCount = If(lodProfile.HasExtraBoneWeightArray, 6, 4)
-            stats = importResult.GetWeightValidation(maxWeightCount)
-            data.VertexBoneWeights = GetImportWeights(data, If(stats.IsValid, Nothing, CType(weightChoice, WeightChoice?)), maxWeightCount, rootBoneName)
-
-            If data.GetBonePositionMismatch(meshBones).Any() Then
-                If skeletonChoice = SkeletonChoice.UpdateSkeleton Then
-                    updateBonePositions = True
-                Else
-                    data.MorphVertices(meshBones)
-                End If
-            End If
-        End If
-
-        data.Validate(file.Name, lod.MaxTriangleIndex)
-        Dim boneMap As New BoneMap(If(data.VertexBoneWeights, New Dictionary(Of Integer, IEnumerable(Of IWeighedVertex))), meshBones)
-        mesh.LoadGeometryData(lod.LODIndex, data, boneMap, updateBonePositions)
-        mesh.ResetUniqueMaterialReferences()
-        Return stats
+    ''' <summary>SaveCommand, then the copy opened as the user opens it.</summary>
+    Private Shared Function SavedMesh(editor As PackageEditor, kind As String) As IMeshAdapter
+        Return GetMesh(ExplorerCalls.OpenFile(editor.SaveCopy()), kind)
     End Function
 
-    ''' <summary>Packages.Objects.MainViewModel.GetImportWeights.</summary>
-    Private Shared Function GetImportWeights(data As IExtendedGeometryData, choice As WeightChoice?, maxWeightCount As Integer, rootBoneName As String) As IReadOnlyDictionary(Of Integer, IEnumerable(Of IWeighedVertex))
-        Dim result As New Dictionary(Of Integer, IEnumerable(Of IWeighedVertex))
-        For vertexIndex = 0 To data.Vertices.Count() - 1
-            Dim weights As IEnumerable(Of IWeighedVertex) = Nothing
-            If data.VertexBoneWeights Is Nothing OrElse Not data.VertexBoneWeights.TryGetValue(vertexIndex, weights) Then weights = Array.Empty(Of IWeighedVertex)()
-
-            If Not choice.HasValue Then
-                If weights.Any() Then weights = VertexWeightNormalizer.PreNormalizeFBXWeights(weights, 1.0)
-            ElseIf choice = WeightChoice.Normalize Then
-                If weights.Any() Then weights = VertexWeightNormalizer.NormalizeWeights(weights, maxWeightCount)
-            Else
-                weights = VertexWeightNormalizer.DropExtraWeights(VertexWeightNormalizer.AssignRemainderToRootNode(weights, vertexIndex, rootBoneName), maxWeightCount)
-            End If
-
-            If weights.Any() Then result.Add(vertexIndex, weights.ToArray())
-        Next
-        Return result
-    End Function
-
-    ''' <summary>
-    ''' Packages.Objects.MainViewModel.Save for the edited object, then Packages.MainViewModel.SaveCommand:
-    ''' UpdateObjects and Write to &lt;name&gt;_copy.upk beside the package.
-    ''' </summary>
-    Private Shared Function SaveCopy(package As IPackageAdapter, edited As IObjectAdapter) As FileInfo
-        edited.MarkedAsUpdated = True
-        Dim result As New ObjectUpdateResult(edited, False, True, False, 0, CInt(edited.ExportObject.SerializedData.Size), CInt(edited.GetCalculatedLocalDataSize(package.Profile)))
-        package.Updater.UpdateObjects({result})
-        Dim file = package.FileInfo
-        Dim copy As New FileInfo(Path.Combine(file.DirectoryName, $"{Path.GetFileNameWithoutExtension(file.Name)}_copy{file.Extension}"))
-        If copy.Exists Then copy.Delete()
-        package.Updater.Write(copy)
-        copy.Refresh()
-        Return copy
+    ''' <summary>ImportFBXCommand of the LOD, the file picked in the open dialog.</summary>
+    Private Shared Function ImportFBX(editor As PackageEditor, kind As String, file As FileInfo) As Task
+        Dim detail = editor.Open(ObjectName(kind))
+        detail.ImportFileName = file.FullName
+        Dim mesh = DirectCast(detail.Adapter, IMeshAdapter)
+        Return detail.ImportFBXAsync(mesh, mesh.GetLODs().Single())
     End Function
 
     ''' <summary>FBXFile.Write as ExportFBXCommand calls it; the bitmap saver records what it gets.</summary>
@@ -134,6 +73,15 @@ Public Class MeshJobTests
         Return FBXTests.WriteFBX(New FileInfo(Path.Combine(TestPackages.NewFolder(), name)), data)
     End Function
 
+    ''' <summary>SelectObjectReferences answered with the export of that name.</summary>
+    Private Shared Sub PickExport(editor As PackageEditor, objectName As String)
+        editor.Confirm(Of SelectObjectReferences.MainViewModel)(Sub(picker)
+                                                                    picker.IsExport = True
+                                                                    Dim exportList = DirectCast(picker.Content, SelectObjectReferences.SelectObjectExportViewModel)
+                                                                    exportList.SelectedItem = exportList.Items.First(Function(x) x.Name = objectName)
+                                                                End Sub)
+    End Sub
+
     Private Shared Sub AssertClose(expected As IEnumerable(Of FVector), actual As IEnumerable(Of FVector))
         Assert.Equal(expected.Count(), actual.Count())
         Assert.All(expected.Zip(actual), Sub(x) Assert.True(x.First.Equals(x.Second, 2), $"{x.First.X},{x.First.Y},{x.First.Z} <> {x.Second.X},{x.Second.Y},{x.Second.Z}"))
@@ -141,17 +89,24 @@ Public Class MeshJobTests
 #End Region
 
 #Region "Jobs"
-    ''' <summary>Browse and view a mesh: LODs, sections, vertices, UVs, normals, materials and bones.</summary>
+    ''' <summary>
+    ''' Browse and view a mesh: the Meshes tab lists both, the selected one shows its LODs, sections,
+    ''' vertices, UVs, normals, materials and bones.
+    ''' </summary>
     <Theory>
     <InlineData("StaticMesh")>
     <InlineData("SkeletalMesh")>
     Public Sub MeshReadsFromPackage(kind As String)
         Dim source = TestMeshes.Geometry()
-        Dim package = OpenSample()
-        Assert.Equal("Crate", package.GetStaticMeshes().Single().ExportObject.ObjectName.ToString())
-        Assert.Equal("Hand", package.GetSkeletalMeshes().Single().ExportObject.ObjectName.ToString())
-        Dim mesh = GetMesh(package, kind)
+        Dim editor = OpenSample()
+        Dim meshes As New UPK.Explorer.MeshCollections.MainViewModel({editor.Package}, editor.GameComponent, True, editor.Resolver)
+        ' The list is read on a worker; the detail it then makes for the first row (Meshes.MainViewModel,
+        ' whose tabs take a WPF brush) cannot load here, so the tabs shown are made as its factories make them.
+        meshes.Initialize()
+        Assert.True(Threading.SpinWait.SpinUntil(Function() meshes.Items IsNot Nothing, 5000))
 
+        Assert.Equal({"Crate StaticMesh", "Hand SkeletalMesh"}, meshes.Items.Select(Function(x) $"{x.Name} {x.ClassName}"))
+        Dim mesh = meshes.Items.Single(Function(x) x.ClassName = kind).Value
         Dim lod = mesh.GetLODs().Single()
         Assert.Equal(2, lod.UVSetCount)
         Assert.Equal(VertexType.Float, lod.VertexType)
@@ -164,7 +119,7 @@ Public Class MeshJobTests
         Assert.Equal({4, 3}, sections.Select(Function(x) x.VertexCount))
         Assert.Equal({4, 5, 6}, sections(1).TriangleIndices)
         Assert.Equal({"M_Wood", "M_Stone"}, sections.Select(Function(x) x.MaterialReference.ReferenceName))
-        Assert.Equal({"M_Wood", "M_Stone"}, mesh.GetUniqueMaterialReferences().Select(Function(x) x.ReferenceName))
+        Assert.Equal({"Exports[1]: M_Wood (Material)", "Exports[2]: M_Stone (Material)"}, New UPK.Explorer.Meshes.MaterialsViewModel(mesh).Materials)
         AssertClose(source.Normals, sections(0).Normals)
         For uvSet = 0 To 1
             Assert.Equal(source.UVs(uvSet).Select(Function(x) (x.U, x.V)), sections(1).GetUVs(uvSet).Select(Function(x) (x.U, x.V)))
@@ -174,8 +129,8 @@ Public Class MeshJobTests
         Assert.Null(sections(1).ResolveMaterial().Texture)
 
         If kind = "SkeletalMesh" Then
+            Assert.Equal({"Root", "Arm"}, New UPK.Explorer.Meshes.BonesViewModel(mesh).SkeletonBoneNames)
             Dim bones = mesh.GetIndexedBones().ToArray()
-            Assert.Equal({"Root", "Arm"}, bones.Select(Function(x) x.Name))
             Assert.Same(bones(0), bones(1).Parent)
             Assert.Equal(10.0F, bones(1).UE3Translation.X)
             Dim weights = lod.GetMeshData().GeometryData.VertexBoneWeights
@@ -198,13 +153,12 @@ Public Class MeshJobTests
     <InlineData("SkeletalMesh")>
     Public Sub ExportedLODReadsBack(kind As String)
         Dim source = TestMeshes.Geometry()
-        Dim resolver As ExternalStorageResolver = Nothing
-        Dim package = Open(TestMeshes.Sample().Write(Path.Combine(TestPackages.NewFolder(), "Meshes.upk")), resolver)
-        Dim mesh = GetMesh(package, kind)
+        Dim editor = OpenSample()
+        Dim mesh = GetMesh(editor, kind)
         Dim lod = mesh.GetLODs().Single()
         Dim saved As New List(Of String)
 
-        Dim file = ExportFBX(lod, resolver, New FileInfo(Path.Combine(TestPackages.NewFolder(), $"{mesh.ExportObject.ObjectName}.fbx")), saved)
+        Dim file = ExportFBX(lod, editor.Resolver, New FileInfo(Path.Combine(TestPackages.NewFolder(), $"{mesh.ExportObject.ObjectName}.fbx")), saved)
 
         ' 16x8 DXT1 decoded to BGRA; M_Stone resolves no texture.
         Assert.Equal({"Wood_D.png 16x8 512"}, saved)
@@ -238,18 +192,17 @@ Public Class MeshJobTests
     <Theory>
     <InlineData("StaticMesh")>
     <InlineData("SkeletalMesh")>
-    Public Sub ImportedFBXIsSavedIntoLOD(kind As String)
+    Public Async Function ImportedFBXIsSavedIntoLOD(kind As String) As Task
         Dim quad = TestMeshes.Geometry()
         quad.Vertices = quad.Vertices.Take(4).Select(Function(x) x * 2.0F).ToArray()
         quad.TriangleIndices = quad.TriangleIndices.Take(6).ToArray()
         quad.SectionTriangleCounts = {2}
         quad.SectionVertexCounts = {4}
         Dim file = WriteFBX(quad, "Quad.fbx")
-        Dim package = OpenSample()
-        Dim mesh = GetMesh(package, kind)
+        Dim editor = OpenSample()
 
-        ImportFBX(package, mesh, mesh.GetLODs().Single(), file)
-        Dim copy = Open(SaveCopy(package, mesh))
+        Await ImportFBX(editor, kind, file)
+        Dim copy = ExplorerCalls.OpenFile(editor.SaveCopy())
 
         Dim saved = GetMesh(copy, kind)
         Dim lod = saved.GetLODs().Single()
@@ -263,30 +216,26 @@ Public Class MeshJobTests
             Assert.Null(saved.GetIsShadowEnabled(0, 1))
         End If
         AssertClose(TestMeshes.Geometry().Vertices, GetMesh(copy, If(kind = "StaticMesh", "SkeletalMesh", "StaticMesh")).GetLODs().Single().GetGeometryData().Vertices)
-    End Sub
+    End Function
 
     ''' <summary>
-    ''' Change a material of the mesh (MaterialsViewModel → EditMeshMaterial): every section on M_Wood
-    ''' takes M_Stone, in the saved copy too.
+    ''' Change a material of the mesh in its Materials tab (EditCommand of the M_Wood row, then
+    ''' EditMeshMaterial): every section on M_Wood takes M_Stone, in the saved copy too.
     ''' </summary>
     <Theory>
     <InlineData("StaticMesh")>
     <InlineData("SkeletalMesh")>
     Public Sub ChangedMaterialIsSaved(kind As String)
-        Dim package = OpenSample()
-        Dim mesh = GetMesh(package, kind)
-        Dim oldReference = mesh.GetUniqueMaterialReferences().First().Value.Index
-        Dim newReference = mesh.GetUniqueMaterialReferences().Last().Value.Index
+        Dim editor = OpenSample()
+        Dim detail = editor.Open(ObjectName(kind))
+        Dim mesh = DirectCast(detail.Adapter, IMeshAdapter)
+        Dim materials As New UPK.Explorer.Packages.Objects.Meshes.MaterialsViewModel(mesh, editor.Package, editor, detail)
 
-        For Each lod In mesh.GetLODs()
-            For Each section In lod.GetMeshSections()
-                If section.MaterialReference IsNot Nothing AndAlso section.MaterialReference.Value.Index = oldReference Then section.UpdateMaterial(newReference)
-            Next
-        Next
+        PickExport(editor, "M_Stone")
+        DirectCast(materials.Properties.Cast(Of NamedEditableValueViewModel)().First().Content, ValueEditors.SimpleTypes.ObjectReferenceViewModel).EditCommand.Execute(Nothing)
+
         Assert.Equal({"M_Stone"}, mesh.GetUniqueMaterialReferences().Select(Function(x) x.ReferenceName))
-        Dim copy = Open(SaveCopy(package, mesh))
-
-        Dim saved = GetMesh(copy, kind)
+        Dim saved = SavedMesh(editor, kind)
         Assert.Equal({"M_Stone", "M_Stone"}, saved.GetLODs().Single().GetMeshSections().Select(Function(x) x.MaterialReference.ReferenceName))
         Assert.Equal(TestMeshes.Geometry().TriangleIndices, saved.GetLODs().Single().GetGeometryData().TriangleIndices)
     End Sub
@@ -299,25 +248,26 @@ Public Class MeshJobTests
     ''' entry, not the one it started on.
     ''' </summary>
     <Fact>
-    Public Sub SkeletalSectionLeavesASharedMaterial()
+    Public Async Function SkeletalSectionLeavesASharedMaterial() As Task
         Dim builder As New TestPackageBuilder()
         Dim wood = builder.AddExport("Material", "M_Wood", builder.Properties())
-        Dim stone = builder.AddExport("Material", "M_Stone", builder.Properties())
-        Dim brick = builder.AddExport("Material", "M_Brick", builder.Properties())
+        builder.AddExport("Material", "M_Stone", builder.Properties())
+        builder.AddExport("Material", "M_Brick", builder.Properties())
         builder.AddSkeletalMesh("Hand", TestMeshes.Geometry(), {wood})
-        Dim package = OpenSample(builder)
-        Dim mesh = package.GetSkeletalMeshes().Single()
-        Dim section = mesh.GetLODs().Single().GetMeshSections()(1)
+        Dim editor = OpenSample(builder)
+        Dim detail = editor.Open("Hand")
+        Dim section = DirectCast(detail.Adapter, IMeshAdapter).GetLODs().Single().GetMeshSections()(1)
 
-        section.UpdateMaterial(stone)
-        section.UpdateMaterial(brick)
-        Dim copy = Open(SaveCopy(package, mesh))
+        PickExport(editor, "M_Stone")
+        Await detail.EditMeshSectionMaterial(section)
+        PickExport(editor, "M_Brick")
+        Await detail.EditMeshSectionMaterial(section)
 
-        Dim saved = copy.GetSkeletalMeshes().Single()
+        Dim saved = DirectCast(SavedMesh(editor, "SkeletalMesh"), ISkeletalMeshAdapter)
         Assert.Equal({"M_Wood", "M_Brick"}, saved.GetMaterialReferences().Select(Function(x) x.ReferenceName))
         Assert.Equal({"M_Wood", "M_Brick"}, saved.GetLODs().Single().GetMeshSections().Select(Function(x) x.MaterialReference.ReferenceName))
         Assert.Equal(TestMeshes.Geometry().TriangleIndices, saved.GetLODs().Single().GetGeometryData().TriangleIndices)
-    End Sub
+    End Function
 
     ''' <summary>Sections drawing from one shared chunk read their chunk's vertex counts.</summary>
     <Fact>
@@ -326,7 +276,7 @@ Public Class MeshJobTests
         Dim wood = builder.AddExport("Material", "M_Wood", builder.Properties())
         Dim stone = builder.AddExport("Material", "M_Stone", builder.Properties())
         builder.AddSkeletalMesh("Hand", TestMeshes.Geometry(), {wood, stone}, sharedChunk:=True)
-        Dim lod = OpenSample(builder).GetSkeletalMeshes().Single().GetLODs().Single()
+        Dim lod = GetMesh(OpenSample(builder), "SkeletalMesh").GetLODs().Single()
 
         Dim sections = lod.GetMeshSections().ToArray()
         Assert.Equal({2, 1}, sections.Select(Function(x) x.FaceCount))
@@ -343,55 +293,58 @@ Public Class MeshJobTests
     <Theory>
     <InlineData(SkeletonChoice.UpdateSkeleton, 12.0F, 20.0F)>
     <InlineData(SkeletonChoice.MorphGeometry, 10.0F, 18.0F)>
-    Public Sub MovedBoneFollowsTheSkeletonChoice(choice As SkeletonChoice, armX As Single, vertex5X As Single)
+    Public Async Function MovedBoneFollowsTheSkeletonChoice(choice As SkeletonChoice, armX As Single, vertex5X As Single) As Task
         Dim moved = TestMeshes.Geometry()
         DirectCast(moved.Bones(1), UE3Bone).UE3Translation.X = 12
         Dim file = WriteFBX(moved, "Moved.fbx")
-        Dim package = OpenSample()
-        Dim mesh = package.GetSkeletalMeshes().Single()
+        Dim editor = OpenSample()
 
-        ImportFBX(package, mesh, mesh.GetLODs().Single(), file, skeletonChoice:=choice)
-        Dim saved = Open(SaveCopy(package, mesh)).GetSkeletalMeshes().Single()
+        editor.Confirm(Of SelectSkeletonImportViewModel)(Sub(dialog)
+                                                             Assert.Equal((1, 2), (dialog.MismatchCount, dialog.TotalCount))
+                                                             If choice = SkeletonChoice.UpdateSkeleton Then dialog.IsUpdateSkeleton = True Else dialog.IsMorphGeometry = True
+                                                         End Sub)
+        Await ImportFBX(editor, "SkeletalMesh", file)
+        Dim saved = SavedMesh(editor, "SkeletalMesh")
 
         Assert.Equal(armX, saved.GetIndexedBones()(1).UE3Translation.X, 3)
         Dim vertices = saved.GetLODs().Single().GetGeometryData().Vertices
         Assert.Equal(7, vertices.Count())
         Assert.Equal(vertex5X, vertices(5).X, 3)
-    End Sub
+    End Function
 
     ''' <summary>
-    ''' Weights that fail validation (vertex 0 short of a full share and without Root, vertex 5 over a
-    ''' full share) are counted, then handled as chosen in the validation dialog: normalize gives both
-    ''' a full share, assign-to-root tops vertex 0 up with Root and keeps vertex 5 over a full share.
+    ''' Weights that fail validation (vertex 0 short of a full share and without Root, vertex 2 at
+    ''' 0.5/0.5 rounded to the bytes 128 + 128, vertex 5 over a full share) are counted in the validation
+    ''' dialog, then handled as chosen there: normalize gives each a full share, assign-to-root tops
+    ''' vertex 0 up with Root and fixes the byte rounding of the others.
     ''' </summary>
     <Theory>
-    <InlineData(WeightChoice.Normalize, 255, 1, 255)>
-    <InlineData(WeightChoice.AssignToRoot, 255, 2, 383)>
-    Public Sub InvalidWeightsAreHandledAsChosen(choice As WeightChoice, vertex0Sum As Integer, vertex0Bones As Integer, vertex5Sum As Integer)
+    <InlineData(WeightChoice.Normalize, 1)>
+    <InlineData(WeightChoice.AssignToRoot, 2)>
+    Public Async Function InvalidWeightsAreHandledAsChosen(choice As WeightChoice, vertex0Bones As Integer) As Task
         Dim source = TestMeshes.Geometry()
         Dim weights = source.VertexBoneWeights.ToDictionary(Function(x) x.Key, Function(x) x.Value)
         weights(0) = {New UE3WeighedVertex(0, "Arm", 102)}
+        weights(2) = {New UE3WeighedVertex(2, "Root", 128), New UE3WeighedVertex(2, "Arm", 128)}
         weights(5) = {New UE3WeighedVertex(5, "Root", 128), New UE3WeighedVertex(5, "Arm", 255)}
         source.VertexBoneWeights = weights
         Dim file = WriteFBX(source, "Weights.fbx")
-        Dim package = OpenSample()
-        Dim mesh = package.GetSkeletalMeshes().Single()
+        Dim editor = OpenSample()
 
-        Dim stats = ImportFBX(package, mesh, mesh.GetLODs().Single(), file, choice)
+        editor.Confirm(Of VertexWeightValidationViewModel)(Sub(dialog)
+                                                               Assert.StartsWith("FBX has 3/6 vertices with a weight not equal to 1:", dialog.Caption)
+                                                               If choice = WeightChoice.Normalize Then dialog.IsNormalize = True Else dialog.IsAssignToRoot = True
+                                                           End Sub)
+        Await ImportFBX(editor, "SkeletalMesh", file)
 
-        Assert.False(stats.IsValid)
-        Assert.Equal(2, stats.InvalidWeightCount)
-        Assert.Equal(0.4, stats.MinWeight, 3)
-        Assert.Equal(1.502, stats.MaxWeight, 3)
-        Dim saved = Open(SaveCopy(package, mesh)).GetSkeletalMeshes().Single().GetLODs().Single().GetMeshData().GeometryData.VertexBoneWeights
-        Assert.Equal((vertex0Sum, vertex0Bones), (saved(0).Sum(Function(x) x.BoneWeightByte), saved(0).Count()))
-        Assert.Equal(vertex5Sum, saved(5).Sum(Function(x) x.BoneWeightByte))
-        Assert.Equal(255, saved(2).Sum(Function(x) x.BoneWeightByte))
-    End Sub
+        Dim saved = SavedMesh(editor, "SkeletalMesh").GetLODs().Single().GetMeshData().GeometryData.VertexBoneWeights
+        Assert.Equal((255, vertex0Bones), (saved(0).Sum(Function(x) x.BoneWeightByte), saved(0).Count()))
+        Assert.Equal({255, 255}, {2, 5}.Select(Function(x) saved(x).Sum(Function(weight) weight.BoneWeightByte)))
+    End Function
 
     ''' <summary>An FBX weighted to a bone the mesh's skeleton lacks is refused before the LOD changes.</summary>
     <Fact>
-    Public Sub BoneMissingFromSkeletonIsRefused()
+    Public Async Function BoneMissingFromSkeletonIsRefused() As Task
         Dim source = TestMeshes.Geometry()
         Dim finger As New UE3Bone("Finger", New VJointPos() With {.Position = New FVector(5, 0, 0), .Orientation = New FQuat(0, 0, 0, 1)}) With {.Parent = source.Bones(1)}
         source.Bones = source.Bones.Append(finger).ToArray()
@@ -399,14 +352,15 @@ Public Class MeshJobTests
         weights(6) = {New UE3WeighedVertex(6, "Finger", 255)}
         source.VertexBoneWeights = weights
         Dim file = WriteFBX(source, "Finger.fbx")
-        Dim package = OpenSample()
-        Dim mesh = package.GetSkeletalMeshes().Single()
-        Dim lod = mesh.GetLODs().Single()
+        Dim editor = OpenSample()
+        Dim message As String = Nothing
 
-        Dim thrown = Assert.Throws(Of NotSupportedException)(Function() ImportFBX(package, mesh, lod, file))
-        Assert.Equal("Cannot import FBX: Bone 'Finger' not found in SkeletalMesh", thrown.Message)
-        Assert.Equal(7, lod.GetGeometryData().Vertices.Count())
-    End Sub
+        editor.Confirm(Of MessageBoxViewModel)(Sub(dialog) message = dialog.Message)
+        Await ImportFBX(editor, "SkeletalMesh", file)
+
+        Assert.Equal("Cannot import FBX: Bone 'Finger' not found in SkeletalMesh", message)
+        Assert.Equal(7, GetMesh(editor, "SkeletalMesh").GetLODs().Single().GetGeometryData().Vertices.Count())
+    End Function
 #End Region
 
 End Class

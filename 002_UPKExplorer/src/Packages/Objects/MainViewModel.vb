@@ -637,7 +637,8 @@ Namespace Packages.Objects
                 ElseIf validation.IsNormalize Then
                     If weights.Any() Then weights = VertexWeightNormalizer.NormalizeWeights(weights, maxWeightCount)
                 ElseIf validation.IsAssignToRoot Then
-                    weights = VertexWeightNormalizer.DropExtraWeights(VertexWeightNormalizer.AssignRemainderToRootNode(weights, vertexIndex, rootBoneName), maxWeightCount)
+                    ' A vertex already at a full share only gets the byte rounding fixed; the root bone takes the others' remainder.
+                    weights = VertexWeightNormalizer.DropExtraWeights(If(weights.Sum(Function(x) x.BoneWeightDouble) >= 1.0, VertexWeightNormalizer.PreNormalizeFBXWeights(weights, 1.0), VertexWeightNormalizer.AssignRemainderToRootNode(weights, vertexIndex, rootBoneName)), maxWeightCount)
                 Else
                     weights = VertexWeightNormalizer.DropExtraWeights(weights, maxWeightCount)
                 End If
