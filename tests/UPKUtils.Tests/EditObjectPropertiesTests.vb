@@ -1,4 +1,3 @@
-Imports UPK.Explorer.Packages.Dialogs
 Imports UPK.Explorer.Packages.Objects
 Imports UPK.Explorer.Packages.Objects.Properties
 Imports UPK.Explorer.Packages.Objects.Properties.Arrays
@@ -46,23 +45,6 @@ Public Class EditObjectPropertiesTests
         Return package.GetObject(package.ObjectExports.First(Function(x) x.ObjectName.ToString() = name)).ObjectProperties.Select(Function(x) $"{x.Name}={x.ValueString}").ToArray()
     End Function
 
-    ''' <summary>SelectObjectReferences answered with the export of that name.</summary>
-    Friend Shared Sub PickExport(editor As PackageEditor, objectName As String)
-        editor.Confirm(Of SelectObjectReferences.MainViewModel)(Sub(picker)
-                                                                    picker.IsExport = True
-                                                                    Dim exportList = DirectCast(picker.Content, SelectObjectReferences.SelectObjectExportViewModel)
-                                                                    exportList.SelectedItem = exportList.Items.First(Function(x) x.Name = objectName)
-                                                                End Sub)
-    End Sub
-
-    ''' <summary>SelectNames answered with that name and number.</summary>
-    Friend Shared Sub PickName(editor As PackageEditor, name As String, Optional suffix As Integer = 0)
-        editor.Confirm(Of SelectNames.MainViewModel)(Sub(dialog)
-                                                         dialog.SelectedItem = dialog.Items.First(Function(x) x.Value = name)
-                                                         dialog.Suffix = suffix
-                                                     End Sub)
-    End Sub
-
     <Fact>
     Public Sub EditEachPropertyKindSavesIntoCopy()
         Dim editor = ExplorerCalls.OpenFile(PropertyPackage().Write(Path.Combine(TestPackages.NewFolder(), "Props.upk")))
@@ -74,13 +56,13 @@ Public Class EditObjectPropertiesTests
         material.Editor(Of IntViewModel)("Count").IntValue = -7
         material.Editor(Of FloatViewModel)("Scale").FloatValue = 0.25F
         material.Editor(Of BoolAsByteViewModel)("bLit").BoolValue = True
-        PickName(editor, "BLEND_Masked")
+        editor.PickName("BLEND_Masked")
         ExplorerCalls.Click(material.Editor(Of EnumWithNameViewModel)("Blend").EnumValue.EditCommand).Wait()
         material.Editor(Of EnumWithByteViewModel)("Priority").EnumValue.ByteValue = 9
         material.Editor(Of StringViewModel)("Label").StringValue = "A much longer label"
-        PickName(editor, "Granite", 3)
+        editor.PickName("Granite", 3)
         ExplorerCalls.Click(material.Editor(Of NameViewModel)("Kind").EditCommand).Wait()
-        PickExport(editor, "Thing")
+        editor.PickExport("Thing")
         ExplorerCalls.Click(material.Editor(Of ObjectReferenceViewModel)("Diffuse").EditCommand).Wait()
         Dim offset = material.Editor(Of VectorViewModel)("Offset")
         offset.XValue = 4

@@ -67,10 +67,7 @@ Public Class EditPackageTests
 
     ''' <summary>RenameCommand of an object, with a name and a number picked in SelectNames.</summary>
     Friend Shared Sub Rename(editor As PackageEditor, objectName As String, name As String, Optional suffix As Integer = 0)
-        editor.Confirm(Of SelectNames.MainViewModel)(Sub(dialog)
-                                                         dialog.SelectedItem = dialog.Items.First(Function(x) x.Value = name)
-                                                         dialog.Suffix = suffix
-                                                     End Sub)
+        editor.PickName(name, suffix)
         editor.Open(objectName).RenameAsync().Wait()
     End Sub
 

@@ -57,6 +57,25 @@ Public Class PackageEditor
                         End Sub)
     End Sub
 
+    ''' <summary>The answer to the next SelectObjectReferences dialog: the export of that name.</summary>
+    Public Sub PickExport(objectName As String)
+        Confirm(Of UPK.Explorer.Packages.Dialogs.SelectObjectReferences.MainViewModel)(
+            Sub(picker)
+                picker.IsExport = True
+                Dim exportList = DirectCast(picker.Content, UPK.Explorer.Packages.Dialogs.SelectObjectReferences.SelectObjectExportViewModel)
+                exportList.SelectedItem = exportList.Items.First(Function(x) x.Name = objectName)
+            End Sub)
+    End Sub
+
+    ''' <summary>The answer to the next SelectNames dialog: that name and number.</summary>
+    Public Sub PickName(name As String, Optional suffix As Integer = 0)
+        Confirm(Of UPK.Explorer.Packages.Dialogs.SelectNames.MainViewModel)(
+            Sub(dialog)
+                dialog.SelectedItem = dialog.Items.First(Function(x) x.Value = name)
+                dialog.Suffix = suffix
+            End Sub)
+    End Sub
+
     Public Overrides Function ShowDialogAsync(vm As DialogViewModelBase) As Task(Of Boolean)
         Dim shown = MyBase.ShowDialogAsync(vm)
         Answers.Dequeue()(vm)

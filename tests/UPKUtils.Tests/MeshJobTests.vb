@@ -73,15 +73,6 @@ Public Class MeshJobTests
         Return FBXTests.WriteFBX(New FileInfo(Path.Combine(TestPackages.NewFolder(), name)), data)
     End Function
 
-    ''' <summary>SelectObjectReferences answered with the export of that name.</summary>
-    Private Shared Sub PickExport(editor As PackageEditor, objectName As String)
-        editor.Confirm(Of SelectObjectReferences.MainViewModel)(Sub(picker)
-                                                                    picker.IsExport = True
-                                                                    Dim exportList = DirectCast(picker.Content, SelectObjectReferences.SelectObjectExportViewModel)
-                                                                    exportList.SelectedItem = exportList.Items.First(Function(x) x.Name = objectName)
-                                                                End Sub)
-    End Sub
-
     Private Shared Sub AssertClose(expected As IEnumerable(Of FVector), actual As IEnumerable(Of FVector))
         Assert.Equal(expected.Count(), actual.Count())
         Assert.All(expected.Zip(actual), Sub(x) Assert.True(x.First.Equals(x.Second, 2), $"{x.First.X},{x.First.Y},{x.First.Z} <> {x.Second.X},{x.Second.Y},{x.Second.Z}"))
@@ -231,7 +222,7 @@ Public Class MeshJobTests
         Dim mesh = DirectCast(detail.Adapter, IMeshAdapter)
         Dim materials As New UPK.Explorer.Packages.Objects.Meshes.MaterialsViewModel(mesh, editor.Package, editor, detail)
 
-        PickExport(editor, "M_Stone")
+        editor.PickExport("M_Stone")
         DirectCast(materials.Properties.Cast(Of NamedEditableValueViewModel)().First().Content, ValueEditors.SimpleTypes.ObjectReferenceViewModel).EditCommand.Execute(Nothing)
 
         Assert.Equal({"M_Stone"}, mesh.GetUniqueMaterialReferences().Select(Function(x) x.ReferenceName))
@@ -258,9 +249,9 @@ Public Class MeshJobTests
         Dim detail = editor.Open("Hand")
         Dim section = DirectCast(detail.Adapter, IMeshAdapter).GetLODs().Single().GetMeshSections()(1)
 
-        PickExport(editor, "M_Stone")
+        editor.PickExport("M_Stone")
         Await detail.EditMeshSectionMaterial(section)
-        PickExport(editor, "M_Brick")
+        editor.PickExport("M_Brick")
         Await detail.EditMeshSectionMaterial(section)
 
         Dim saved = DirectCast(SavedMesh(editor, "SkeletalMesh"), ISkeletalMeshAdapter)
