@@ -27,8 +27,8 @@ Public Module ExplorerCalls
     ''' </summary>
     Public Function Start(Optional startFolder As String = Nothing) As IReadOnlyDictionary(Of String, String)
         ServiceLocator.Instance.RegisterService(Of IBusynessService)(New Busyness())
-        UPK.Explorer.Utils.Workspace.Mode = Mode.Standard
-        UPK.Explorer.Utils.Workspace.Clear()
+        Workspace.Mode = Mode.Standard
+        Workspace.Clear()
         UPK.Explorer.My.MySettings.Default.WorkingFolder = TestPackages.NewFolder()
         Directory.SetCurrentDirectory(If(startFolder, AppContext.BaseDirectory))
         Dim profileErrors = UPK.Explorer.Utils.GameProfiles.Initialize()
@@ -47,7 +47,7 @@ Public Module ExplorerCalls
 
     ''' <summary>OpenFileCommandExecuteAsync up to the package editor it shows; of several candidate games the user picks the first.</summary>
     Public Function OpenFile(file As FileInfo) As PackageEditor
-        Dim selectedProfile = UPK.Explorer.Utils.GameProfiles.GetGames(file, file.Directory, True, UPK.Explorer.Utils.Workspace.Mode = Mode.Development).First()
+        Dim selectedProfile = UPK.Explorer.Utils.GameProfiles.GetGames(file, file.Directory, True, Workspace.Mode = Mode.Development).First()
         Dim resolver As New ExternalStorageResolver(file.Directory, selectedProfile)
         Dim textureProvider As New TextureRepositoryProvider(resolver, DuplicateIdCheckMode.None, True, Nothing)
         Dim packageFolder = selectedProfile.CreateDefaultPackageFolder()

@@ -47,7 +47,7 @@ Public Class GamePatchTests
         Dim material = editor.Open("Mat")
         material.Editor(Of IntViewModel)("Count").IntValue = 42
         material.Editor(Of StringViewModel)("Label").StringValue = "Longer label"
-        Dim myMod = New DirectoryInfo(UPK.Explorer.Utils.Workspace.GetExportTexturePackFolderPath(editor.GameComponent))
+        Dim myMod = New DirectoryInfo(Workspace.GetExportTexturePackFolderPath(editor.GameComponent))
 
         GamePatchFactory.CreateGamePatchStub(myMod, editor.GameComponent)
         Dim patchFile = editor.ExportGamePatch(myMod)

@@ -7,12 +7,10 @@
 '   builder.AddTexture("Tex2", UPixelFormat.PF_DXT1, mips, tfc:=NewTFC(folder, "Textures"), externalCount:=2)
 '   builder.AddTexture("Tex3", UPixelFormat.PF_DXT1, mips, tfc:=New TFCFile With {.Offsets = offsets}) ' first mips at these offsets of another package
 ' Mip i is (SizeX >> i) x (SizeY >> i); Nothing as a mip's data writes an empty (unused) mip. TFC mips are LZO chunks
-' appended to the .tfc file. Workspace mirrors 002's Utils/Workspace paths under a test working folder.
-Imports UPK.Utils.Adapters
+' appended to the .tfc file.
 Imports UPK.Utils.Adapters.Objects.Textures
 Imports UPK.Utils.Compressions
 Imports UPK.Utils.Core
-Imports UPK.Utils.GameProfiles
 Imports UPK.Utils.Images.Converters
 Imports UPK.Utils.IO
 Imports UPK.Utils.IO.Writers
@@ -94,31 +92,5 @@ Public Module TestTextures
                                                         Return stream.ToArray()
                                                     End Function, group)
     End Function
-
-    ''' <summary>002's Utils/Workspace paths: WorkingFolder\[Platform]\Game[\DLC]\(Exports|Imports)\format folder.</summary>
-    Public Class Workspace
-        Public Property WorkingFolder As String = TestPackages.NewFolder()
-
-        Public Function GameWorkingFolder(component As IGameComponent) As String
-            Dim folder = WorkingFolder
-            If component.Game.Platform <> Platforms.Unknown Then folder = Path.Combine(folder, $"[{component.Game.Platform}]")
-            folder = Path.Combine(folder, component.Game.TFCMappingFileName)
-            If component.IsDLC Then folder = Path.Combine(folder, component.TFCMappingFileName)
-            Return folder
-        End Function
-
-        Public Function ExportFile(component As IGameComponent, id As IObjectIdentifier, format As UPixelFormat) As FileInfo
-            Return New FileInfo(Path.Combine(GameWorkingFolder(component), "Exports", UPixelFormatUtils.GetPixelFormatFolder(format), id.GetFileName(UPK.Utils.UConstants.DDSExtension)))
-        End Function
-
-        Public Function ImportFolder(component As IGameComponent, format As UPixelFormat) As DirectoryInfo
-            Return New DirectoryInfo(Path.Combine(GameWorkingFolder(component), "Imports", UPixelFormatUtils.GetPixelFormatFolder(format)))
-        End Function
-
-        ''' <summary>GetExportTexturePackFolderPath: MyMod beside the game's Exports and Imports.</summary>
-        Public Function MyMod(component As IGameComponent) As DirectoryInfo
-            Return New DirectoryInfo(Path.Combine(GameWorkingFolder(component.Game), "MyMod"))
-        End Function
-    End Class
 
 End Module
