@@ -92,12 +92,13 @@ Public Class MeshJobTests
         Dim editor = OpenSample()
         Dim meshes As New UPK.Explorer.MeshCollections.MainViewModel({editor.Package}, editor.GameComponent, True, editor.Resolver)
         ' The list is read on a worker; the detail it then makes for the first row (Meshes.MainViewModel,
-        ' whose tabs take a WPF brush) cannot load here, so the tabs shown are made as its factories make them.
+        ' whose tabs take a WPF brush) reads that mesh on the worker before it fails here, so the mesh is read
+        ' from a second open of the package, and the tabs shown are made as its factories make them.
         meshes.Initialize()
         Assert.True(Threading.SpinWait.SpinUntil(Function() meshes.Items IsNot Nothing, 5000))
 
         Assert.Equal({"Crate StaticMesh", "Hand SkeletalMesh"}, meshes.Items.Select(Function(x) $"{x.Name} {x.ClassName}"))
-        Dim mesh = meshes.Items.Single(Function(x) x.ClassName = kind).Value
+        Dim mesh = GetMesh(ExplorerCalls.OpenFile(editor.Package.FileInfo), kind)
         Dim lod = mesh.GetLODs().Single()
         Assert.Equal(2, lod.UVSetCount)
         Assert.Equal(VertexType.Float, lod.VertexType)
