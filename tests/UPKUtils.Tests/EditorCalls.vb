@@ -369,7 +369,7 @@ Public Class ObjectDetail
         _propertySizeDiff = 0
     End Sub
 
-#Region "IMeshManager: EditMeshMaterial, EditMeshSectionMaterial, ImportFBXAsync and GetImportWeights as there"
+#Region "IMeshManager: EditMeshMaterial, EditMeshSectionMaterial and ImportFBXAsync as there, with 002's GetImportWeights"
     Public Event MeshSectionMaterialUpdated As EventHandler Implements IMeshManager.MeshSectionMaterialUpdated
     Public Event MeshMaterialUpdating As EventHandler(Of MaterialUpdatedEventArgs) Implements IMeshManager.MeshMaterialUpdating
     Public Event MeshMaterialUpdated As EventHandler Implements IMeshManager.MeshMaterialUpdated
@@ -442,7 +442,7 @@ Public Class ObjectDetail
                     Await _editor.ShowDialogAsync(weightValidation)
                     If weightValidation.IsCancelled Then Return
                 End If
-                data.VertexBoneWeights = GetImportWeights(data, weightValidation, maxWeightCount, rootBoneName)
+                data.VertexBoneWeights = UPK.Explorer.Packages.Objects.MainViewModel.GetImportWeights(data, weightValidation, maxWeightCount, rootBoneName)
 
                 Dim mismatches = data.GetBonePositionMismatch(meshBones).ToArray()
                 If mismatches.Any() Then
@@ -478,27 +478,5 @@ Public Class ObjectDetail
         _propertySizeDiff += _properties.SizeDiff
         _properties.Reload()
     End Sub
-
-    Private Shared Function GetImportWeights(data As IExtendedGeometryData, validation As Dialogs.VertexWeightValidationViewModel, maxWeightCount As Integer, rootBoneName As String) As IReadOnlyDictionary(Of Integer, IEnumerable(Of IWeighedVertex))
-        Dim result As New Dictionary(Of Integer, IEnumerable(Of IWeighedVertex))
-        For vertexIndex = 0 To data.Vertices.Count() - 1
-            Dim weights As IEnumerable(Of IWeighedVertex) = Nothing
-            If data.VertexBoneWeights Is Nothing OrElse Not data.VertexBoneWeights.TryGetValue(vertexIndex, weights) Then weights = Array.Empty(Of IWeighedVertex)()
-
-            If validation Is Nothing Then
-                If weights.Any() Then weights = VertexWeightNormalizer.PreNormalizeFBXWeights(weights, 1.0)
-            ElseIf validation.IsNormalize Then
-                If weights.Any() Then weights = VertexWeightNormalizer.NormalizeWeights(weights, maxWeightCount)
-            ElseIf validation.IsAssignToRoot Then
-                ' A vertex already at a full share only gets the byte rounding fixed; the root bone takes the others' remainder.
-                weights = VertexWeightNormalizer.DropExtraWeights(If(weights.Sum(Function(x) x.BoneWeightDouble) >= 1.0, VertexWeightNormalizer.PreNormalizeFBXWeights(weights, 1.0), VertexWeightNormalizer.AssignRemainderToRootNode(weights, vertexIndex, rootBoneName)), maxWeightCount)
-            Else
-                weights = VertexWeightNormalizer.DropExtraWeights(weights, maxWeightCount)
-            End If
-
-            If weights.Any() Then result.Add(vertexIndex, weights.ToArray())
-        Next
-        Return result
-    End Function
 #End Region
 End Class

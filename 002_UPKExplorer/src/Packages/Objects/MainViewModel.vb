@@ -626,7 +626,7 @@ Namespace Packages.Objects
         ''' Imports the skeletal weights of every vertex, handled as chosen in the validation dialog
         ''' (Nothing when the weights were valid, then only the byte rounding is fixed).
         ''' </summary>
-        Private Shared Function GetImportWeights(data As IExtendedGeometryData, validation As Dialogs.VertexWeightValidationViewModel, maxWeightCount As Integer, rootBoneName As String) As IReadOnlyDictionary(Of Integer, IEnumerable(Of IWeighedVertex))
+        Friend Shared Function GetImportWeights(data As IExtendedGeometryData, validation As Dialogs.VertexWeightValidationViewModel, maxWeightCount As Integer, rootBoneName As String) As IReadOnlyDictionary(Of Integer, IEnumerable(Of IWeighedVertex))
             Dim result As New Dictionary(Of Integer, IEnumerable(Of IWeighedVertex))
             For vertexIndex = 0 To data.Vertices.Count() - 1
                 Dim weights As IEnumerable(Of IWeighedVertex) = Nothing
