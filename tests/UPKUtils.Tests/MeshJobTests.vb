@@ -212,7 +212,8 @@ Public Class MeshJobTests
 
     ''' <summary>
     ''' Change a material of the mesh in its Materials tab (EditCommand of the M_Wood row, then
-    ''' EditMeshMaterial): every section on M_Wood takes M_Stone, in the saved copy too.
+    ''' EditMeshMaterial): every section on M_Wood takes M_Stone, in the saved copy too, and the UV
+    ''' Maps tab lists the new materials.
     ''' </summary>
     <Theory>
     <InlineData("StaticMesh")>
@@ -222,11 +223,18 @@ Public Class MeshJobTests
         Dim detail = editor.Open(ObjectName(kind))
         Dim mesh = DirectCast(detail.Adapter, IMeshAdapter)
         Dim materials As New UPK.Explorer.Packages.Objects.Meshes.MaterialsViewModel(mesh, editor.Package, editor, detail)
+        ' The UV Maps tab, with a listener bound to its list as WPF binds it.
+        Dim uvs As New UPK.Explorer.Packages.Objects.Meshes.UVsViewModel(mesh, detail)
+        Dim listChanged = False
+        AddHandler DirectCast(uvs.Materials, Specialized.INotifyCollectionChanged).CollectionChanged, Sub() listChanged = True
 
         editor.PickExport("M_Stone")
         DirectCast(materials.Properties.Cast(Of NamedEditableValueViewModel)().First().Content, ValueEditors.SimpleTypes.ObjectReferenceViewModel).EditCommand.Execute(Nothing)
 
         Assert.Equal({"M_Stone"}, mesh.GetUniqueMaterialReferences().Select(Function(x) x.ReferenceName))
+        Assert.True(listChanged)
+        Assert.Equal({"M_Stone"}, uvs.Materials.Select(Function(x) x.Name))
+        Assert.Same(uvs.Materials.First(), uvs.SelectedMaterial)
         Dim saved = SavedMesh(editor, kind)
         Assert.Equal({"M_Stone", "M_Stone"}, saved.GetLODs().Single().GetMeshSections().Select(Function(x) x.MaterialReference.ReferenceName))
         Assert.Equal(TestMeshes.Geometry().TriangleIndices, saved.GetLODs().Single().GetGeometryData().TriangleIndices)

@@ -21,7 +21,7 @@ Namespace Meshes.UVs
             Refresh()
         End Sub
 
-        Private ReadOnly _materials As New List(Of MaterialViewModel)
+        Private ReadOnly _materials As New ObjectModel.ObservableCollection(Of MaterialViewModel)
 
         Public ReadOnly Property Materials As IEnumerable(Of MaterialViewModel)
             Get
@@ -90,12 +90,9 @@ Namespace Meshes.UVs
                     _materials.Add(New MaterialViewModel(x, _value))
                 Next
 
-                ' Sets the field directly, so no SelectedMaterial notification is raised here;
-                ' initialisation is started explicitly below.
-                _selectedMaterial = Materials.FirstOrDefault()
-                If _selectedMaterial IsNot Nothing Then
-                    _selectedMaterial.InitializeAsync()
-                End If
+                ' The setter starts the first material's initialisation and announces it.
+                SelectedMaterial = Materials.FirstOrDefault()
+                OnPropertyChanged(NameOf(IsSingleMaterial))
             Catch ex As Exception
                 ErrorMessage = ex.Message
             End Try
@@ -106,7 +103,9 @@ Namespace Meshes.UVs
         ''' </summary>
         Private Sub Clear()
             If _materials IsNot Nothing Then
-                _materials.ForEach(Sub(x) x.Dispose())
+                For Each x In _materials
+                    x.Dispose()
+                Next
                 _materials.Clear()
             End If
         End Sub
