@@ -369,7 +369,7 @@ Public Class ObjectDetail
         _propertySizeDiff = 0
     End Sub
 
-#Region "IMeshManager: EditMeshMaterial, EditMeshSectionMaterial and ImportFBXAsync as there, with 002's GetImportWeights"
+#Region "IMeshManager: EditMeshMaterial, EditMeshSectionMaterial and ImportFBXAsync as there, its import through 002's ImportGeometryAsync"
     Public Event MeshSectionMaterialUpdated As EventHandler Implements IMeshManager.MeshSectionMaterialUpdated
     Public Event MeshMaterialUpdating As EventHandler(Of MaterialUpdatedEventArgs) Implements IMeshManager.MeshMaterialUpdating
     Public Event MeshMaterialUpdated As EventHandler Implements IMeshManager.MeshMaterialUpdated
@@ -407,59 +407,12 @@ Public Class ObjectDetail
         Return Not MarkedAsDeleted
     End Function
 
-    ''' <summary>From the file picked on (ImportFileName), without the busy bar and worker threads; the LODs tab it also reloads cannot load here.</summary>
+    ''' <summary>From the file picked on (ImportFileName); the LODs tab it also reloads cannot load here.</summary>
     Public Async Function ImportFBXAsync(mesh As IMeshAdapter, lod As IMeshLODAdapter) As Task Implements IMeshManager.ImportFBXAsync
         Dim fi As New FileInfo(ImportFileName)
         Dim errorMessage As String = Nothing
         Try
-            Dim fbx As New FBXFile()
-            Dim geometries = fbx.Read(fi).ToArray()
-            If Not geometries.Any() Then
-                errorMessage = $"{fi.Name} holds no mesh."
-                Exit Try
-            End If
-            Dim geometry As IGeometryNode = geometries.First()
-            If geometries.Count() > 1 Then
-                Dim selectMesh As New Dialogs.SelectMeshViewModel(geometries)
-                Await _editor.ShowDialogAsync(selectMesh)
-                If selectMesh.IsCancelled Then Return
-                geometry = selectMesh.SelectedMesh
-            End If
-
-            Dim meshBones = If(mesh.GetIndexedBones(), Array.Empty(Of IBone)())
-            Dim rootBoneName = meshBones.FirstOrDefault(Function(x) x.Parent Is Nothing)?.Name
-            Dim importResult = fbx.GetGeometryData(geometry, rootBoneName)
-            Dim data = importResult.Data
-            Dim updateBonePositions = False
-
-            If TypeOf mesh Is ISkeletalMeshAdapter Then
-                Dim lodProfile = _editor.Package.Profile.Mesh.FStaticLODModel
-                Dim maxWeightCount = If(lodProfile.HasExtraBoneWeightArray, 6, 4)
-                Dim stats = importResult.GetWeightValidation(maxWeightCount)
-                Dim weightValidation As Dialogs.VertexWeightValidationViewModel = Nothing
-                If Not stats.IsValid Then
-                    weightValidation = New Dialogs.VertexWeightValidationViewModel(stats, maxWeightCount, lodProfile.HasExtraVertexInfluences)
-                    Await _editor.ShowDialogAsync(weightValidation)
-                    If weightValidation.IsCancelled Then Return
-                End If
-                data.VertexBoneWeights = UPK.Explorer.Packages.Objects.MainViewModel.GetImportWeights(data, weightValidation, maxWeightCount, rootBoneName)
-
-                Dim mismatches = data.GetBonePositionMismatch(meshBones).ToArray()
-                If mismatches.Any() Then
-                    Dim skeletonImport As New Dialogs.SelectSkeletonImportViewModel(mismatches.Length, meshBones.Count())
-                    Await _editor.ShowDialogAsync(skeletonImport)
-                    If skeletonImport.IsCancelled Then Return
-                    If skeletonImport.IsUpdateSkeleton Then
-                        updateBonePositions = True
-                    ElseIf skeletonImport.IsMorphGeometry Then
-                        data.MorphVertices(meshBones)
-                    End If
-                End If
-            End If
-
-            data.Validate(fi.Name, lod.MaxTriangleIndex)
-            Dim boneMap As New BoneMap(If(data.VertexBoneWeights, New Dictionary(Of Integer, IEnumerable(Of IWeighedVertex))), meshBones)
-            mesh.LoadGeometryData(lod.LODIndex, data, boneMap, updateBonePositions)
+            If Not Await UPK.Explorer.Packages.Objects.MainViewModel.ImportGeometryAsync(fi, mesh, lod, _editor.Package, _editor) Then Return
 
             SetIsDirty()
             mesh.ResetUniqueMaterialReferences()

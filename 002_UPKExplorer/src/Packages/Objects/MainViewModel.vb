@@ -180,7 +180,7 @@ Namespace Packages.Objects
             End Set
         End Property
 
-        Private ReadOnly Property Busyness As Services.IBusynessService
+        Private Shared ReadOnly Property Busyness As Services.IBusynessService
             Get
                 Return Services.ServiceLocator.Instance.GetService(Of Services.IBusynessService)()
             End Get
@@ -299,63 +299,7 @@ Namespace Packages.Objects
 
             Dim errorMessage As String = Nothing
             Try
-                Dim fbx As New FBXFile()
-                Busyness.SetBusyness("Reading FBX...")
-                Dim geometries = Await Task.Run(Function() fbx.Read(fi).ToArray())
-                Busyness.SetIdleness()
-                If Not geometries.Any() Then
-                    errorMessage = $"{fi.Name} holds no mesh."
-                    Exit Try
-                End If
-
-                Dim geometry As IGeometryNode = geometries.First()
-                If geometries.Count() > 1 Then
-                    Dim selectMesh As New Dialogs.SelectMeshViewModel(geometries)
-                    Await _dialogService.ShowDialogAsync(selectMesh)
-                    If selectMesh.IsCancelled Then Return
-                    geometry = selectMesh.SelectedMesh
-                End If
-
-                Dim meshBones = If(mesh.GetIndexedBones(), Array.Empty(Of IBone)())
-                ' Parentless FBX bones are renamed to the skeleton's root bone.
-                Dim rootBoneName = meshBones.FirstOrDefault(Function(x) x.Parent Is Nothing)?.Name
-                Dim importResult = Await Task.Run(Function() fbx.GetGeometryData(geometry, rootBoneName))
-                Dim data = importResult.Data
-                Dim updateBonePositions = False
-
-                If TypeOf mesh Is ISkeletalMeshAdapter Then
-                    ' Four weights per vertex, six when the LOD stores the extra weight array; the
-                    ' extra influences some games have are not written by the importer.
-                    Dim lodProfile = _package.Profile.Mesh.FStaticLODModel
-                    Dim maxWeightCount = If(lodProfile.HasExtraBoneWeightArray, 6, 4)
-                    Dim stats = importResult.GetWeightValidation(maxWeightCount)
-                    Dim weightValidation As Dialogs.VertexWeightValidationViewModel = Nothing
-                    If Not stats.IsValid Then
-                        weightValidation = New Dialogs.VertexWeightValidationViewModel(stats, maxWeightCount, lodProfile.HasExtraVertexInfluences)
-                        Await _dialogService.ShowDialogAsync(weightValidation)
-                        If weightValidation.IsCancelled Then Return
-                    End If
-                    data.VertexBoneWeights = GetImportWeights(data, weightValidation, maxWeightCount, rootBoneName)
-
-                    Dim mismatches = data.GetBonePositionMismatch(meshBones).ToArray()
-                    If mismatches.Any() Then
-                        Dim skeletonImport As New Dialogs.SelectSkeletonImportViewModel(mismatches.Length, meshBones.Count())
-                        Await _dialogService.ShowDialogAsync(skeletonImport)
-                        If skeletonImport.IsCancelled Then Return
-                        If skeletonImport.IsUpdateSkeleton Then
-                            updateBonePositions = True
-                        ElseIf skeletonImport.IsMorphGeometry Then
-                            data.MorphVertices(meshBones)
-                        End If
-                    End If
-                End If
-
-                data.Validate(fi.Name, lod.MaxTriangleIndex)
-                Dim boneMap As New BoneMap(If(data.VertexBoneWeights, New Dictionary(Of Integer, IEnumerable(Of IWeighedVertex))), meshBones)
-
-                Busyness.SetBusyness("Importing FBX...")
-                Await Task.Run(Sub() mesh.LoadGeometryData(lod.LODIndex, data, boneMap, updateBonePositions))
-                Busyness.SetIdleness()
+                If Not Await ImportGeometryAsync(fi, mesh, lod, _package, _dialogService) Then Return
 
                 SetIsDirty()
                 ' The import may change sections, materials and the shadow flags of LODInfo.
@@ -370,6 +314,68 @@ Namespace Packages.Objects
             End Try
 
             If errorMessage IsNot Nothing Then Await ShowMessageAsync("FBX import", errorMessage)
+        End Function
+
+        ''' <summary>
+        ''' ImportFBXAsync's import of the picked file: reads it, asks the dialogs the mesh needs and
+        ''' loads the geometry into the LOD. False when the user cancels a dialog.
+        ''' </summary>
+        Friend Shared Async Function ImportGeometryAsync(fi As FileInfo, mesh As IMeshAdapter, lod As IMeshLODAdapter, package As IPackageAdapter, dialogService As IPackageDialogService) As Task(Of Boolean)
+            Dim fbx As New FBXFile()
+            Busyness.SetBusyness("Reading FBX...")
+            Dim geometries = Await Task.Run(Function() fbx.Read(fi).ToArray())
+            Busyness.SetIdleness()
+            If Not geometries.Any() Then Throw New InvalidDataException($"{fi.Name} holds no mesh.")
+
+            Dim geometry As IGeometryNode = geometries.First()
+            If geometries.Count() > 1 Then
+                Dim selectMesh As New Dialogs.SelectMeshViewModel(geometries)
+                Await dialogService.ShowDialogAsync(selectMesh)
+                If selectMesh.IsCancelled Then Return False
+                geometry = selectMesh.SelectedMesh
+            End If
+
+            Dim meshBones = If(mesh.GetIndexedBones(), Array.Empty(Of IBone)())
+            ' Parentless FBX bones are renamed to the skeleton's root bone.
+            Dim rootBoneName = meshBones.FirstOrDefault(Function(x) x.Parent Is Nothing)?.Name
+            Dim importResult = Await Task.Run(Function() fbx.GetGeometryData(geometry, rootBoneName))
+            Dim data = importResult.Data
+            Dim updateBonePositions = False
+
+            If TypeOf mesh Is ISkeletalMeshAdapter Then
+                ' Four weights per vertex, six when the LOD stores the extra weight array; the
+                ' extra influences some games have are not written by the importer.
+                Dim lodProfile = package.Profile.Mesh.FStaticLODModel
+                Dim maxWeightCount = If(lodProfile.HasExtraBoneWeightArray, 6, 4)
+                Dim stats = importResult.GetWeightValidation(maxWeightCount)
+                Dim weightValidation As Dialogs.VertexWeightValidationViewModel = Nothing
+                If Not stats.IsValid Then
+                    weightValidation = New Dialogs.VertexWeightValidationViewModel(stats, maxWeightCount, lodProfile.HasExtraVertexInfluences)
+                    Await dialogService.ShowDialogAsync(weightValidation)
+                    If weightValidation.IsCancelled Then Return False
+                End If
+                data.VertexBoneWeights = GetImportWeights(data, weightValidation, maxWeightCount, rootBoneName)
+
+                Dim mismatches = data.GetBonePositionMismatch(meshBones).ToArray()
+                If mismatches.Any() Then
+                    Dim skeletonImport As New Dialogs.SelectSkeletonImportViewModel(mismatches.Length, meshBones.Count())
+                    Await dialogService.ShowDialogAsync(skeletonImport)
+                    If skeletonImport.IsCancelled Then Return False
+                    If skeletonImport.IsUpdateSkeleton Then
+                        updateBonePositions = True
+                    ElseIf skeletonImport.IsMorphGeometry Then
+                        data.MorphVertices(meshBones)
+                    End If
+                End If
+            End If
+
+            data.Validate(fi.Name, lod.MaxTriangleIndex)
+            Dim boneMap As New BoneMap(If(data.VertexBoneWeights, New Dictionary(Of Integer, IEnumerable(Of IWeighedVertex))), meshBones)
+
+            Busyness.SetBusyness("Importing FBX...")
+            Await Task.Run(Sub() mesh.LoadGeometryData(lod.LODIndex, data, boneMap, updateBonePositions))
+            Busyness.SetIdleness()
+            Return True
         End Function
 #End Region
 
@@ -626,7 +632,7 @@ Namespace Packages.Objects
         ''' Imports the skeletal weights of every vertex, handled as chosen in the validation dialog
         ''' (Nothing when the weights were valid, then only the byte rounding is fixed).
         ''' </summary>
-        Friend Shared Function GetImportWeights(data As IExtendedGeometryData, validation As Dialogs.VertexWeightValidationViewModel, maxWeightCount As Integer, rootBoneName As String) As IReadOnlyDictionary(Of Integer, IEnumerable(Of IWeighedVertex))
+        Private Shared Function GetImportWeights(data As IExtendedGeometryData, validation As Dialogs.VertexWeightValidationViewModel, maxWeightCount As Integer, rootBoneName As String) As IReadOnlyDictionary(Of Integer, IEnumerable(Of IWeighedVertex))
             Dim result As New Dictionary(Of Integer, IEnumerable(Of IWeighedVertex))
             For vertexIndex = 0 To data.Vertices.Count() - 1
                 Dim weights As IEnumerable(Of IWeighedVertex) = Nothing
