@@ -19,7 +19,8 @@ Public Class Application
             MainWindow.Show()
 
         Catch ex As Exception
-
+            System.Windows.MessageBox.Show(ex.ToString(), "Unreal 3 UPK Explorer", System.Windows.MessageBoxButton.OK, System.Windows.MessageBoxImage.Error)
+            Shutdown(1)
         End Try
     End Sub
 End Class
