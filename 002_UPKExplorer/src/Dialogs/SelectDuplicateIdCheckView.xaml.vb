@@ -20,6 +20,7 @@ Public Class SelectDuplicateIdCheckViewModel
 	Public Sub New()
 		_idChecks = New List(Of String)()
 		_idChecks.Add(_none)
+		_idChecks.Add(_standard)
 		_idChecks.Add(_checksum)
 		' Starts on "None", so the Open command is usable at once.
 		_selectedIdCheck = _idChecks.First()
