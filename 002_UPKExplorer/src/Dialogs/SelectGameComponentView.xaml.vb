@@ -27,10 +27,13 @@ Public Class SelectGameComponentViewModel
 		Else
 			' Non-games mode puts the first non-add-on component first and follows it with every
 			' add-on in input order.
-			Dim main = New GameComponentViewModel(components.FirstOrDefault(Function(x) Not x.IsDLC), False)
+			Dim mainComponent = components.FirstOrDefault(Function(x) Not x.IsDLC)
+			Dim main = If(mainComponent Is Nothing, Nothing, New GameComponentViewModel(mainComponent, False))
 			Dim dlcs = components.Where(Function(x) x.IsDLC).Select(Function(x) New GameComponentViewModel(x, False)).ToArray()
 
-			_components.Add(main)
+			If main IsNot Nothing Then
+				_components.Add(main)
+			End If
 			_components.AddRange(dlcs)
 		End If
 
