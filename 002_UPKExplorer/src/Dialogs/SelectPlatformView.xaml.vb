@@ -32,7 +32,7 @@ Public Class SelectPlatformViewModel
 			Return _selectedPlatform
 		End Get
 		Set(ByVal value As Platforms)
-			If Not Object.ReferenceEquals(value, _selectedPlatform) Then
+			If value <> _selectedPlatform Then
 				_selectedPlatform = value
 				OnPropertyChanged("SelectedPlatform")
 			End If
