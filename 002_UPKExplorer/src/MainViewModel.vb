@@ -181,10 +181,10 @@ Public Class MainViewModel
         ' resume after the view is closed, not when it is shown. The handler also clears
         ' Content, which leaves the main area empty.
         AddHandler vm.Closed, Sub(sender, eventArgs)
-                                  taskCompletionSource.SetResult(True)
-                                  taskCompletionSource = Nothing
                                   vm.Dispose()
                                   Content = Nothing
+                                  taskCompletionSource.SetResult(True)
+                                  taskCompletionSource = Nothing
                               End Sub
 
         Content = vm
@@ -202,7 +202,7 @@ Public Class MainViewModel
 
         If String.IsNullOrEmpty(My.Settings.FBXFolder) = False AndAlso Directory.Exists(My.Settings.FBXFolder) Then
             dlg.InitialDirectory = My.Settings.FBXFolder
-            dlg.DefaultExt = My.Settings.FBXFolder
+            dlg.DefaultExt = ".fbx"
         End If
 
         Dim extensions = New List(Of String)()
@@ -547,10 +547,13 @@ Public Class MainViewModel
         My.Settings.Save()
         Dim gameInfos As IEnumerable(Of IGame) = New IGame() {}
         Busyness.SetBusyness("Detecting game...")
-        Await Task.Run(Sub()
-                           gameInfos = Utils.GameProfiles.DetectGame(folder, False, True, Nothing)
-                       End Sub)
-        Busyness.SetIdleness()
+        Try
+            Await Task.Run(Sub()
+                               gameInfos = Utils.GameProfiles.DetectGame(folder, False, True, Nothing)
+                           End Sub)
+        Finally
+            Busyness.SetIdleness()
+        End Try
 
         If gameInfos.Any = False Then
             MessageBox.Show("No package files found", "Error", MessageBoxButton.OK, MessageBoxImage.Error)
