@@ -55,18 +55,18 @@ Namespace Meshes
 
                 Dim mouseAngle As Double = 0
 
-                ' Asin of |dy| over the drag length gives a base angle in [0, π/2]. A multiple of
-                ' a quarter turn is then added by quadrant, so the result stays in [0, 2π). For
+                ' Asin of |dy| over the drag length gives a base angle in [0, π/2]. The base angle
+                ' is then mapped into its quadrant, so the result stays in [0, 2π). For
                 ' example, dx=1 and dy=1 gives π/4.
                 If dx <> 0 AndAlso dy <> 0 Then
                     mouseAngle = Math.Asin(Math.Abs(dy) /
                                         Math.Sqrt(Math.Pow(dx, 2) + Math.Pow(dy, 2)))
                     If dx < 0 AndAlso dy > 0 Then
-                        mouseAngle += Math.PI / 2
+                        mouseAngle = Math.PI - mouseAngle
                     ElseIf dx < 0 AndAlso dy < 0 Then
                         mouseAngle += Math.PI
                     ElseIf dx > 0 AndAlso dy < 0 Then
-                        mouseAngle += Math.PI * 1.5
+                        mouseAngle = Math.PI * 2 - mouseAngle
                     End If
                 ElseIf dx = 0 AndAlso dy <> 0 Then
                     mouseAngle = If(Math.Sign(dy) > 0, Math.PI / 2, Math.PI * 1.5)
