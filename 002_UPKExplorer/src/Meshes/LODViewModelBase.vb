@@ -524,7 +524,7 @@ Namespace Meshes
                 Return Me._upDirection
             End Get
             Private Set(ByVal value As Vector3D)
-                If Not Object.ReferenceEquals(value, Me._upDirection) Then
+                If value <> Me._upDirection Then
                     Me._upDirection = value
                     Me.OnPropertyChanged(NameOf(UpDirection))
                 End If
@@ -536,7 +536,7 @@ Namespace Meshes
                 Return Me._lightDirection
             End Get
             Private Set(ByVal value As Vector3D)
-                If Not Object.ReferenceEquals(value, Me._lightDirection) Then
+                If value <> Me._lightDirection Then
                     Me._lightDirection = value
                     Me.OnPropertyChanged(NameOf(LightDirection))
                 End If
@@ -754,7 +754,7 @@ Namespace Meshes
             End Get
             Set(ByVal value As Boolean)
                 If value <> Me._isLoaded Then
-                    Me._isLoaded = True
+                    Me._isLoaded = value
                     Me.OnPropertyChanged(NameOf(IsLoaded))
                     Me.OnPropertyChanged(NameOf(AddtionalDirectionLightColor))
                     Me.OnPropertyChanged(NameOf(AmbiantLight))
@@ -805,7 +805,7 @@ Namespace Meshes
                 Return Me._cameraPosition
             End Get
             Set(ByVal value As Point3D)
-                If Not Object.ReferenceEquals(Me._cameraPosition, value) Then
+                If Me._cameraPosition <> value Then
                     Me._cameraPosition = value
                     Me.OnPropertyChanged(NameOf(CameraPosition))
                 End If
@@ -817,7 +817,7 @@ Namespace Meshes
                 Return Me._lookDirection
             End Get
             Set(ByVal value As Vector3D)
-                If Not Object.ReferenceEquals(Me._lookDirection, value) Then
+                If Me._lookDirection <> value Then
                     Me._lookDirection = value
                     Me.OnPropertyChanged(NameOf(LookDirection))
                 End If
