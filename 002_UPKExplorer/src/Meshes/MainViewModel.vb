@@ -70,9 +70,9 @@ Namespace Meshes
         _tabItems.Add(New LazyTabItemViewModel($"Packages ({packages.Count()})", Function() New PackagesViewModel(packages)))
       End If
 
-      ' Preview is added first, so it is selected initially; the list always holds at least three
-      ' tabs.
-      Me.SelectedTabItem = _tabItems.FirstOrDefault()
+      ' The last selected tab index is restored when this list has it, else Preview (added first) is
+      ' selected; the list always holds at least three tabs.
+      Me.SelectedTabItem = If(_selectedTabIndex >= 0 AndAlso _selectedTabIndex < _tabItems.Count, _tabItems(_selectedTabIndex), _tabItems.FirstOrDefault())
     End Sub
 #End Region
 
