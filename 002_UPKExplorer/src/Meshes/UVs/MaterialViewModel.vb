@@ -88,7 +88,7 @@ Public Class MaterialViewModel
             End If
 
             ' With zero or one level, the view disables the level picker.
-            _IsSingleLOD = meshLODs.Count() <= 1
+            _IsSingleLOD = meshLODs Is Nothing OrElse meshLODs.Count() <= 1
         Catch ex As Exception
             _ErrorMessage = ex.Message
 
