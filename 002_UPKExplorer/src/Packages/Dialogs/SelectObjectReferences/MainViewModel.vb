@@ -143,7 +143,9 @@ Namespace Packages.Dialogs.SelectObjectReferences
 
         Private Sub OnExportsPropertyChanged(sender As Object, e As ComponentModel.PropertyChangedEventArgs)
             If e.PropertyName = NameOf(_exports.SelectedItem) Then
-                If _exports IsNot Nothing Then
+                ' A cleared export selection, or one made while exports is not the active
+                ' option, keeps the previous Value.
+                If _exports?.SelectedItem IsNot Nothing AndAlso IsExport Then
                     SetExportValue()
                 End If
             End If
