@@ -42,8 +42,8 @@ Namespace Packages.Dialogs
                 ' raised so that every bound control refreshes.
                 If value <> _isDirectImport Then
                     _isDirectImport = value
-                    _isUpdateSkeleton = Not value
-                    _isMorphGeometry = Not value
+                    _isUpdateSkeleton = _isUpdateSkeleton AndAlso Not value
+                    _isMorphGeometry = _isMorphGeometry AndAlso Not value
                     OnPropertyChanged(NameOf(IsDirectImport))
                     OnPropertyChanged(NameOf(IsUpdateSkeleton))
                     OnPropertyChanged(NameOf(IsMorphGeometry))
@@ -61,8 +61,8 @@ Namespace Packages.Dialogs
                 ' raised so that every bound control refreshes.
                 If value <> _isUpdateSkeleton Then
                     _isUpdateSkeleton = value
-                    _isDirectImport = Not value
-                    _isMorphGeometry = Not value
+                    _isDirectImport = _isDirectImport AndAlso Not value
+                    _isMorphGeometry = _isMorphGeometry AndAlso Not value
                     OnPropertyChanged(NameOf(IsUpdateSkeleton))
                     OnPropertyChanged(NameOf(IsDirectImport))
                     OnPropertyChanged(NameOf(IsMorphGeometry))
@@ -80,8 +80,8 @@ Namespace Packages.Dialogs
                 ' raised so that every bound control refreshes.
                 If value <> _isMorphGeometry Then
                     _isMorphGeometry = value
-                    _isDirectImport = Not value
-                    _isUpdateSkeleton = Not value
+                    _isDirectImport = _isDirectImport AndAlso Not value
+                    _isUpdateSkeleton = _isUpdateSkeleton AndAlso Not value
                     OnPropertyChanged(NameOf(IsMorphGeometry))
                     OnPropertyChanged(NameOf(IsDirectImport))
                     OnPropertyChanged(NameOf(IsUpdateSkeleton))
