@@ -217,8 +217,8 @@ Namespace Packages.ObjectCollection
 			If value AndAlso _parent IsNot Nothing Then _parent.SetFilter(True)
 		End Sub
 		Public Sub ClearFilter()
-			OnPropertyChanged(NameOf(IsFilterActive))
 			_filter = Nothing
+			OnPropertyChanged(NameOf(IsFilterActive))
 		End Sub
 		Public Sub SetParent(parent As IObject) Implements IObject.SetParent
 			_parent = parent
