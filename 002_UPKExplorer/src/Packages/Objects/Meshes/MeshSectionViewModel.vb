@@ -110,7 +110,7 @@ Namespace Packages.Objects.Meshes
         ''' </summary>
         Private Async Sub OnMeshMaterialUpdating(sender As Object, e As MaterialUpdatedEventArgs)
             ' Sections whose current material index differs from OldRef return here untouched.
-            If e.OldRef <> _meshSection.MaterialReference?.Value?.Index Then
+            If Not (e.OldRef = _meshSection.MaterialReference?.Value?.Index).GetValueOrDefault() Then
                 Return
             End If
 
