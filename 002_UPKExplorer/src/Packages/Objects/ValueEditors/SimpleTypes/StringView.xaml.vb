@@ -44,6 +44,8 @@ Namespace Packages.Objects.ValueEditors.SimpleTypes
                         _format = FStringFormat.ASCII
                     End If
 
+                    SizeDiff = _getSize.Invoke(_stringValue, _format) - _originalSize
+
                     IsDirty = True
                     OnPropertyChanged()
                     OnPropertyChanged(NameOf(IsValid))
