@@ -101,7 +101,7 @@ Public Class DuplicateIdReportViewModel : Inherits DialogViewModelBase
             Dim perPackageRecommend2 As PackageReport() = packages.Values.Where(Function(x) x.Recommendation = _groupedId).ToArray()
             ' On a tie, format 1 becomes the game-wide default.
             If perPackageRecommend1.Count() > perPackageRecommend2.Count() Then
-                _Recommendation = GetRecommendation($"Recommendation: Set ObjectIdFormat = 0 for the whole game, ObjectIdFormat = 1 for {perPackageRecommend2.Count()} package(s).", perPackageRecommend2.Count(), perPackageIncreaseCount, perPackagePercentIncrease, perObjTotalTextures, perObtDupplicateCount, perObjtextureIncreasePercent)
+                _Recommendation = GetRecommendation($"Recommendation: Set ObjectIdFormat = 0 for the whole game, ObjectIdFormat = 1 for {perPackageRecommend2.Count()} package(s).", perPackageRecommend1.Count(), perPackageIncreaseCount, perPackagePercentIncrease, perObjTotalTextures, perObtDupplicateCount, perObjtextureIncreasePercent)
             Else
                 _Recommendation = GetRecommendation($"Recommendation: Set ObjectIdFormat = 1 for the whole game, ObjectIdFormat = 0 for {perPackageRecommend1.Count()} package(s).", perPackageRecommend1.Count(), perPackageIncreaseCount, perPackagePercentIncrease, perObjTotalTextures, perObtDupplicateCount, perObjtextureIncreasePercent)
             End If
