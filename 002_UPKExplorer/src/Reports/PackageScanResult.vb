@@ -33,8 +33,10 @@ Public Class PackageScanResult
         'If the game folder is unknown, this means that the file folder is the root
         If gameFolder Is Nothing Then gameFolder = scannedFolder
         _Game = gameFolder.Name
-        ' The +1 skips the separator after the game folder path.
-        _Package = file.FullName.Substring(gameFolder.FullName.Length + 1, file.FullName.Length - gameFolder.FullName.Length - 1)
+        ' Skip the separator after the game folder path, unless that path already ends with one.
+        Dim prefixLength As Integer = gameFolder.FullName.Length
+        If Not gameFolder.FullName.EndsWith(Path.DirectorySeparatorChar.ToString) AndAlso Not gameFolder.FullName.EndsWith(Path.AltDirectorySeparatorChar.ToString) Then prefixLength += 1
+        _Package = file.FullName.Substring(prefixLength, file.FullName.Length - prefixLength)
         If signature Is Nothing Then
             _Version = ""
         Else
