@@ -253,6 +253,7 @@ Namespace TextureCollections
         ''' </summary>
         Private Function Reload(loadMessage As String) As IDictionary(Of String, String)
             Busyness.SetBusyness(loadMessage)
+            Try
             DisposeAll()
 
             Dim coreTextures As IEnumerable(Of IReadOnlyTextureDefinition) = Nothing
@@ -296,10 +297,12 @@ Namespace TextureCollections
             OnPropertyChanged(NameOf(HasProxyTextures))
             OnPropertyChanged(NameOf(ProxyTextureCount))
             UpdateFilters()
-            Busyness.SetIdleness()
             ' When the repository was already loaded, no errors were collected. An empty
             ' dictionary is returned so callers can call Any without a null check.
             Return If(packageErrors Is Nothing, New Dictionary(Of String, String), packageErrors)
+            Finally
+                Busyness.SetIdleness()
+            End Try
         End Function
 
         Private Function ShowHideProxyTexturesCommandCanExecute() As Boolean
@@ -384,6 +387,10 @@ Namespace TextureCollections
                 Sub()
                     mvm = New Textures.MainViewModel(value.Definition, Me._externalStorageResolver, value.GameComponent, value.Exporter)
                 End Sub)
+            If Not Object.ReferenceEquals(value, _selectedTexture) Then
+                mvm.Dispose()
+                Return
+            End If
             Me.SelectedDetail = mvm
         End Function
 
