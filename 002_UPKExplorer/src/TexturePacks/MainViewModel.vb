@@ -193,7 +193,7 @@ Public Class MainViewModel
                         Try
                             ' Each id is analysed only once, against the first package that
                             ' contains it. Later packages with the same id are not compared again.
-                            If Not importInfos.ContainsKey(qualifiedId) Then
+                            If Not importInfos.ContainsKey(qualifiedId) AndAlso Not ddsLoadErrors.ContainsKey(qualifiedId) Then
                                 Dim info = New TextureImportInfo With {.DDSFileInfo = ddsFiles.Item(qualifiedId)}
                                 Dim textureInfo = DDSFile.StubFromFile(info.DDSFileInfo, True)
                                 info.DDSTextureInfo = textureInfo
