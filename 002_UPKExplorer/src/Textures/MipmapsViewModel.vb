@@ -30,7 +30,7 @@ Public Class MipmapsViewModel
       ' Initialize reads instance.Data.TFC, so texture data is loaded first when there are mipmaps
       ' to show.
       If instance.Texture.MipmapCount > 0 AndAlso instance.Data Is Nothing Then instance.LoadData(resolver, Explorer.Repositories.DuplicateIdCheck.None)
-      Initialize(instance.Texture, instance.Data.TFC, resolver, showMD5)
+      Initialize(instance.Texture, instance.Data?.TFC, resolver, showMD5)
    End Sub
 
    Public Sub New(texture As ITexture2DAdapter,
