@@ -45,7 +45,11 @@ Namespace Utils
 
                 Dim errorLog = ValidateProfile(profile)
                 If Not String.IsNullOrEmpty(errorLog) Then
-                    invalidProfiles.Add(profileFile.Name, errorLog)
+                    If invalidProfiles.ContainsKey(profileFile.Name) Then
+                        invalidProfiles(profileFile.Name) &= errorLog
+                    Else
+                        invalidProfiles.Add(profileFile.Name, errorLog)
+                    End If
                 Else
                     _gameProfiles.Add(profile)
                 End If
@@ -197,7 +201,7 @@ Namespace Utils
                     If packageFolders2.Select(Function(x) x.CustomTFCStartIndex).Distinct.ToArray.Count > 1 Then
                         errorLog = AddLogLine(errorLog, $"The following package folders using tfc path '{tfcPath}' for '{GetComponentLogName(component)}' have different custom TFC indices:")
 
-                        For Each cmp In packageFolders
+                        For Each cmp In packageFolders2
                             Dim indexLog = GetTFCIndexLog(cmp.CustomTFCStartIndex)
                             errorLog = AddLogLine(errorLog, $"      {GetErrorLogPath(cmp, indexLog)}")
                         Next
