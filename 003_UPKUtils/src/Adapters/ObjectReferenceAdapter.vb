@@ -172,7 +172,7 @@ Public Class ObjectReferenceAdapter
             _referenceType = ReferenceType.Import
 
             ' Raw -5 gives ObjectImports(4).
-            _referenceIndex = Math.Abs(_value.Index) - 1
+            _referenceIndex = -(_value.Index + 1)
             If _referenceIndex >= _package.ObjectImports.Count Then
                 _referenceName = $"ObjectImports[{_referenceIndex}]: Out of range"
             Else

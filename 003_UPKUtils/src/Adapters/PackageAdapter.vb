@@ -706,7 +706,7 @@ Namespace Adapters
                     Return export.ClassName
                 End If
             ElseIf reference.Index < 0 Then 'Getting value from import table
-                Dim index As Integer = -1 * reference.Index - 1
+                Dim index As Integer = -(reference.Index + 1)
                 If index >= 0 AndAlso index <= ObjectImports.Count() - 1 Then
                     Dim import As IObjectImportAdapter = ObjectImports(index)
                     Return import.TypeName.ToString()
