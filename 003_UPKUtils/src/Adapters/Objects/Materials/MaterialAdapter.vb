@@ -430,7 +430,10 @@ Namespace Adapters.Objects.Materials
 
             _objectReferences = Nothing
             _textureReferences = Nothing
+            _referencedTextures = Nothing
             _referencedTextures2 = Nothing
+            _referenceMap = Nothing
+            _referenceMap2 = Nothing
             _stringArray = Nothing
             _stringArray2 = Nothing
 
