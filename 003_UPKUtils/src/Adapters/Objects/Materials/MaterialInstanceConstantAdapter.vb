@@ -161,6 +161,7 @@ Namespace Adapters.Objects.Materials
             MyBase.ClearData()
 
             _extraData = Nothing
+            _hasExtraData = False
             _nameAdapters = Nothing
             _textureReferences = Nothing
             _isDataLoaded = False
