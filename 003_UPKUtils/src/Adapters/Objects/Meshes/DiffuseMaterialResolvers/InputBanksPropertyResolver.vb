@@ -22,7 +22,7 @@ Namespace Adapters.Objects.Meshes.DiffuseMaterialResolvers
 
                 If firstBank IsNot Nothing Then
                     Dim inputs = GetProperty(Of FObjectArrayPropertyAdapterBase(Of ObjectItem))(firstBank.Properties, "Inputs")
-                    Dim firstInput = inputs.Items.FirstOrDefault()
+                    Dim firstInput = If(inputs Is Nothing, Nothing, inputs.Items.FirstOrDefault())
 
                     If firstInput IsNot Nothing Then
                         Dim expression = GetProperty(Of FObjectReferencePropertyAdapter)(firstInput.Properties, "Expression")
