@@ -107,10 +107,18 @@ Namespace Adapters.Objects.Meshes.DiffuseMaterialResolvers
 							resultItems.Add(singleResult)
 						End If
 
-						' Ranking looks only at ReferenceType, not Texture: any Export result
-						' beats every Import result, even one whose Texture is Nothing.
-						If resultItems.Any(Function(x) (x.ReferenceType = ReferenceType.Export)) Then
+						' A result with a Texture beats one without; within each group an Export
+						' result beats every Import result.
+						If resultItems.Any(Function(x) (x.ReferenceType = ReferenceType.Export AndAlso x.Texture IsNot Nothing)) Then
+							Return resultItems.FirstOrDefault(Function(x) (x.ReferenceType = ReferenceType.Export AndAlso x.Texture IsNot Nothing))
+						ElseIf resultItems.Any(Function(x) (x.Texture IsNot Nothing)) Then
+							Return resultItems.FirstOrDefault(Function(x) (x.ReferenceType = ReferenceType.Import AndAlso x.Texture IsNot Nothing))
+						ElseIf resultItems.Any(Function(x) (x.ReferenceType = ReferenceType.Export)) Then
 							Return resultItems.FirstOrDefault(Function(x) (x.ReferenceType = ReferenceType.Export))
+						End If
+
+						If resultItems.Any(Function(x) (x.Texture IsNot Nothing)) Then
+							Return resultItems.FirstOrDefault(Function(x) (x.Texture IsNot Nothing))
 						ElseIf resultItems.Any(Function(x) (x.ReferenceType = ReferenceType.Import)) Then
 							Return resultItems.FirstOrDefault(Function(x) (x.ReferenceType = ReferenceType.Import))
 						ElseIf resultItems.Any Then
