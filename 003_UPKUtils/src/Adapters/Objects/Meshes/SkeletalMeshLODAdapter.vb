@@ -36,7 +36,7 @@ Public Class SkeletalMeshLODAdapter
 
     Public Overrides ReadOnly Property UVSetCount As Integer
         Get
-            Return _value.GPUSkin.UVSetCount
+            Return If(_value.GPUSkin Is Nothing, 0, _value.GPUSkin.UVSetCount)
         End Get
     End Property
 
