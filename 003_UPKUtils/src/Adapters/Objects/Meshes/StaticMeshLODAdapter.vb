@@ -46,7 +46,7 @@ Namespace Adapters.Objects.Meshes
         Public Overrides ReadOnly Property NormalType As NormalType
             Get
                 ' Packed only when UVs exist and the stream also holds positions and normals.
-                If _value.UVStream.UVs IsNot Nothing AndAlso _value.UVStream.HasPosAndNormals Then
+                If _value.UVStream?.UVs IsNot Nothing AndAlso _value.UVStream.HasPosAndNormals Then
                     Return Core.Meshes.NormalType.Packed
                 End If
                 Return Core.Meshes.NormalType.Undefined
