@@ -174,18 +174,27 @@ Namespace Adapters.Objects
 #Region "Public Methods"
         Public Overrides Function GetLocalOffsetRecords(ByVal profile As IPackageProfile) As IEnumerable(Of ILocalOffsetRecord)
 
+            If Me._properties Is Nothing Then
+                Return New ILocalOffsetRecord() {}
+            End If
             Return Me._properties.GetLocalOffsetRecords(profile)
 
         End Function
 
         Public Overrides Function GetNameIndices(ByVal profile As IPackageProfile) As IEnumerable(Of UNameIndex)
 
+            If Me._properties Is Nothing Then
+                Return New UNameIndex() {}
+            End If
             Return Me._properties.GetNameIndices(profile)
 
         End Function
 
         Public Overrides Function GetObjectReferences(ByVal profile As IPackageProfile) As IEnumerable(Of UObjectReference)
 
+            If Me._properties Is Nothing Then
+                Return New UObjectReference() {}
+            End If
             Return Me._properties.GetObjectReferences(profile)
 
         End Function
@@ -438,17 +447,19 @@ Namespace Adapters.Objects
             'Replace names
             Me._package.Names.SetNameProvider(nameProvider)
 
-            ' Reading is based at the export's serial offset to match the absolute offsets written
-            ' above. The name provider set just before resolves name indices against the imported
-            ' names.
-            Using reader As New UUncompressedBinaryReader(toCompressedData, Me._value.SerializedData.Offset, profile.Id.Endianness)
+            Try
+                ' Reading is based at the export's serial offset to match the absolute offsets written
+                ' above. The name provider set just before resolves name indices against the imported
+                ' names.
+                Using reader As New UUncompressedBinaryReader(toCompressedData, Me._value.SerializedData.Offset, profile.Id.Endianness)
 
-                'Replace imported properties
-                Me.ReadAllData(reader, profile)
+                    'Replace imported properties
+                    Me.ReadAllData(reader, profile)
 
-            End Using
-
-            Me._package.Names.ResetNameProvider()
+                End Using
+            Finally
+                Me._package.Names.ResetNameProvider()
+            End Try
 
             'Calculate imported properties size
             Dim importedDataSize As Long = Me._properties.GetCalculatedLocalDataSize(profile)
@@ -824,7 +835,9 @@ Namespace Adapters.Objects
 
             End If
 
-            Me._properties.Write(writer, profile)
+            If Me._properties IsNot Nothing Then
+                Me._properties.Write(writer, profile)
+            End If
 
         End Sub
 
