@@ -161,7 +161,7 @@ Public Class FObjectPropertyInt16TypeTagAdapter
 
         If targetPropTag.HasPropertyCode Then
             If _isNamelessProperty Then
-                _propertyCode = NamelessPropertyConverter.GetCode(_nameAdapter.ToString(), _className, _objectDescriptor, targetProfile)
+                _propertyCode = NamelessPropertyConverter.GetCode(Name, _className, _objectDescriptor, targetProfile)
             Else
                 ' Named properties in the target get code 0.
                 _propertyCode = 0
