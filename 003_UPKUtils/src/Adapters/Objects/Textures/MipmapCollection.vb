@@ -122,7 +122,7 @@ Namespace Adapters.Objects.Textures
         Public Function MustLoad(loadMode As MipLoadMode) As Boolean
             Select Case loadMode
                 Case MipLoadMode.None
-                    Return _mipCount >= 0
+                    Return _mipCount < 0
                 Case MipLoadMode.FirstUsed
                     Return _mips.Count = 0
                 Case MipLoadMode.AllUsed, MipLoadMode.All
@@ -272,7 +272,8 @@ Namespace Adapters.Objects.Textures
 
         Public Overrides Sub ClearData()
             MyBase.ClearData()
-            _allmips.Clear()
+            ClearMips()
+            _storageType = StorageType.Undetermined
         End Sub
 
         Protected Overrides Sub WriteData(writer As IO.Writers.IUBinaryWriter, profile As IPackageProfile)
