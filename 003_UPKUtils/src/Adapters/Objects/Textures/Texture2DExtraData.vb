@@ -162,6 +162,8 @@ Public Class Texture2DExtraData
         _unknownExtraDataSize = GetRemainingObjectDataSize(reader.Position)
         If _unknownExtraDataSize > 0 Then
             _unknownExtraData = reader.ReadBytes(_unknownExtraDataSize)
+        Else
+            _unknownExtraData = {}
         End If
     End Sub
 
