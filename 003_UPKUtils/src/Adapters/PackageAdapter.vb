@@ -521,9 +521,9 @@ Namespace Adapters
 
         Public Sub RemoveObjectImportEntry(index As Integer) Implements IPackageAdapter.RemoveObjectImportEntry
             _value.RemoveObjectImportEntry(index)
-            ' Uses the _objectImports field directly, so ObjectImports must have been read first.
-            ' The cached list is trimmed only when the index lies within it.
-            If index <= _objectImports.Count() - 1 Then
+            ' Uses the _objectImports field directly. When it is not built yet, it is later built
+            ' from the updated import table. The cached list is trimmed only when the index lies within it.
+            If _objectImports IsNot Nothing AndAlso index <= _objectImports.Count() - 1 Then
                 Dim [imports] As List(Of IObjectImportAdapter) = _objectImports.ToList()
                 [imports].RemoveAt(index)
                 _objectImports = [imports].ToArray()
@@ -641,9 +641,8 @@ Namespace Adapters
         End Function
 
         Public Function GetObjects() As IEnumerable(Of Objects.IObjectAdapter) Implements IPackageAdapter.GetObjects
-            ' Uses the cached _objectExports field, so ObjectExports must have been read before
-            ' this is called.
-            Return LoadObjects(_objectExports, False)
+            ' Reads through the ObjectExports property, which builds the export list when needed.
+            Return LoadObjects(ObjectExports, False)
         End Function
 
         ''' <summary>
