@@ -12,14 +12,12 @@ Namespace Core
         Public Property R As Byte
         Public Property A As Byte
 
-        ''' <summary>
-        ''' StringValue is not updated here.
-        ''' </summary>
         Public Sub Update(b As Byte, g As Byte, r As Byte, a As Byte)
             Me.B = b
             Me.G = g
             Me.R = r
             Me.A = a
+            Me.StringValue = String.Format("#{0:X2}{1:X2}{2:X2}{3:X2}", Me.A, Me.R, Me.G, Me.B)
         End Sub
 
 #Region "Reading/Writing"

@@ -14,6 +14,7 @@ Public Class FIntPoint
     Public Sub Update(x As Int32, y As Int32)
         Me.X = x
         Me.Y = y
+        StringValue = $"X:{X}, Y:{Y}"
     End Sub
 
     Protected Overrides Sub ReadData(reader As IUBinaryReader, profile As PackageProfiles.IPackageProfile)

@@ -17,6 +17,7 @@ Public Class FLinearColor
         Me.G = g
         Me.B = b
         Me.A = a
+        StringValue = $"B:{B}, G:{G}, R:{R}, A:{A}"
     End Sub
 
     Protected Overrides Sub ReadData(reader As IUBinaryReader, profile As PackageProfiles.IPackageProfile)

@@ -17,6 +17,7 @@ Public Class FRotator
         End Get
         Set(value As Double)
             _pitchInt32 = ToInt32(value)
+            StringValue = $"Pitch:{Pitch}°, Yaw:{Yaw}°, Roll:{Roll}°"
         End Set
     End Property
 
@@ -26,6 +27,7 @@ Public Class FRotator
         End Get
         Set(value As Double)
             _yawInt32 = ToInt32(value)
+            StringValue = $"Pitch:{Pitch}°, Yaw:{Yaw}°, Roll:{Roll}°"
         End Set
     End Property
 
@@ -35,6 +37,7 @@ Public Class FRotator
         End Get
         Set(value As Double)
             _rollInt32 = ToInt32(value)
+            StringValue = $"Pitch:{Pitch}°, Yaw:{Yaw}°, Roll:{Roll}°"
         End Set
     End Property
 

@@ -43,6 +43,7 @@ Namespace Core
             Me.X = x
             Me.Y = y
             Me.Z = z
+            StringValue = $"X:{X}, Y:{Y} Z:{Z}"
         End Sub
 
         ''' <summary>
@@ -127,8 +128,7 @@ Namespace Core
             Y = reader.ReadSingle()
             Z = reader.ReadSingle()
 
-            ' StringValue is only set here. Update leaves it unchanged, and ToString returns
-            ' Nothing before any read.
+            ' StringValue is set here and by Update, and ToString returns Nothing before either.
             StringValue = $"X:{X}, Y:{Y} Z:{Z}"
         End Sub
 

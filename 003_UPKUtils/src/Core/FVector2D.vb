@@ -20,6 +20,7 @@ Namespace Core
         Public Sub Update(x As Single, y As Single)
             Me.X = x
             Me.Y = y
+            StringValue = $"X:{X}, Y:{Y}"
         End Sub
 
         Protected Overrides Sub ReadData(reader As IUBinaryReader, profile As PackageProfiles.IPackageProfile)
