@@ -95,6 +95,7 @@ Public Class FString
 
             If loadData Then
                 _unicodeChars = New List(Of UInt16)()
+                Value = String.Empty
                 For i As Int32 = 0 To _decodedLenght - 1
                     Dim txtChar As UInt16 = reader.ReadUInt16()
                     _unicodeChars.Add(txtChar)
