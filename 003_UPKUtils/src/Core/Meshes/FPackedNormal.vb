@@ -9,7 +9,7 @@ Namespace Core.Meshes
         Public Sub New(vector As FVector, w As Single)
             ' This maps each component from -1..1 onto 0..255, so 0 gives 127.5 and 1 gives 255.
             Dim vx3 = (vector + 1) * 127.5F
-            MyBase.Value = Numerics.PackUnsignedVector4(vx3, w, 8, 8, 8, 8)
+            MyBase.Value = Numerics.PackUnsignedVector4(vx3, (w + 1) * 127.5F, 8, 8, 8, 8)
         End Sub
 
         Public Function ToVector() As FVector

@@ -12,12 +12,12 @@ Namespace Core.Meshes
 
         Public Sub New(data As IExtendedGeometryData, tangentW As Single?)
             _data = data
-            ' Without a value, W defaults to -1, the same W used when binormals are stored.
+            ' Without a value, W defaults to 1, the same W used when binormals are stored.
             If tangentW.HasValue Then
                 _tangentW = tangentW.Value
                 Return
             End If
-            _tangentW = -1.0F
+            _tangentW = 1.0F
         End Sub
 
         Public Function GetTangentSpace(vertexIndex As Integer, storesBinormal As Boolean) As UE3TangentSpace Implements IUE3TangentSpaceFactory.GetTangentSpace
