@@ -69,9 +69,9 @@ Namespace Core
 		Public Overrides Function GetCalculatedLocalDataSize(profile As IPackageProfile) As Long
 			Dim size = 0L
 			size += If(HasSize64, 8, 4)
-			' Example: 32-bit size and offset give 8 bytes, or 4 when the size is zero and
-			' HasOffsetIfZeroSize is off.
-			If HasOffsetIfZeroSize OrElse _size > 0 Then size += If(HasOffsets64, 8, 4)
+			' Example: 32-bit size and offset give 8 bytes, or 4 when a SizeOffset range has zero
+			' size and HasOffsetIfZeroSize is off.
+			If _format <> UDataBlockFormat.SizeOffset OrElse HasOffsetIfZeroSize OrElse _size > 0 Then size += If(HasOffsets64, 8, 4)
 			Return size
 		End Function
 
