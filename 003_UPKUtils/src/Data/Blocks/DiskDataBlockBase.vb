@@ -20,7 +20,7 @@ Namespace Data.Blocks
         Private Shared ReadOnly _canReadWriteStatuses As IEnumerable(Of DataStatus) = New DataStatus() {DataStatus.SourceNotLoaded, DataStatus.SourceLoaded, DataStatus.DestinationModified}
 
 
-        Private ReadOnly _compressionFlag As CompressionFlag
+        Private _compressionFlag As CompressionFlag
         Private ReadOnly _isDataChunk As Boolean
 
         Private _uncompressedDataRange As IDataRange
@@ -92,7 +92,7 @@ Namespace Data.Blocks
 
         Public Overrides ReadOnly Property StorageName As String
             Get
-                Return _readStorage.Name & _storageNameSuffix
+                Return _readStorage?.Name & _storageNameSuffix
             End Get
         End Property
 
@@ -170,6 +170,8 @@ Namespace Data.Blocks
 
             'Remove the cache from read storage to free memory
             _readStorage?.ClearData()
+
+            If _compressionFlag <> CompressionFlag.None Then _compressionFlag = compressionFlag
 
             ' From here on, reads and writes throw, and WriteDiskData is allowed.
             _status = DataStatus.DestinationRecompressed
