@@ -147,7 +147,7 @@ Namespace Data.Chunks
                 blockDiskOffset = Me.DataBlocks.Last.DiskDataRange.EndOffset + 1
                 ' The next piece starts right after whichever block was just extended or added.
                 blockCompOffset = Me.DataBlocks.Last.UncompressedDataRange.EndOffset + 1
-                blockIndex += 1
+                blockIndex = Me.DataBlocks.Count
             Next
 
             'Update the first block (at lower level) shift
