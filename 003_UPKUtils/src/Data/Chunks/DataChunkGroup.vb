@@ -101,10 +101,10 @@ Namespace Data.Chunks
             ' change nothing.
             Dim chunk As IDataChunk = Me._chainedBlocks.FirstOrDefault(Function(x) uncompressedOffset <= x.UncompressedDataRange.EndOffset)
             If chunk IsNot Nothing Then
-                Dim prevDiskSize As Long = Me._chainedBlocks.Last.DiskDataRange.Size
+                Dim prevDiskSize As Long = chunk.DiskDataRange.Size
                 chunk.InsertData(uncompressedOffset, size, profile)
 
-                Dim diskSizeIncrement = Me._chainedBlocks.Last.DiskDataRange.Size - prevDiskSize
+                Dim diskSizeIncrement = chunk.DiskDataRange.Size - prevDiskSize
                 Me._definition.UncompressedDataRange.Size += size
                 ' The lock stops OnDiskSizeUpdated from overwriting the definition's disk size.
                 ' The uncompressed size is adjusted just above.
