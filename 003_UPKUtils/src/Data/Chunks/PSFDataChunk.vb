@@ -72,7 +72,7 @@ Namespace Data.Chunks
 
         Public Overrides ReadOnly Property CompressionFlag As CompressionFlag
             Get
-                Return CompressionFlag.None
+                Return _compressionFlag
             End Get
         End Property
 
