@@ -246,11 +246,11 @@ Namespace Debug
                 If maxPos.HasValue AndAlso scanPos > maxPos.Value Then Exit For
                 expectedNumber = reader.ReadInt32(IODataType.Any)
 
-                If expectedNumber = 0 Then
+                If expectedNumber >= 0 Then
                     If names.NameProvider.HasIndex(currentName) Then
                         Dim txt As String = names.NameProvider.GetName(currentName)
                         If expectedNumber > 1 Then
-                            txt = $"{names}_{expectedNumber - 1}"
+                            txt = $"{txt}_{expectedNumber - 1}"
                         End If
                     End If
                 End If
