@@ -146,7 +146,7 @@ Public Class ModelDefinitionNode
         AddString("Model")
         AddNode(Create("Count").AddInt32(count))
         Dim unusedPropertyTemplate = New NodeRecord("PropertyTemplate")
-        unusedPropertyTemplate.AddString("FbxMesh")
+        unusedPropertyTemplate.AddString("FbxNode")
         Dim unusedPropertys = New NodeRecord("Properties70")
 
         ' enum properties are written as Int32 indexes.
