@@ -137,7 +137,7 @@ Namespace FBX
             Get
                 ' Needs vertices short of weight, room to add one more weight to every
                 ' under-weight vertex, no over-weight vertex, and no weights on the root node.
-                Return (Weightless.Count > 0 OrElse (UnderWeight.Count > 0 AndAlso UnderWeight.CanAddWeight)) AndAlso HasWeights AndAlso OverWeight.Count = 0 AndAlso Not HasRootNodeWeights
+                Return (Weightless.Count > 0 OrElse UnderWeight.Count > 0) AndAlso UnderWeight.CanAddWeight AndAlso HasWeights AndAlso OverWeight.Count = 0 AndAlso Not HasRootNodeWeights
             End Get
         End Property
 
