@@ -348,7 +348,7 @@ Namespace FBX
         Public Sub Print(level As Int32)
             Dim tabString = New String(vbTab, level)
 
-            If _properties.Count <> 1 OrElse _nodeCollection.Count <> 0 Then
+            If _properties.Count <> 1 OrElse If(_nodeCollection?.Count, 0) <> 0 Then
                 Dim propTabString = New String(vbTab, level + 1)
 
 
@@ -356,7 +356,7 @@ Namespace FBX
                 For Each prop In _properties
                 Next
 
-                _nodeCollection.Print(level)
+                _nodeCollection?.Print(level)
 
             End If
 
@@ -365,13 +365,13 @@ Namespace FBX
         Public Overrides Function ToString() As String
             Dim result As String = Nothing
 
-            If _properties.Count = 1 AndAlso _nodeCollection.Count = 0 Then
+            If _properties.Count = 1 AndAlso If(_nodeCollection?.Count, 0) = 0 Then
                 result = $"Node: {_name}, Value: {_properties.First()}"
             Else
-                result = $"Node: {_name}, Properties: {_properties.Count}, Nodes: {_nodeCollection.Count}"
+                result = $"Node: {_name}, Properties: {_properties.Count}, Nodes: {If(_nodeCollection?.Count, 0)}"
             End If
 
-            Dim idProp = _properties.FirstOrDefault(Function(x) x.CharCode = "D"c)
+            Dim idProp = _properties.OfType(Of Int64Property).FirstOrDefault()
             If idProp IsNot Nothing Then
                 result += $", Id:{idProp}"
             End If
