@@ -97,7 +97,7 @@ Namespace FBX.Objects
             AddString("", DeformerType) ' null + 0x1 + SubDeformer
             AddString("Cluster")
             AddNode(Create("Version").AddInt32(100))
-            AddNode(Create("Version").AddString("Total1"))
+            AddNode(Create("Mode").AddString("Total1"))
 
             Dim userData = New NodeRecord("UserData")
             userData.AddString("")
