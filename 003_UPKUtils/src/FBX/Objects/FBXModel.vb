@@ -87,6 +87,7 @@ Public Class ModelNode
         _Id = id
         _ModelName = modelName
         _ModelType = modelType
+        _IsNullType = (modelType = "Null")
         AddInt64(id)
         AddString(modelName, "Model")
         AddString(modelType)
