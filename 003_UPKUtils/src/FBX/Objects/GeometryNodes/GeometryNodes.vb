@@ -33,7 +33,7 @@ Public Class PolygonVertexIndexNode
         If polygonVertexIndex IsNot Nothing AndAlso polygonVertexIndex.Any() Then
             ' Assumes three entries per face: 9 entries give 3 faces.
             Dim numberOfFaces = polygonVertexIndex.Count() \ 3
-            If numberOfFaces < materialIndices.Count() Then
+            If polygonVertexIndex.Count(Function(x) x < 0) > materialIndices.Count() Then
                 Throw New NotSupportedException("FBX file contains faces without a material.")
             End If
 
