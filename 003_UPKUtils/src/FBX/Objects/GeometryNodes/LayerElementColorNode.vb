@@ -52,7 +52,7 @@ Namespace FBX.Objects.GeometryNodes
       Dim colorNodes As NodeRecord = Utils.FBX.Objects.GeometryNodes.GeometryNodeHelper.GetLayerElementNode(geometryNode, "LayerElementColor", 0)
       If colorNodes Is Nothing Then Exit Sub
 
-      Dim colors As IEnumerable(Of Double) = colorNodes.GetNode("Colors").Properties?.OfType(Of DoubleArrayProperty)()?.FirstOrDefault()?._value
+      Dim colors As IEnumerable(Of Double) = colorNodes.GetNode("Colors")?.Properties?.OfType(Of DoubleArrayProperty)()?.FirstOrDefault()?._value
       If colors Is Nothing Then Exit Sub
 
       Dim valueList As New List(Of IEnumerable(Of Double))()

@@ -45,7 +45,7 @@ Namespace FBX.Objects.GeometryNodes
         Return indexList
       ElseIf mappingInfoType = "ByPolygon" AndAlso refInfoType = "IndexToDirect" Then
         ' Polygon materials
-        Dim indexList As IEnumerable(Of Integer) = layerElementMaterialNode.GetNode("Materials").Properties?.OfType(Of Int32ArrayProperty)()?.FirstOrDefault()?._value
+        Dim indexList As IEnumerable(Of Integer) = layerElementMaterialNode.GetNode("Materials")?.Properties?.OfType(Of Int32ArrayProperty)()?.FirstOrDefault()?._value
         If indexList Is Nothing Then Throw New NotSupportedException("FBX file contains no materials")
         Return indexList
       Else
