@@ -153,6 +153,7 @@ Public Class PackagePatch
 
             ' Read object updates
             Dim count As Integer = reader.ReadInt32()
+            _objectUpdates = New ObjectUpdate() {}
             ' A count of zero or less reads no updates.
             For i As Integer = 0 To count - 1
                 Dim objectUpdate As New ObjectUpdate()
