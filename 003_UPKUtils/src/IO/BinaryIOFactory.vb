@@ -22,8 +22,8 @@ Namespace IO
 
         Public Sub ReloadBlocks(dataBlocks As IEnumerable(Of IDataBlock)) Implements IBinaryIOFactory.ReloadBlocks
             If dataBlocks Is Nothing Then Throw New ArgumentNullException(NameOf(dataBlocks))
-            _dataBlocks = dataBlocks
             DataBlockValidator.ValidateDataBlocks(dataBlocks)
+            _dataBlocks = dataBlocks
         End Sub
         ''' <summary>
         ''' Each call creates a separate stream, so callers own and dispose it.
