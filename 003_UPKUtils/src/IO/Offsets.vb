@@ -4,7 +4,7 @@ Namespace IO
 		''' Offsets are inclusive: EndOffset is the last byte of a range, not one past it.
 		''' </summary>
 		Public Shared Function GetRemainingSize(dataRange As UPK.Utils.IO.IDataRange, totalSize As Long) As Long
-			Return totalSize - dataRange.EndOffset + 1
+			Return totalSize - dataRange.EndOffset - 1
 		End Function
 
 		Public Shared Function GetSize(startOffset As Long, endOffset As Long) As Long
@@ -40,11 +40,11 @@ Namespace IO
 						gaps.Add(UPK.Utils.IO.DataRange.FromOffsets(currentOffset, currData.Offset - 1))
 					End If
 
-					currentOffset = currData.EndOffset + 1
+					currentOffset = Math.Max(currentOffset, currData.EndOffset + 1)
 				Next
 
-				If parent.EndOffset > data.Last().EndOffset Then
-					gaps.Add(UPK.Utils.IO.DataRange.FromOffsets(data.Last().EndOffset + 1, parent.EndOffset))
+				If parent.EndOffset >= currentOffset Then
+					gaps.Add(UPK.Utils.IO.DataRange.FromOffsets(currentOffset, parent.EndOffset))
 				End If
 			Else
 				' When nothing overlaps the parent, the whole parent is one gap.
