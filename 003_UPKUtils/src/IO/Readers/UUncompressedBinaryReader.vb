@@ -23,7 +23,7 @@ Namespace IO.Readers
 			' FileShare.Read lets others read the file while it is open, but not write to it.
 			_stream = New FileStream(fileInfo.FullName, FileMode.Open, FileAccess.Read, FileShare.Read)
 			_reader = New BinaryReader(_stream, UPK.Utils.UConstants.BinaryReaderEncoding, False)
-			_dataRange = UPK.Utils.IO.DataRange.FromSize(positionShift, fileInfo.Length + positionShift)
+			_dataRange = UPK.Utils.IO.DataRange.FromSize(positionShift, fileInfo.Length)
 			_positionShift = positionShift
 			_endianness = endianness
 		End Sub
@@ -35,7 +35,7 @@ Namespace IO.Readers
 
 			_stream = New MemoryStream(data)
 			_reader = New BinaryReader(_stream, UPK.Utils.UConstants.BinaryReaderEncoding, False)
-			_dataRange = UPK.Utils.IO.DataRange.FromSize(positionShift, data.Length + positionShift)
+			_dataRange = UPK.Utils.IO.DataRange.FromSize(positionShift, data.Length)
 			_positionShift = positionShift
 			_endianness = endianness
 		End Sub
