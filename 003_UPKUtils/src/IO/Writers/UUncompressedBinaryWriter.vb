@@ -23,7 +23,7 @@ Public Class UUncompressedBinaryWriter
         _stream = New MemoryStream(data)
         _endianness = endianness
         _writer = New System.IO.BinaryWriter(_stream, UConstants.BinaryWriterEncoding, False)
-        _dataRange = UPK.Utils.IO.DataRange.FromSize(positionShift, data.Length + positionShift)
+        _dataRange = UPK.Utils.IO.DataRange.FromSize(positionShift, data.Length)
         _positionShift = positionShift
     End Sub
     ''' <summary>
