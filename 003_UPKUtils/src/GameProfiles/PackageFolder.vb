@@ -237,7 +237,7 @@ Public Class PackageFolder
     End Function
 
     Public Shared Function GetPackageRelativePathName(gameDir As DirectoryInfo, packageFile As FileInfo) As String
-        Dim gameDirName As String = gameDir.FullName
+        Dim gameDirName As String = gameDir.FullName.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)
         ' packageFile must lie under gameDir, because the directory name plus one separator is cut
         ' off. Example: C:\Game and C:\Game\Pkg\A.upk give Pkg\A.upk.
         Dim fileRelativePath As String = packageFile.FullName.Substring(gameDirName.Length + 1, packageFile.FullName.Length - gameDirName.Length - 1)

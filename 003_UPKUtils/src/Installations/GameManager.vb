@@ -69,7 +69,7 @@ Namespace Installations
             If GetPackageFiles(directory).Any() Then
                 Dim relativeDirPath As String = ""
                 If rootDirectory.FullName <> directory.FullName Then
-                    relativeDirPath = directory.FullName.Remove(0, rootDirectory.FullName.Length + 1)
+                    relativeDirPath = directory.FullName.Remove(0, rootDirectory.FullName.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar).Length + 1)
                 End If
                 packagePaths.Add(relativeDirPath)
             End If
