@@ -138,7 +138,7 @@ Public Class ExtendedGeometryData
             halfEdges.Add(New HalfEdge(faceIndex, vert2, vert0, Vertices))
         Next
 
-        For i = 0 To halfEdges.Count - 2
+        For i = 0 To halfEdges.Count - 1
             Dim e1 = halfEdges(i)
             If e1.HasMatch Then
                 Continue For
