@@ -75,10 +75,10 @@ Public Class Numerics
 
   Private Shared Function ConvertToUInt32(value As Single, bitCount As Integer, isSigned As Boolean) As UInt32
     If isSigned Then
-      Return CUInt(Math.Round(value))
-    Else
       ' The width passed is one less than the field, the same convention GetSignedValue uses.
       Return GetUnsignedValue(value, bitCount - 1)
+    Else
+      Return CUInt(Math.Round(value))
     End If
   End Function
 
