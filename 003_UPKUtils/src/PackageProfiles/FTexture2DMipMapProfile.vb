@@ -69,7 +69,7 @@ Namespace PackageProfiles
 
 #Region "Methods"
         ''' <summary>
-        ''' Compares HasX360GammaData and HasUnknownZeroSizeStorage. The conversion of other throws
+        ''' Compares HasX360GammaData, HasUnknownZeroSizeStorage, HasUnknownInt64 and HasIndex. The conversion of other throws
         ''' InvalidCastException if it does not implement IFTexture2DMipMapProfile.
         ''' </summary>
         Public Overrides Function ArePropertiesEqual(other As IProfile) As Boolean
@@ -77,6 +77,10 @@ Namespace PackageProfiles
             If HasX360GammaData <> other1.HasX360GammaData Then
                 Return False
             ElseIf HasUnknownZeroSizeStorage <> other1.HasUnknownZeroSizeStorage Then
+                Return False
+            ElseIf HasUnknownInt64 <> other1.HasUnknownInt64 Then
+                Return False
+            ElseIf HasIndex <> other1.HasIndex Then
                 Return False
             Else
                 ArePropertiesEqual = True
