@@ -132,6 +132,8 @@ Namespace PackageProfiles.Meshes
             If p.DefaultNumUVSets <> Me.DefaultNumUVSets Then Return False
             If p.HasbUseFullPrecisionUVs <> Me.HasbUseFullPrecisionUVs Then Return False
             If p.DefaultVertexType <> Me.DefaultVertexType Then Return False
+            If p.HasMeshExtension <> Me.HasMeshExtension Then Return False
+            If p.CanUsePackedPosition <> Me.CanUsePackedPosition Then Return False
             Return True
         End Function
     End Class

@@ -517,6 +517,8 @@ Namespace PackageProfiles.Meshes
 
             ElseIf p.HasIndexBuffer2 <> HasIndexBuffer2 Then
                 Return False
+            ElseIf p.HasPropertyBasedVertexColors <> HasPropertyBasedVertexColors Then
+                Return False
 
             ElseIf p.HasUsedBonesAsByte <> HasUsedBonesAsByte Then
                 Return False
