@@ -208,6 +208,7 @@ Namespace PackageProfiles.Meshes
             If (_other.HasConditionalPS3StaticMeshData <> Me.HasConditionalPS3StaticMeshData) Then Return False
             If (_other.HasUnknownObjectRefAfterArrayOfInt32Pair <> Me.HasUnknownObjectRefAfterArrayOfInt32Pair) Then Return False
             If (_other.HasUnknownFGuidArrayAfterF28 <> Me.HasUnknownFGuidArrayAfterF28) Then Return False
+            If (_other.HasUnknownStringAfterPS3Data <> Me.HasUnknownStringAfterPS3Data) Then Return False
 
             If (_other.HasUnk30 <> Me.HasUnk30) Then Return False
             If (_other.HasUnk34 <> Me.HasUnk34) Then Return False

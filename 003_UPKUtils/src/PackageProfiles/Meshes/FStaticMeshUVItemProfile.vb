@@ -104,6 +104,7 @@ Namespace PackageProfiles.Meshes
             If (_other.HasBinormals <> Me.HasBinormals) Then Return False
             If (_other.HasColor2 <> Me.HasColor2) Then Return False
             If (_other.ForceDisableStaticNormals <> Me.ForceDisableStaticNormals) Then Return False
+            If (_other.ForceEnableStaticNormals <> Me.ForceEnableStaticNormals) Then Return False
 
             If (_other.HasUnknownIntBeforeNormals <> Me.HasUnknownIntBeforeNormals) Then Return False
 
