@@ -244,6 +244,10 @@ Namespace PackageProfiles
             If Not Mesh.AreEqual(other.Mesh) Then Return False
             If Not Material.AreEqual(other.Material) Then Return False
             If Not MaterialInstanceConstant.AreEqual(other.MaterialInstanceConstant) Then Return False
+            If TextureEncoding.Platform <> other.TextureEncoding.Platform OrElse
+               TextureEncoding.IsPS3_G8_Endcoded <> other.TextureEncoding.IsPS3_G8_Endcoded OrElse
+               TextureEncoding.IsPS3_A8R8G8B8_Endcoded <> other.TextureEncoding.IsPS3_A8R8G8B8_Endcoded OrElse
+               TextureEncoding.IsPS3_V8U8_Endcoded <> other.TextureEncoding.IsPS3_V8U8_Endcoded Then Return False
             ' Oodle version is compared last, as a plain integer. A change in it alone is enough
             ' to keep two profiles apart.
             If OodleVersion <> other.OodleVersion Then Return False
