@@ -395,6 +395,10 @@ Namespace PackageProfiles
                 Return False
             End If
 
+            If Not Me.UnknownByteCount_AfterHeaderSize = ps.UnknownByteCount_AfterHeaderSize Then
+                Return False
+            End If
+
             Return True
         End Function
 
@@ -548,6 +552,10 @@ Namespace PackageProfiles
             End If
 
             If Not Me.HasUnknownGuid = ps.HasUnknownGuid Then
+                Return False
+            End If
+
+            If Not Me.HasUnknownInt32_2 = ps.HasUnknownInt32_2 Then
                 Return False
             End If
 
