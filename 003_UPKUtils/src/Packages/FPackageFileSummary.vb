@@ -177,6 +177,7 @@ Namespace Packages
 		Public Sub UpdateAndWriteCompressionFlag(package As UPKPackage, compressionFlag As CompressionFlag, profile As IPackageProfile)
 			If profile.Summary.HasCompressionFlagsAndChunks Then
 				_compressionFlag = compressionFlag
+				_compressionFlagsInt32 = CInt(_compressionFlag)
 
 				Using writer As IUBinaryWriter = package.CreateDataWriter(_compressionFlagOffset)
 					writer.WriteInt32(_compressionFlag)
