@@ -335,10 +335,11 @@ Public Class UPKPackage
                 _headerDataBlocks(DataBlockKeys.ExportArray).SetSize(exportSize)
             End Using
 
-            If _objectExports.Any() Then
+            Dim dataExports = _objectExports.Where(Function(x) x.SerializedData.Offset > 0 AndAlso x.SerializedData.Size > 0).ToArray()
+            If dataExports.Any() Then
                 ' Covers from the lowest export data start to the highest export data end,
                 ' including any gaps between objects.
-                _objectsDataRange = DataRange.FromOffsets(_objectExports.Min(Function(x) x.SerializedData.Offset), _objectExports.Max(Function(x) x.SerializedData.EndOffset))
+                _objectsDataRange = DataRange.FromOffsets(dataExports.Min(Function(x) x.SerializedData.Offset), dataExports.Max(Function(x) x.SerializedData.EndOffset))
             End If
         Else
             _objectExports = New FObjectExport() {}
