@@ -250,8 +250,8 @@ Public Class UConstants
         End Class
         Public Class DDSCAPS
             Public Shared ReadOnly Property COMPLEX As UInteger = &H8UI
-            Public Shared ReadOnly Property MIPMAP As UInteger = &H4UI
-            Public Shared ReadOnly Property TEXTURE As UInteger = &H1UI
+            Public Shared ReadOnly Property MIPMAP As UInteger = &H400000UI
+            Public Shared ReadOnly Property TEXTURE As UInteger = &H1000UI
         End Class
 
         ''' <summary>
@@ -378,8 +378,8 @@ Public Class UConstants
             Public Shared ReadOnly Property DXGI_FORMAT_P208 As UInt32 = 130
             Public Shared ReadOnly Property DXGI_FORMAT_V208 As UInt32 = 131
             Public Shared ReadOnly Property DXGI_FORMAT_V408 As UInt32 = 132
-            Public Shared ReadOnly Property DXGI_FORMAT_SAMPLER_FEEDBACK_MIN_MIP_OPAQUE As UInt32
-            Public Shared ReadOnly Property DXGI_FORMAT_SAMPLER_FEEDBACK_MIP_REGION_USED_OPAQUE As UInt32
+            Public Shared ReadOnly Property DXGI_FORMAT_SAMPLER_FEEDBACK_MIN_MIP_OPAQUE As UInt32 = 189
+            Public Shared ReadOnly Property DXGI_FORMAT_SAMPLER_FEEDBACK_MIP_REGION_USED_OPAQUE As UInt32 = 190
             ''' <summary>
             ''' 4294967295 is &amp;HFFFFFFFF, which is UInt32.MaxValue.
             ''' </summary>
