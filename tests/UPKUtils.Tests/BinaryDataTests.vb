@@ -65,6 +65,18 @@ Public Class BinaryDataTests
         Assert.Equal({"Other", "Group1", "Group1\Target"}, copy.ObjectExports.Select(Function(x) x.GroupPath))
     End Sub
 
+    ''' <summary>An object of a base type (here a Const) has no property list; its data exports all the same.</summary>
+    <Fact>
+    Public Sub BaseTypeObjectDataExports()
+        Dim builder As New TestPackageBuilder()
+        builder.AddExport("Const", "Limit", New Byte() {1, 2, 3, 4})
+        Dim source = Open(builder, "Const.upk")
+
+        Dim exportedFile = Path.Combine(UPK.Explorer.Utils.Workspace.GetExportBinaryDataFolderPath(source.GameComponent), "Limit.upkbin")
+        Assert.Equal($"Limit exported to {exportedFile}", source.Open("Limit").ExportBinaryData())
+        Assert.True(File.Exists(exportedFile))
+    End Sub
+
     ''' <summary>SelectImportProperties: a property kept on the original side stays, one unchecked on the import side is left out, originals left unchecked go.</summary>
     <Fact>
     Public Sub ImportKeepsCheckedOriginalsAndDropsUncheckedImports()

@@ -97,6 +97,8 @@ Public Class DDSTests
         Dim chainFile = WriteFile("chain.dds", DXT.CreateDDS(8, 8, UPixelFormat.PF_DXT1, mips))
         ' dwMipMapCount (byte 28) counts the main image, as other tools write and read it
         Assert.Equal(4UI, BitConverter.ToUInt32(File.ReadAllBytes(chainFile.FullName), 28))
+        ' dwCaps (byte 108) holds the texture bit that every DDS file must carry
+        Assert.Equal(&H1000UI, BitConverter.ToUInt32(File.ReadAllBytes(chainFile.FullName), 108))
 
         Dim dds = DDSFile.FromFile(chainFile)
         Assert.Equal(4, dds.MipCount)

@@ -200,6 +200,7 @@ Public Class MeshJobTests
         Dim lod = saved.GetLODs().Single()
         AssertClose(quad.Vertices, lod.GetGeometryData().Vertices)
         Assert.Equal({0, 1, 2, 0, 2, 3}, lod.GetGeometryData().TriangleIndices)
+        AssertClose(quad.Binormals.Take(4), lod.GetMeshData().GeometryData.Binormals)
         Assert.Equal({"M_Wood"}, saved.GetUniqueMaterialReferences().Select(Function(x) x.ReferenceName))
         If kind = "SkeletalMesh" Then
             Assert.Equal(255, lod.GetMeshData().GeometryData.VertexBoneWeights(0).Single().BoneWeightByte)
