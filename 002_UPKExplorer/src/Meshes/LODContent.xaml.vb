@@ -147,13 +147,13 @@ Namespace Meshes
                 BindingOperations.SetBinding(v, Model3D.TransformProperty,
                              New Binding("Transform") With {.Source = DataContext})
 
-                Dim threes As New MeshGeometry3D
-                BindingOperations.SetBinding(threes, MeshGeometry3D.PositionsProperty, New Binding("Positions") With {.Source = it})
-                BindingOperations.SetBinding(threes, MeshGeometry3D.NormalsProperty, New Binding("Normals") With {.Source = it})
-                BindingOperations.SetBinding(threes, MeshGeometry3D.TriangleIndicesProperty, New Binding("TriangleIndices") With {.Source = it})
-                BindingOperations.SetBinding(threes, MeshGeometry3D.TextureCoordinatesProperty, New Binding("TextureCoordinates") With {.Source = it})
+                Dim meshGeometry As New MeshGeometry3D
+                BindingOperations.SetBinding(meshGeometry, MeshGeometry3D.PositionsProperty, New Binding("Positions") With {.Source = it})
+                BindingOperations.SetBinding(meshGeometry, MeshGeometry3D.NormalsProperty, New Binding("Normals") With {.Source = it})
+                BindingOperations.SetBinding(meshGeometry, MeshGeometry3D.TriangleIndicesProperty, New Binding("TriangleIndices") With {.Source = it})
+                BindingOperations.SetBinding(meshGeometry, MeshGeometry3D.TextureCoordinatesProperty, New Binding("TextureCoordinates") With {.Source = it})
 
-                v.Geometry = threes
+                v.Geometry = meshGeometry
 
                 Dim imageBr As New ImageBrush
                 ' With absolute units and the default one-unit viewport, texture coordinates
@@ -162,19 +162,19 @@ Namespace Meshes
                 imageBr.TileMode = TileMode.Tile
 
                 BindingOperations.SetBinding(imageBr, ImageBrush.ImageSourceProperty, New Binding("Texture") With {.Source = it})
-                Dim myMaterial1 As New DiffuseMaterial With {.Brush = imageBr}
+                Dim textureLayer As New DiffuseMaterial With {.Brush = imageBr}
 
 
                 Dim scb As New SolidColorBrush
                 BindingOperations.SetBinding(scb, SolidColorBrush.ColorProperty, New Binding("SolidBrush") With {.Source = it})
-                Dim myMaterial2 As New DiffuseMaterial With {.Brush = scb}
+                Dim colorLayer As New DiffuseMaterial With {.Brush = scb}
 
 
                 ' The texture layer is added before the solid colour layer, and both diffuse
                 ' layers are applied to the section.
                 Dim meshMaterial As New MaterialGroup
-                meshMaterial.Children.Add(myMaterial1)
-                meshMaterial.Children.Add(myMaterial2)
+                meshMaterial.Children.Add(textureLayer)
+                meshMaterial.Children.Add(colorLayer)
 
                 v.Material = meshMaterial
 
@@ -237,15 +237,15 @@ Namespace Meshes
         ''' </summary>
         Private Function CreateSolidEmmissiveMaterial(color As Color) As MaterialGroup
             Dim output As New MaterialGroup
-            Dim myMaterial1 As New DiffuseMaterial
-            myMaterial1.Brush = New SolidColorBrush With {.Color = color}
+            Dim diffuseLayer As New DiffuseMaterial
+            diffuseLayer.Brush = New SolidColorBrush With {.Color = color}
 
-            output.Children.Add(myMaterial1)
+            output.Children.Add(diffuseLayer)
 
-            Dim myMaterial2 As New EmissiveMaterial
-            myMaterial2.Brush = New SolidColorBrush With {.Color = color}
+            Dim emissiveLayer As New EmissiveMaterial
+            emissiveLayer.Brush = New SolidColorBrush With {.Color = color}
 
-            output.Children.Add(myMaterial2)
+            output.Children.Add(emissiveLayer)
 
             Return output
         End Function

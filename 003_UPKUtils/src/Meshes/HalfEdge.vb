@@ -9,12 +9,12 @@ Public Class HalfEdge
 
    Private ReadOnly _vertices As IEnumerable(Of Core.FVector)
 
-   Public Sub New(faceIndex As Integer, vertexIndex1 As Integer, vertexIndex22 As Integer, vertices As IEnumerable(Of Core.FVector))
+   Public Sub New(faceIndex As Integer, vertexIndex1 As Integer, vertexIndex2 As Integer, vertices As IEnumerable(Of Core.FVector))
 
       _vertices = vertices
       _FaceIndex = faceIndex
       _VertexIndex1 = vertexIndex1
-      _VertexIndex2 = vertexIndex22
+      _VertexIndex2 = vertexIndex2
 
    End Sub
 

@@ -228,8 +228,8 @@ Namespace Meshes.UVs
 
             'Create geometry to draw tile bounds
             If data.TileCount <= 256 Then
-                Dim geometry2 As New System.Windows.Media.StreamGeometry
-                Using geometryContext As System.Windows.Media.StreamGeometryContext = geometry2.Open()
+                Dim tileBoundsGeometry As New System.Windows.Media.StreamGeometry
+                Using geometryContext As System.Windows.Media.StreamGeometryContext = tileBoundsGeometry.Open()
                     ' Only inner boundaries are drawn, because the canvas edge already marks the
                     ' outer ones. Each line spans TileCount * TileSize, the full canvas.
                     For i = 1 To (data.TileCount - 1)
@@ -242,7 +242,7 @@ Namespace Meshes.UVs
                         geometryContext.LineTo(New System.Windows.Point(i * data.TileSize, data.TileCount * data.TileSize), True, False)
                     Next
                 End Using
-                _BoundGeometry = geometry2
+                _BoundGeometry = tileBoundsGeometry
             End If
 
             'Set canvas sizes

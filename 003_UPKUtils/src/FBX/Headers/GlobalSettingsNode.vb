@@ -13,20 +13,20 @@ Namespace FBX.Headers
 
             AddNode(NodeRecord.Create("Count").AddInt32(1))
 
-            Dim secondActorDocument = New NodeRecord("Document")
-            secondActorDocument.AddInt64(529932572)
-            secondActorDocument.AddString("Scene")
-            secondActorDocument.AddString("Scene")
-            Dim secondActorDocumentP70 = New NodeRecord("Properties70")
+            Dim document = New NodeRecord("Document")
+            document.AddInt64(529932572)
+            document.AddString("Scene")
+            document.AddString("Scene")
+            Dim documentProperties70 = New NodeRecord("Properties70")
             'Children (MapNode)
-            secondActorDocumentP70.AddNode(NodeRecord.Create("P").AddStrings("SourceObject", "object", "", ""))
+            documentProperties70.AddNode(NodeRecord.Create("P").AddStrings("SourceObject", "object", "", ""))
             ' KString entries carry a fifth string as their value, empty here; the "object" entry
             ' above has only four.
-            secondActorDocumentP70.AddNode(NodeRecord.Create("P").AddStrings("ActiveAnimStackName", "KString", "", "", ""))
-            secondActorDocument.AddNode(secondActorDocumentP70)
-            secondActorDocument.AddNode(NodeRecord.Create("RootNode").AddInt64(0))
+            documentProperties70.AddNode(NodeRecord.Create("P").AddStrings("ActiveAnimStackName", "KString", "", "", ""))
+            document.AddNode(documentProperties70)
+            document.AddNode(NodeRecord.Create("RootNode").AddInt64(0))
 
-            AddNode(secondActorDocument)
+            AddNode(document)
         End Sub
     End Class
 

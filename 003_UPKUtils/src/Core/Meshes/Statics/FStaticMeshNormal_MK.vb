@@ -22,12 +22,12 @@ Namespace Core.Meshes.Statics
 					   tangentFactory As UPK.Utils.Meshes.IUE3TangentSpaceFactory,
 					   withBinormal As Boolean)
 			HasBinormal = withBinormal
-			Dim ucentre = tangentFactory.GetTangentSpace(index, withBinormal)
-			Tangent = ucentre.Tangent
+			Dim tangentSpace = tangentFactory.GetTangentSpace(index, withBinormal)
+			Tangent = tangentSpace.Tangent
 			' Binormal is taken from the factory either way but is written only when HasBinormal
 			' is set.
-			Binormal = ucentre.Binormal
-			Normal = ucentre.Normal
+			Binormal = tangentSpace.Binormal
+			Normal = tangentSpace.Normal
 		End Sub
 
 		Public Function GetTangentSpace() As UPK.Utils.Meshes.FBXTangentSpace

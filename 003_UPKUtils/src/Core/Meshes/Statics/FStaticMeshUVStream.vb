@@ -80,8 +80,8 @@ Public Class FStaticMeshUVStream : Inherits FileDataBase
 
                 Dim list As New List(Of FStaticMeshUVItem)
                 For i As Integer = 0 To value.Vertices.Count - 1
-                    Dim realitem As New FStaticMeshUVItem(i, value, source, item)
-                    list.Add(realitem)
+                    Dim uvItem As New FStaticMeshUVItem(i, value, source, item)
+                    list.Add(uvItem)
                 Next
 
                 UVs.ReplaceItems(list, profile)

@@ -28,9 +28,9 @@ Namespace FBX.Objects.GeometryNodes
           addValues(triangleVertex, value)
         Next
       ElseIf mappingInfoType = "ByPolygonVertex" AndAlso refInfoType = "Direct" Then
-        For strandIndex As Integer = 0 To triangleVertices.Count - 1
-          Dim triangleVertex As TriangleVertex = triangleVertices(strandIndex)
-          Dim value As TValue = values(strandIndex)
+        For polygonVertexIndex As Integer = 0 To triangleVertices.Count - 1
+          Dim triangleVertex As TriangleVertex = triangleVertices(polygonVertexIndex)
+          Dim value As TValue = values(polygonVertexIndex)
           addValues(triangleVertex, value)
         Next
       ElseIf mappingInfoType = "ByPolygonVertex" AndAlso refInfoType = "IndexToDirect" Then
@@ -41,9 +41,9 @@ Namespace FBX.Objects.GeometryNodes
         Else
           Dim indexNode As NodeRecord = node.GetNode(indexName)
           Dim indexList As IEnumerable(Of Integer) = indexNode?.Properties?.OfType(Of Int32ArrayProperty)()?.FirstOrDefault()?._value
-          For strandIndex As Integer = 0 To triangleVertices.Count - 1
-            Dim triangleVertex As TriangleVertex = triangleVertices(strandIndex)
-            Dim valueIndex As Integer = indexList(strandIndex)
+          For polygonVertexIndex As Integer = 0 To triangleVertices.Count - 1
+            Dim triangleVertex As TriangleVertex = triangleVertices(polygonVertexIndex)
+            Dim valueIndex As Integer = indexList(polygonVertexIndex)
             Dim value As TValue = values(valueIndex)
             addValues(triangleVertex, value)
           Next
@@ -108,8 +108,8 @@ Namespace FBX.Objects.GeometryNodes
       Dim foundNode As NodeRecord = Nothing
       Dim layerElementNodes As IEnumerable(Of NodeRecord) = geometry.GetNodes(layerNodeName)
       For Each layerElementNode In layerElementNodes
-        Dim property1 As Int32Property = layerElementNode.Properties.OfType(Of Int32Property)()?.FirstOrDefault()
-        If property1 IsNot Nothing AndAlso index = property1._value Then
+        Dim layerNumberProperty As Int32Property = layerElementNode.Properties.OfType(Of Int32Property)()?.FirstOrDefault()
+        If layerNumberProperty IsNot Nothing AndAlso index = layerNumberProperty._value Then
           foundNode = layerElementNode
           Exit For
         End If

@@ -65,9 +65,9 @@ Namespace FBX.Objects.GeometryNodes
       ' an empty UV array are skipped.
       For Each node In nodes
 
-        Dim property1 As Int32Property = node.Properties.OfType(Of Int32Property)()?.FirstOrDefault()
-        If property1 IsNot Nothing Then
-          Dim uvIndex As Integer = property1._value
+        Dim layerNumberProperty As Int32Property = node.Properties.OfType(Of Int32Property)()?.FirstOrDefault()
+        If layerNumberProperty IsNot Nothing Then
+          Dim uvIndex As Integer = layerNumberProperty._value
 
           Dim uvs As IEnumerable(Of Double) = node.GetNode("UV")?.Properties?.OfType(Of DoubleArrayProperty)()?.FirstOrDefault()?._value
           If uvs IsNot Nothing AndAlso uvs.Any() Then
