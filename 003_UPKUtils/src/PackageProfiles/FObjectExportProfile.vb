@@ -324,40 +324,40 @@ Namespace PackageProfiles
         ''' implement IFObjectExportProfile, and Nothing fails on the first member access.
         ''' </summary>
         Public Overrides Function ArePropertiesEqual(other As IProfile) As Boolean
-            Dim other1 As IFObjectExportProfile = other
-            If Me.HasArchetypeReference <> other1.HasArchetypeReference Then
+            Dim typedOther As IFObjectExportProfile = other
+            If Me.HasArchetypeReference <> typedOther.HasArchetypeReference Then
                 Return False
-            ElseIf Me.UnknownByteCount_AfterArchetypeReference <> other1.UnknownByteCount_AfterArchetypeReference Then
+            ElseIf Me.UnknownByteCount_AfterArchetypeReference <> typedOther.UnknownByteCount_AfterArchetypeReference Then
                 Return False
-            ElseIf Me.HasObjectFlags64 <> other1.HasObjectFlags64 Then
+            ElseIf Me.HasObjectFlags64 <> typedOther.HasObjectFlags64 Then
                 Return False
-            ElseIf Me.HasComponentMap <> other1.HasComponentMap Then
+            ElseIf Me.HasComponentMap <> typedOther.HasComponentMap Then
                 Return False
-            ElseIf Me.HasExportFlags <> other1.HasExportFlags Then
+            ElseIf Me.HasExportFlags <> typedOther.HasExportFlags Then
                 Return False
-            ElseIf Me.UnknownByteCount_AfterGuid <> other1.UnknownByteCount_AfterGuid Then
+            ElseIf Me.UnknownByteCount_AfterGuid <> typedOther.UnknownByteCount_AfterGuid Then
                 Return False
-            ElseIf Me.HasLegacySerialOffset <> other1.HasLegacySerialOffset Then
+            ElseIf Me.HasLegacySerialOffset <> typedOther.HasLegacySerialOffset Then
                 Return False
-            ElseIf Me.UnknownByteCount_AfterSerialOffset <> other1.UnknownByteCount_AfterSerialOffset Then
+            ElseIf Me.UnknownByteCount_AfterSerialOffset <> typedOther.UnknownByteCount_AfterSerialOffset Then
                 Return False
-            ElseIf Me.HasNetObjectCount <> other1.HasNetObjectCount Then
+            ElseIf Me.HasNetObjectCount <> typedOther.HasNetObjectCount Then
                 Return False
-            ElseIf Me.HasGuid <> other1.HasGuid Then
+            ElseIf Me.HasGuid <> typedOther.HasGuid Then
                 Return False
-            ElseIf Me.HasUnknownInt32IfExportFlag8_AfterSerialOffset <> other1.HasUnknownInt32IfExportFlag8_AfterSerialOffset Then
+            ElseIf Me.HasUnknownInt32IfExportFlag8_AfterSerialOffset <> typedOther.HasUnknownInt32IfExportFlag8_AfterSerialOffset Then
                 Return False
-            ElseIf Me.HasExportFlags2 <> other1.HasExportFlags2 Then
+            ElseIf Me.HasExportFlags2 <> typedOther.HasExportFlags2 Then
                 Return False
-            ElseIf Me.HasExportFlags2AsByte <> other1.HasExportFlags2AsByte Then
+            ElseIf Me.HasExportFlags2AsByte <> typedOther.HasExportFlags2AsByte Then
                 Return False
-            ElseIf Me.IsParentClassAfterObjectName <> other1.IsParentClassAfterObjectName Then
+            ElseIf Me.IsParentClassAfterObjectName <> typedOther.IsParentClassAfterObjectName Then
                 Return False
-            ElseIf Me.HasMainPackageName <> other1.HasMainPackageName Then
+            ElseIf Me.HasMainPackageName <> typedOther.HasMainPackageName Then
                 Return False
-            ElseIf Me.HasSerialDataOffset64 <> other1.HasSerialDataOffset64 Then
+            ElseIf Me.HasSerialDataOffset64 <> typedOther.HasSerialDataOffset64 Then
                 Return False
-            ElseIf Me.HasGuidAfterFlags <> other1.HasGuidAfterFlags Then
+            ElseIf Me.HasGuidAfterFlags <> typedOther.HasGuidAfterFlags Then
                 Return False
             Else
                 ArePropertiesEqual = True

@@ -51,10 +51,10 @@ Namespace PackageProfiles
         ''' not implement IFObjectImportProfile.
         ''' </summary>
         Public Overrides Function ArePropertiesEqual(other As IProfile) As Boolean
-            Dim other1 As IFObjectImportProfile = other
-            If Me.HasUnknownGuidAfterObjectName <> other1.HasUnknownGuidAfterObjectName Then
+            Dim typedOther As IFObjectImportProfile = other
+            If Me.HasUnknownGuidAfterObjectName <> typedOther.HasUnknownGuidAfterObjectName Then
                 Return False
-            ElseIf Me.HasTypeAndPackageShortNamesAfterName <> other1.HasTypeAndPackageShortNamesAfterName Then
+            ElseIf Me.HasTypeAndPackageShortNamesAfterName <> typedOther.HasTypeAndPackageShortNamesAfterName Then
                 Return False
             Else
                 ArePropertiesEqual = True

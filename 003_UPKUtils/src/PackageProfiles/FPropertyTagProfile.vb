@@ -212,23 +212,23 @@ Namespace PackageProfiles
         ''' order and duplicates do not matter. For example, {Int, Float} equals {Float, Int, Int}.
         ''' </summary>
         Public Overrides Function ArePropertiesEqual(other As IProfile) As Boolean
-            Dim other1 As IFPropertyTagProfile = other
-            If Me.IsBytePropertyUsedForEnum <> other1.IsBytePropertyUsedForEnum Then
+            Dim typedOther As IFPropertyTagProfile = other
+            If Me.IsBytePropertyUsedForEnum <> typedOther.IsBytePropertyUsedForEnum Then
                 Return False
-            ElseIf Me.IsBoolPropertyStoredAsByte <> other1.IsBoolPropertyStoredAsByte Then
+            ElseIf Me.IsBoolPropertyStoredAsByte <> typedOther.IsBoolPropertyStoredAsByte Then
                 Return False
-            ElseIf Me.HasTypeInt16 <> other1.HasTypeInt16 Then
+            ElseIf Me.HasTypeInt16 <> typedOther.HasTypeInt16 Then
                 Return False
-            ElseIf Me.HasPropertyCode <> other1.HasPropertyCode Then
+            ElseIf Me.HasPropertyCode <> typedOther.HasPropertyCode Then
                 Return False
-            ElseIf Me.NamelessPropertyTypes.Except(other1.NamelessPropertyTypes).Count <> 0 OrElse
-                    other1.NamelessPropertyTypes.Except(Me.NamelessPropertyTypes).Count <> 0 Then
+            ElseIf Me.NamelessPropertyTypes.Except(typedOther.NamelessPropertyTypes).Count <> 0 OrElse
+                    typedOther.NamelessPropertyTypes.Except(Me.NamelessPropertyTypes).Count <> 0 Then
                 Return False
-            ElseIf Me.IsBytePropertyNamedEnumProperty <> other1.IsBytePropertyNamedEnumProperty Then
+            ElseIf Me.IsBytePropertyNamedEnumProperty <> typedOther.IsBytePropertyNamedEnumProperty Then
                 Return False
-            ElseIf Me.ByteCountBeforeTypeCode <> other1.ByteCountBeforeTypeCode Then
+            ElseIf Me.ByteCountBeforeTypeCode <> typedOther.ByteCountBeforeTypeCode Then
                 Return False
-            ElseIf Me.ByteCountAfterArrayIndex <> other1.ByteCountAfterArrayIndex Then
+            ElseIf Me.ByteCountAfterArrayIndex <> typedOther.ByteCountAfterArrayIndex Then
                 Return False
             Else
                 ArePropertiesEqual = True

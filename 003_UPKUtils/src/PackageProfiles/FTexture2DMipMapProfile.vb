@@ -73,14 +73,14 @@ Namespace PackageProfiles
         ''' InvalidCastException if it does not implement IFTexture2DMipMapProfile.
         ''' </summary>
         Public Overrides Function ArePropertiesEqual(other As IProfile) As Boolean
-            Dim other1 As IFTexture2DMipMapProfile = other
-            If HasX360GammaData <> other1.HasX360GammaData Then
+            Dim typedOther As IFTexture2DMipMapProfile = other
+            If HasX360GammaData <> typedOther.HasX360GammaData Then
                 Return False
-            ElseIf HasUnknownZeroSizeStorage <> other1.HasUnknownZeroSizeStorage Then
+            ElseIf HasUnknownZeroSizeStorage <> typedOther.HasUnknownZeroSizeStorage Then
                 Return False
-            ElseIf HasUnknownInt64 <> other1.HasUnknownInt64 Then
+            ElseIf HasUnknownInt64 <> typedOther.HasUnknownInt64 Then
                 Return False
-            ElseIf HasIndex <> other1.HasIndex Then
+            ElseIf HasIndex <> typedOther.HasIndex Then
                 Return False
             Else
                 ArePropertiesEqual = True

@@ -46,7 +46,7 @@ Namespace PackageProfiles
         ''' InvalidCastException if other does not implement IMaterialInstanceConstantProfile.
         ''' </summary>
         Public Overrides Function ArePropertiesEqual(other As IProfile) As Boolean
-            Dim other1 As IMaterialInstanceConstantProfile = other
+            Dim typedOther As IMaterialInstanceConstantProfile = other
             Return True
         End Function
     End Class
