@@ -445,8 +445,8 @@ Public Class MainViewModel
                                End Sub)
 
                 If adapter IsNot Nothing AndAlso packageFolder IsNot Nothing Then
-                    Dim tv = New Packages.MainViewModel(adapter, True, packageFolder.GameComponent, resolver, Nothing, Me, textureProvider)
-                    Await ShowContentAsync(tv).ConfigureAwait(False)
+                    Dim packageEditor = New Packages.MainViewModel(adapter, True, packageFolder.GameComponent, resolver, Nothing, Me, textureProvider)
+                    Await ShowContentAsync(packageEditor).ConfigureAwait(False)
                 End If
             End If
         Catch ex As InvalidPackageSignatureException
@@ -604,9 +604,9 @@ Public Class MainViewModel
             ' output file.
             If selectedGame.IsUnknownGame = False AndAlso selectedGame.IdRemappings Is Nothing Then
                 outputIdRemappings = IdRemappingsManager.GetRemappingFileInfo(selectedGame.FileInfo, False)
-                Dim result2 = MessageBox.Show($"{outputIdRemappings.Name} not found for this game profile." & Environment.NewLine &
+                Dim generateRemappingsAnswer = MessageBox.Show($"{outputIdRemappings.Name} not found for this game profile." & Environment.NewLine &
                                               $"Click ok to generate it.", "Id remappings", MessageBoxButton.OKCancel, MessageBoxImage.Warning)
-                If result2 = MessageBoxResult.Cancel Then
+                If generateRemappingsAnswer = MessageBoxResult.Cancel Then
                     showSelectIdRemappingsDialog = True
                 End If
             End If

@@ -81,7 +81,7 @@ Public Class ProgressViewModel
         CommandManager.InvalidateRequerySuggested()
     End Sub
 
-    Private _processedComicCount As Integer
+    Private _processedTextCount As Integer
 
     Private _processedImageCount As Integer
 
@@ -114,7 +114,7 @@ Public Class ProgressViewModel
 #End Region
 
     Private Sub OnTokenCountUpdated(sender As Object, e As EventArgs)
-        BusyVM?.SetProgress(_processedImageCount + _token.Count, _processedComicCount)
+        BusyVM?.SetProgress(_processedImageCount + _token.Count, _processedTextCount)
     End Sub
 
 End Class

@@ -152,10 +152,10 @@ Public Class NamesViewModel
         If lastDash <> -1 Then
             Dim suffixSize = value.Length - lastDash - 1
             Dim str = value.Substring(lastDash + 1, suffixSize)
-            Dim numbers = -1
-            If Int32.TryParse(str, numbers) Then
+            Dim suffixNumber = -1
+            If Int32.TryParse(str, suffixNumber) Then
                 valueWithoutSuffix = value.Substring(0, lastDash)
-                suffix = numbers + 1
+                suffix = suffixNumber + 1
             End If
         End If
         Return New Tuple(Of String, Integer)(valueWithoutSuffix, suffix)

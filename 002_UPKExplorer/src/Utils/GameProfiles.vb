@@ -197,25 +197,25 @@ Namespace Utils
                 ' the start index. Across components they must not share an index.
                 Dim packageFolders = profile.AllFolders.Where(Function(x) x.TFCPath = tfcPath).ToArray
                 For Each component In allComponents
-                    Dim packageFolders2 = packageFolders.Where(Function(x) x.GameComponent.TFCMappingFileName = component.TFCMappingFileName).ToArray
-                    If packageFolders2.Select(Function(x) x.CustomTFCStartIndex).Distinct.ToArray.Count > 1 Then
+                    Dim componentFolders = packageFolders.Where(Function(x) x.GameComponent.TFCMappingFileName = component.TFCMappingFileName).ToArray
+                    If componentFolders.Select(Function(x) x.CustomTFCStartIndex).Distinct.ToArray.Count > 1 Then
                         errorLog = AddLogLine(errorLog, $"The following package folders using tfc path '{tfcPath}' for '{GetComponentLogName(component)}' have different custom TFC indices:")
 
-                        For Each cmp In packageFolders2
-                            Dim indexLog = GetTFCIndexLog(cmp.CustomTFCStartIndex)
-                            errorLog = AddLogLine(errorLog, $"      {GetErrorLogPath(cmp, indexLog)}")
+                        For Each packageFolder In componentFolders
+                            Dim indexLog = GetTFCIndexLog(packageFolder.CustomTFCStartIndex)
+                            errorLog = AddLogLine(errorLog, $"      {GetErrorLogPath(packageFolder, indexLog)}")
                         Next
                     End If
                 Next
 
                 For Each customTFCIndex In packageFolders.Select(Function(x) x.CustomTFCStartIndex).Distinct.ToArray
-                    Dim packageFolders2 = packageFolders.Where(Function(x) x.CustomTFCStartIndex = customTFCIndex).ToArray
-                    Dim componentTFCPaths = packageFolders2.Select(Function(x) x.GameComponent.TFCMappingFileName).Distinct.ToArray
+                    Dim indexFolders = packageFolders.Where(Function(x) x.CustomTFCStartIndex = customTFCIndex).ToArray
+                    Dim componentTFCPaths = indexFolders.Select(Function(x) x.GameComponent.TFCMappingFileName).Distinct.ToArray
                     If componentTFCPaths.Count > 1 Then
                         errorLog = AddLogLine(errorLog, $"The following package folders using tfc path '{tfcPath}' are sharing the same TFC indices between main game and a DLC, or between DLCs:")
 
                         For Each componentTFCPath In componentTFCPaths
-                            Dim sameFolders = packageFolders2.Where(Function(x) x.GameComponent.TFCMappingFileName = componentTFCPath).ToArray
+                            Dim sameFolders = indexFolders.Where(Function(x) x.GameComponent.TFCMappingFileName = componentTFCPath).ToArray
                             For Each folder In sameFolders
                                 Dim indexLog = GetTFCIndexLog(customTFCIndex)
                                 errorLog = AddLogLine(errorLog, $"      {GetErrorLogPath(folder, indexLog)}")

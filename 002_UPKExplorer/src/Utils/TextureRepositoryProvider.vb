@@ -200,7 +200,7 @@ Namespace Utils
                 Busyness.SetBusyness("Loading packages...", total)
 
                 Dim index = 0
-                Dim step1 = Math.Max(1, CInt(total / 400))
+                Dim packagesStep = Math.Max(1, CInt(total / 400))
 
                 For Each package In _packageInfo
                     ' With no game folder, no relative error key can be built, so exceptions reach
@@ -215,7 +215,7 @@ Namespace Utils
                     ' throttled as in LoadTextures.
                     If Workspace.Mode = Mode.Development Then
                         Busyness.SetProgress(index + 1, package.Package.RelativePathFileName)
-                    ElseIf index Mod step1 = 0 Then
+                    ElseIf index Mod packagesStep = 0 Then
                         Busyness.SetProgress(index + 1)
                     End If
 

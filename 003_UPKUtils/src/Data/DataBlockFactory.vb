@@ -82,16 +82,16 @@ Namespace Data
                 Dim tmpUncompOffset = uncompOffset
                 Dim tmpSize = size
 
-                Dim conter As Integer = 0
+                Dim virtualBlockIndex As Integer = 0
                 Do While tmpSize > 0
                     Dim calcSize As Long = Math.Min(tmpSize, UncompressedBlockSize)
 
-                    blocks.Add(New DiskUncompressedDataBlock(fileInfo, tmpDiskOffset, calcSize, tmpUncompOffset, profile, $"{name} (virtual block {conter})", Nothing))
+                    blocks.Add(New DiskUncompressedDataBlock(fileInfo, tmpDiskOffset, calcSize, tmpUncompOffset, profile, $"{name} (virtual block {virtualBlockIndex})", Nothing))
 
                     tmpDiskOffset += calcSize
                     tmpUncompOffset += calcSize
                     tmpSize -= calcSize
-                    conter += 1
+                    virtualBlockIndex += 1
                 Loop
             End If
 

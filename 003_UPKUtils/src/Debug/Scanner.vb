@@ -83,10 +83,10 @@ Namespace Debug
                 If remainingSize >= 4 Then
                     int32 = reader.ReadInt32(IODataType.Any)
 
-                    Dim uncertain As Boolean? = int32 <> 0
-                    If Not uncertain.HasValue OrElse uncertain.Value Then
+                    Dim isNonZero As Boolean? = int32 <> 0
+                    If Not isNonZero.HasValue OrElse isNonZero.Value Then
 
-                        If package IsNot Nothing AndAlso uncertain.HasValue Then
+                        If package IsNot Nothing AndAlso isNonZero.HasValue Then
                             objectReference = package.GetObjectReferenceString(int32.Value)
                         End If
                     End If
