@@ -183,7 +183,6 @@ Public Class MainViewModel
             Dim ddsLoadErrors As New Dictionary(Of String, String)
 
             Busyness.SetBusyness("Analyzing packages...", _allPackages.Count)
-            Dim errors1 As New Dictionary(Of String, FileInfo)
             For i As Integer = 0 To _allPackages.Count - 1
                 Dim p = _allPackages(i)
                 Dim added = False
