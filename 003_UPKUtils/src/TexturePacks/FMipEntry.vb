@@ -13,8 +13,7 @@ Imports UPK.Utils.TexturePacks.TFCs
 
 Namespace TexturePacks
     'Texture2DMipMap in TextureCache 'tfc files' - A TFC is just a store for Mips. Mainly their purpose is to hold any mips which are stripped
-    Public Class _
-        FMipEntry
+    Public Class FMipEntry
         Implements IMipmap
 
         ''' <summary>
