@@ -2,27 +2,25 @@ Imports System.Threading.Tasks
 Imports System.Windows.Input
 
 ''' <summary>
-''' Command whose async delegate and optional guard receive the binding parameter, converted to T
-''' for each call, so bindings must pass a value of that type.
+''' Parameterless variant: the binding parameter is ignored by both the delegate and the guard.
 ''' </summary>
-Public Class AsyncRelayCommand(Of T)
+Public Class AsyncRelayCommand
     Implements IAsyncCommand
 
-    Private ReadOnly _asyncExecute As Func(Of T, Task)
-    Private ReadOnly _canExecute As Func(Of T, Boolean)
+    Private ReadOnly _asyncExecute As Func(Of Task)
+    Private ReadOnly _canExecute As Func(Of Boolean)
 
-    Public Sub New(ByVal execute As Func(Of T, Task))
+    Public Sub New(ByVal execute As Func(Of Task))
         _asyncExecute = execute
     End Sub
 
-    Public Sub New(ByVal asyncExecute As Func(Of T, Task), ByVal canExecute As Func(Of T, Boolean))
+    Public Sub New(ByVal asyncExecute As Func(Of Task), ByVal canExecute As Func(Of Boolean))
         _asyncExecute = asyncExecute
         _canExecute = canExecute
     End Sub
 
     ''' <summary>
-    ''' Handlers are attached only when a guard exists; without one CanExecute is always True, so
-    ''' nothing needs re-querying.
+    ''' Handlers are attached only when a guard exists; without one CanExecute is always True.
     ''' </summary>
     Public Custom Event CanExecuteChanged As EventHandler Implements ICommand.CanExecuteChanged
         AddHandler(ByVal value As EventHandler)
@@ -40,18 +38,18 @@ Public Class AsyncRelayCommand(Of T)
     End Event
 
     ''' <summary>
-    ''' Async Sub returns before the task finishes, and its exceptions go to the dispatcher; await
-    ''' ExecuteAsync to observe completion or failure.
+    ''' Async Sub returns before the task finishes; await ExecuteAsync to observe completion or
+    ''' exceptions.
     ''' </summary>
     Public Async Sub Execute(ByVal parameter As Object) Implements ICommand.Execute
         Await ExecuteAsync(parameter)
     End Sub
 
     Public Function CanExecute(ByVal parameter As Object) As Boolean Implements ICommand.CanExecute
-        Return _canExecute Is Nothing OrElse _canExecute(parameter)
+        Return _canExecute Is Nothing OrElse _canExecute()
     End Function
 
     Protected Overridable Async Function ExecuteAsync(parameter As Object) As Task Implements IAsyncCommand.ExecuteAsync
-        Await _asyncExecute(parameter)
+        Await _asyncExecute()
     End Function
 End Class
