@@ -146,9 +146,9 @@ Public Class DebugPackages
                 Sub(x)
                     ' Loading the LODs forces mesh parsing. The mesh counts as supported only when
                     ' it has at least one LOD.
-                    CType(x, IMeshAdapter).GetLODs()
+                    x.GetLODs()
                 End Sub,
-                Function(x) CType(x, IMeshAdapter).GetLODs().Count() > 0,
+                Function(x) x.GetLODs().Count() > 0,
                 ParsingStatus.StaticMeshParsingError,
                 Function(s, t) GetScanResultMessage(s, t, "static mesh", "es")
             )
@@ -159,9 +159,9 @@ Public Class DebugPackages
             End If
             Return LoadObjects(rootDirectory, upkFile, adapter, package, packageId, getValueResult.Values,
                 Sub(x)
-                    CType(x, IMeshAdapter).GetLODs()
+                    x.GetLODs()
                 End Sub,
-                Function(x) CType(x, IMeshAdapter).GetLODs().Count() > 0,
+                Function(x) x.GetLODs().Count() > 0,
                 ParsingStatus.SkeletalMeshParsingError,
                 Function(s, t) GetScanResultMessage(s, t, "skeletal mesh", "es")
             )

@@ -57,10 +57,10 @@ Public Class Numerics
     Dim lPackedY As UInt32 = ConvertToUInt32(yValue, yBitCount, isSigned)
     Dim lPackedZ As UInt32 = ConvertToUInt32(zValue, zBitCount, isSigned)
 
-    lPackedX = CUInt(lPackedX And lXBitMask)
-    lPackedY = CUInt(lPackedY And lYBitMask) << xBitCount
+    lPackedX = lPackedX And lXBitMask
+    lPackedY = (lPackedY And lYBitMask) << xBitCount
     ' In VB, + binds tighter than <<, so this shifts by xBitCount + yBitCount.
-    lPackedZ = CUInt(lPackedZ And lZBitMask) << xBitCount + yBitCount
+    lPackedZ = (lPackedZ And lZBitMask) << xBitCount + yBitCount
 
     If wBitCount > 0 Then
       Dim lWBitMask = GetBitMask(wBitCount)
@@ -103,10 +103,10 @@ Public Class Numerics
     Dim lXBitMask As UInt32 = GetBitMask(xBitCount)
     Dim lYBitMask As UInt32 = GetBitMask(yBitCount)
     Dim lZBitMask As UInt32 = GetBitMask(zBitCount)
-    Dim lPackedX As UInt32 = CUInt(value And lXBitMask)
-    Dim lPackedY As UInt32 = CUInt(value >> xBitCount And lYBitMask)
+    Dim lPackedX As UInt32 = value And lXBitMask
+    Dim lPackedY As UInt32 = value >> xBitCount And lYBitMask
     ' In VB, >> binds tighter than And, so the shift happens before masking.
-    Dim lPackedZ As UInt32 = CUInt(value >> xBitCount + yBitCount And lZBitMask)
+    Dim lPackedZ As UInt32 = value >> xBitCount + yBitCount And lZBitMask
 
     lVector.X = ConvertToSingle(lPackedX, xBitCount, isSigned)
     lVector.Y = ConvertToSingle(lPackedY, yBitCount, isSigned)
@@ -114,7 +114,7 @@ Public Class Numerics
 
     If wBitCount > 0 Then
       Dim lWBitMask As UInt32 = GetBitMask(wBitCount)
-      Dim lPackedW As UInt32 = CUInt(value >> xBitCount + yBitCount + zBitCount And lWBitMask)
+      Dim lPackedW As UInt32 = value >> xBitCount + yBitCount + zBitCount And lWBitMask
       lVector.W = ConvertToSingle(lPackedW, wBitCount, isSigned)
     Else
       ' Without a W field, W is 1, matching what the three-component pack calls pass.

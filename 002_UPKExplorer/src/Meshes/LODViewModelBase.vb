@@ -240,11 +240,11 @@ Namespace Meshes
                                 ' An empty weight map makes Min throw, and the Catch below turns
                                 ' that into ErrorMessage.
                                 Dim minWeight As Integer = weightSums.Min()
-                                Me._MinVertexWeightSum = CDbl(minWeight) / Byte.MaxValue
+                                Me._MinVertexWeightSum = minWeight / Byte.MaxValue
                                 Me._IsMinVertexWeightSumValid = minWeight = Byte.MaxValue
 
                                 Dim maxWeight As Integer = weightSums.Max()
-                                Me._MaxVertexWeightSum = CDbl(maxWeight) / Byte.MaxValue
+                                Me._MaxVertexWeightSum = maxWeight / Byte.MaxValue
                                 Me._IsMaxVertexWeightSumValid = maxWeight = Byte.MaxValue
                             End If
                         End If

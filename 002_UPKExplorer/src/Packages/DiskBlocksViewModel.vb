@@ -35,13 +35,13 @@ Public Class DiskBlocksViewModel
         If Not _isLoaded Then
             items = New List(Of DiskBlockViewModel)()
             For Each subPackage In _package.PackageStorage.UncompressedDataBlocks
-                items.AddRange(subPackage.DataBlocks.Select(Function(x) New DiskBlockViewModel(CType(x, IUncompressedData))).ToArray())
+                items.AddRange(subPackage.DataBlocks.Select(Function(x) New DiskBlockViewModel(x)).ToArray())
                 ' These are ranges inside this sub package's disk range that none of its blocks
                 ' cover. They are labelled with the sub package's storage name and not marked
                 ' unknown.
-                Dim extraGaps = CType(subPackage, IDiskData).DiskDataRange.GetGaps(subPackage.DataBlocks.Select(Function(x) CType(x, IDiskData).DiskDataRange))
+                Dim extraGaps = subPackage.DiskDataRange.GetGaps(subPackage.DataBlocks.Select(Function(x) x.DiskDataRange))
                 For Each gap In extraGaps
-                    items.Add(New DiskBlockViewModel(gap, CType(subPackage, IDiskData).StorageName, False))
+                    items.Add(New DiskBlockViewModel(gap, subPackage.StorageName, False))
                 Next
             Next
             ' Both blocks and in-package gaps are excluded. The file-wide pass below then only
@@ -113,11 +113,11 @@ Public Class DiskBlockViewModel
     Public Sub New(value As IUncompressedData)
         ArgumentNullException.ThrowIfNull(value, NameOf(value))
 
-        _DiskStartOffset = CType(value.DiskDataRange, IOffset).Offset
+        _DiskStartOffset = value.DiskDataRange.Offset
         _DiskEndOffset = value.DiskDataRange.EndOffset
         _DiskSize = value.DiskDataRange.Size
         _DiskRange = value.DiskDataRange
-        _StartOffset = CType(value.UncompressedDataRange, IOffset).Offset.ToString()
+        _StartOffset = value.UncompressedDataRange.Offset.ToString()
         _EndOffset = value.UncompressedDataRange.EndOffset.ToString()
         _Size = $"{value.UncompressedDataRange.Size.ToString()}B"
         ' An unset (default) flag shows the plain storage name. Any other flag is appended, as in

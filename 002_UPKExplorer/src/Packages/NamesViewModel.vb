@@ -9,8 +9,8 @@ Imports UPK.Utils.Packages
 Imports UPK.Utils.PackageProfiles
 Namespace Packages
 ''' <summary>
-''' Name table editor. Names are read and written through IPackageHeaderAdapter, so the package must
-''' implement it or the DirectCast throws.
+''' Name table editor. Names are read and written through IPackageHeaderAdapter, which
+''' IPackageAdapter inherits.
 ''' </summary>
 Public Class NamesViewModel
     Inherits TableViewModelBase(Of NameViewModel, FNameEntry, UPK.Explorer.Packages.Dialogs.CreateNameViewModel)
@@ -66,15 +66,15 @@ Public Class NamesViewModel
     End Function
 
     Protected Overrides Function GetPackageEntries(ByVal package As IPackageAdapter) As IEnumerable(Of FNameEntry)
-        Return DirectCast(package, IPackageHeaderAdapter).Names.NameEntries
+        Return package.Names.NameEntries
     End Function
 
     Protected Overrides Sub AddPackageEntry(ByVal package As IPackageAdapter, ByVal entry As FNameEntry)
-        DirectCast(_package, IPackageHeaderAdapter).Names.AddNameEntry(entry)
+        _package.Names.AddNameEntry(entry)
     End Sub
 
     Protected Overrides Sub RemovePackageEntry(ByVal package As IPackageAdapter, ByVal entryIndex As Integer, ByVal vm As NameViewModel)
-        DirectCast(package, IPackageHeaderAdapter).Names.RemoveNameEntry(entryIndex)
+        package.Names.RemoveNameEntry(entryIndex)
     End Sub
 
     Protected Overrides Function IsFiltered(ByVal item As NameViewModel, ByVal searchFilter As String) As Boolean

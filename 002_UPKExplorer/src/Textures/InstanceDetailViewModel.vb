@@ -18,9 +18,7 @@ Public Class InstanceDetailViewModel
     Public Sub New(instance As IReadOnlyTextureInstance, resolver As IExternalStorageResolver)
         MyBase.New(instance, resolver, True)
 
-        ' The cast throws InvalidCastException if the package does not implement
-        ' IPackageHeaderAdapter.
-        _PackageName = CType(instance.Package, IPackageHeaderAdapter).RelativePathFileName
+        _PackageName = instance.Package.RelativePathFileName
         _TextureId = instance.Id
     End Sub
 #End Region

@@ -35,7 +35,7 @@ Public Class InstanceViewModel
         instance.Texture.GetMipmaps(MipLoadMode.FirstUsed, AccessMode.ReadOnly, False)
 
         With instance
-            _Name = CType(.Package, IPackageHeaderAdapter).RelativePathFileName
+            _Name = .Package.RelativePathFileName
             _SizeX = .Texture.SizeX
             _SizeY = .Texture.SizeY
             _PixelFormatName = .Texture.PixelFormatName
@@ -43,14 +43,14 @@ Public Class InstanceViewModel
             _StorageType = .Texture.StorageType
 
             ' The offset of the export's serialized data decides which storage name is shown.
-            _ObjectSize = CType(.Texture, IObjectAdapter).ExportObject.SerializedData.Size
-            _ObjectStorage = .Package.GetStorageName(CType(.Texture, IObjectAdapter).ExportObject.SerializedData.Offset)
+            _ObjectSize = .Texture.ExportObject.SerializedData.Size
+            _ObjectStorage = .Package.GetStorageName(.Texture.ExportObject.SerializedData.Offset)
 
             ' StorageType returns _StorageType, so this line must stay after that field is
             ' assigned.
             _UsesTFC = StorageType = StorageType.TFC
             ' The cache name is read whether or not UsesTFC is true.
-            _TFC = CType(.Texture, IExternalDataResolver).TextureFileCacheName
+            _TFC = .Texture.TextureFileCacheName
 
             _Instance = instance
         End With

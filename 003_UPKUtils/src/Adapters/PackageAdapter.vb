@@ -776,7 +776,7 @@ Namespace Adapters
 
         Public Function GetObjectReferenceString(reference As Integer) As String Implements IPackageAdapter.GetObjectReferenceString
             If reference > 0 Then
-                Dim index As Integer = CInt(reference) - CInt(1)
+                Dim index As Integer = reference - 1
                 If index <= ObjectExports.Count() - 1 Then
                     Dim objectReference As IObjectExportAdapter = ObjectExports(index)
                     Return $"Exports[{index}]: {objectReference.Description}"
@@ -787,7 +787,7 @@ Namespace Adapters
                 ' Negating Integer.MinValue overflows Integer, so that value is rejected before
                 ' the import index is computed.
                 If reference > Integer.MinValue Then
-                    Dim index As Integer = CInt(-1) * CInt(reference) - CInt(1)
+                    Dim index As Integer = -1 * reference - 1
                     If index <= ObjectImports.Count() - 1 Then
                         Dim objectReference As IObjectImportAdapter = ObjectImports(index)
                         Return $"Imports[{index}]: {objectReference.Description}"

@@ -141,7 +141,7 @@ Namespace Packages
 			If tableEntry Is Nothing Then Throw New InvalidOperationException($"No {storageTypeName} entry found for id {id}")
 			If index >= tableEntry.Chunks.Count Then Throw New InvalidOperationException($"Invalid index {index} for {storageTypeName} entry with id {id}")
 
-			Dim tableEntryChunk As FExtraTableEntryChunk = CType(tableEntry.Chunks.Items(index), FExtraTableEntryChunk)
+			Dim tableEntryChunk As FExtraTableEntryChunk = tableEntry.Chunks.Items(index)
 			' The compression flag belongs to the entry, not the chunk, so it is copied onto the
 			' chunk on every lookup before the chunk is returned as storage.
 			tableEntryChunk.CompressionFlag = CompressionFlags.GetCompressionFlag(tableEntry.CompressionFlagUInt32, profile)

@@ -293,7 +293,7 @@ Public Class UPKPackage
                     _packageStorage = compressedStorage
                     ' In chunk-compressed files the chunk table sits between the summary and the
                     ' extra data, so its size moves the extra data start.
-                    _afterSummaryOffset += CType(compressedStorage.ChunkDefinitionCollection, IUncompressedData).UncompressedDataRange.Size
+                    _afterSummaryOffset += compressedStorage.ChunkDefinitionCollection.UncompressedDataRange.Size
                 Else
                     _packageStorage = New UncompressedPackageStorage(_fileInfo, _packageId.Signature.Endianness, summaryPackageData, _profile)
                 End If

@@ -207,7 +207,7 @@ Namespace Packages.ObjectCollection
 		End Function
 		Public Function GetFirstVisibleParent() As IObject Implements IObject.GetFirstVisibleParent
 			' Uses the expansion state and ignores any filter.
-			Return If(_isVisible OrElse _parent Is Nothing, DirectCast(Me, IObject), _parent.GetFirstVisibleParent())
+			Return If(_isVisible OrElse _parent Is Nothing, Me, _parent.GetFirstVisibleParent())
 		End Function
 		Public Sub SetFilter(value As Boolean) Implements IObject.SetFilter
 			_filter = value

@@ -25,7 +25,7 @@ Public Class FullyCompressedPackageStorage
     Public Overrides Sub AppendData(uncompressedData() As Byte, profile As PackageProfiles.IPackageProfile, enableNewChunk As Boolean)
         If UncompressedDataBlocks.Last.DiskDataRange.Offset = _dataChunk.DiskDataRange.Offset Then
             ' The single chunk is the last block on disk, so it grows in place.
-            CType(_dataChunk, CompressedDataChunkBase).AppendData(uncompressedData, profile)
+            _dataChunk.AppendData(uncompressedData, profile)
             ReloadBlocks()
         Else
             ' Blocks after the chunk are merged back into it before the new data is appended.

@@ -212,7 +212,7 @@ Namespace Adapters.Objects.Meshes
             If enableShadowCastingProperty IsNot Nothing Then
                 ' The difference is negative when reduction drops sections. For example, 4 stored
                 ' flags and 3 sections give -1.
-                Dim sectionCountDifference = sectionCount - CInt(enableShadowCastingProperty.ValueAsBytes.Length)
+                Dim sectionCountDifference = sectionCount - enableShadowCastingProperty.ValueAsBytes.Length
 
                 If sectionCountDifference <> 0 Then
                     enableShadowCastingProperty.ResizeBytes(sectionCount)

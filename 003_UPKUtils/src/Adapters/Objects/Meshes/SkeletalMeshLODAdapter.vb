@@ -148,9 +148,9 @@ Public Class SkeletalMeshLODAdapter
         ' Geometry cached by an earlier load takes precedence over re-reading it from the LOD
         ' model; extended data is merged first, then base geometry.
         If _geometryData Is Nothing Then
-            DirectCast(geomData, GeometryData).MergeGeometry(_value.GetGeometryData())
+            geomData.MergeGeometry(_value.GetGeometryData())
         Else
-            DirectCast(geomData, GeometryData).MergeGeometry(_geometryData)
+            geomData.MergeGeometry(_geometryData)
         End If
         meshData.GeometryData = geomData
 

@@ -126,9 +126,9 @@ Namespace Core.Meshes.Skeletals
         Public Overrides Function GetCalculatedLocalDataSize(profile As IPackageProfile) As Long
             Dim result As Long = 0
             result += _Pos.GetCalculatedLocalDataSize(profile)
-            result += CType(_Tangent, FPackedVectorBase).GetCalculatedLocalDataSize(profile)
-            result += CType(_Binormal, FPackedVectorBase).GetCalculatedLocalDataSize(profile)
-            result += CType(_Normal, FPackedVectorBase).GetCalculatedLocalDataSize(profile)
+            result += _Tangent.GetCalculatedLocalDataSize(profile)
+            result += _Binormal.GetCalculatedLocalDataSize(profile)
+            result += _Normal.GetCalculatedLocalDataSize(profile)
             result += _UV.Sum(Function(x) x.GetCalculatedLocalDataSize(profile))
 
             ' Colour adds to the size only when the profile has it. This matches ReadData and

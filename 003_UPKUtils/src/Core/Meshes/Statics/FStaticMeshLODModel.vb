@@ -98,7 +98,7 @@ Namespace Core.Meshes.Statics
             With result
                 .SectionTriangleCounts = Sections.Items.Select(Function(x) x.FaceCount).ToArray()
                 ' Vertex ranges are inclusive. First 0 and last 99 give 100 vertices.
-                .SectionVertexCounts = Sections.Items.Select(Function(x) CInt(x.LastVertexIndex - x.FirstVertexIndex + 1)).ToArray()
+                .SectionVertexCounts = Sections.Items.Select(Function(x) x.LastVertexIndex - x.FirstVertexIndex + 1).ToArray()
             End With
             result.MergeGeometry(VertexStream.GetGeometryData)
             If MKNormalStream IsNot Nothing Then

@@ -19,7 +19,7 @@ Namespace Adapters.Objects.Textures.Importers
 
             ' Zero-sized import mips and empty package mips are dropped, so every count below
             ' refers only to what remains.
-            Dim sourceMips As TImportMip() = importMips.Where(Function(x) CUInt(x.SizeX) <> 0 AndAlso CUInt(x.SizeY) <> 0).ToArray()
+            Dim sourceMips As TImportMip() = importMips.Where(Function(x) x.SizeX <> 0 AndAlso x.SizeY <> 0).ToArray()
             Dim uncompressedMipmaps = allOldMips.Where(Function(x) Not x.IsEmpty).ToArray()
 
             Dim exportMipmaps As List(Of TExportMip) = New List(Of TExportMip)()
