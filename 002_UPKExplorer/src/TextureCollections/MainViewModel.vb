@@ -115,15 +115,13 @@ Namespace TextureCollections
 
         Public ReadOnly Property TextureCount As Integer
             Get
-                Dim count As Integer = If(_filteredTextures Is Nothing, 0, _filteredTextures.Count())
-                Return count
+                Return If(_filteredTextures Is Nothing, 0, _filteredTextures.Count())
             End Get
         End Property
 
         Public ReadOnly Property TextureToExportCount As Integer
             Get
-                Dim count As Integer = If(_filteredTextures Is Nothing, 0, _filteredTextures.Count(Function(x) x.CanExport))
-                Return count
+                Return If(_filteredTextures Is Nothing, 0, _filteredTextures.Count(Function(x) x.CanExport))
             End Get
         End Property
 

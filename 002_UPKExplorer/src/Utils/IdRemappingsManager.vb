@@ -71,8 +71,7 @@ Namespace Utils
                 rootFolderName = System.IO.Path.Combine($"{rootFolderName}\IdRemappings")
             End If
             Dim fileName = System.IO.Path.Combine(rootFolderName, $"{fileNameWithoutExtension}{UConstants.IdRemappingsFileSuffix}")
-            Dim fileInfo = New System.IO.FileInfo(fileName)
-            Return fileInfo
+            Return New System.IO.FileInfo(fileName)
         End Function
 
         Private Shared Sub RegisterInstance(packageRemappingStubs As Dictionary(Of String, IEnumerable(Of ObjectRemapping)), instance As IReadOnlyTextureInstance, idSuffix As Integer)

@@ -35,8 +35,7 @@ Namespace Compressions
         End Function
 
         Public Shared Function Create(diskSize As Long, uncompressedSize As Long) As FCompressedChunkBlock
-            Dim result As New FCompressedChunkBlock With {.DiskSize = diskSize, .UncompressedSize = uncompressedSize}
-            Return result
+            Return New FCompressedChunkBlock With {.DiskSize = diskSize, .UncompressedSize = uncompressedSize}
         End Function
 
         Protected Overrides Sub ReadData(reader As IUBinaryReader, profile As IPackageProfile)

@@ -76,8 +76,7 @@ Namespace Core
 		End Function
 
 		Public Shared Function Create(format As UDataBlockFormat, offset As Long, size As Long) As UDataBlockRange
-			Dim rge As New UDataBlockRange(format) With {.Offset = offset, ._size = size, ._endOffset = Offsets.GetEndOffset(offset, size)}
-			Return rge
+			Return New UDataBlockRange(format) With {.Offset = offset, ._size = size, ._endOffset = Offsets.GetEndOffset(offset, size)}
 		End Function
 
 		Public Overrides Sub ShiftLocalOffsets(increment As Long, profile As IPackageProfile)

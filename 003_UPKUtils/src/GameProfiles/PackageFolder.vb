@@ -240,8 +240,7 @@ Public Class PackageFolder
         Dim gameDirName As String = gameDir.FullName.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar)
         ' packageFile must lie under gameDir, because the directory name plus one separator is cut
         ' off. Example: C:\Game and C:\Game\Pkg\A.upk give Pkg\A.upk.
-        Dim fileRelativePath As String = packageFile.FullName.Substring(gameDirName.Length + 1, packageFile.FullName.Length - gameDirName.Length - 1)
-        Return fileRelativePath
+        Return packageFile.FullName.Substring(gameDirName.Length + 1, packageFile.FullName.Length - gameDirName.Length - 1)
     End Function
     Private Function ContainsRelativePath(folderPath As String, relativePath As String) As Boolean
         If folderPath.EndsWith(UConstants.ReccursivePathSuffix) Then

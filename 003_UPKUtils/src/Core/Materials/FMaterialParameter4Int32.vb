@@ -24,8 +24,7 @@ Namespace Core.Materials
 
         Public Overrides Function GetCalculatedLocalDataSize(profile As PackageProfiles.IPackageProfile) As Long
             ' Four Int32 values at 4 bytes each, fixed regardless of Values.
-            Dim size As Long = 16
-            Return size
+            Return 16
         End Function
     End Class
 End Namespace

@@ -24,8 +24,7 @@ Namespace Core.Materials
 
         Public Overrides Function GetCalculatedLocalDataSize(profile As PackageProfiles.IPackageProfile) As Long
             ' Six Int32 values at 4 bytes each, fixed regardless of Values.
-            Dim size As Long = 24
-            Return size
+            Return 24
         End Function
     End Class
 End Namespace

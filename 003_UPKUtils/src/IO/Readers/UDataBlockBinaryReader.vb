@@ -29,8 +29,7 @@ Namespace IO.Readers
 				' Big-endian values are read as raw bytes, which may span blocks, and reversed.
 				' This assumes a little-endian host, because BitConverter uses the machine's byte
 				' order.
-				Dim value As Short = BitConverter.ToInt16(DoReadBytes(2).Reverse().ToArray())
-				Return value
+				Return BitConverter.ToInt16(DoReadBytes(2).Reverse().ToArray())
 			End If
 		End Function
 
@@ -38,8 +37,7 @@ Namespace IO.Readers
 			If _endianness = Endianness.Little Then
 				Return Read(Function(r) r.ReadInt32(), 4)
 			Else
-				Dim value As Integer = BitConverter.ToInt32(DoReadBytes(4).Reverse().ToArray())
-				Return value
+				Return BitConverter.ToInt32(DoReadBytes(4).Reverse().ToArray())
 			End If
 		End Function
 
@@ -47,8 +45,7 @@ Namespace IO.Readers
 			If _endianness = Endianness.Little Then
 				Return Read(Function(r) r.ReadInt64(), 8)
 			Else
-				Dim value As Long = BitConverter.ToInt64(DoReadBytes(8).Reverse().ToArray())
-				Return value
+				Return BitConverter.ToInt64(DoReadBytes(8).Reverse().ToArray())
 			End If
 		End Function
 
@@ -56,8 +53,7 @@ Namespace IO.Readers
 			If _endianness = Endianness.Little Then
 				Return Read(Function(r) r.ReadUInt16(), 2)
 			Else
-				Dim value As UInt16 = BitConverter.ToUInt16(DoReadBytes(2).Reverse().ToArray())
-				Return value
+				Return BitConverter.ToUInt16(DoReadBytes(2).Reverse().ToArray())
 			End If
 		End Function
 
@@ -65,8 +61,7 @@ Namespace IO.Readers
 			If _endianness = Endianness.Little Then
 				Return Read(Function(r) r.ReadUInt32(), 4)
 			Else
-				Dim value As UInt32 = BitConverter.ToUInt32(DoReadBytes(4).Reverse().ToArray())
-				Return value
+				Return BitConverter.ToUInt32(DoReadBytes(4).Reverse().ToArray())
 			End If
 		End Function
 
@@ -74,8 +69,7 @@ Namespace IO.Readers
 			If _endianness = Endianness.Little Then
 				Return Read(Function(r) r.ReadUInt64(), 8)
 			Else
-				Dim value As UInt64 = BitConverter.ToUInt64(DoReadBytes(8).Reverse().ToArray())
-				Return value
+				Return BitConverter.ToUInt64(DoReadBytes(8).Reverse().ToArray())
 			End If
 		End Function
 
@@ -83,8 +77,7 @@ Namespace IO.Readers
 			If _endianness = Endianness.Little Then
 				Return Read(Function(r) r.ReadSingle(), 4)
 			Else
-				Dim value As Single = BitConverter.ToSingle(DoReadBytes(4).Reverse().ToArray())
-				Return value
+				Return BitConverter.ToSingle(DoReadBytes(4).Reverse().ToArray())
 			End If
 		End Function
 
@@ -92,8 +85,7 @@ Namespace IO.Readers
 			If _endianness = Endianness.Little Then
 				Return Read(Function(r) r.ReadDouble(), 8)
 			Else
-				Dim value As Double = BitConverter.ToDouble(DoReadBytes(8).Reverse().ToArray())
-				Return value
+				Return BitConverter.ToDouble(DoReadBytes(8).Reverse().ToArray())
 			End If
 		End Function
 

@@ -54,9 +54,8 @@ Public MustInherit Class PixelFormatConverterBase
     ''' </summary>
     Public Function FromDDSImageData(size As Coords, imageData As Byte()) As Byte() Implements IPixelFormatConverter.FromDDSImageData
         Dim outImage = ConvertFromDDSImageData(imageData, _profile)
-        Dim outImage2 = EncodeImageData(size, size, 0, _profile, outImage, Nothing, Nothing)
 
-        Return outImage2
+        Return EncodeImageData(size, size, 0, _profile, outImage, Nothing, Nothing)
     End Function
 
     ''' <summary>
@@ -66,9 +65,8 @@ Public MustInherit Class PixelFormatConverterBase
     Public Function ChildMipFromDDSImageData(size As Coords, parentSize As Coords, submipIndex As Int32, imageData As Byte(), parentImageData As Byte(), maxDataSize As Int32?) As Byte() Implements IPixelFormatConverter.ChildMipFromDDSImageData
         If _profile.Platform <> Platforms.XBox360 Then Throw New InvalidOperationException(String.Format("Child mip not supported for platform {0}", _profile.Platform))
         Dim outImage = ConvertFromDDSImageData(imageData, _profile)
-        Dim outImage2 = EncodeImageData(size, parentSize, submipIndex, _profile, outImage, parentImageData, maxDataSize)
 
-        Return outImage2
+        Return EncodeImageData(size, parentSize, submipIndex, _profile, outImage, parentImageData, maxDataSize)
     End Function
 
     ''' <summary>
@@ -121,19 +119,16 @@ Public MustInherit Class PixelFormatConverterBase
     Private Function DecodeImageData(size As Coords, lastMipSize As Coords, submipIndex As Int32, profile As ITextureEncodingProfile, imageData As Byte()) As Byte()
         Select Case _profile.Platform
             Case Platforms.XBox360
-                Dim tiledImageData = XBox360Decoder.Decode(imageData, size, lastMipSize, submipIndex, New Coords(X360BlockSizeX, X360BlockSizeY), _pixelFormatInfo)
+                Dim untiledImageData = XBox360Decoder.Decode(imageData, size, lastMipSize, submipIndex, New Coords(X360BlockSizeX, X360BlockSizeY), _pixelFormatInfo)
 
                 ' The byte swap runs after untiling here and before tiling in EncodeImageData.
                 ' Keep the two in mirror order.
-                Dim reversedImageData = ReverseBytes(tiledImageData, X360ReverseBytesSize)
-                Return reversedImageData
+                Return ReverseBytes(untiledImageData, X360ReverseBytesSize)
             Case Platforms.PS4
-                Dim rearrangedImageData = PS4Decoder.Decode(imageData, size, _pixelFormatInfo)
-                Return rearrangedImageData
+                Return PS4Decoder.Decode(imageData, size, _pixelFormatInfo)
             Case Platforms.PS3
                 If GetIsPS3Encoded(profile) Then
-                    Dim rearrangedImageData = PS3Decoder.Decode(imageData, size, _pixelFormatInfo.BlockDataSize)
-                    Return rearrangedImageData
+                    Return PS3Decoder.Decode(imageData, size, _pixelFormatInfo.BlockDataSize)
                 Else
                     Return imageData
                 End If
@@ -146,16 +141,12 @@ Public MustInherit Class PixelFormatConverterBase
         Select Case _profile.Platform
             Case Platforms.XBox360
                 Dim reversedImageData = ReverseBytes(imageData, X360ReverseBytesSize)
-                Dim tiledImageData = XBox360Decoder.Encode(reversedImageData, parentImageData, size, parentSize, submipIndex, New Coords(X360BlockSizeX, X360BlockSizeY), _pixelFormatInfo, maxDataSize)
-
-                Return tiledImageData
+                Return XBox360Decoder.Encode(reversedImageData, parentImageData, size, parentSize, submipIndex, New Coords(X360BlockSizeX, X360BlockSizeY), _pixelFormatInfo, maxDataSize)
             Case Platforms.PS4
-                Dim rearrangedImageData = PS4Decoder.Encode(imageData, size, _pixelFormatInfo)
-                Return rearrangedImageData
+                Return PS4Decoder.Encode(imageData, size, _pixelFormatInfo)
             Case Platforms.PS3
                 If GetIsPS3Encoded(profile) Then
-                    Dim rearrangedImageData = PS3Decoder.Encode(imageData, size, _pixelFormatInfo.BlockDataSize)
-                    Return rearrangedImageData
+                    Return PS3Decoder.Encode(imageData, size, _pixelFormatInfo.BlockDataSize)
                 Else
                     Return imageData
                 End If

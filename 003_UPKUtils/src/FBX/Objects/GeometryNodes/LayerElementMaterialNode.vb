@@ -41,8 +41,7 @@ Namespace FBX.Objects.GeometryNodes
         ' Assumes every polygon is a triangle, e.g. 36 corner indices give 12 triangles, all on
         ' material 0.
         Dim triangleCount As Integer = valueCount.Value \ 3
-        Dim indexList As Integer() = Enumerable.Repeat(0, triangleCount).ToArray()
-        Return indexList
+        Return Enumerable.Repeat(0, triangleCount).ToArray()
       ElseIf mappingInfoType = "ByPolygon" AndAlso refInfoType = "IndexToDirect" Then
         ' Polygon materials
         Dim indexList As IEnumerable(Of Integer) = layerElementMaterialNode.GetNode("Materials")?.Properties?.OfType(Of Int32ArrayProperty)()?.FirstOrDefault()?._value

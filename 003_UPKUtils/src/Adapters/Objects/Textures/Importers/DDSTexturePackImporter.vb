@@ -128,8 +128,7 @@ Namespace Adapters.Objects.Textures.Importers
         Public Function CreateTextureUpdateEntry(ByVal allOldMips As IEnumerable(Of IMipmapStorage)) As ITextureUpdateData
             ' External storage is always enabled for mips that come from external packages.
             Dim added As IEnumerable(Of IExternalMipmap) = GetExportMips(allOldMips, _value.NewMips, True)
-            Dim textureUpdateEntry As ITextureUpdateData = New TextureInjectionUpdateData(_value.ObjectId, added)
-            Return textureUpdateEntry
+            Return New TextureInjectionUpdateData(_value.ObjectId, added)
         End Function
 
         Protected Overrides Function CreateExportMipMap(ByVal mipmap As IMipmapUpdateResult, ByVal compressionFlag As Compressions.CompressionFlag, ByVal isExternalFile As Boolean, ByVal maxParentMipSize As Integer?) As IExternalMipmap
