@@ -81,7 +81,7 @@ Namespace Meshes
             Me._value = value
             Me._mesh = mesh
             ' Stays -1 when there are no vertices or loading throws before the assignment below.
-            Me._VertexType = CType(-1, VertexType)
+            Me._VertexType = VertexType.Undefined
             Me._Name = mesh.Id.ToString()
 
             ' A failure here only sets ErrorMessage. The command and axes below are still set up,

@@ -12,12 +12,12 @@ Namespace Core
         ''' origin and origin plus extension; halfway gives 511.5 before packing.
         ''' </summary>
         Public Sub New(vector As FVector, meshOrigin As FVector, meshExtension As FVector)
-            Dim values = (vector - meshOrigin) / meshExtension * 1023.0F
+            Dim values = (vector - meshOrigin) / meshExtension * ConversionRatio
             Me.Value = Numerics.PackUnsignedVector3(values, 10, 10, 10)
         End Sub
 
         Public Function ToVector(meshOrigin As FVector, meshExtension As FVector) As FVector
-            Return Numerics.UnpackUnsignedVector3(Me.Value, 10, 10, 10) / 1023.0F * meshExtension + meshOrigin
+            Return Numerics.UnpackUnsignedVector3(Me.Value, 10, 10, 10) / ConversionRatio * meshExtension + meshOrigin
         End Function
     End Class
 End Namespace

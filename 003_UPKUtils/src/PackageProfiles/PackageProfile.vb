@@ -58,27 +58,27 @@ Namespace PackageProfiles
                     If platform = Platforms.Switch Then
                         _OodleVersion = 4
                     Else
-                        _OodleVersion = 7
+                        _OodleVersion = Compressions.OodleVersion.Kraken
                     End If
                 ' These games share one rule: Switch uses 6 and every other platform uses 7.
                 Case GameId.Borderlands_V595_L58,
                      GameId.BorderlandsTheHandSomeCollection_V884_L46
                     If platform = Platforms.Switch Then
-                        _OodleVersion = 6
+                        _OodleVersion = Compressions.OodleVersion.Selkie
                     Else
-                        _OodleVersion = 7
+                        _OodleVersion = Compressions.OodleVersion.Kraken
                     End If
                 ' Switch uses 4 and every other platform uses 7, the same split as the game above.
                 Case GameId.XCom2_V846_L108
                     If platform = Platforms.Switch Then
                         _OodleVersion = 4
                     Else
-                        _OodleVersion = 7
+                        _OodleVersion = Compressions.OodleVersion.Kraken
                     End If
                 ' The default must stay in step with the platform split above. Changing it changes
                 ' every game not named in this Select.
                 Case Else
-                    _OodleVersion = 7
+                    _OodleVersion = Compressions.OodleVersion.Kraken
             End Select
         End Sub
 

@@ -118,7 +118,7 @@ Public Class UPKPackage
 
     Public ReadOnly Property IsCompressed As Boolean
         Get
-            Return CompressionFlag <> 0
+            Return CompressionFlag <> CompressionFlag.None
         End Get
     End Property
 
@@ -287,7 +287,7 @@ Public Class UPKPackage
                 Dim summaryPackageData = CreateSummaryPackageData(_afterSummaryOffset)
                 _packageData.Add(CreateSummaryPackageData(_afterSummaryOffset))
                 _packageData.AddRange(InitPackageData(_headerDataBlocks))
-                If _summary.CompressionFlag <> 0 Then
+                If _summary.CompressionFlag <> CompressionFlag.None Then
                     Dim compressedStorage = New CompressedPackageStorage(_fileInfo, _packageId.Signature.Endianness, _summary.CompressionFlag, summaryPackageData)
                     compressedStorage.Read(reader, _profile)
                     _packageStorage = compressedStorage
@@ -356,7 +356,7 @@ Public Class UPKPackage
     Public Sub UpdateCompressionFlag(compressionFlag As CompressionFlag)
         ' Switching between two non-zero methods is allowed. Going from uncompressed to
         ' compressed, or back, throws.
-        If (Me.CompressionFlag = 0 AndAlso compressionFlag <> 0) OrElse (Me.CompressionFlag <> 0 AndAlso compressionFlag = 0) Then Throw New InvalidOperationException($"Package compression method cannot be changed from '{Me.CompressionFlag}' to '{compressionFlag}'")
+        If (Me.CompressionFlag = CompressionFlag.None AndAlso compressionFlag <> CompressionFlag.None) OrElse (Me.CompressionFlag <> CompressionFlag.None AndAlso compressionFlag = CompressionFlag.None) Then Throw New InvalidOperationException($"Package compression method cannot be changed from '{Me.CompressionFlag}' to '{compressionFlag}'")
         _summary.UpdateAndWriteCompressionFlag(Me, compressionFlag, Profile)
     End Sub
 

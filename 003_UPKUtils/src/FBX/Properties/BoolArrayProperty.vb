@@ -11,7 +11,7 @@ Public Class BoolArrayProperty
     Inherits ArrayPropertyBase(Of Byte)
 
     Public Sub New()
-        MyBase.New("b"c)
+        MyBase.New(FBXConstants.Properties.BoolArrayCode)
     End Sub
 
     ''' <summary>

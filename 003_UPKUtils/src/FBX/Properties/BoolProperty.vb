@@ -14,7 +14,7 @@ Public Class BoolProperty
     ''' Initializes a new instance of the <see cref="BoolProperty"/> class.
     ''' </summary>
     Public Sub New()
-        MyBase.New("C"c)
+        MyBase.New(FBXConstants.Properties.BoolCode)
     End Sub
 
     ''' <summary>

@@ -11,11 +11,11 @@ Public Class DoubleArrayProperty
     Inherits ArrayPropertyBase(Of Double)
 
     Public Sub New()
-        MyBase.New("d"c)
+        MyBase.New(FBXConstants.Properties.DoubleArrayCode)
     End Sub
 
     Public Sub New(ByVal value As IEnumerable(Of Double))
-        MyBase.New("d"c, value)
+        MyBase.New(FBXConstants.Properties.DoubleArrayCode, value)
     End Sub
 
     ''' <summary>

@@ -14,7 +14,7 @@ Public Class DoubleProperty
     ''' Initializes a new instance of the <see cref="DoubleProperty"/> class.
     ''' </summary>
     Public Sub New()
-        MyBase.New("D"c)
+        MyBase.New(FBXConstants.Properties.DoubleCode)
     End Sub
 
     ''' <summary>

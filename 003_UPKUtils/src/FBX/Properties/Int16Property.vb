@@ -14,7 +14,7 @@ Public Class Int16Property
     ''' Initializes a new instance of the <see cref="Int16Property"/> class.
     ''' </summary>
     Public Sub New()
-        MyBase.New("Y"c)
+        MyBase.New(FBXConstants.Properties.Int16Code)
     End Sub
 
     ''' <summary>

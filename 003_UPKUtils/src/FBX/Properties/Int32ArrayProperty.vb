@@ -11,11 +11,11 @@ Public Class Int32ArrayProperty
     Inherits ArrayPropertyBase(Of Int32)
 
     Public Sub New()
-        MyBase.New("i"c)
+        MyBase.New(FBXConstants.Properties.Int32ArrayCode)
     End Sub
 
     Public Sub New(ByVal value As IEnumerable(Of Int32))
-        MyBase.New("i"c, value)
+        MyBase.New(FBXConstants.Properties.Int32ArrayCode, value)
     End Sub
 
     ''' <summary>

@@ -14,7 +14,7 @@ Public Class Int32Property
     ''' Initializes a new instance of the <see cref="Int32Property"/> class.
     ''' </summary>
     Public Sub New()
-        MyBase.New("I"c)
+        MyBase.New(FBXConstants.Properties.Int32Code)
     End Sub
 
     ''' <summary>

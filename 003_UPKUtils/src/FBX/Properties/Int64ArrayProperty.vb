@@ -11,7 +11,7 @@ Public Class Int64ArrayProperty
     Inherits ArrayPropertyBase(Of Int64)
 
     Public Sub New()
-        MyBase.New("l"c)
+        MyBase.New(FBXConstants.Properties.Int64ArrayCode)
     End Sub
 
     ''' <summary>

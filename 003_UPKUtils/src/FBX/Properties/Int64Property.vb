@@ -14,7 +14,7 @@ Public Class Int64Property
     ''' Initializes a new instance of the <see cref="Int64Property"/> class.
     ''' </summary>
     Public Sub New()
-        MyBase.New("L"c)
+        MyBase.New(FBXConstants.Properties.Int64Code)
     End Sub
 
     ''' <summary>

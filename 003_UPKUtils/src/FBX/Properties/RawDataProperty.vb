@@ -16,7 +16,7 @@ Public Class RawDataProperty
     ''' Initializes a new instance of the <see cref="RawDataProperty"/> class.
     ''' </summary>
     Public Sub New()
-        MyBase.New("R"c)
+        MyBase.New(FBXConstants.Properties.RawDataCode)
     End Sub
 
     ''' <summary>

@@ -12,7 +12,7 @@ Public Class SingleArrayProperty
 
     Public Sub New()
         ' The lowercase code marks an array of singles, and the uppercase "F" marks a scalar.
-        MyBase.New("f"c)
+        MyBase.New(FBXConstants.Properties.SingleArrayCode)
     End Sub
 
     ''' <summary>

@@ -15,7 +15,7 @@ Public Class SingleProperty
     ''' </summary>
     Public Sub New()
         ' The uppercase "F" marks a scalar single. Arrays of singles use the lowercase "f".
-        MyBase.New("F"c)
+        MyBase.New(FBXConstants.Properties.SingleCode)
     End Sub
 
     ''' <summary>

@@ -21,7 +21,7 @@ Public Class StringProperty
     ''' Initializes a new instance of the <see cref="StringProperty"/> class.
     ''' </summary>
     Public Sub New()
-        MyBase.New("S"c)
+        MyBase.New(FBXConstants.Properties.StringCode)
     End Sub
 
     ''' <summary>

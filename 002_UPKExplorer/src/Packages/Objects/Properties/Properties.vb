@@ -42,14 +42,14 @@ Public Class UnsupportedPropertyViewModel
         Get
             ' Integer division with at least one row: 100 bytes give 3 rows, while 0 or 31 bytes
             ' give 1.
-            Return Math.Max(ByteCount \ 32, 1)
+            Return Math.Max(ByteCount \ PropertiesConstants.BytesPerRow, 1)
         End Get
     End Property
 
     Public ReadOnly Property CanShowHex As Boolean
         Get
             ' Values over 32 bytes are not shown inline and need the detail dialog.
-            Return ByteCount <= 32
+            Return ByteCount <= PropertiesConstants.MaxDisplayByteCount
         End Get
     End Property
 

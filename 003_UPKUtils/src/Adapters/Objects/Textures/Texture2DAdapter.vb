@@ -622,7 +622,7 @@ Public Class Texture2DAdapter
 	Private Function GetBulkData(bulkData As IBulkDataStorage, reader As IUBinaryReader) As Byte()
 		Dim data As Byte() = {}
 		' Flag 0 means the data is stored raw and is exactly DiskSize bytes.
-		If bulkData.CompressionFlag = 0 Then
+		If bulkData.CompressionFlag = CompressionFlag.None Then
 			data = reader.ReadBytes(bulkData.DiskSize)
 		Else
 			data = CompressedChunk.ReadUncompressedData(reader, _package.Profile, bulkData.CompressionFlag)
