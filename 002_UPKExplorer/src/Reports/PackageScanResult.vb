@@ -1,5 +1,6 @@
 Imports System.IO
 Imports UPK.Utils.Compressions
+Imports UPK.Utils.GameProfiles
 Imports UPK.Utils.Packages
 
 Namespace Reports
@@ -33,10 +34,7 @@ Public Class PackageScanResult
         'If the game folder is unknown, this means that the file folder is the root
         If gameFolder Is Nothing Then gameFolder = scannedFolder
         _Game = gameFolder.Name
-        ' Skip the separator after the game folder path, unless that path already ends with one.
-        Dim prefixLength As Integer = gameFolder.FullName.Length
-        If Not gameFolder.FullName.EndsWith(Path.DirectorySeparatorChar.ToString) AndAlso Not gameFolder.FullName.EndsWith(Path.AltDirectorySeparatorChar.ToString) Then prefixLength += 1
-        _Package = file.FullName.Substring(prefixLength, file.FullName.Length - prefixLength)
+        _Package = PackageFolder.GetPackageRelativePathName(gameFolder, file)
         If signature Is Nothing Then
             _Version = ""
         Else

@@ -6,9 +6,8 @@ Public Module FileInfoExtensions
    <Extension>
    Public Function GetRelativePath(fileInfo As FileInfo, rootPath As String) As String
 
-      ' Cuts rootPath plus one separator unless rootPath already ends with one, so "C:\a" and "C:\a\b.txt" give "b.txt".
-      Dim endsWithSeparator = rootPath.Length > 0 AndAlso (rootPath(rootPath.Length - 1) = Path.DirectorySeparatorChar OrElse rootPath(rootPath.Length - 1) = Path.AltDirectorySeparatorChar)
-      Return fileInfo.FullName.Substring(rootPath.Count + If(endsWithSeparator, 0, 1))
+      ' Cuts rootPath plus one separator, a trailing one of rootPath's own included, so "C:\a" and "C:\a\b.txt" give "b.txt".
+      Return fileInfo.FullName.Substring(rootPath.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar).Length + 1)
 
    End Function
 

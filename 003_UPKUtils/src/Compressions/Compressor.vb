@@ -258,17 +258,12 @@ Namespace Compressions
                             result = uncompressedResult.AsSpan.ToArray
                         End Using
                     ElseIf compressionFlag = CompressionFlag.ManagedLZO Then
-                        ' The buffer is sized to uncompressedSize up front and filled by repeated
-                        ' reads. If the stream ends early, the buffer is cut to the bytes read.
+                        ' The buffer is sized to uncompressedSize up front and filled until full or
+                        ' the stream ends. If it ends early, the buffer is cut to the bytes read.
                         result = ByteArrays.Create(uncompressedSize)
                         Using compressedStream As New MemoryStream(compressedData)
                             Using zis = New LzoStream(compressedStream, CompressionMode.Decompress)
-                                Dim totalRead As Integer = 0
-                                Dim bytesRead As Integer
-                                Do
-                                    bytesRead = zis.Read(result, totalRead, CInt(uncompressedSize) - totalRead)
-                                    totalRead += bytesRead
-                                Loop While bytesRead > 0 AndAlso totalRead < uncompressedSize
+                                Dim totalRead As Integer = zis.ReadAtLeast(result, result.Length, False)
                                 If totalRead < uncompressedSize Then ReDim Preserve result(totalRead - 1)
                             End Using
                         End Using

@@ -205,10 +205,7 @@ Namespace Packages
             clonedExport._unknownBytes_AfterArchetypeReference = _unknownBytes_AfterArchetypeReference?.ToArray()
             clonedExport._objectFlags32 = _objectFlags32
             clonedExport._objectFlags64 = _objectFlags64
-            clonedExport._mainPackageName = If(_mainPackageName Is Nothing, Nothing, New UNameIndex With {
-                .NameIndex = _mainPackageName.NameIndex,
-                .Suffix = _mainPackageName.Suffix
-            })
+            clonedExport._mainPackageName = _mainPackageName?.Clone()
             clonedExport._unknownBytes_AfterSerialOffset = _unknownBytes_AfterSerialOffset?.ToArray()
             clonedExport._componentMap = _componentMap
             clonedExport._exportFlags = _exportFlags
