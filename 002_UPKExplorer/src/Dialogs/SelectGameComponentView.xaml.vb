@@ -28,11 +28,10 @@ Public Class SelectGameComponentViewModel
 			' Non-games mode puts the first non-add-on component first and follows it with every
 			' add-on in input order.
 			Dim mainComponent = components.FirstOrDefault(Function(x) Not x.IsDLC)
-			Dim main = If(mainComponent Is Nothing, Nothing, New GameComponentViewModel(mainComponent, False))
 			Dim dlcs = components.Where(Function(x) x.IsDLC).Select(Function(x) New GameComponentViewModel(x, False)).ToArray()
 
-			If main IsNot Nothing Then
-				_components.Add(main)
+			If mainComponent IsNot Nothing Then
+				_components.Add(New GameComponentViewModel(mainComponent, False))
 			End If
 			_components.AddRange(dlcs)
 		End If

@@ -117,9 +117,7 @@ Namespace Adapters.Objects.Meshes.DiffuseMaterialResolvers
 							Return resultItems.FirstOrDefault(Function(x) (x.ReferenceType = ReferenceType.Export))
 						End If
 
-						If resultItems.Any(Function(x) (x.Texture IsNot Nothing)) Then
-							Return resultItems.FirstOrDefault(Function(x) (x.Texture IsNot Nothing))
-						ElseIf resultItems.Any(Function(x) (x.ReferenceType = ReferenceType.Import)) Then
+						If resultItems.Any(Function(x) (x.ReferenceType = ReferenceType.Import)) Then
 							Return resultItems.FirstOrDefault(Function(x) (x.ReferenceType = ReferenceType.Import))
 						ElseIf resultItems.Any Then
 							Return resultItems.FirstOrDefault
