@@ -180,4 +180,13 @@ Public Class EditPackageTests
         Assert.Equal(editor.Package.ObjectExports.Select(Function(x) x.SerializedData.Offset), copy.ObjectExports.Select(Function(x) x.SerializedData.Offset))
         Assert.Equal({"Count=3", "Scale=1.5", "Kind=S"}, Shown(copy, "Mat1"))
     End Sub
+
+    ''' <summary>A data block asked to take bytes at an offset past its end keeps its data and returns them all.</summary>
+    <Fact>
+    Public Sub InsertPastABlockKeepsItsData()
+        Dim block As New UPK.Utils.Data.Blocks.DiskUncompressedDataBlock(New FileInfo("Sample.upk"), 0, 4, 100, Nothing, "Sample", {1, 2, 3, 4})
+
+        Assert.Equal(New Byte() {9}, block.InsertData(104, {9}, Nothing))
+        Assert.Equal(New Byte() {1, 2, 3, 4}, block.GetWriteData())
+    End Sub
 End Class

@@ -182,7 +182,8 @@ Namespace Data.Blocks
         ''' <summary>
         ''' Returns the bytes that overflow maxBlockSize, which are not kept in this block. For
         ''' range 100..199 and offset 150: the first 50 bytes, then the inserted data, then the last
-        ''' 50 bytes. For an offset before the block, the inserted data goes in front.
+        ''' 50 bytes. For an offset before the block, the inserted data goes in front. For an
+        ''' offset after it, the block is left as it is and all the inserted data is returned.
         ''' </summary>
         Public Function InsertData(uncompressedOffset As Long, insertedData() As Byte, maxBlockSize As Long?) As Byte() Implements IDataBlock.InsertData
             Dim excedingData As Byte() = {}
@@ -203,6 +204,8 @@ Namespace Data.Blocks
             ElseIf (uncompressedOffset < _uncompressedDataRange.Offset) Then
                 ' Insert before the block (but not after)
                 newData = insertedData.Concat(currentData).ToArray()
+            Else
+                Return insertedData
             End If
 
             'when maxBlockSize is specified, 

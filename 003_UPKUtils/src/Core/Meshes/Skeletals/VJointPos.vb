@@ -18,7 +18,7 @@ Namespace Core.Meshes.Skeletals
         ''' created when a field is Nothing.
         ''' </summary>
         Public Sub Update(ByVal translation As FVector, ByVal rotation As FQuat)
-            If Position IsNot Nothing AndAlso rotation IsNot Nothing Then
+            If Position IsNot Nothing AndAlso translation IsNot Nothing Then
                 Position.X = translation.X
                 Position.Y = translation.Y
                 Position.Z = translation.Z
